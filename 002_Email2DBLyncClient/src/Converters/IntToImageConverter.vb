@@ -1,0 +1,57 @@
+Imports System.Globalization
+Imports System.Windows.Data
+Imports System.Windows.Media
+Imports Microsoft.Lync.Model
+
+Namespace Converters
+''' <summary>
+''' Turns a presence value, or an item exposing Availability, into a status icon.
+''' </summary>
+Public Class IntToImageConverter
+    Implements IValueConverter
+
+    Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.Convert
+
+        'Ensure that the Availability property is present before attempting to get the ImageSource
+        Dim ObjectProperty As ImageSource = Nothing
+
+        ' The placeholder row of an editable grid is recognised by its ToString text and gets no
+        ' icon.
+        If value.ToString.Contains("NewItemPlaceholder") = True Then
+            Return Nothing
+        End If
+
+        If value.ToString.Contains("ContactItem") = False Then
+            Dim AvailabilityStatus As Integer
+            ' Late-bound conversion, so the value must convert to Integer.
+            AvailabilityStatus = value
+
+            'Instantiate intensive class
+            Dim ObjImageSelectors As New ImageSelectors
+
+            'Return ImageSource from availability status
+            ObjectProperty = ObjImageSelectors.AvailabilityImageSelector(AvailabilityStatus)
+            Return ObjectProperty
+
+        Else
+            ' Read late-bound. The object must expose an Availability member.
+            Dim AvailabilityStatus As Integer = value.Availability
+
+            'Instantiate intensive class
+            Dim ObjImageSelectors As New ImageSelectors
+
+            'Return ImageSource from availability status
+            ObjectProperty = ObjImageSelectors.AvailabilityImageSelector(AvailabilityStatus)
+            ' Nothing when the value is not a listed presence.
+            Return ObjectProperty
+        End If
+
+    End Function
+
+    Public Function ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+        ' One-way binding only.
+        Throw New NotImplementedException()
+    End Function
+
+End Class
+End Namespace
