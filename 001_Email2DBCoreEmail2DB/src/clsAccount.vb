@@ -926,6 +926,15 @@ Public Class clsAccount
         End Try
     End Function
 
+    'The value of the account member with this name, or "" when there is none
+    Public ReadOnly Property Item(ByVal Name As String) As String
+        Get
+            On Error Resume Next
+            Item = ""
+            Item = CStr(CallByName(Me, Name, CallType.Get))
+        End Get
+    End Property
+
     Public Sub New()
         On Error Resume Next
         AccountID = UniqueKey()

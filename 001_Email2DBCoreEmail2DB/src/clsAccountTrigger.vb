@@ -1,7 +1,6 @@
 Imports Microsoft.VisualBasic
 Imports System
 Imports System.Collections.Generic
-Imports Email2DBCore.Email2DB.colDefs
 
 ''' <summary>
 ''' One mail-processing trigger: its match conditions, extracted fields and actions. FieldsToProcess
@@ -44,8 +43,8 @@ Public Class clsAccountTrigger
     Public MessageCount As Integer
     Public ErrorCount As Integer
     Public LastError As String
-    Public FieldsToProcess As colDefs.colFields
-    Public ActionList As colDefs.colActions
+    Public FieldsToProcess As colFields
+    Public ActionList As colActions
     Public ClassName As String = "Trigger"
     Public JustHeaderInXML As Boolean
 
@@ -103,7 +102,7 @@ Public Class clsAccountTrigger
                 ' pick up changed fields.
                 If strFieldsList.Length = 0 Then
                     For i = 1 To FieldsToProcess.Count
-                        strFieldsList &= FieldsToProcess(i).Name() & ","
+                        strFieldsList &= FieldsToProcess(i).Name & ","
                     Next
                     'Truncate trailing comma
                     If strFieldsList.Length > 0 Then
@@ -466,6 +465,13 @@ Public Class clsAccountTrigger
     'This routine is passed a flag indicating the type of db server we are
     '    populating (MS-SQL, MS-Access, MySQL?)
 
+    'The statement run for each processed message: the insert statement
+    ReadOnly Property SQLStatement(Optional ByVal Dialect As Short = 0, Optional ByVal FromServer As Boolean = False) As String
+        Get
+            Return SQLInsertStatement(Dialect, FromServer)
+        End Get
+    End Property
+
     ReadOnly Property SQLInsertStatement(Optional ByVal Dialect As Short = 0, Optional ByVal FromServer As Boolean = False) As String
         Get
             Dim x As Integer, TableName As String
@@ -491,13 +497,13 @@ Public Class clsAccountTrigger
                 With Me.FieldsToProcess
                     ' Disabled fields and fields with no target table leave Y at 0, so they add
                     ' nothing to any statement.
-                    If Len(.Item(x).InsertInto()) <> 0 And .Item(x).Enabled Then
+                    If Len(.Item(x).InsertInto) <> 0 And .Item(x).Enabled Then
                         'Check if we have enough room in our arrays for the new fields - have we got this table yet?
                         For t = 1 To UBound(a)
                             ' Fields are grouped by target table, compared case-insensitively
                             ' after Core.SQLField formatting. Each distinct table gets its own
                             ' statement in a(), b() and c(), at indexes 1 to tc.
-                            If Trim(UCase(Core.SQLField(.Item(x).InsertInto(), Dialect))) = UCase(a(t)) Then
+                            If Trim(UCase(Core.SQLField(.Item(x).InsertInto, Dialect))) = UCase(a(t)) Then
                                 Y = t
                                 Exit For
                             End If
@@ -515,7 +521,7 @@ Public Class clsAccountTrigger
 
                     If Y > 0 Then 'We have a table to relate to, then DB field names
 
-                        a(Y) = Core.SQLField(Trim(.Item(x).InsertInto()), Dialect)
+                        a(Y) = Core.SQLField(Trim(.Item(x).InsertInto), Dialect)
                         If Len(b(Y)) = 0 Then
                             'New – build start of field list
                             b(Y) = "INSERT INTO " & a(Y) & " ("
@@ -525,7 +531,7 @@ Public Class clsAccountTrigger
                             c(Y) = "VALUES ("
                         End If
                         'append to the fieldname list
-                        TN = Trim(.Item(x).InsertFieldName())
+                        TN = Trim(.Item(x).InsertFieldName)
                         TN = Core.SQLField(TN, Dialect)
                         b(Y) = b(Y) & TN & ", "
                         'append to the inserted filtered variable name list - no sql or odbc
@@ -584,10 +590,10 @@ Err_Handler:
             For x = 1 To Me.FieldsToProcess.Count
                 Y = 0
                 With Me.FieldsToProcess
-                    If Len(.Item(x).InsertInto()) <> 0 And .Item(x).Enabled Then
+                    If Len(.Item(x).InsertInto) <> 0 And .Item(x).Enabled Then
                         'Check if we have enough room in our arrays for the new fields - have we got this table yet?
                         For t = 1 To UBound(a)
-                            If Trim(UCase(Core.SQLField(.Item(x).InsertInto(), Dialect))) = UCase(a(t)) Then
+                            If Trim(UCase(Core.SQLField(.Item(x).InsertInto, Dialect))) = UCase(a(t)) Then
                                 Y = t
                                 Exit For
                             End If
@@ -605,13 +611,13 @@ Err_Handler:
 
                     If Y > 0 Then 'We have a table to relate to, then DB field names
 
-                        a(Y) = Core.SQLField(Trim(.Item(x).InsertInto()), Dialect)
+                        a(Y) = Core.SQLField(Trim(.Item(x).InsertInto), Dialect)
                         If Len(b(Y)) = 0 Then
                             'New – build start of field list
                             b(Y) = "UPDATE " & a(Y) & " SET "
                         End If
                         'append to the fieldname list
-                        TN = Trim(.Item(x).InsertFieldName())
+                        TN = Trim(.Item(x).InsertFieldName)
                         TN = Core.SQLField(TN, Dialect)
                         ' Key fields go into the WHERE clause and all other fields into the SET
                         ' list. For example, a key Ref and a field Qty give "UPDATE T SET Qty =
@@ -680,10 +686,10 @@ Err_Handler:
             For x = 1 To Me.FieldsToProcess.Count
                 Y = 0
                 With Me.FieldsToProcess
-                    If Len(.Item(x).InsertInto()) <> 0 And .Item(x).Enabled Then
+                    If Len(.Item(x).InsertInto) <> 0 And .Item(x).Enabled Then
                         'Check if we have enough room in our arrays for the new fields - have we got this table yet?
                         For t = 1 To UBound(a)
-                            If Trim(UCase(Core.SQLField(.Item(x).InsertInto(), Dialect))) = UCase(a(t)) Then
+                            If Trim(UCase(Core.SQLField(.Item(x).InsertInto, Dialect))) = UCase(a(t)) Then
                                 Y = t
                                 Exit For
                             End If
@@ -701,13 +707,13 @@ Err_Handler:
 
                     If Y > 0 Then 'We have a table to relate to, then DB field names
 
-                        a(Y) = Core.SQLField(Trim(.Item(x).InsertInto()), Dialect)
+                        a(Y) = Core.SQLField(Trim(.Item(x).InsertInto), Dialect)
                         If Len(b(Y)) = 0 Then
                             'New – build start of field list
                             b(Y) = "SELECT * FROM " & a(Y)
                         End If
                         'append to the fieldname list
-                        TN = Trim(.Item(x).InsertFieldName())
+                        TN = Trim(.Item(x).InsertFieldName)
                         TN = Core.SQLField(TN, Dialect)
                         ' With NOWhere set, key fields are ignored and every table is filtered by
                         ' the message UID parameter instead.
@@ -871,10 +877,10 @@ Err_Handler:
         ' today.
         ReceivedAfter = IIf(Core.MyLicence.Hosted, DateSerial(2000, 1, 1), Now.Date.AddDays(30))
         LastEditedDate = Now
-        ActionList = New Email2DBCore.Email2DB.colDefs.colActions
+        ActionList = New colActions
         ' The collections are given this trigger as their parent when first created.
         ActionList.Parent = Me
-        FieldsToProcess = New Email2DBCore.Email2DB.colDefs.colFields
+        FieldsToProcess = New colFields
         FieldsToProcess.Parent = Me
 
 

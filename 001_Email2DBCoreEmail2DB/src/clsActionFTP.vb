@@ -42,26 +42,26 @@ Public Class clsActionFTP
 	Public Property XML() As String
 		Get
 			Try
-				Dim xml As New clsXML
-				xml.Append(ClassName, "Class")
-				xml.Append(ID, "ID")
-				xml.Append(Enabled, "Enabled")
-				xml.Append(HostName, "HostName")
-				xml.Append(Username, "UserName")
+				Dim oXML As New clsXML
+				oXML.Append(ClassName, "Class")
+				oXML.Append(ID, "ID")
+				oXML.Append(Enabled, "Enabled")
+				oXML.Append(HostName, "HostName")
+				oXML.Append(Username, "UserName")
 				' The password is written with AppendPassword and read with the extra True flag on
 				' Extract; change both together.
-				xml.AppendPassword(Password, "Password")
-				xml.Append(RemoteDir, "RemoteDir")
-				xml.Append(UploadDir, "UploadDir")
-				xml.Append(UploadMask, "UploadMask")
-				xml.Append(WaitForCompletion, "WaitForCompletion")
-				xml.Append(CreateRemoteFolder, "CreateRemoteFolder")
-				xml.Append(Passive, "Passive")
-				xml.Append(ShowProgress, "ShowProgress")
-                xml.AppendXML(Condition, "Condition")
+				oXML.AppendPassword(Password, "Password")
+				oXML.Append(RemoteDir, "RemoteDir")
+				oXML.Append(UploadDir, "UploadDir")
+				oXML.Append(UploadMask, "UploadMask")
+				oXML.Append(WaitForCompletion, "WaitForCompletion")
+				oXML.Append(CreateRemoteFolder, "CreateRemoteFolder")
+				oXML.Append(Passive, "Passive")
+				oXML.Append(ShowProgress, "ShowProgress")
+                oXML.AppendXML(Condition, "Condition")
 
 
-                Return xml.GetXML
+                Return oXML.GetXML
 
 			Catch ex As Exception
 				SystemError(ClassName & ".getXML", "")

@@ -30,19 +30,19 @@ Public Class clsActionForward
 	Public Property XML() As String
 		Get
 			Try
-				Dim xml As New clsXML
+				Dim oXML As New clsXML
 				' Class is written but never read back; the setter leaves ClassName at its field
 				' default.
-				xml.Append(ClassName, "Class")
-				xml.Append(ID, "ID")
-				xml.Append(Enabled, "Enabled")
-				xml.Append(EmailForwardPlusAttach, "EmailForwardPlusAttach")
-				xml.Append(EmailForwardSubject, "EmailForwardSubject")
-				xml.Append(EmailForwardTo, "EmailForwardTo")
+				oXML.Append(ClassName, "Class")
+				oXML.Append(ID, "ID")
+				oXML.Append(Enabled, "Enabled")
+				oXML.Append(EmailForwardPlusAttach, "EmailForwardPlusAttach")
+				oXML.Append(EmailForwardSubject, "EmailForwardSubject")
+				oXML.Append(EmailForwardTo, "EmailForwardTo")
 				' Condition goes in as nested XML and is read back with the True flag on Extract,
 				' so keep both sides paired.
-				xml.AppendXML(Condition, "Condition")
-				Return xml.GetXML
+				oXML.AppendXML(Condition, "Condition")
+				Return oXML.GetXML
 
 			Catch ex As Exception
 				SystemError(ClassName & ".getXML", "")

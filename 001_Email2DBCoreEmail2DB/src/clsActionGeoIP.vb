@@ -34,19 +34,19 @@ Public Class clsActionGeoIP
 	Public Property XML() As String
 		Get
 			Try
-				Dim xml As New clsXML
+				Dim oXML As New clsXML
 				' Class is saved with the settings but the setter does not read it back.
-				xml.Append(ClassName, "Class")
-				xml.Append(ID, "ID")
-				xml.Append(Enabled, "Enabled")
-				xml.Append(DNSOrIP, "DNSOrIP")
-				xml.Append(AssignCountryTo, "AssignCountryTo")
-				xml.Append(AssignRegionTo, "AssignRegionTo")
-				xml.Append(AssignCityTo, "AssignCityTo")
-				xml.Append(AssignOrganizationTo, "AssignOrganizationTo")
+				oXML.Append(ClassName, "Class")
+				oXML.Append(ID, "ID")
+				oXML.Append(Enabled, "Enabled")
+				oXML.Append(DNSOrIP, "DNSOrIP")
+				oXML.Append(AssignCountryTo, "AssignCountryTo")
+				oXML.Append(AssignRegionTo, "AssignRegionTo")
+				oXML.Append(AssignCityTo, "AssignCityTo")
+				oXML.Append(AssignOrganizationTo, "AssignOrganizationTo")
 				' Condition is nested XML, read back with the True flag on Extract.
-				xml.AppendXML(Condition, "Condition")
-				Return xml.GetXML
+				oXML.AppendXML(Condition, "Condition")
+				Return oXML.GetXML
 
 			Catch ex As Exception
 				SystemError(ClassName & ".getXML", "")

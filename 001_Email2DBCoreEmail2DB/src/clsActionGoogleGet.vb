@@ -39,18 +39,18 @@ Public Class clsActionGoogleGet
 	Public Property XML() As String
 		Get
 			Try
-				Dim xml As New clsXML
-				xml.Append(ClassName, "Class")
-				xml.Append(Enabled, "Enabled")
-				xml.Append(UserID, "UserID")
-				xml.Append(ScreenName, "ScreenName")
-				xml.Append(SaveToFolder, "SaveToFolder")
-				xml.Append(Cache, "Cache")
-				xml.Append(GetFromFile, "GetFromFile")
-				xml.Append(AssignTo, "AssignTo")
-				xml.AppendXML(Me.OAuth2.XML, "OAuth2")
-				xml.AppendXML(Condition, "Condition")
-				Return xml.GetXML
+				Dim oXML As New clsXML
+				oXML.Append(ClassName, "Class")
+				oXML.Append(Enabled, "Enabled")
+				oXML.Append(UserID, "UserID")
+				oXML.Append(ScreenName, "ScreenName")
+				oXML.Append(SaveToFolder, "SaveToFolder")
+				oXML.Append(Cache, "Cache")
+				oXML.Append(GetFromFile, "GetFromFile")
+				oXML.Append(AssignTo, "AssignTo")
+				oXML.AppendXML(Me.OAuth2.XML, "OAuth2")
+				oXML.AppendXML(Condition, "Condition")
+				Return oXML.GetXML
 
 			Catch ex As Exception
 				SystemError(ClassName & ".getXML", "")

@@ -44,23 +44,23 @@ Public Class clsActionGoogleUpload
 	Public Property XML() As String
 		Get
 			Try
-				Dim xml As New clsXML
-				xml.Append(ClassName, "Class")
-				xml.Append(Enabled, "Enabled")
-				xml.Append(UserID, "UserID")
-				xml.Append(ScreenName, "ScreenName")
-                xml.Append(SaveToFolder, "SaveToFolder")
-                xml.Append(Overwrite, "Overwrite")
-                xml.Append(FileName, "FileName")
-                xml.Append(RenameTo, "RenameTo")
-                xml.Append(Mask, "Mask")
-                xml.Append(IncludeInline, "IncludeInline")
-                xml.Append(MaxFileSize, "MaxFileSize")
-                xml.Append(AssignTo, "AssignTo")
-				xml.AppendXML(Me.OAuth2.XML, "OAuth2")
-				xml.AppendXML(Condition, "Condition")
+				Dim oXML As New clsXML
+				oXML.Append(ClassName, "Class")
+				oXML.Append(Enabled, "Enabled")
+				oXML.Append(UserID, "UserID")
+				oXML.Append(ScreenName, "ScreenName")
+                oXML.Append(SaveToFolder, "SaveToFolder")
+                oXML.Append(Overwrite, "Overwrite")
+                oXML.Append(FileName, "FileName")
+                oXML.Append(RenameTo, "RenameTo")
+                oXML.Append(Mask, "Mask")
+                oXML.Append(IncludeInline, "IncludeInline")
+                oXML.Append(MaxFileSize, "MaxFileSize")
+                oXML.Append(AssignTo, "AssignTo")
+				oXML.AppendXML(Me.OAuth2.XML, "OAuth2")
+				oXML.AppendXML(Condition, "Condition")
 
-				Return xml.GetXML
+				Return oXML.GetXML
 
 			Catch ex As Exception
 				SystemError(ClassName & ".getXML", "")

@@ -28,20 +28,20 @@ Public Class clsActionTLSpeak
   Public Property XML As String
     Get
       Try
-        Dim xml As New clsXML
-        xml.Append(ClassName, "Class")
-        xml.Append(ID, "ID")
-        xml.Append(Enabled, "Enabled")
-        xml.Append(ToLang, "ToLang")
-        xml.Append(Text, "Text")
-        xml.Append(AssignTo, "AssignTo")
-        xml.Append(Format, "Format")
-        xml.Append(PSLTranslateUsername, "PSLTranslateUsername")
+        Dim oXML As New clsXML
+        oXML.Append(ClassName, "Class")
+        oXML.Append(ID, "ID")
+        oXML.Append(Enabled, "Enabled")
+        oXML.Append(ToLang, "ToLang")
+        oXML.Append(Text, "Text")
+        oXML.Append(AssignTo, "AssignTo")
+        oXML.Append(Format, "Format")
+        oXML.Append(PSLTranslateUsername, "PSLTranslateUsername")
         ' This is saved with AppendPassword and loaded by Extract with the extra True flag. Both
         ' sides must change together.
-        xml.AppendPassword(PSLTranslatePassword, "PSLTranslatePassword")
-        xml.AppendXML(Condition, "Condition")
-        Return xml.GetXML
+        oXML.AppendPassword(PSLTranslatePassword, "PSLTranslatePassword")
+        oXML.AppendXML(Condition, "Condition")
+        Return oXML.GetXML
       Catch ex As Exception
         SystemError(ClassName & ".getXML", "")
         Return ""

@@ -71,37 +71,37 @@ Public Class clsActionTwitter
   Public Property XML As String
     Get
       Try
-        Dim xml As New clsXML
-        xml.Append(ClassName, "Class")
-        xml.Append(ID, "ID")
-        xml.Append(Enabled, "Enabled")
+        Dim oXML As New clsXML
+        oXML.Append(ClassName, "Class")
+        oXML.Append(ID, "ID")
+        oXML.Append(Enabled, "Enabled")
 
-        xml.Append(ScreenName, "ScreenName")
-        xml.Append(UserID, "UserID")
-        xml.Append(Tweet, "Tweet")
-        xml.Append(TweetImage, "TweetImage")
-        xml.Append(TweetReturnedAssignTo, "TweetReturnedAssignTo")
-        xml.Append(FeedType, "FeedType")
+        oXML.Append(ScreenName, "ScreenName")
+        oXML.Append(UserID, "UserID")
+        oXML.Append(Tweet, "Tweet")
+        oXML.Append(TweetImage, "TweetImage")
+        oXML.Append(TweetReturnedAssignTo, "TweetReturnedAssignTo")
+        oXML.Append(FeedType, "FeedType")
 
         ' The tag is spelled FeedIncludeReTweets on both sides. Saved settings depend on that
         ' exact spelling.
-        xml.Append(FeedIncludeRetweets, "FeedIncludeReTweets")
-        xml.Append(FeedQuery, "FeedQuery")
-        xml.Append(FeedForUser, "FeedForUser")
-        xml.Append(FeedResultType, "FeedResultType")
-        xml.Append(FeedGeoCode, "FeedGeoCode")
-        xml.Append(FeedLastID, "FeedLastID")
-        xml.Append(FeedLastDate, "FeedLastDate")
-        xml.Append(FeedMaxCount, "FeedMaxCount")
-        xml.Append(FeedAddUserInfoToMessage, "FeedAddUserInfoToMessage")
-        xml.Append(FeedCreateHTML, "FeedCreateHTML")
+        oXML.Append(FeedIncludeRetweets, "FeedIncludeReTweets")
+        oXML.Append(FeedQuery, "FeedQuery")
+        oXML.Append(FeedForUser, "FeedForUser")
+        oXML.Append(FeedResultType, "FeedResultType")
+        oXML.Append(FeedGeoCode, "FeedGeoCode")
+        oXML.Append(FeedLastID, "FeedLastID")
+        oXML.Append(FeedLastDate, "FeedLastDate")
+        oXML.Append(FeedMaxCount, "FeedMaxCount")
+        oXML.Append(FeedAddUserInfoToMessage, "FeedAddUserInfoToMessage")
+        oXML.Append(FeedCreateHTML, "FeedCreateHTML")
 
-        ' OAuth is serialised as nested XML. It must not be Nothing here, or the getter falls
+        ' OAuth is serialised as nested oXML. It must not be Nothing here, or the getter falls
         ' into the catch and returns an empty string.
-        xml.AppendXML(OAuth.XML, "OAuth")
-        xml.AppendXML(Condition, "Condition")
+        oXML.AppendXML(OAuth.XML, "OAuth")
+        oXML.AppendXML(Condition, "Condition")
 
-        Return xml.GetXML
+        Return oXML.GetXML
       Catch ex As Exception
         SystemError(ClassName & ".getXML", "")
         Return ""

@@ -45,45 +45,45 @@ Public Class clsActionVCal
   Public Property XML As String
     Get
       Try
-        Dim xml As New clsXML
-        xml.Append(ClassName, "Class")
-        xml.Append(ID, "ID")
-        xml.Append(Enabled, "Enabled")
-        xml.Append(PostToURL, "PostToURL")
-        xml.Append(PostTo, "PostTo")
-        xml.Append(Username, "UserName")
+        Dim oXML As New clsXML
+        oXML.Append(ClassName, "Class")
+        oXML.Append(ID, "ID")
+        oXML.Append(Enabled, "Enabled")
+        oXML.Append(PostToURL, "PostToURL")
+        oXML.Append(PostTo, "PostTo")
+        oXML.Append(Username, "UserName")
         ' This is written with AppendPassword and read back by Extract with the extra True flag.
         ' Change both sides together.
-        xml.AppendPassword(Password, "Password")
-        xml.Append(Authentication, "Authentication")
+        oXML.AppendPassword(Password, "Password")
+        oXML.Append(Authentication, "Authentication")
 
-        xml.Append(Attendees, "Attendees")
-        xml.Append(Categories, "Categories")
-        xml.Append(Classification, "Classification")
-        xml.Append(Completed, "Completed")
-        xml.Append(Description, "Description")
-        xml.Append(DisplayName, "DisplayName")
-        xml.Append(EndDate, "EndDate")
-        xml.Append(EndTime, "EndTime")
-        xml.Append(EventType, "EventType")
-        xml.Append(Location, "Location")
-        xml.Append(Organizer, "Organizer")
-        xml.Append(Priority, "Priority")
-        xml.Append(Recurrence, "Recurrence")
-        xml.Append(StartDate, "StartDate")
-        xml.Append(StartTime, "StartTime")
-        xml.Append(Status, "Status")
-        xml.Append(Summary, "Summary")
-        xml.Append(TimeZone, "TimeZone")
-        xml.Append(AllDayEvent, "AllDayEvent")
-        xml.Append(Sensitivity, "Sensitivity")
+        oXML.Append(Attendees, "Attendees")
+        oXML.Append(Categories, "Categories")
+        oXML.Append(Classification, "Classification")
+        oXML.Append(Completed, "Completed")
+        oXML.Append(Description, "Description")
+        oXML.Append(DisplayName, "DisplayName")
+        oXML.Append(EndDate, "EndDate")
+        oXML.Append(EndTime, "EndTime")
+        oXML.Append(EventType, "EventType")
+        oXML.Append(Location, "Location")
+        oXML.Append(Organizer, "Organizer")
+        oXML.Append(Priority, "Priority")
+        oXML.Append(Recurrence, "Recurrence")
+        oXML.Append(StartDate, "StartDate")
+        oXML.Append(StartTime, "StartTime")
+        oXML.Append(Status, "Status")
+        oXML.Append(Summary, "Summary")
+        oXML.Append(TimeZone, "TimeZone")
+        oXML.Append(AllDayEvent, "AllDayEvent")
+        oXML.Append(Sensitivity, "Sensitivity")
 
 
         ' Condition is appended as XML and extracted with the True flag. The two calls must stay
         ' paired.
-        xml.AppendXML(Condition, "Condition")
+        oXML.AppendXML(Condition, "Condition")
 
-        Return xml.GetXML
+        Return oXML.GetXML
       Catch ex As Exception
         SystemError(ClassName & ".getXML", "")
         Return ""

@@ -49,19 +49,19 @@ Public Class clsActionSPGetItem
     Public Property XML As String
         Get
             Try
-                Dim xml As New clsXML
-                xml.Append(ClassName, "Class")
-                xml.Append(Me.ID, "ID")
-                xml.Append(Me.Enabled, "Enabled")
-                xml.Append(Me.QueryFieldAssignments, "QueryFieldAssignments")
-                xml.Append(Me.ReturnFieldAssignments, "ReturnFieldAssignments")
-                xml.Append(Me.ListName, "ListName")
-                xml.Append(Me.ListID, "ListID")
+                Dim oXML As New clsXML
+                oXML.Append(ClassName, "Class")
+                oXML.Append(Me.ID, "ID")
+                oXML.Append(Me.Enabled, "Enabled")
+                oXML.Append(Me.QueryFieldAssignments, "QueryFieldAssignments")
+                oXML.Append(Me.ReturnFieldAssignments, "ReturnFieldAssignments")
+                oXML.Append(Me.ListName, "ListName")
+                oXML.Append(Me.ListID, "ListID")
                 ' Nested settings are written with AppendXML and read back with Extract(...,
                 ' True). Keep the two sides paired when adding a nested element.
-                xml.AppendXML((Me.SharePoint.XML), "SharePoint")
-                xml.AppendXML(Me.Condition, "Condition")
-                Return xml.GetXML
+                oXML.AppendXML((Me.SharePoint.XML), "SharePoint")
+                oXML.AppendXML(Me.Condition, "Condition")
+                Return oXML.GetXML
             Catch
                 SystemError(ClassName + ".getXML")
                 Return ""
@@ -190,20 +190,20 @@ Public Class clsActionSPUpdateItem
     Public Property XML As String
         Get
             Try
-                Dim xml As New clsXML
-                xml.Append(ClassName, "Class")
-                xml.Append(Me.ID, "ID")
-                xml.Append(Me.Enabled, "Enabled")
-                xml.Append(Me.FieldAssignments, "FieldAssignments")
-                xml.Append(Me.ItemIDField, "ItemIDField")
-                xml.Append(Me.ReturnIDField, "ReturnIDField")
-                xml.Append(Me.ListName, "ListName")
-                xml.Append(Me.ListID, "ListID")
+                Dim oXML As New clsXML
+                oXML.Append(ClassName, "Class")
+                oXML.Append(Me.ID, "ID")
+                oXML.Append(Me.Enabled, "Enabled")
+                oXML.Append(Me.FieldAssignments, "FieldAssignments")
+                oXML.Append(Me.ItemIDField, "ItemIDField")
+                oXML.Append(Me.ReturnIDField, "ReturnIDField")
+                oXML.Append(Me.ListName, "ListName")
+                oXML.Append(Me.ListID, "ListID")
                 ' View is saved here and read back in the setter below.
-                xml.Append(Me.View, "View")
-                xml.AppendXML((Me.SharePoint.XML), "SharePoint")
-                xml.AppendXML(Me.Condition, "Condition")
-                Return xml.GetXML
+                oXML.Append(Me.View, "View")
+                oXML.AppendXML((Me.SharePoint.XML), "SharePoint")
+                oXML.AppendXML(Me.Condition, "Condition")
+                Return oXML.GetXML
             Catch
                 SystemError(ClassName + ".getXML")
                 Return ""
@@ -344,27 +344,27 @@ Public Class clsActionSPUpload
     Public Property XML As String
         Get
             Try
-                Dim xml As New clsXML
-                xml.Append(ClassName, "Class")
-                xml.Append(Me.ID, "ID")
-                xml.Append(Me.Enabled, "Enabled")
-                xml.Append(Me.Mask, "Mask")
+                Dim oXML As New clsXML
+                oXML.Append(ClassName, "Class")
+                oXML.Append(Me.ID, "ID")
+                oXML.Append(Me.Enabled, "Enabled")
+                oXML.Append(Me.Mask, "Mask")
                 ' MaxFileSize is an Integer, and the setter reads it back into the same Integer
                 ' field.
-                xml.Append(Me.MaxFileSize, "MaxFileSize")
-                xml.Append(Me.FileName, "FileName")
-                xml.Append(Me.SaveToURL, "SaveToURL")
-                xml.Append(Me.ListName, "ListName")
-                xml.Append(Me.ListID, "ListID")
-                xml.Append(Me.ItemIDField, "ItemIDField")
-                xml.Append(Me.RenameTo, "RenameTo")
-                xml.Append(Me.FieldAssignTo, "FieldAssignTo")
-                xml.Append(Me.IncludeInline, "IncludeInline")
-                xml.Append(Me.ListName, "ListName")
-                xml.Append(Me.ListID, "ListID")
-                xml.AppendXML((Me.SharePoint.XML), "SharePoint")
-                xml.AppendXML(Me.Condition, "Condition")
-                Return xml.GetXML
+                oXML.Append(Me.MaxFileSize, "MaxFileSize")
+                oXML.Append(Me.FileName, "FileName")
+                oXML.Append(Me.SaveToURL, "SaveToURL")
+                oXML.Append(Me.ListName, "ListName")
+                oXML.Append(Me.ListID, "ListID")
+                oXML.Append(Me.ItemIDField, "ItemIDField")
+                oXML.Append(Me.RenameTo, "RenameTo")
+                oXML.Append(Me.FieldAssignTo, "FieldAssignTo")
+                oXML.Append(Me.IncludeInline, "IncludeInline")
+                oXML.Append(Me.ListName, "ListName")
+                oXML.Append(Me.ListID, "ListID")
+                oXML.AppendXML((Me.SharePoint.XML), "SharePoint")
+                oXML.AppendXML(Me.Condition, "Condition")
+                Return oXML.GetXML
             Catch
                 SystemError(ClassName + ".getXML")
                 Return ""

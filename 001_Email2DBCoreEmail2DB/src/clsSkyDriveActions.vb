@@ -44,18 +44,18 @@ Public Class clsActionSkyGet
     Public Property XML As String
         Get
             Try
-                Dim xml As New clsXML
-                xml.Append(ClassName, "Class")
-                xml.Append(Me.Enabled, "Enabled")
-                xml.Append(Me.UserID, "UserID")
-                xml.Append(Me.ScreenName, "ScreenName")
-                xml.Append(Me.SaveToFolder, "SaveToFolder")
-                xml.Append(Me.Cache, "Cache")
-                xml.Append(Me.GetFromFile, "GetFromFile")
-                xml.Append(Me.AssignTo, "AssignTo")
-                xml.AppendXML((Me.OAuth2.XML), "OAuth2")
-                xml.AppendXML(Me.Condition, "Condition")
-                Return xml.GetXML
+                Dim oXML As New clsXML
+                oXML.Append(ClassName, "Class")
+                oXML.Append(Me.Enabled, "Enabled")
+                oXML.Append(Me.UserID, "UserID")
+                oXML.Append(Me.ScreenName, "ScreenName")
+                oXML.Append(Me.SaveToFolder, "SaveToFolder")
+                oXML.Append(Me.Cache, "Cache")
+                oXML.Append(Me.GetFromFile, "GetFromFile")
+                oXML.Append(Me.AssignTo, "AssignTo")
+                oXML.AppendXML((Me.OAuth2.XML), "OAuth2")
+                oXML.AppendXML(Me.Condition, "Condition")
+                Return oXML.GetXML
             Catch
                 SystemError(ClassName + ".getXML")
                 Return ""
@@ -142,22 +142,22 @@ Public Class clsActionSkyUpload
     Public Property XML As String
         Get
             Try
-                Dim xml As New clsXML
-                xml.Append(ClassName, "Class")
-                xml.Append(Me.Enabled, "Enabled")
-                xml.Append(Me.UserID, "UserID")
-                xml.Append(Me.ScreenName, "ScreenName")
-                xml.Append(Me.SaveToFolder, "SaveToFolder")
-                xml.Append(Me.Overwrite, "Overwrite")
-                xml.Append(Me.FileName, "FileName")
-                xml.Append(Me.RenameTo, "RenameTo")
-                xml.Append(Me.Mask, "Mask")
-                xml.Append(Me.IncludeInline, "IncludeInline")
-                xml.Append(Me.MaxFileSize, "MaxFileSize")
-                xml.Append(Me.AssignTo, "AssignTo")
-                xml.AppendXML((Me.OAuth2.XML), "OAuth2")
-                xml.AppendXML(Me.Condition, "Condition")
-                Return xml.GetXML
+                Dim oXML As New clsXML
+                oXML.Append(ClassName, "Class")
+                oXML.Append(Me.Enabled, "Enabled")
+                oXML.Append(Me.UserID, "UserID")
+                oXML.Append(Me.ScreenName, "ScreenName")
+                oXML.Append(Me.SaveToFolder, "SaveToFolder")
+                oXML.Append(Me.Overwrite, "Overwrite")
+                oXML.Append(Me.FileName, "FileName")
+                oXML.Append(Me.RenameTo, "RenameTo")
+                oXML.Append(Me.Mask, "Mask")
+                oXML.Append(Me.IncludeInline, "IncludeInline")
+                oXML.Append(Me.MaxFileSize, "MaxFileSize")
+                oXML.Append(Me.AssignTo, "AssignTo")
+                oXML.AppendXML((Me.OAuth2.XML), "OAuth2")
+                oXML.AppendXML(Me.Condition, "Condition")
+                Return oXML.GetXML
             Catch
                 SystemError(ClassName + ".getXML")
                 Return ""

@@ -120,6 +120,13 @@ Public Class clsUserOrganization
     End Property
 
     'Returns the ConstantName text at the given position in this user's MyConstants string
+    'The constant name at the given position, as listed by AllFieldsList
+    Public ReadOnly Property Item(ConstantNumber As Short) As String
+        Get
+            Return ConstantName(ConstantNumber)
+        End Get
+    End Property
+
     Public ReadOnly Property ConstantName(ConstantNumber As Short) As String
         Get
             On Error Resume Next
