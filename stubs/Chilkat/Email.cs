@@ -7,7 +7,7 @@ using MimeKit;
 
 namespace Chilkat
 {
-    public class Email
+    public partial class Email
     {
         private MimeMessage msg = new MimeMessage();
         private string plainBody, htmlBody;
