@@ -1180,7 +1180,7 @@ namespace App.Caching.Responses
         }
     }
 
-    internal sealed class NamedRange : ICloneable
+    internal sealed class NamedRange : CertificateBase, ICloneable
     {
         TextBuilder name = new TextBuilder();
         int start;
@@ -1241,7 +1241,7 @@ namespace App.Caching.Responses
         }
     }
 
-    internal sealed class PropertyEntry : ICloneable
+    internal sealed class PropertyEntry : CertificateBase, ICloneable
     {
         TextBuilder name = new TextBuilder();
         TextBuilder value = new TextBuilder();
@@ -1376,7 +1376,7 @@ namespace App.Caching.Responses
 
     }
 
-    internal sealed class BinaryProperty : ICloneable
+    internal sealed class BinaryProperty : CertificateBase, ICloneable
     {
         TextBuilder name = new TextBuilder();
         int revision;

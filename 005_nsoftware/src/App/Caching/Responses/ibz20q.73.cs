@@ -6,6 +6,8 @@ namespace App.Caching.Responses {
 	/// </summary>
 	internal interface IStreamSource : IStreamProvider, IByteStream, IByteSource {
 		IAsyncResult2 GetSourceResult();
+		DsaParameterSet GetParameters();
+		System.Numerics.BigInteger GetY();
 	}
 	internal interface IStreamProvider {
 		IStreamFactory GetFactory();
@@ -55,6 +57,8 @@ namespace App.Caching.Responses {
 	}
 	internal interface IBlobQuery : IByteStream, IByteSource, IBlobInfo {
 		IAsyncResult2 GetQueryResult();
+		System.Numerics.BigInteger GetExponent();
+		System.Numerics.BigInteger GetModulus();
 	}
 	internal interface IByteSource {
 		byte[] GetBytes();
@@ -380,5 +384,16 @@ namespace App.Caching.Responses {
 		/// offset is a long but length is an int, so one call encodes at most int.MaxValue bytes.
 		/// </summary>
 		string Encode(byte[] data, long offset, int length);
+		void Open(int storeType, byte[] store, string password);
+		ITableEntity Load(string subject, byte[] data);
+		Certificate2[] GetChain(IntPtr certificate);
+		string GetKeyUsageDescription(IntPtr certificate);
+		bool HasPrivateKey(IntPtr certificate);
+		string GetFriendlyName(IntPtr certificate, string password);
+		string GetStoreSecret(string subject, byte[] data);
+		int GetKeyAlgorithmCode();
+		IAsyncChannel GetPublicKey(IntPtr certificate, string password);
+		IByteStream GetPrivateKey(string subject, byte[] data);
+		IntPtr GetHandlePointer();
 	}
 }

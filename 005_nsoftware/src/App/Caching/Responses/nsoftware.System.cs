@@ -1,7 +1,7 @@
 using System;
 
 namespace App.Caching.Responses {
-	internal sealed class SoapRequest  : System.ICloneable {
+	internal sealed class SoapRequest  : CertificateBase, System.ICloneable {
 		int port;
 		TextBuilder host;
 		TextBuilder userName;
@@ -98,7 +98,7 @@ namespace App.Caching.Responses {
 			return this.MemberwiseClone();
 		}
 	}
-	internal sealed class KeyValueItem  : System.ICloneable {
+	internal sealed class KeyValueItem  : CertificateBase, System.ICloneable {
 		TextBuilder name;
 		TextBuilder value;
 
@@ -137,7 +137,7 @@ namespace App.Caching.Responses {
 			return this.MemberwiseClone();
 		}
 	}
-	internal sealed class HttpHeader  : System.ICloneable {
+	internal sealed class HttpHeader  : CertificateBase, System.ICloneable {
 		TextBuilder name;
 		TextBuilder value;
 
@@ -170,7 +170,7 @@ namespace App.Caching.Responses {
 			return this.MemberwiseClone();
 		}
 	}
-	internal sealed class NameValueEntry  : System.ICloneable {
+	internal sealed class NameValueEntry  : CertificateBase, System.ICloneable {
 		TextBuilder name;
 		TextBuilder value;
 
@@ -568,7 +568,7 @@ namespace App.Caching.Responses {
 			if (this.eventSink != null) this.eventSink.FireSSLStatus(message);
 		}
 	}
-	internal sealed class ConnectionTarget  : System.ICloneable {
+	internal sealed class ConnectionTarget  : CertificateBase, System.ICloneable {
 		TextBuilder address;
 		/// <summary>
 		/// Port is held as text here, unlike the int port in SoapRequest.
