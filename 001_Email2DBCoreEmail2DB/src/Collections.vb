@@ -462,6 +462,7 @@ Public Class colSnippets
   End Property
   Default Public ReadOnly Property Item(ByVal Index As String) As clsSnippet
     Get
+      If Not Collection.Contains(Index) Then Return Nothing
       Return CType(Collection.Item(Index), clsSnippet)
     End Get
   End Property

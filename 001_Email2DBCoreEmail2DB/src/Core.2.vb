@@ -471,7 +471,7 @@ Partial Public Module Core
     Public Function MarkupClassDesc(ByVal Desc As String, Optional ByRef Condition As String = "") As String
         Dim s As String = "<TextBlock VerticalAlignment='Center'>"
         ' The condition text ends with Then, since NoThen is left False.
-        If Condition.Length > 0 Then s = s & ConditionFullText(Condition, True, False)
+        If Len(Condition) > 0 Then s = s & ConditionFullText(Condition, True, False)
         s = s & "<Bold>" & Desc & " </Bold>"
         Return s
     End Function
@@ -553,7 +553,7 @@ Partial Public Module Core
                         s(3) = Replace(s(3), "<", "&#60;")
                         s(3) = Replace(s(3), ">", "&#62;")
                     End If
-                    s1 = s1 & s(0)
+                    s1 = s1 & s(0) & IIf(MarkUp, "", " ")
                     If MarkUp Then
                         s1 = s1 & " <Run Foreground='" & SyntaxColor.IfVar & "' Text='"
                     End If

@@ -325,9 +325,9 @@ Partial Public Module Core
         On Error Resume Next
         ' Escapes typed as text are first turned into tokens, then every token into its control
         ' character, so "\t" and "<TAB>" both end up as a real tab.
+        strData = Replace(strData, "\n\r", "<CRLF>")
         strData = Replace(strData, "\r", "<CR>")
         strData = Replace(strData, "\n", "<LF>")
-        strData = Replace(strData, "\n\r", "<CRLF>")
         strData = Replace(strData, "\t", "<TAB>")
         strData = Replace(strData, "<TAB>", vbTab)
         ' "<ESC>" becomes character 27.
@@ -553,7 +553,7 @@ Partial Public Module Core
                         If InStr(1, AllEmail, email, CompareMethod.Text) = 0 Then
                             AllEmail = AllEmail & email & ","
                         End If
-                        Startpos = InStr(CStr(Pos2 + 1), "<")
+                        Startpos = InStr(Pos2 + 1, Data, "<")
                         If Startpos = 0 Then Startpos = Pos2 + 1
                         AtPos = InStr(Startpos, Data, "@")
                     End If

@@ -9,7 +9,7 @@ Partial Public Module Core
     ''FullName = Path & FileTitle & Extension
     Public Level As Short
     Public OSVersion As Integer
-    Public NoMessageBox As Boolean
+    Public NoMessageBox As Boolean = True ' off only while the globals below are built; see Sub New
     Public SystemErrorLast As String
 
     Public PSL As String = "Seldelio Software"
@@ -52,6 +52,11 @@ Partial Public Module Core
 
     Private Const AccessDialect As Short = 3
 
+    Sub New()
+        ' Start-up errors are only logged: a caller can set NoMessageBox only after this.
+        NoMessageBox = False
+    End Sub
+
     Public Sub SystemError(ByVal ProcName As String, Optional ByRef ErrDesc As String = "")
         Dim ErrorDescription As String
         Dim Report As String
@@ -88,9 +93,9 @@ Partial Public Module Core
 
             LineOut = Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & MSG & vbCrLf
 
-            ' Appends one timestamped line per call. Write failures are ignored. The log name
-            ' follows the full executable path, exe file name included.
-            My.Computer.FileSystem.WriteAllText(Application.ExecutablePath & "SystemError_" & My.Application.Info.AssemblyName & ".log", LineOut, True)
+            ' Appends one timestamped line per call to a log in the executable's folder. Write
+            ' failures are ignored.
+            My.Computer.FileSystem.WriteAllText(Path.Combine(Application.StartupPath, "SystemError_" & My.Application.Info.AssemblyName & ".log"), LineOut, True)
 
         Catch
 

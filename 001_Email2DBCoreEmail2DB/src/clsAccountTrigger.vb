@@ -296,7 +296,9 @@ Public Class clsAccountTrigger
                 ' Loading replaces the collections, so any fields and actions already held are
                 ' discarded.
                 Me.FieldsToProcess = New colFields
+                Me.FieldsToProcess.Parent = Me
                 Me.ActionList = New colActions
+                Me.ActionList.Parent = Me
                 x.XML = XML
                 ' Header values are extracted with the bound set to Trigger.Fields. The bound then
                 ' moves to Trigger.Actions for the fields and is cleared for the actions, so this

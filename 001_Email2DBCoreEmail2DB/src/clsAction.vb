@@ -220,7 +220,7 @@ Label_Error:
             XMLUtil.Extract(InternalCRMType, "CRMType")
             XMLUtil.Extract(ReturnIDField, "ReturnIDField")
             XMLUtil.Extract(FieldAssignments, "FieldAssignments")
-            XMLUtil.Extract(Condition, "Condition")
+            XMLUtil.Extract(Condition, "Condition", True)
             Exit Property
 
 Label_Error:

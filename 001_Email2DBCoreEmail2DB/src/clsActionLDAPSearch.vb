@@ -1,10 +1,7 @@
-''' <summary>
-''' This class carries the same fields, names and XML layout as the JSON document action.
-''' </summary>
 Public Class clsActionLDAPSearch
     Public ID As String
-    Public ClassName As String = "JSONGet"
-    Public ClassDesc As String = "Read JSON Document"
+    Public ClassName As String = "LDAPSearch"
+    Public ClassDesc As String = "LDAP Search"
     Public Enabled As Boolean = True
 
     Public Condition As String

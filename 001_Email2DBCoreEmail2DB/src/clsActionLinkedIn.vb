@@ -39,8 +39,8 @@ Public Class clsActionLinkedIn
 
 
     ''' <summary>
-    ''' Only the fields appended below are saved. ID, Condition, the mail fields and the query
-    ''' fields are not written.
+    ''' Only the fields appended below are saved. The mail fields and the query fields are not
+    ''' written.
     ''' </summary>
     Private XmlField As String
 
@@ -51,6 +51,7 @@ Public Class clsActionLinkedIn
                 Dim oXML As New clsXML
 
                 oXML.Append(ClassName, "Class")
+                oXML.Append(ID, "ID")
                 oXML.Append(Enabled, "Enabled")
 
                 oXML.Append(UserID, "UserID")
@@ -66,6 +67,7 @@ Public Class clsActionLinkedIn
                 ' The parentheses pass the property value by value, so the call cannot write back
                 ' into OAuth2.XML.
                 oXML.AppendXML((OAuth2.XML), "OAuth2")
+                oXML.AppendXML(Condition, "Condition")
 
                 Return oXML.GetXML
 
@@ -78,10 +80,10 @@ Public Class clsActionLinkedIn
         Set(ByVal Value As String)
             'Set the xml
             Try
-                ' ID is not extracted, so a loaded instance keeps the key given in New.
                 Dim oXML As New clsXML, s As String = ""
                 oXML.XML = Value
 
+                oXML.Extract(ID, "ID")
                 oXML.Extract(Enabled, "Enabled")
 
                 oXML.Extract(UserID, "UserID")
@@ -99,11 +101,18 @@ Public Class clsActionLinkedIn
                 ' The OAuth2 block is applied only when present and non-empty. Otherwise the
                 ' object keeps its fresh defaults.
                 If s.Length > 0 Then OAuth2.XML = s
+                oXML.Extract(Condition, "Condition", True)
 
             Catch ex As Exception
                 SystemError(ClassName & ".getXML", "")
             End Try
         End Set
+    End Property
+
+    Public ReadOnly Property ActionDescription() As String
+        Get
+            Return Core.MarkupClassDesc(ClassDesc, Condition) & Core.MarkUp(ShareTitle, Core.SyntaxColor.Param1) & "</TextBlock>"
+        End Get
     End Property
 
     Public Sub New()

@@ -68,7 +68,7 @@ Public Class clsActionValidation
         xml.Extract(TimeOutPassTo, "TimeOutPassTo")
         xml.Extract(ShowYesNoButtons, "ShowYesNoButtons")
         xml.Extract(ConfirmationHTML, "ConfirmationHTML")
-        xml.Extract(SurveyFieldsXML, "SurveyFieldsXML")
+        xml.Extract(SurveyFieldsXML, "SurveyFieldsXML", True)
         xml.Extract(Condition, "Condition", True)
       Catch ex As Exception
         SystemError(ClassName & ".setXML", "")

@@ -386,8 +386,8 @@ Public Class clsGlobalSettings
             XML.Append(DeleteLog, "DeleteLog")
             XML.Append(DeleteLogDays, "DeleteLogDays")
             XML.Append(FaxPort, "FaxPort")
-            XML.Append(WebAccessBindTo, "WebAccessBindTo")
             XML.Append(WebAccessPort, "WebAccessPort")
+            XML.Append(WebAccessBindTo, "WebAccessBindTo")
             XML.Append(WebServicesURL, "WebServicesURL")
             XML.Append(WebServiceUseToGetMeta, "WebServiceUseToGetMeta")
 

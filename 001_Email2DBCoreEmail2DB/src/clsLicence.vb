@@ -62,7 +62,7 @@ Public Class clsLicence
             If Not Registry Is Nothing Then WOW64 = "Wow6432Node\\"
         End If
         ' Holds the trial marker value "V3" that GetSerials reads and writes.
-        PTLRegistry = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\" & WOW64 & "LICENSES\" & "123-198920-19924")
+        PTLRegistry = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\\" & WOW64 & "LICENSES\" & "123-198920-19924", True)
 
         Hosted = Registry.GetValue("HostedEdition", False)
         RegisteredEmail = Registry.GetValue("RegisteredEmail", "").ToString

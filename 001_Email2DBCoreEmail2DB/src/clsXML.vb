@@ -240,7 +240,7 @@ Public Class clsXML
           XPVar = XPDouble
 
         Case VariantType.Date
-          XPDate = DateValue(Data)
+          XPDate = CDate(Data)
           XPVar = XPDate
 
         Case VariantType.Boolean
@@ -344,7 +344,7 @@ Public Class clsXML
   '-----------------------------------------------------------------------------
   Public Sub AppendPassword(ByVal Data As String, ByVal Name As String)
     Try
-      If Data.Length > 0 Then
+      If Len(Data) > 0 Then
         ' An empty password writes no element.
         XMLRM.Append(XMLIndent() & "<" & Name & ">enc:" & EncryptString(Data, "") & "</" & Name & ">" & XMLTerminator)
       End If
@@ -363,7 +363,7 @@ Public Class clsXML
     Dim N As Long                                 ' Index for searches
 
     Try
-      If XML.Length > 0 Then
+      If Len(XML) > 0 Then
         If SectionName.Length > 0 Then XMLSectionStart(SectionName)
         XMLs = Split(XML, vbLf)
         For N = 0 To UBound(XMLs)
@@ -458,9 +458,8 @@ Public Class clsXML
   ' Write out the XML to a file
   Public Function XMLWriteFile(ByVal FileName As String) As Boolean
     Try
-      ' This writes the text held in the XML property, not the content built by Append (see
-      ' GetXML). Any existing file is overwritten.
-      My.Computer.FileSystem.WriteAllText(DDFPath & FileName, XML, False)
+      ' This writes the content built by Append (see GetXML). Any existing file is overwritten.
+      My.Computer.FileSystem.WriteAllText(DDFPath & FileName, GetXML, False)
     Catch
       SystemError("XMLWriteFile", "")
     End Try

@@ -305,25 +305,22 @@ Public Class colAccounts
                 If s.Length > 0 Then
                     Do
                         AccountID = ExtractTag("AccountID", s)
-                        ' Dates are applied only to accounts that Accounts already returns for the
-                        ' stored AccountID. Other entries are skipped.
-                        ThisAccount = Accounts(AccountID)
+                        ' Dates are applied only to accounts already held for the stored AccountID.
+                        ' Other entries are skipped.
+                        ThisAccount = If(Collection.Contains(AccountID), Collection.Item(AccountID), Nothing)
                         If ThisAccount IsNot Nothing Then
                             'After a restart or new load, reset all count to now so no old mail is collected
                             ThisAccount.IMAPLastEmail = Now()
                             ThisAccount.ServerLastEmail = Now()
                             ThisAccount.RSSLastMessage = Now()
                             TagValue = ExtractTag("IMAP", s)
-                            ' DateValue keeps only the date part, so a stored time such as 14:30
-                            ' reloads as midnight of the same day. Mail received earlier that day
-                            ' is then newer than the restored mark.
-                            If TagValue.Length > 0 Then ThisAccount.IMAPLastEmail = DateValue(TagValue)
+                            If TagValue.Length > 0 Then ThisAccount.IMAPLastEmail = CDate(TagValue)
                             TagValue = ExtractTag("POP3", s)
-                            If TagValue.Length > 0 Then ThisAccount.ServerLastEmail = DateValue(TagValue)
+                            If TagValue.Length > 0 Then ThisAccount.ServerLastEmail = CDate(TagValue)
                             TagValue = ExtractTag("RSS", s)
-                            If TagValue.Length > 0 Then ThisAccount.RSSLastMessage = DateValue(TagValue)
+                            If TagValue.Length > 0 Then ThisAccount.RSSLastMessage = CDate(TagValue)
                             TagValue = ExtractTag("EWS", s)
-                            If TagValue.Length > 0 Then ThisAccount.EWSLastEmail = DateValue(TagValue)
+                            If TagValue.Length > 0 Then ThisAccount.EWSLastEmail = CDate(TagValue)
                         End If
                         x.Extract(s, "Account", False, False)
                     Loop Until s.Length = 0

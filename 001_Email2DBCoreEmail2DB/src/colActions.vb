@@ -175,6 +175,8 @@ ProcError:
             NewObject = New clsActionCOM
         ElseIf SmallFName = "comment" Then
             NewObject = New clsActionComment
+        ElseIf SmallFName = "crm" Then
+            NewObject = New clsActionCRM
         ElseIf SmallFName = "crmupdate.msd" Or SmallFName = "crmupdate.sfdc" Or SmallFName = "crmupdate" Then
             NewObject = New clsActionCRMUpdate
             ' A bare "crmupdate" leaves CRMType at the class default. Only the ".msd" or ".sfdc"
