@@ -33,11 +33,11 @@ Public Class clsMessageStoreView
     Dim colLastError As New DataColumn("Last Error", GetType(String))
 
     Public Function GetMessageMime(ByVal RecordNo As Integer) As String
-        Return Server.HTTPGet("getmessage.xml?recordno=" & RecordNo.ToString.Trim)
+        If Server.HTTPGet("getmessage.xml?recordno=" & RecordNo.ToString.Trim) Then Return Server.HTTPTransferredData
     End Function
 
     Public Function GetMessageMimeWithoutAttachments(ByVal RecordNo As Integer) As String
-        Return Server.HTTPGet("getmessagepreview.xml?recordno=" & RecordNo.ToString.Trim)
+        If Server.HTTPGet("getmessagepreview.xml?recordno=" & RecordNo.ToString.Trim) Then Return Server.HTTPTransferredData
     End Function
 
     ''' <summary>

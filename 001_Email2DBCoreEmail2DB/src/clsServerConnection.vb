@@ -111,7 +111,7 @@ Public Class clsServerConnection
             HTTP.ConnectTimeout = TimeOut
             HTTPTransferredData = HTTP.QuickGetStr(Page)
             HTTPLastStatus = HTTP.LastStatus ' 200 Is Good
-            If HTTPTransferredData = Nothing Then
+            If HTTPTransferredData Is Nothing Then
                 HTTPTransferredData = HTTP.LastErrorText
                 HTTPLastError = HTTPTransferredData
             Else
@@ -131,9 +131,9 @@ Public Class clsServerConnection
                 Return False
             End If
             HTTP.ConnectTimeout = TimeOut
-            HTTPTransferredData = HTTP.PutText(ServerURL & Page, Data, "ansi", "text/xml", False, False)
+            HTTPTransferredData = HTTP.PutText(Page, Data, "ansi", "text/xml", False, False)
             HTTPLastStatus = HTTP.LastStatus ' 200 Is Good
-            If HTTPTransferredData = Nothing Then
+            If HTTPTransferredData Is Nothing Then
                 HTTPTransferredData = HTTP.LastErrorText
                 HTTPLastError = HTTPTransferredData
             Else
@@ -211,6 +211,7 @@ Public Class clsServerConnection
             MyXML.Extract(MyLicence.MaxNodes, "MaxNodes")
 
             MyXML.Extract(WebServicesURL, "WebServicesURL")
+            If Len(WebServicesURL) > 0 Then WebServicesURL = AppendToEndIfCharMissing(WebServicesURL, "/")
 
             MyXML.Extract(LoggedInUserID, "UserID")
             MyXML.Extract(LoggedInOrganizationID, "UserOrganizationID")
@@ -350,7 +351,7 @@ Public Class clsServerConnection
         Return Me.HTTPPut("putaccount.xml?accountid=" & ThisAccount.AccountID, ThisAccount.XML)
     End Function
     Public Function PutTrigger(ByRef ThisTrigger As clsAccountTrigger) As Boolean
-        Return Me.HTTPPut("puttrigger.xml?accountd=" & ThisTrigger.Parent.AccountID & "&triggerid=" & ThisTrigger.TriggerID, ThisTrigger.XML)
+        Return Me.HTTPPut("puttrigger.xml?accountid=" & ThisTrigger.Parent.AccountID & "&triggerid=" & ThisTrigger.TriggerID, ThisTrigger.XML)
     End Function
     Public Function PutUser(ByRef ThisUser As clsUser) As Boolean
         Return Me.HTTPPut("putuser.xml?userid=" & ThisUser.ID, ThisUser.XML)

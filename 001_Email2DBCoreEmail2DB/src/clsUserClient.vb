@@ -211,8 +211,8 @@ Public Class clsUserClient
             ' Drops one trailing CRLF. A body that is only CRLF is not trimmed.
             If Mid(PostData, Len(PostData) - 1) = vbNewLine Then PostData = Mid(PostData, 1, Len(PostData) - 2)
         End If
-        ' Bodies from this agent are taken as raw XML without field parsing.
-        If UserAgent = "Email2DB" Then
+        ' Bodies from this agent (its UserAgent names Email2DB) are taken as raw XML without field parsing.
+        If InStr(UserAgent, "Email2DB") > 0 Then
             XML = PostData
             Exit Sub
         End If
