@@ -52,7 +52,7 @@ namespace App.Caching.Responses
         public byte[] Lf() { return Encoding.UTF8.GetBytes(LT()); }
         public void es(byte[] value) { eX(value == null ? "" : Encoding.UTF8.GetString(value)); }
         public void eO(byte[] value) { es(value); }
-        public void ey(byte[] value) { es(value); }
+        public void ey(byte[] value) { if (value != null) text.Append(Encoding.UTF8.GetString(value)); }
         public void eL(byte[] value) { es(value); }
         // Base64: eL() decodes the text, M/q encode into it.
         public void eL() { eX(Encoding.UTF8.GetString(Convert.FromBase64String(LT()))); }

@@ -135,7 +135,6 @@ namespace App.Caching.Responses
         protected internal string method = "";
         protected internal string url = "";
         protected internal byte[] postData = new byte[0];
-        protected internal byte[] requestBody;
         protected internal string statusLine = "";
         protected internal string responseHeaders = "";
         protected internal ItemList parsedHeaders = new ItemList();
@@ -303,7 +302,6 @@ namespace App.Caching.Responses
         {
             method = "";
             url = "";
-            requestBody = null;
             postData = new byte[0];
             sink = null;
             encryptedSink = null;
@@ -340,7 +338,7 @@ namespace App.Caching.Responses
         public string ej() { return responseContentType; }
         public void eA(string value) { url = value ?? ""; }
         public void XK(string verb) { method = verb ?? ""; }
-        public void XR(byte[] body) { requestBody = body; }
+        public void XR(byte[] body) { postData = body ?? new byte[0]; }
         public ItemList XR() { return parsedHeaders; }
         public void XN(long offset) { startOffset = offset; }
         public void Lj(int size) { bufferSize = size > 0 ? size : 65536; }
@@ -367,7 +365,7 @@ namespace App.Caching.Responses
         public void eI(int action)
         {
             if (action == 4) {
-                requestBody = null;
+                postData = new byte[0];
                 sink = null;
                 encryptedSink = null;
                 interrupted = false;
@@ -429,6 +427,12 @@ namespace App.Caching.Responses
             }
             request.Method = method;
             request.Proxy = null;
+            // A tunnel firewall (type 1) is an HTTP proxy.
+            if (firewall != null && firewall.GetFirewallType() == 1 && firewall.GetHost().Length > 0) {
+                WebProxy webProxy = new WebProxy(firewall.GetHost(), firewall.GetPort() > 0 ? firewall.GetPort() : 80);
+                if (firewall.GetUser().Length > 0) webProxy.Credentials = new NetworkCredential(firewall.GetUser(), firewall.GetPassword());
+                request.Proxy = webProxy;
+            }
             request.KeepAlive = false;
             request.AllowAutoRedirect = followRedirects != 0;
             request.Timeout = GetTimeout() > 0 ? GetTimeout() * 1000 : System.Threading.Timeout.Infinite;
@@ -437,9 +441,7 @@ namespace App.Caching.Responses
             HeaderWriter writer = new HeaderWriter();
             WriteHeaders(writer);
             string headerText = writer.ToString();
-            byte[] body = requestBody;
-            if (body == null && (method == "POST" || method == "PUT" || method == "MERGE") && postData.Length > 0) body = postData;
-            if (body == null) body = new byte[0];
+            byte[] body = method == "GET" || method == "HEAD" ? new byte[0] : postData;
             zc = transferredRequest ? Encoding.UTF8.GetBytes(method + " " + url + " HTTP/1.1\r\n" + headerText) : new byte[0];
             zd.Set(transferredRequest ? body : null);
 

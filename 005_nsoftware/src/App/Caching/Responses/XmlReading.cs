@@ -127,7 +127,8 @@ namespace App.Caching.Responses
         public bool eP(string path) { return Find(path) != null; }
         public int eN() { return children.N(); }
         public ItemList eL() { return children; }
-        public PageEntry eU(int index) { return (PageEntry)children.H(index); }
+        // Child element at index of the selected node; an empty entry when it has no such child.
+        public PageEntry eU(int index) { return index >= 0 && index < children.N() ? (PageEntry)children.H(index) : new PageEntry(null); }
         public string eB() { return current == null ? "" : current.InnerText; }
         public string eD(int index) { return ((XmlAttribute)acn.H(index)).LocalName; }
         public string ev(int index) { return ((XmlAttribute)acn.H(index)).Value; }
@@ -158,9 +159,9 @@ namespace App.Caching.Responses
     {
         readonly XmlElement element;
         public PageEntry(XmlElement element) { this.element = element; }
-        public string Lf() { return element.Name; }
-        public string ee() { return element.InnerText; }
-        public override string ToString() { return element.Name; }
+        public string Lf() { return element == null ? "" : element.Name; }
+        public string ee() { return element == null ? "" : element.InnerText; }
+        public override string ToString() { return Lf(); }
     }
 
     // Reads the text at a path; in B the "%i" of the path is the 0-based index, given to the path 1-based.
