@@ -34,7 +34,8 @@ Module Pages
         C.SplitQueryString()
         If C.PostData.Length > 0 Then C.SplitPostData()
         ' The web application sends the password hash without URL-encoding: a "+" arrives as a blank.
-        Dim U As clsUser = Users.UserFromCredentials(C.AuthUser, C.AuthPass)
+        Dim U As clsUser = Nothing
+        If C.AuthUser IsNot Nothing And C.AuthPass IsNot Nothing Then U = Users.UserFromCredentials(C.AuthUser, C.AuthPass)
         If U Is Nothing AndAlso C.AuthPass IsNot Nothing Then U = Users.UserFromCredentials(C.AuthUser, C.AuthPass.Replace(" ", "+"))
         If U Is Nothing Then
             If C.Page = "getlicence" Then Return "Error:Invalid user name or password"
@@ -219,6 +220,7 @@ Module Pages
             If AccountFolder.Length > 0 Then M.FolderID = AccountFolder
         End If
         Process(M, U)
+        If Msg.Date = DateTimeOffset.MinValue Then M.MessageDate = M.ProcessDate
         Messages.Add(M)
         Return "OK"
     End Function
