@@ -33,14 +33,14 @@ Public Class AppBootstrapper
 
         ' The result includes this process, so a count above 1 means another copy with the same
         ' executable name is running.
-        cProcesses = Diagnostics.Process.GetProcessesByName(p.ProcessName)
+        cProcesses = System.Diagnostics.Process.GetProcessesByName(p.ProcessName)
 
         If cProcesses.Length > 1 Then
             MessageBox.Show("Another instance of 'Email2DBLyncClient' is already running!", "Error", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Application.Current.Shutdown()
         End If
 
-        Start()
+        Initialize()
     End Sub
 
     ''' <summary>

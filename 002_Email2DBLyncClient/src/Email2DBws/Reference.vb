@@ -85,7 +85,7 @@ Namespace Email2DBws
             ' chosen. It is the lines below, not the setter, that can switch default credentials
             ' on at construction. A relative or malformed value in the settings makes the local
             ' check throw, so construction fails.
-            Me.Url = Global.Email2DBLyncClient.My.MySettings.Default.Email2DBLyncClient_Email2DBws_Email2DBWS
+            Me.Url = Global.Email2DBLyncClient.MySettings.Default.Email2DBLyncClient_Email2DBws_Email2DBWS
             If (Me.IsLocalFileSystemWebService(Me.Url) = true) Then
                 Me.UseDefaultCredentials = true
                 ' This has to come after the line above. Setting UseDefaultCredentials through the

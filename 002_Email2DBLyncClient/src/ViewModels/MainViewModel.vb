@@ -441,7 +441,7 @@ Namespace ViewModels
                     MainSettingsVm.StatusBarAppStatus = StatusMessage
                 Else
                     Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background, _
-                                                          New Action(Sub()
+                                                          New System.Action(Sub()
                                                                          MainSettingsVm.StatusBarAppStatus = StatusMessage
                                                                      End Sub))
                 End If
@@ -575,7 +575,7 @@ Namespace ViewModels
                             Mouse.OverrideCursor = Cursors.Wait
                         Else
                             Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background,
-                                                                  New Action(Sub()
+                                                                  New System.Action(Sub()
                                                                                  Mouse.OverrideCursor = Nothing
                                                                              End Sub))
                         End If
@@ -785,7 +785,7 @@ Namespace ViewModels
                             Mouse.OverrideCursor = Cursors.Wait
                         Else
                             Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background,
-                                                                  New Action(Sub()
+                                                                  New System.Action(Sub()
                                                                                  Mouse.OverrideCursor = Cursors.Wait
                                                                              End Sub))
                         End If
@@ -796,7 +796,7 @@ Namespace ViewModels
                             Mouse.OverrideCursor = Nothing
                         Else
                             Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background,
-                                                                  New Action(Sub()
+                                                                  New System.Action(Sub()
                                                                                  Mouse.OverrideCursor = Nothing
                                                                              End Sub))
                         End If
@@ -872,7 +872,7 @@ Namespace ViewModels
                     Mouse.OverrideCursor = Nothing
                 Else
                     Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background,
-                                                          New Action(Sub()
+                                                          New System.Action(Sub()
                                                                          Mouse.OverrideCursor = Nothing
                                                                      End Sub))
                 End If

@@ -351,7 +351,7 @@ Namespace UserControls.ViewModels
             If Application.Current.Dispatcher.CheckAccess Then
                 Mouse.OverrideCursor = Cursors.Wait
             Else
-                Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub() Mouse.OverrideCursor = Cursors.Wait))
+                Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New System.Action(Sub() Mouse.OverrideCursor = Cursors.Wait))
             End If
 
             SelfContact = PopulateContactItemWithSelfContact(LocalClient.Self.Contact)
@@ -369,7 +369,7 @@ Namespace UserControls.ViewModels
             If Application.Current.Dispatcher.CheckAccess Then
                 Mouse.OverrideCursor = Nothing
             Else
-                Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub() Mouse.OverrideCursor = Nothing))
+                Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New System.Action(Sub() Mouse.OverrideCursor = Nothing))
             End If
 
             MimeMsg = New Mime
@@ -529,7 +529,7 @@ Namespace UserControls.ViewModels
                 If Application.Current.Dispatcher.CheckAccess Then
                     Mouse.OverrideCursor = Cursors.Wait
                 Else
-                    Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub() Mouse.OverrideCursor = Cursors.Wait))
+                    Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New System.Action(Sub() Mouse.OverrideCursor = Cursors.Wait))
                 End If
 
                 DoMonitorTestStateTimer.IsEnabled = True
@@ -613,7 +613,7 @@ Namespace UserControls.ViewModels
                 If Application.Current.Dispatcher.CheckAccess Then
                     Mouse.OverrideCursor = Cursors.Wait
                 Else
-                    Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub() Mouse.OverrideCursor = Cursors.Wait))
+                    Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New System.Action(Sub() Mouse.OverrideCursor = Cursors.Wait))
                 End If
 
                 PollTimer.Interval = New TimeSpan(0, 0, PollInterval)
@@ -1435,7 +1435,7 @@ Namespace UserControls.ViewModels
                 If Application.Current.Dispatcher.CheckAccess Then
                     Mouse.OverrideCursor = Cursors.Wait
                 Else
-                    Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub() Mouse.OverrideCursor = Cursors.Wait))
+                    Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New System.Action(Sub() Mouse.OverrideCursor = Cursors.Wait))
                 End If
 
                 IsBusy = True
@@ -1512,7 +1512,7 @@ Namespace UserControls.ViewModels
                     If Application.Current.Dispatcher.CheckAccess Then
                         Mouse.OverrideCursor = Nothing
                     Else
-                        Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub() Mouse.OverrideCursor = Nothing))
+                        Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New System.Action(Sub() Mouse.OverrideCursor = Nothing))
                     End If
 
                     IsBusy = False
@@ -1562,7 +1562,7 @@ Namespace UserControls.ViewModels
             If Application.Current.Dispatcher.CheckAccess Then
                 Mouse.OverrideCursor = Nothing
             Else
-                Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub() Mouse.OverrideCursor = Nothing))
+                Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New System.Action(Sub() Mouse.OverrideCursor = Nothing))
             End If
 
             SetStatusText("")
@@ -1670,7 +1670,7 @@ Namespace UserControls.ViewModels
                         If Application.Current.Dispatcher.CheckAccess Then
                             Mouse.OverrideCursor = Nothing
                         Else
-                            Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New Action(Sub() Mouse.OverrideCursor = Nothing))
+                            Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New System.Action(Sub() Mouse.OverrideCursor = Nothing))
                         End If
 
                         RemoveHandler PollTimer.Tick, AddressOf PollTimer_Tick
