@@ -33,14 +33,12 @@ Public Class clsActionGoogleGet
 
 	End Sub
 
-	''' <summary>
-	''' No ID is saved or loaded, so a reloaded action keeps the fresh ID from its constructor.
-	''' </summary>
 	Public Property XML() As String
 		Get
 			Try
 				Dim oXML As New clsXML
 				oXML.Append(ClassName, "Class")
+				oXML.Append(ID, "ID")
 				oXML.Append(Enabled, "Enabled")
 				oXML.Append(UserID, "UserID")
 				oXML.Append(ScreenName, "ScreenName")
@@ -64,6 +62,7 @@ Public Class clsActionGoogleGet
                 Dim OAuth2XML As String = ""
 
                 xml.XML = value
+				xml.Extract(ID, "ID")
 				xml.Extract(Enabled, "Enabled")
 				xml.Extract(UserID, "UserID")
 				xml.Extract(ScreenName, "ScreenName")

@@ -38,14 +38,12 @@ Public Class clsActionGoogleUpload
 		OAuth2.ActionName = ClassName
 
 	End Sub
-	''' <summary>
-	''' No ID is saved or loaded, so each load keeps the fresh ID made by the constructor.
-	''' </summary>
 	Public Property XML() As String
 		Get
 			Try
 				Dim oXML As New clsXML
 				oXML.Append(ClassName, "Class")
+				oXML.Append(ID, "ID")
 				oXML.Append(Enabled, "Enabled")
 				oXML.Append(UserID, "UserID")
 				oXML.Append(ScreenName, "ScreenName")
@@ -74,6 +72,7 @@ Public Class clsActionGoogleUpload
                 Dim OAuth2XML As String = ""
 
                 xml.XML = value
+				xml.Extract(ID, "ID")
 				xml.Extract(Enabled, "Enabled")
 				xml.Extract(UserID, "UserID")
 				xml.Extract(ScreenName, "ScreenName")

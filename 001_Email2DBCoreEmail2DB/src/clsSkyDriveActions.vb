@@ -37,15 +37,12 @@ Public Class clsActionSkyGet
         OAuth2.ActionName = ClassName
     End Sub
 
-    ''' <summary>
-    ''' Unlike the SharePoint actions, ID is neither written nor read here, so a loaded action keeps
-    ''' the key made in New.
-    ''' </summary>
     Public Property XML As String
         Get
             Try
                 Dim oXML As New clsXML
                 oXML.Append(ClassName, "Class")
+                oXML.Append(ID, "ID")
                 oXML.Append(Me.Enabled, "Enabled")
                 oXML.Append(Me.UserID, "UserID")
                 oXML.Append(Me.ScreenName, "ScreenName")
@@ -66,6 +63,7 @@ Public Class clsActionSkyGet
                 ' This local string hides the OAuth2 field, so the object is reached as Me.OAuth2.
                 Dim xml As New clsXML, OAuth2 As String = ""
                 xml.XML = inXML
+                xml.Extract(ID, "ID")
                 xml.Extract(Me.Enabled, "Enabled")
                 xml.Extract(Me.UserID, "UserID")
                 xml.Extract(Me.ScreenName, "ScreenName")
@@ -136,14 +134,12 @@ Public Class clsActionSkyUpload
     Public ReturnXml As String
     Public ExtraReturnXml As String
 
-    ''' <summary>
-    ''' ID is not part of this XML either, so a loaded action keeps the key from New.
-    ''' </summary>
     Public Property XML As String
         Get
             Try
                 Dim oXML As New clsXML
                 oXML.Append(ClassName, "Class")
+                oXML.Append(ID, "ID")
                 oXML.Append(Me.Enabled, "Enabled")
                 oXML.Append(Me.UserID, "UserID")
                 oXML.Append(Me.ScreenName, "ScreenName")
@@ -168,6 +164,7 @@ Public Class clsActionSkyUpload
                 ' The local OAuth2 string hides the field, and Me.OAuth2 is the object.
                 Dim xml As New clsXML, OAuth2 As String = ""
                 xml.XML = inXML
+                xml.Extract(ID, "ID")
                 xml.Extract(Me.Enabled, "Enabled")
                 xml.Extract(Me.UserID, "UserID")
                 xml.Extract(Me.ScreenName, "ScreenName")
