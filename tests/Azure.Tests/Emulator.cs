@@ -45,7 +45,7 @@ namespace Azure.Tests
 
         // Creates a container or queue in azurite with a request signed by azurite's own rule (empty Content-Length),
         // for the tests whose subject is not the creation itself.
-        public static void Create(string url, string resource, string query)
+        public static void Create(string url, string resource, string query, string owner = null)
         {
             Uri uri = new Uri(url);
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(url + resource + query);
@@ -55,9 +55,10 @@ namespace Azure.Tests
             string date = DateTime.UtcNow.ToString("R");
             request.Headers.Add("x-ms-date", date);
             request.Headers.Add("x-ms-version", "2009-09-19");
+            if (owner != null) request.Headers.Add("x-ms-meta-owner", owner);
             string canonicalQuery = string.Concat(query.TrimStart('?').Split(new[] { '&' }, StringSplitOptions.RemoveEmptyEntries)
                 .Select(p => p.Split('=')).OrderBy(p => p[0]).Select(p => "\n" + p[0] + ":" + p[1]));
-            string toSign = "PUT\n\n\n\n\n\n\n\n\n\n\n\nx-ms-date:" + date + "\nx-ms-version:2009-09-19\n/" + Account + resource + canonicalQuery;
+            string toSign = "PUT\n\n\n\n\n\n\n\n\n\n\n\nx-ms-date:" + date + (owner != null ? "\nx-ms-meta-owner:" + owner : "") + "\nx-ms-version:2009-09-19\n/" + Account + resource + canonicalQuery;
             using (HMACSHA256 hmac = new HMACSHA256(Convert.FromBase64String(Key)))
                 request.Headers.Add("Authorization", "SharedKey " + Account + ":" + Convert.ToBase64String(hmac.ComputeHash(Encoding.UTF8.GetBytes(toSign))));
             using (request.GetResponse()) { }
@@ -92,10 +93,11 @@ namespace Azure.Tests
         public void FireSSLServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) { }
         public void FireBlockList(string blockId, int size, int blockType) { Blocks.Add(new[] { blockId, size.ToString(), blockType.ToString() }); }
         public void FireContainerList(string name, string url, string lastModified, string etag) { Containers.Add(new[] { name, url, lastModified, etag }); }
-        public void FireMetadata(string name, string value, string level) { Metadata.Add(new[] { name, value, level }); }
+        public void FireMetadata(string objectName, string name, string value) { Metadata.Add(new[] { objectName, name, value }); }
         public void FirePrefixList(string prefix, string containerName) { }
-        public void FireBlobList(string name, string url, string snapshot, string lastModified, string etag, string blobType, long length, string contentType, string contentEncoding, string contentLanguage, string contentMD5, string cacheControl)
-        { Blobs.Add(new[] { name, blobType, length.ToString(), snapshot }); }
+        // The client passes name, type, etag, url, lease status, snapshot, size, ... in this order.
+        public void FireBlobList(string name, string type, string etag, string url, string leaseStatus, string snapshot, long length, string contentType, string contentEncoding, string contentLanguage, string cacheControl, string modified)
+        { Blobs.Add(new[] { name, type, length.ToString(), snapshot }); }
         public void FireMessage(string id, string insertionTime, string expirationTime, string popReceipt, string timeNextVisible, int dequeueCount, string text)
         { Messages.Add(new[] { id, popReceipt, text, dequeueCount.ToString() }); }
         public void FireQueueList(string name, string url) { Queues.Add(new[] { name, url }); }

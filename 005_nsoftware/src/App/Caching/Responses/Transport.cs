@@ -454,14 +454,15 @@ namespace App.Caching.Responses
                 if (string.Equals(name, "Content-Length", StringComparison.OrdinalIgnoreCase)) long.TryParse(value, out contentLength);
                 else ApplyHeader(request, name, value);
             }
-            if (contentLength < 0) contentLength = body.Length;
+            bool explicitLength = contentLength >= 0;
 
             OnConnected(0, "OK");
             ForwardStatus(0, "OK");
             connected = true;
             HttpWebResponse response = null;
             try {
-                if (contentLength > 0 || body.Length > 0 || method == "PUT" || method == "POST" || method == "MERGE") {
+                // The Content-Length the request was signed with is the one sent.
+                if (explicitLength || body.Length > 0 || method == "PUT" || method == "POST" || method == "MERGE") {
                     request.ContentLength = body.Length;
                     if (body.Length > 0) {
                         OnStartTransfer(0);

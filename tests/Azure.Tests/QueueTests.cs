@@ -1,0 +1,75 @@
+using System.Linq;
+using App.Caching.Responses;
+using Xunit;
+
+namespace Azure.Tests
+{
+    // QueueClient against azurite.
+    public class QueueTests
+    {
+        readonly Sink sink = new Sink();
+        readonly QueueClient queue;
+        readonly string name = Emulator.Name("q");
+
+        public QueueTests()
+        {
+            queue = Emulator.Setup(new QueueClient(sink, null), Emulator.QueueUrl);
+            queue.SetQueueName(name);
+        }
+
+        void CreateQueue() { Emulator.Create(Emulator.QueueUrl, "/" + name, ""); }
+
+        [Fact(Skip = Emulator.ZeroLength)]
+        public void CreateQueue_then_ListQueues_shows_it() { queue.SetVersionHeader(); queue.ValidateCredentials(); }
+
+        [Fact]
+        public void ListQueues_and_DeleteQueue()
+        {
+            CreateQueue();
+            queue.ValidateCredentials();
+            Assert.Contains(sink.Queues, q => q[0] == name);
+            queue.SetDataServiceHeaders();
+            sink.Queues.Clear();
+            queue.ValidateCredentials();
+            Assert.DoesNotContain(sink.Queues, q => q[0] == name);
+        }
+
+        [Fact]
+        public void Messages_are_put_got_deleted_and_peeked()
+        {
+            CreateQueue();
+            queue.PutMessage("hello queue");
+            queue.GetResultCount();
+            string[] message = sink.Messages.Single();
+            Assert.Equal("hello queue", message[2]);
+            Assert.NotEqual("", message[1]);
+            queue.DeleteMessage(message[0], message[1]);
+
+            queue.PutMessage("second");
+            sink.Messages.Clear();
+            queue.PeekMessages();
+            Assert.Equal("second", sink.Messages.Single()[2]);
+        }
+
+        [Fact]
+        public void Queue_metadata_is_read()
+        {
+            Emulator.Create(Emulator.QueueUrl, "/" + name, "", "tests");
+            queue.ValidateResponseStatus();
+            Assert.Contains(new[] { "owner", "tests" }, sink.Metadata);
+        }
+
+        [Fact(Skip = Emulator.ZeroLength)]
+        public void SetQueueMetadata_stores_metadata() { CreateQueue(); queue.AddMetadata("a", "b"); queue.AddTimeoutQuery(); }
+
+        [Fact]
+        public void ClearMessages_empties_the_queue()
+        {
+            CreateQueue();
+            queue.PutMessage("one");
+            queue.SetDateHeader();
+            queue.PeekMessages();
+            Assert.Empty(sink.Messages);
+        }
+    }
+}
