@@ -1,4 +1,4 @@
-Partial Class getpendingclientupdate
+Partial Public Class getpendingclientupdate
     Inherits System.Web.UI.Page
     Implements System.Web.SessionState.IRequiresSessionState
 

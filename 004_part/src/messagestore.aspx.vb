@@ -459,7 +459,7 @@ Partial Public Class messagestore
             DBConnStr = New SQLite.SQLiteConnection(Me.CurrentSession.DBConnectionString)
             DBConnStr.Open()
             dbcommand2 = New SQLite.SQLiteCommand(SqlStmtRead, DBConnStr)
-            dbcommand2.Parameters.Add("recordno", DbType.Int32, 4)
+            dbcommand2.Parameters.Add("recordno", System.Data.DbType.Int32, 4)
         Else
             DataConn = New SqlClient.SqlConnection(Me.CurrentSession.DBConnectionString)
             DataConn.Open()
@@ -527,7 +527,7 @@ Partial Public Class messagestore
                 DataConnection = New SQLite.SQLiteConnection(Me.CurrentSession.DBConnectionString)
                 DataConnection.Open()
                 CreateCommand = New SQLite.SQLiteCommand(SqlStmtDelete, DataConnection)
-                CreateCommand.Parameters.Add("recordno", DbType.Int32, 4)
+                CreateCommand.Parameters.Add("recordno", System.Data.DbType.Int32, 4)
             Else
                 DataConnection2 = New SqlClient.SqlConnection(Me.CurrentSession.DBConnectionString)
                 DataConnection2.Open()

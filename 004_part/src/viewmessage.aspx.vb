@@ -295,7 +295,7 @@ Partial Public Class viewmessage
                                     ReDim Preserve Message.RelatedItems(Message.NumRelatedItems)
 
                                     Message.RelatedItems(Message.NumRelatedItems).Name = CStr(m.GetAttachmentFilename(j))
-                                    Message.RelatedItems(Message.NumRelatedItems).Content = CStr(m.GetAttachmentData(j))
+                                    Message.RelatedItems(Message.NumRelatedItems).Content = m.GetAttachmentData(j)
                                     Message.RelatedItems(Message.NumRelatedItems).ContentType = CStr(m.GetAttachmentContentType(j))
 
                                     Message.ContentHTML = Replace(Message.ContentHTML, "cid:" & strContentId, "content.ashx?id=" & Message.NumRelatedItems.ToString, 1, -1, CompareMethod.Text)
@@ -324,7 +324,7 @@ Partial Public Class viewmessage
                                 ReDim Preserve Message.RelatedItems(Message.NumRelatedItems)
 
                                 Message.RelatedItems(Message.NumRelatedItems).Name = CStr(m.GetRelatedFilename(j))
-                                Message.RelatedItems(Message.NumRelatedItems).Content = CStr(m.GetRelatedData(j))
+                                Message.RelatedItems(Message.NumRelatedItems).Content = m.GetRelatedData(j)
                                 Message.RelatedItems(Message.NumRelatedItems).ContentType = CStr(m.GetRelatedContentType(j))
 
                                 Message.ContentHTML = Replace(Message.ContentHTML, "cid:" & strContentId, "content.ashx?id=" & Message.NumRelatedItems.ToString, 1, -1, CompareMethod.Text)
