@@ -20,7 +20,7 @@ prepare() {
 
 case "${1:-}" in
   start)
-    "$0" stop
+    bash "$0" stop
     prepare
     nohup mono "$EXE" "$DIR/data" >"$DIR/server.log" 2>&1 &
     echo $! >"$DIR/server.pid"

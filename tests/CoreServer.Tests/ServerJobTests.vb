@@ -46,10 +46,12 @@ Public Class ServerJobTests
 
     <Fact>
     Public Sub AccountsAreSavedDisabledEnabledAndDeleted()
-        Dim A As New clsAccount With {.Name = "Support"}
+        ' A body holding "=" and "&" must still reach the server as XML, not as form fields.
+        Dim A As New clsAccount With {.Name = "Support", .Details = "queue=2&priority=high"}
         Assert.True(A.Save())
         Assert.True(Server.GetAccounts())
         Assert.Equal("Support", Accounts(A.AccountID).Name)
+        Assert.Equal("queue=2&priority=high", Accounts(A.AccountID).Details)
 
         Assert.True(Accounts(A.AccountID).DisableOnServer())
         Server.GetAccounts()
