@@ -791,6 +791,7 @@ Err_Handler:
 
         'Day
         d = Now.DayOfWeek
+        If d = 0 Then d = 7 ' Sunday is the last block of the week
 
         ' Position in the 168-character schedule: one character per hour, one block of 24 per day,
         ' with midnight counted as hour 24 of its day. For example, Monday (DayOfWeek 1) at 09:00
