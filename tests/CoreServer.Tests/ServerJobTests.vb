@@ -148,4 +148,34 @@ Public Class ServerJobTests
         Assert.Equal(1, View.TotalMessages)
         Assert.Equal("Order " & Marker, View.CurrentMessageView.Rows(0)("Subject"))
     End Sub
+
+    <Fact>
+    Public Sub TheMessageStoreViewPagesThroughTheMessages()
+        Dim A As clsAccount = Accounts("A1")
+        Dim Marker As String = Guid.NewGuid.ToString("N")
+        For Each Subject As String In {"First ", "Second ", "Third "}
+            Server.PutMessageToProcess(A, Nothing, "buyer@example.com", "orders@example.com", Subject & Marker, "Body")
+        Next
+        Dim View As New clsMessageStoreView With {.ForAccount = A, .ForFolder = Nothing, .SearchText = Marker, .PageSize = 2}
+        View.CreateView()
+        Assert.Equal(2, View.TotalPages)
+        Assert.Equal(2, View.CurrentMessageView.Rows.Count)
+
+        Assert.True(View.NextPage())
+        Assert.Equal(1, View.CurrentMessageView.Rows.Count)
+        Assert.Equal("First " & Marker, View.CurrentMessageView.Rows(0)("Subject"))
+        Assert.False(View.NextPage())
+
+        Assert.True(View.PreviousPage())
+        Assert.Equal("Third " & Marker, View.CurrentMessageView.Rows(0)("Subject"))
+        Assert.False(View.PreviousPage())
+    End Sub
+
+    <Fact>
+    Public Sub AFirstCallOnAConnectionLogsInBeforeItAsks()
+        Dim Other As New clsServerConnection With {.Username = "admin", .Password = "admin"}
+        Assert.True(Other.GetUsers())
+        Assert.True(Other.Connected)
+        Assert.Equal("1", Other.LoggedInUserID)
+    End Sub
 End Class
