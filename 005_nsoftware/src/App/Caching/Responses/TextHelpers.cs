@@ -189,7 +189,15 @@ namespace App.Caching.Responses
         public static byte[] yD(string value) { return Encoding.UTF8.GetBytes(value ?? ""); }
         // One byte per character (for percent-decoding).
         public static byte[] yv(string value) { return Encoding.GetEncoding(28591).GetBytes(value ?? ""); }
-        public static byte[] H(string value) { return Convert.FromBase64String(value ?? ""); }
+        // Base64 text to bytes, skipping characters outside the Base64 alphabet.
+        public static byte[] H(string value)
+        {
+            StringBuilder clean = new StringBuilder();
+            foreach (char c in value ?? "") if (char.IsLetterOrDigit(c) && c < 128 || c == '+' || c == '/') clean.Append(c);
+            if (clean.Length % 4 == 1) clean.Length--;
+            while (clean.Length % 4 != 0) clean.Append('=');
+            return Convert.FromBase64String(clean.ToString());
+        }
         public static byte[] T(byte[] value) { return Encoding.ASCII.GetBytes(Convert.ToBase64String(value)); }
         public static long yL(string value)
         {

@@ -1,0 +1,95 @@
+using System.Linq;
+using App.Caching.Responses;
+using Xunit;
+
+namespace Azure.Tests
+{
+    // AzureTableClient against stubs/AzureTableStandIn (azurite refuses the AtomPub format).
+    public class TableTests
+    {
+        readonly Sink sink = new Sink();
+        readonly AzureTableClient table;
+        readonly string name = Emulator.Name("t");
+
+        public TableTests()
+        {
+            table = Emulator.Setup(new AzureTableClient(sink, null), Emulator.TableUrl);
+            table.SetApiVersion(name); // this client's SetApiVersion names the table
+        }
+
+        string Property(string property)
+        {
+            return table.GetProperties().Cast<BinaryProperty>().Where(p => p.GetName() == property).Select(p => System.Text.Encoding.UTF8.GetString(p.GetData())).Single();
+        }
+
+        [Fact]
+        public void Tables_are_created_listed_and_deleted()
+        {
+            table.ValidateResponseStatus();
+            table.ListTables();
+            Assert.Contains(sink.Tables, t => t[0] == name);
+
+            table.ValidateCredentials();
+            sink.Tables.Clear();
+            table.ListTables();
+            Assert.DoesNotContain(sink.Tables, t => t[0] == name);
+        }
+
+        [Fact]
+        public void Entities_are_inserted_read_updated_merged_and_deleted()
+        {
+            table.ValidateResponseStatus();
+            table.AddProperty("Subject", 7, "hello");
+            table.AddProperty("Size", 5, "42");
+            table.SetHeader("p1", "r1");
+
+            table.GetEntity("p1", "r1");
+            Assert.Equal(new[] { "p1", "r1" }, sink.Entities.Single().Take(2));
+            Assert.Equal("hello", Property("Subject"));
+
+            table.GetProperties().Clear();
+            table.AddProperty("Subject", 7, "replaced");
+            table.ReplaceEntity();
+            table.GetProperties().Clear();
+            table.AddProperty("Flag", 1, "true");
+            table.UpdateEntity();
+            table.GetEntity("p1", "r1");
+            Assert.Equal("replaced", Property("Subject"));
+            Assert.Equal("true", Property("Flag"));
+            Assert.DoesNotContain(table.GetProperties().Cast<BinaryProperty>(), p => p.GetName() == "Size");
+
+            table.DeleteEntity("p1", "r1");
+            sink.Entities.Clear();
+            table.AddTimeoutQuery();
+            Assert.Empty(sink.Entities);
+        }
+
+        [Fact]
+        public void ListEntities_reports_every_entity()
+        {
+            table.ValidateResponseStatus();
+            table.SetHeader("p", "a");
+            table.SetHeader("p", "b");
+            table.AddTimeoutQuery();
+            Assert.Equal(new[] { "a", "b" }, sink.Entities.Select(e => e[1]).OrderBy(r => r));
+        }
+
+        [Fact]
+        public void Inserting_an_existing_entity_fails_with_409()
+        {
+            table.ValidateResponseStatus();
+            table.SetHeader("p", "a");
+            StorageException e = Assert.Throws<StorageException>(() => table.SetHeader("p", "a"));
+            Assert.Equal(409, e.GetCode());
+        }
+
+        [Fact]
+        public void Table_names_are_checked_before_sending()
+        {
+            table.SetApiVersion("1abc");
+            StorageException e = Assert.Throws<StorageException>(() => table.ValidateResponseStatus());
+            Assert.Equal("A table name may not begin with a numeric character.", e.GetMessage());
+            Assert.Empty(sink.Statuses);
+        }
+    }
+}
