@@ -1,0 +1,1 @@
+<%@ WebService Class="Email2DBWS" %>
