@@ -45,7 +45,7 @@ Module Program
         Dim Pfx As String = Path.Combine(Dir, "server.pfx")
         If Not File.Exists(Pfx) Then
             Directory.CreateDirectory(Dir)
-            File.WriteAllText(Path.Combine(Dir, "server.ext"), "subjectAltName=IP:127.0.0.1,DNS:localhost" & vbLf &
+            File.WriteAllText(Path.Combine(Dir, "server.ext"), "subjectAltName=IP:127.0.0.1,DNS:127.0.0.1,DNS:localhost" & vbLf &
                               "basicConstraints=CA:FALSE" & vbLf & "extendedKeyUsage=serverAuth" & vbLf)
             For Each Cmd As String In {
                 "req -x509 -newkey rsa:2048 -nodes -keyout ca.key -out ca.pem -days 3650 -subj /CN=Email2DB-stand-in-test-CA",
