@@ -20,7 +20,7 @@ Namespace Email2DBws
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.33440"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Web.Services.WebServiceBindingAttribute(Name:="Email2DBWSSoap", [Namespace]:="http://www.email2db.com/webservices")>  _
+     System.Web.Services.WebServiceBindingAttribute(Name:="Email2DBWSSoap", [Namespace]:="http://www.mailstore-vendor.example/webservices")>  _
     Public Class Email2DBWS
         Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
         
@@ -204,7 +204,7 @@ Namespace Email2DBws
         Public Event DeleteOrganizationCompleted As DeleteOrganizationCompletedEventHandler
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/Test", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/Test", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function Test(ByVal Authentication As String) As String
             ' Invoke blocks until the response arrives. It returns the response values with the
             ' return value at index 0. A SOAP fault surfaces here as a SoapException and a
@@ -252,7 +252,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/AddMessage", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/AddMessage", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function AddMessage(ByVal UserName As String, ByVal Password As String, ByVal AccountID As String, ByVal TriggerID As String, ByVal MimeText As String) As String
             ' The array order must match this method's parameter list. Invoke pairs the values by
             ' position with the parameters of the method named in its first argument. Reordering
@@ -285,7 +285,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/AddMessageAndHeaders", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/AddMessageAndHeaders", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function AddMessageAndHeaders(ByVal UserName As String, ByVal Password As String, ByVal AccountID As String, ByVal TriggerID As String, ByVal MimeText As String, ByVal Headers As String) As String
             Dim results() As Object = Me.Invoke("AddMessageAndHeaders", New Object() {UserName, Password, AccountID, TriggerID, MimeText, Headers})
             Return CType(results(0),String)
@@ -312,7 +312,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/AddMessageFromEdge", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/AddMessageFromEdge", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function AddMessageFromEdge(ByVal Authentication As String, ByVal MimeText As String) As String
             Dim results() As Object = Me.Invoke("AddMessageFromEdge", New Object() {Authentication, MimeText})
             Return CType(results(0),String)
@@ -339,7 +339,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/AddToLog", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/AddToLog", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function AddToLog(ByVal Authentication As String, ByVal MessageText As String, ByVal MessageRecordNo As String, ByVal MessageUID As String, ByVal OrganizationID As String, ByVal AccountID As String, ByVal TriggerID As String, ByVal Source As String, ByVal NodeName As String, ByVal NodeType As String) As String
             ' These are ten positional strings, several of them IDs of the same shape. Because
             ' they all share the String type, two swapped arguments, such as AccountID and
@@ -369,7 +369,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/GetAccountsXML", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/GetAccountsXML", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function GetAccountsXML(ByVal UserName As String, ByVal Password As String) As String
             ' The reply is one string passed back exactly as received. An empty or Nothing reply
             ' reaches the caller unchanged.
@@ -398,7 +398,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/GetAccountsXMLWithoutTriggers", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/GetAccountsXMLWithoutTriggers", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function GetAccountsXMLWithoutTriggers(ByVal UserName As String, ByVal Password As String) As String
             Dim results() As Object = Me.Invoke("GetAccountsXMLWithoutTriggers", New Object() {UserName, Password})
             Return CType(results(0),String)
@@ -425,7 +425,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/GetTriggersXML", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/GetTriggersXML", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function GetTriggersXML(ByVal UserName As String, ByVal Password As String, ByVal AccountID As String) As String
             Dim results() As Object = Me.Invoke("GetTriggersXML", New Object() {UserName, Password, AccountID})
             Return CType(results(0),String)
@@ -452,7 +452,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/GetUsersXML", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/GetUsersXML", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function GetUsersXML(ByVal UserName As String, ByVal Password As String) As String
             Dim results() As Object = Me.Invoke("GetUsersXML", New Object() {UserName, Password})
             Return CType(results(0),String)
@@ -479,7 +479,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/GetFoldersXML", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/GetFoldersXML", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function GetFoldersXML(ByVal UserName As String, ByVal Password As String) As String
             Dim results() As Object = Me.Invoke("GetFoldersXML", New Object() {UserName, Password})
             Return CType(results(0),String)
@@ -506,7 +506,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/GetOrganizationUsageForMonth", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/GetOrganizationUsageForMonth", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function GetOrganizationUsageForMonth(ByVal UserName As String, ByVal Password As String, ByVal OrganizationName As String, ByVal DateInMonth As String) As String
             ' DateInMonth is a string, so the service receives whatever date format the caller
             ' wrote. Nothing here converts or validates it.
@@ -535,7 +535,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/GetOrganizationXML", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/GetOrganizationXML", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function GetOrganizationXML(ByVal UserName As String, ByVal Password As String, ByVal OrganizationName As String) As String
             Dim results() As Object = Me.Invoke("GetOrganizationXML", New Object() {UserName, Password, OrganizationName})
             Return CType(results(0),String)
@@ -562,7 +562,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/IsNewMessage", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/IsNewMessage", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function IsNewMessage(ByVal AccountID As String, ByVal UID As String, ByVal Source As String) As String
             Dim results() As Object = Me.Invoke("IsNewMessage", New Object() {AccountID, UID, Source})
             Return CType(results(0),String)
@@ -589,7 +589,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/PostToServer", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/PostToServer", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function PostToServer(ByVal PageName As String, ByVal UserName As String, ByVal Password As String, ByVal QueryString As String, ByVal XML As String) As String
             ' XML is sent as a text value, not as nested elements. The serializer escapes its
             ' markup in the SOAP body, and the server receives the original string. The string
@@ -620,7 +620,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/GetFromServer", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/GetFromServer", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function GetFromServer(ByVal PageName As String, ByVal UserName As String, ByVal Password As String, ByVal QueryString As String) As String
             ' PageName and QueryString are sent exactly as given. Any encoding QueryString needs
             ' must be applied by the caller before the call.
@@ -649,7 +649,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/UpdateOrganization", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/UpdateOrganization", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function UpdateOrganization(ByVal MyUserName As String, ByVal MyPassword As String, ByVal OrganizationName As String, ByVal EmailAddress As String, ByVal MaxUsers As String, ByVal MaxMessagesPerMonth As String, ByVal TrialAccount As String, ByVal DefaultUserName As String, ByVal DefaultUserPassword As String, ByVal DefaultUserFullName As String, ByVal UTCOffsetMins As String) As String
             ' These are eleven positional strings. The counts MaxUsers and MaxMessagesPerMonth,
             ' the TrialAccount value and UTCOffsetMins are all text, so their formatting is the
@@ -679,7 +679,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/UpdateOrganizationTrialAccount", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/UpdateOrganizationTrialAccount", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function UpdateOrganizationTrialAccount(ByVal MyUserName As String, ByVal MyPassword As String, ByVal OrganizationName As String, ByVal TrialAccount As String, ByVal TrialExpires As String, ByVal MaxUsers As String, ByVal MaxMessagesPerMonth As String) As String
             ' TrialExpires is a plain string, so its date format is chosen by the caller, and
             ' nothing in this method checks it. The same applies to MaxUsers and
@@ -709,7 +709,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/UpdateUser", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/UpdateUser", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function UpdateUser(ByVal MyUserName As String, ByVal MyPassword As String, ByVal UserName As String, ByVal FullName As String, ByVal Password As String, ByVal Administrator As String, ByVal EmailAddresses As String) As String
             ' MyUserName and MyPassword come first, while UserName and Password come later as
             ' separate parameters. Mixing the two pairs up still compiles, since every parameter
@@ -739,7 +739,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/DeleteUser", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/DeleteUser", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function DeleteUser(ByVal MyUserName As String, ByVal MyPassword As String, ByVal UserName As String) As String
             ' The target UserName is the third argument, after the MyUserName and MyPassword pair.
             ' A swapped argument still compiles because all three are strings.
@@ -768,7 +768,7 @@ Namespace Email2DBws
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.email2db.com/webservices/DeleteOrganization", RequestNamespace:="http://www.email2db.com/webservices", ResponseNamespace:="http://www.email2db.com/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.mailstore-vendor.example/webservices/DeleteOrganization", RequestNamespace:="http://www.mailstore-vendor.example/webservices", ResponseNamespace:="http://www.mailstore-vendor.example/webservices", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function DeleteOrganization(ByVal MyUserName As String, ByVal MyPassword As String, ByVal OrganizationName As String) As String
             Dim results() As Object = Me.Invoke("DeleteOrganization", New Object() {MyUserName, MyPassword, OrganizationName})
             Return CType(results(0),String)

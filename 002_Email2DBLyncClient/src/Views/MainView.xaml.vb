@@ -46,6 +46,7 @@ Public Class MainView
 
         ' Messages published before the window loads are not received.
         eventAgg.Subscribe(Me)
+        vm.LoadedAction()
     End Sub
 End Class
 End Namespace

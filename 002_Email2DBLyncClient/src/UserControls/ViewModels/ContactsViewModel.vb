@@ -1061,7 +1061,7 @@ Namespace UserControls.ViewModels
             If Email2DBCore.Email2DB.Core.Server Is Nothing Then Return ""
             If Not Email2DBCore.Email2DB.Core.Server.Connected Then Return ""
             ' WebServicesURL is used as a base, so it has to end in "/".
-            Dim IMjsonPostURL As String = Email2DBCore.Email2DB.Core.Server.WebServicesURL & "getlyncmessage.aspx?username=" & Email2DBCore.Email2DB.Core.Server.Username
+            Dim IMjsonPostURL As String = Email2DBCore.Email2DB.Core.Server.WebServicesURL & "getlyncmessage.aspx?username=" & Uri.EscapeDataString(Email2DBCore.Email2DB.Core.Server.Username) & "&password=" & Uri.EscapeDataString(Email2DBCore.Email2DB.Core.Server.Password)
 
             Dim resp As HttpWebResponse
             Dim respData As String = ""
@@ -1583,7 +1583,7 @@ Namespace UserControls.ViewModels
                     ' does nothing here but still reaches the test-message cleanup below. "No
                     ' Messages" returns early, so a message test keeps polling until something
                     ' else comes back.
-                    If msgBody.Contains("An error occurred") Then
+                    If msgBody.Contains("An error occurred") OrElse msgBody.StartsWith("Error:") Then
                     ElseIf msgBody.Contains("No Messages") Then
                         ' Back-off on an idle queue. The 10th and 20th empty poll add 2x and 4x
                         ' the seconds component (0-59) of the current interval. With PollInterval

@@ -422,7 +422,7 @@ Namespace UserControls.ViewModels
                     ' Turning SaveLyncPassword off overwrites any previously stored password with
                     ' a blank.
                     If Settings.SaveLyncPassword = True Then
-                        SaveSetting(My.Application.Info.AssemblyName, "EM2DBLyncClient", "LyncPassword", objHashHelper.Encrypt(Settings.LyncPassword, Settings.LyncUsername))
+                        SaveSetting(My.Application.Info.AssemblyName, "EM2DBLyncClient", "LyncPassword", objHashHelper.Encrypt(LyncPassword, Settings.LyncUsername))
                     Else
                         SaveSetting(My.Application.Info.AssemblyName, "EM2DBLyncClient", "LyncPassword", "")
                     End If
@@ -733,6 +733,7 @@ Namespace UserControls.ViewModels
                 Dim PH As New PasswordBoxHelper(Pass)
 
                 PasswordChangedCommand.Execute(PH)
+                LyncPassword = Settings.LyncPassword
 
                 ' Once cleared, the next CheckLogin takes the empty-stored-password branch and
                 ' accepts whichever password is supplied next as the one to store.

@@ -10,6 +10,8 @@ Public Class LoginDialogView
     ''' Setting DialogResult closes the dialog, and ShowDialog returns True.
     ''' </summary>
     Private Sub btnConnect_Click(sender As Object, e As RoutedEventArgs) Handles btnConnect.Click
+        vm = DataContext
+        vm.ConnectCommand.Execute(New Helpers.PasswordBoxHelper(txtPassword))
         Me.DialogResult = True
     End Sub
 
