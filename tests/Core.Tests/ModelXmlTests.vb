@@ -100,6 +100,47 @@ Public Class ModelXmlTests
         Assert.Equal(1, Snippets2("SN1").ActionList.Count)
     End Sub
 
+    ' The filtered forms: a user sees the organisation's accounts plus one sample, the web service
+    ' gets the enabled validation actions, the enabled-only list drops disabled triggers, and a
+    ' subset updates only the trigger header.
+    <Fact>
+    Public Sub FilteredFormsCarryTheirPart()
+        Dim Mine As New clsAccount With {.Name = "Mine", .OrganizationID = "O1"}
+        Dim Other As New clsAccount With {.Name = "Other", .OrganizationID = "O2"}
+        Dim Sample As New clsAccount With {.Name = "Sample", .OrganizationID = "O2", .Sample = True}
+        Dim Accounts As New colAccounts
+        For Each A As clsAccount In {Mine, Other, Sample}
+            Accounts.Add(A)
+            A.Triggers.Parent = A
+        Next
+        Dim Shown As New colTriggers
+        Dim Live As clsAccountTrigger = Shown.Add(New clsAccountTrigger With {.Name = "Live"})
+        Shown.Add(New clsAccountTrigger With {.Name = "Off", .Enabled = False})
+        Mine.Triggers.Add(Live)
+        Dim Check As clsActionValidation = Live.ActionList.NewObject("Validation")
+        Check.ConfirmationHTML = "<p>Thanks</p>"
+        Check.SurveyFieldsXML = "<Field><Name>Rating</Name><Label>A &amp; B</Label></Field>"
+        Live.ActionList.AddXML(Check.XML)
+        Dim User As New clsUser With {.OrganizationID = "O1"}
+
+        Dim ForUser As String = Accounts.XMLForOrganization(User)
+        Assert.Contains("<Name>Mine</Name>", ForUser)
+        Assert.Contains("<Name>Sample</Name>", ForUser)
+        Assert.DoesNotContain("<Name>Other</Name>", ForUser)
+        Dim ForService As String = Accounts.XMLForWebService(Nothing, Mine)
+        Assert.Contains("<ConfirmationHTML>&lt;p&gt;Thanks&lt;/p&gt;</ConfirmationHTML>", ForService)
+        Assert.Contains("<Label>A &amp; B</Label>", ForService)
+        Assert.Equal(Check.SurveyFieldsXML, CType(New colActions().AddXML(Check.XML), clsActionValidation).SurveyFieldsXML)
+        Assert.Contains("<TriggerName>Live</TriggerName>", Shown.XMLEnabledOnly)
+        Assert.DoesNotContain("<TriggerName>Off</TriggerName>", Shown.XMLEnabledOnly)
+
+        Dim Copy As New clsAccountTrigger With {.XML = Live.XML}
+        Copy.XMLSubset = New clsAccountTrigger With {.TriggerID = Live.TriggerID, .Name = "Renamed", .FromAddressLIKE = "*@acme.test"}.XMLSubset
+        Assert.Equal("Renamed", Copy.Name)
+        Assert.Equal("*@acme.test", Copy.FromAddressLIKE)
+        Assert.Equal(1, Copy.ActionList.Count)
+    End Sub
+
     ' Each account's last-mail marks keep their time; an entry for an account not held is skipped.
     <Fact>
     Public Sub LastDatesKeepTheirTimeAndSkipUnknownAccounts()

@@ -41,6 +41,23 @@ Public Class SqlTests
         Assert.Equal("", Trigger.SQLInsertStatement(1, True))
     End Sub
 
+    ' The fields offered in the editor: built-in, extracted, organisation constants, action variables.
+    <Fact>
+    Public Sub AllFieldsListOfATriggerInItsAccount()
+        Dim Org As New clsUserOrganization With {.Constants = "Region=North" & vbTab & "Vat = 20"}
+        Core.Organizations.Add(Org)
+        Dim Account As New clsAccount With {.OrganizationID = Org.ID}
+        Account.Triggers.Parent = Account
+        Dim Trigger As clsAccountTrigger = Account.Triggers.Add(OrderTrigger())
+        Dim SetTotal As Object = Trigger.ActionList.NewObject("Set")
+        SetTotal.Name = "Total"
+        Trigger.ActionList.AddXML(SetTotal.XML)
+
+        Assert.Equal("%OrderNo%,%Customer%,%When%,%Note%,%Off%,%Qty%,%Region%,%Vat%,%Total%",
+                     Core.GlobalSettings.AllFieldsList(Trigger, JustFields:=True, IncludeConstants:=True))
+        Assert.StartsWith(Core.BuiltInFields & ",%OrderNo%,", Core.GlobalSettings.AllFieldsList(Trigger))
+    End Sub
+
     <Theory>
     <InlineData("Total", 1, "Total")>
     <InlineData("Unit Price", 1, "[Unit Price]")>

@@ -50,8 +50,7 @@ Public Class StartupTests
         Dim Mark As String = "probe " & Guid.NewGuid.ToString
         Core.SystemError("StartupTests", Mark)
         Assert.EndsWith(Mark & " FROM StartupTests", Core.SystemErrorLast)
-        Dim Log As String = Directory.GetFiles(Path.GetDirectoryName(Application.ExecutablePath), "SystemError_*.log").Single
-        Assert.Contains(Mark, File.ReadAllText(Log))
+        Assert.Single(Directory.GetFiles(Path.GetDirectoryName(Application.ExecutablePath), "SystemError_*.log").Where(Function(F) File.ReadAllText(F).Contains(Mark)))
     End Sub
 
     ' A start-up error (here: the licence key is missing) is logged, not shown in a modal box
