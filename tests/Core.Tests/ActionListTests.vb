@@ -91,6 +91,7 @@ Public Class ActionListTests
         Assert.Contains("(Scheduled For 5 Minutes Time)", Xaml.Value)
         Assert.Equal(" <Run Foreground='Red'>" & New String("x"c, 100) & "...</Run>", Core.MarkUp(New String("x"c, 120), "Red"))
         Assert.Equal("", Core.MarkUp(Nothing, "Red"))
+        Assert.StartsWith("<TextBlock VerticalAlignment='Center'><Bold>Send Message To Lync Users </Bold>", New clsActionExIMSend().ActionDescription)
     End Sub
 
     <Theory>
