@@ -202,12 +202,12 @@ Public Class Email2DBWS
                 & "'" & Source & "'," _
                 & NodeTypeInt.ToString & "," _
                 & "'" & NodeName & "'," _
-                & "'" & Format(Now, "yyyy-MM-dd hh:mm:ss") & "'," _
+                & "'" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'," _
                 & IIf(Encrypted, "1", "0") _
                 & "," _
                 & "'" & MessageText & "')"
 
-            Return "OK"
+            Return ExecuteMessageStoreSQL(SQL)
         Catch
             Return "Error:" & Err.Description
         End Try
