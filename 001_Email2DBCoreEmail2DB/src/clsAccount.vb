@@ -913,7 +913,7 @@ Public Class clsAccount
     Public Function InternalDatabaseName() As String
         Try
             Dim tmpR As String = Replace(OrganizationName, " ", "_")
-            If tmpR.Length = 0 Then tmpR = "Admin"
+            If Len(tmpR) = 0 Then tmpR = "Admin"
             tmpR = "Email2DBI_" & tmpR
             ' Spaces become underscores, an organization with no name becomes "Admin", and the
             ' result is cut to 123 characters. For example, "Head Office" gives

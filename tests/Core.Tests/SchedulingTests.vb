@@ -53,7 +53,7 @@ Public Class SchedulingTests
     ' found through the organisation's domain.
     <Fact>
     Public Sub UsersFoldersAndOrganisationsAreFound()
-        Dim Org As New clsUserOrganization With {.Name = "Acme", .Domain = "acme.test"}
+        Dim Org As New clsUserOrganization With {.Name = "Acme Ltd", .Domain = "acme.test"}
         Core.Organizations.Add(Org)
         Dim Ann As New clsUser With {.UserName = "ann", .Password = Core.MD5Hash("pw"), .Email = "ann,a.smith@acme.test", .OrganizationID = Org.ID}
         Dim Bob As New clsUser With {.UserName = "bob", .Password = "plain", .Email = "bob", .OrganizationID = Org.ID}
@@ -77,5 +77,7 @@ Public Class SchedulingTests
         Assert.Null(Folders.FindFolderForEmail("ann@acme.test"))
         Assert.Equal(Core.Organizations.Count, Core.Organizations.OrganizationNoFromDomain(" Acme.Test "))
         Assert.Equal(Org.ID, Users.OrganizationIDForUserID(Bob.ID))
+        Assert.Equal("Email2DBI_Acme_Ltd", New clsAccount With {.OrganizationID = Org.ID}.InternalDatabaseName)
+        Assert.Equal("Email2DBI_Admin", New clsAccount With {.OrganizationID = "none"}.InternalDatabaseName)
     End Sub
 End Class
