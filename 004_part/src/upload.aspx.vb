@@ -76,9 +76,9 @@ Public Class upload
         ' An empty root falls back to the current directory.
         If BaseFolder Is Nothing OrElse BaseFolder.Length = 0 Then BaseFolder = "."
         Dim Root As String = System.IO.Path.GetFullPath(BaseFolder)
-        ' The trailing backslash stops a sibling such as "docs2" from matching "docs". The length
+        ' The trailing separator stops a sibling such as "docs2" from matching "docs". The length
         ' check rejects the root itself, and case is ignored.
-        If Not Root.EndsWith("\") Then Root &= "\"
+        If Not Root.EndsWith(System.IO.Path.DirectorySeparatorChar) Then Root &= System.IO.Path.DirectorySeparatorChar
         Dim Full As String = System.IO.Path.GetFullPath(Target)
         Return Full.StartsWith(Root, StringComparison.OrdinalIgnoreCase) AndAlso Full.Length > Root.Length
     End Function
