@@ -13,7 +13,13 @@ namespace Hardcodet.Wpf.TaskbarNotification
     {
         public ImageSource IconSource { get; set; }
         public string ToolTipText { get; set; }
-        public ICommand DoubleClickCommand { get; set; }
+        public static readonly DependencyProperty DoubleClickCommandProperty =
+            DependencyProperty.Register(nameof(DoubleClickCommand), typeof(ICommand), typeof(TaskbarIcon));
+        public ICommand DoubleClickCommand
+        {
+            get => (ICommand)GetValue(DoubleClickCommandProperty);
+            set => SetValue(DoubleClickCommandProperty, value);
+        }
         public void Dispose() { Visibility = Visibility.Collapsed; }
     }
 }
