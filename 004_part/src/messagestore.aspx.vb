@@ -576,6 +576,7 @@ Partial Public Class messagestore
                 PageName &= "&username=" & CurrentSession.UserName & "&password=" & CurrentSession.Password
             End If
             PageName &= "&" & QueryString
+            If Right(Me.CurrentSession.Email2DBURL, 1) <> "/" Then Me.CurrentSession.Email2DBURL &= "/"
 
             System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf RemoteCertificateValidationCallback
             Dim CreateRequest As System.Net.HttpWebRequest = System.Net.WebRequest.Create(Me.CurrentSession.Email2DBURL & PageName)
