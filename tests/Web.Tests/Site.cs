@@ -67,7 +67,8 @@ namespace WebTests
             (admin ? "<Admin>-1</Admin>" : "") + "</User>";
 
         // Two organisations: "Default" with the administrator the server stand-in knows (admin/admin), and
-        // "Acme" with user alice/secret, two accounts (A1 takes client messages, with trigger T1), two folders.
+        // "Acme" with user alice/secret, two accounts (A1 takes client messages, with trigger T1 and its
+        // validation V1 asking yes/no with one hidden survey field), two folders.
         public static void Reset()
         {
             foreach (var t in new[] { "Organizations", "Users", "Accounts", "Triggers", "Folders" }) Exec("MetaData", "DELETE FROM " + t);
@@ -87,7 +88,10 @@ namespace WebTests
             Exec("MetaData", "INSERT INTO Accounts(AccountID,OrganizationID,OrderBy,XML) VALUES ('A2',@p0,2,@p1)", Org,
                 $"<Account><AccountID>A2</AccountID><OrganizationID>{Org}</OrganizationID><Enabled>-1</Enabled><Name>Support</Name></Account>");
             Exec("MetaData", "INSERT INTO Triggers(AccountID,OrderBy,XML) VALUES ('A1',1,@p0)",
-                "<Trigger><TriggerID>T1</TriggerID><TriggerEnabled>-1</TriggerEnabled><TriggerName>New order</TriggerName></Trigger>");
+                "<Trigger><TriggerID>T1</TriggerID><TriggerEnabled>-1</TriggerEnabled><TriggerName>New order</TriggerName><Trigger.Actions>" +
+                "<Trigger.Action><Class>Validation</Class><ID>V1</ID><ShowYesNoButtons>-1</ShowYesNoButtons><SurveyFieldsXML><Field><Name>Qty</Name>" +
+                "<Enabled>Y</Enabled><Prompt>hidden</Prompt><Type>Text</Type><Default>1</Default><AssignTo>Quantity</AssignTo></Field></SurveyFieldsXML>" +
+                "</Trigger.Action></Trigger.Actions></Trigger>");
             Exec("MessageStore", "INSERT INTO Folders(FolderID,FolderName,Parent,AccountID,UserID,Email,OrganizationID,OrderBy) VALUES ('F1','Inbox','','A1','','in@acme.example',@p0,1)", Org);
             Exec("MessageStore", "INSERT INTO Folders(FolderID,FolderName,Parent,AccountID,UserID,Email,OrganizationID,OrderBy) VALUES ('F2','Archive','F1','','','',@p0,2)", Org);
         }
