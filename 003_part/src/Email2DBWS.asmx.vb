@@ -741,7 +741,7 @@ Public Class Email2DBWS
 
             U.OrganizationID = TargetOrg.ID
             U.UserName = DefaultUserName
-            U.Password = MD5Hash(DefaultUserPassword, "Base64")
+            U.Password = IIf(NewUserID.Length > 0 And DefaultUserPassword = NewUser.Password, NewUser.Password, MD5Hash(DefaultUserPassword, "Base64"))
             U.Fullname = DefaultUserFullName
             U.AllowPOP3Imap = True
             U.OrganizationAdmin = True
@@ -833,7 +833,7 @@ Public Class Email2DBWS
                 COLMyUser.Add(U)
             End If
             U.Fullname = FullName
-            U.Password = MD5Hash(Password.Trim, "Base64")
+            If Password.Trim.Length > 0 Then U.Password = MD5Hash(Password.Trim, "Base64")
             U.OrganizationID = MyUser.OrganizationID
             Select Case Administrator.ToLower.Trim
                 Case "y", "yes", "true", "1" : Administrator = True

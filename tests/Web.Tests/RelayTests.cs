@@ -30,6 +30,8 @@ namespace WebTests
             var org = Call("GetFromServer", "PageName", "getorganizations.xml", "UserName", "admin", "Password", Pw, "QueryString", "");
             Assert.Contains("<ID>" + Org + "</ID>", org);
             Assert.Contains("<MaxClients>5</MaxClients>", org);
+            Assert.Contains("<Password>" + Hash("secret") + "</Password>",
+                Call("GetFromServer", "PageName", "getuser.xml", "UserName", "admin", "Password", Pw, "QueryString", "userid=U1"));
             Assert.Equal("OK", Call("UpdateOrganizationTrialAccount", "MyUserName", "admin", "MyPassword", Pw, "OrganizationName", "Acme",
                 "TrialAccount", "yes", "TrialExpires", "2027-01-31", "MaxUsers", "", "MaxMessagesPerMonth", ""));
             Assert.Contains("<EvaluationExpires>2027-01-31", Call("GetFromServer", "PageName", "getorganizations.xml", "UserName", "admin", "Password", Pw, "QueryString", ""));
@@ -59,10 +61,13 @@ namespace WebTests
             var users = Call("GetFromServer", "PageName", "getusers.xml", "UserName", "admin", "Password", Pw, "QueryString", "");
             Assert.Contains("<UserName>carol</UserName>", users);
             Assert.Contains("<Password>" + Hash("pw") + "</Password>", users);
+            Exec("MetaData", "INSERT INTO Users(UserID,UserName,OrganizationID,XML) VALUES ('U9','erin','1',@p0)", UserXml("U9", "erin", "pw", "1", false));
+            Assert.Equal("OK", Call("UpdateUser", "MyUserName", "admin", "MyPassword", Pw, "UserName", "erin", "FullName", "Erin", "Password", "",
+                "Administrator", "no", "EmailAddresses", ""));
+            Assert.Contains("<Password>" + Hash("pw") + "</Password>",
+                Call("GetFromServer", "PageName", "getuser.xml", "UserName", "admin", "Password", Pw, "QueryString", "userid=U9"));
             Assert.Equal("Error:Specified username does not exist", Call("DeleteUser", "MyUserName", "admin", "MyPassword", Pw, "UserName", "carol"));
             Assert.Equal("Error:Must be an Admin user to delete", Call("DeleteUser", "MyUserName", "alice", "MyPassword", "secret", "UserName", "alice"));
-            Exec("MetaData", "INSERT INTO Users(UserID,UserName,OrganizationID,XML) VALUES ('U9','erin','1',@p0)", UserXml("U9", "erin", "pw", "1", false));
-            Call("PostToServer", "PageName", "postuser.xml", "UserName", "admin", "Password", Pw, "QueryString", "userid=U9", "XML", UserXml("U9", "erin", "pw", "1", false));
             Assert.Equal("OK", Call("DeleteUser", "MyUserName", "admin", "MyPassword", Pw, "UserName", "erin"));
             Assert.DoesNotContain("<UserName>erin</UserName>", Call("GetFromServer", "PageName", "getusers.xml", "UserName", "admin", "Password", Pw, "QueryString", ""));
             Assert.Equal("Error:No username", Call("UpdateUser", "MyUserName", "admin", "MyPassword", Pw, "UserName", "", "FullName", "", "Password", "",
