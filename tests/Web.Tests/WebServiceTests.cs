@@ -1,4 +1,7 @@
 using System;
+using System.Linq;
+using System.Net.Http;
+using System.Xml.Linq;
 using Xunit;
 using static WebTests.Site;
 
@@ -136,6 +139,21 @@ namespace WebTests
             Assert.Contains("<LastProcessedDate>2026-12-01", xml);
             Assert.Equal("Error:Access Denied", Call("GetOrganizationXML", "UserName", "alice", "Password", "secret", "OrganizationName", "Acme"));
             Assert.Equal("Error: Organization Does Not Exist", Call("GetOrganizationXML", "UserName", "admin", "Password", "admin", "OrganizationName", "Nope"));
+        }
+    
+        [Fact]
+        public void SoapCallAnswersAsTheLyncClientsProxyExpects()
+        {
+            const string ns = "http://www.mailstore-vendor.example/webservices";
+            var envelope = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"><soap:Body>" +
+                $"<GetUsersXML xmlns=\"{ns}\"><UserName>alice</UserName><Password>secret</Password></GetUsersXML></soap:Body></soap:Envelope>";
+            using (var c = Client())
+            {
+                var request = new HttpRequestMessage(HttpMethod.Post, "Email2DBws.asmx") { Content = new StringContent(envelope, System.Text.Encoding.UTF8, "text/xml") };
+                request.Headers.Add("SOAPAction", "\"" + ns + "/GetUsersXML\"");
+                var answer = XDocument.Parse(c.SendAsync(request).Result.Content.ReadAsStringAsync().Result);
+                Assert.Contains("<UserName>alice</UserName>", answer.Descendants(XName.Get("GetUsersXMLResult", ns)).Single().Value);
+            }
         }
     }
 }
