@@ -380,7 +380,7 @@ Partial Public Class viewmessage
 
                                 l.Text = Server.HtmlEncode(attName & " (" & Bytes(attSize) & ")")
                                 l.CssClass = "attachment"
-                                l.NavigateUrl = "viewmessageattachment.aspx?id=" & Message.OrgID & Message.Guid & "&n=" & i.ToString
+                                l.NavigateUrl = "viewmessageattachment.aspx?id=" & Message.OrgID & Message.Guid & "&n=" & i.ToString & IIf(Message.RecordNo > 0, "&recordno=" & Message.RecordNo, "")
                                 l.Target = "_blank"
 
                                 strContentTYpe = m.GetAttachmentContentType(i)

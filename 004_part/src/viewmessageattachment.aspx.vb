@@ -37,7 +37,7 @@ Public Class viewmessageattachment
         ' @description:   Saves the specified attachment
         Try
             Dim email As New Chilkat.Email()
-            email.SetFromMimeText(SharedGlobals.GetMessageMime(Guid, OrgID, 0))
+            email.SetFromMimeText(SharedGlobals.GetMessageMime(Guid, OrgID, CInt(Val(GetQS("recordno")))))
 
             If email.NumAttachments > 0 Then
                 Dim FileName As String = email.GetAttachmentFilename(AttachmentNo)

@@ -36,10 +36,13 @@ namespace WebTests
         }
 
         [Fact]
-        public void ViewMessageByRecordNumberAndWrongOrganisation()
+        public void ViewMessageAndAttachmentByRecordNumberAndWrongOrganisation()
         {
             long rec = StoreWithAttachment();
-            Assert.Contains("<span id=\"lblSubject\">Order 9</span>", Get($"viewmessage.aspx?orgid={Org}&recordno={rec}"));
+            var page = Get($"viewmessage.aspx?orgid={Org}&recordno={rec}");
+            Assert.Contains("<span id=\"lblSubject\">Order 9</span>", page);
+            Assert.Contains($"viewmessageattachment.aspx?id={Org}&amp;n=0&amp;recordno={rec}", page);
+            Assert.Equal("a,b,c\n", Get($"viewmessageattachment.aspx?id={Org}&n=0&recordno={rec}"));
             var wrong = Get($"viewmessage.aspx?orgid=OTHERORG01&recordno={rec}");
             Assert.Contains("Invalid Organization", wrong);
             Assert.DoesNotContain("Order 9", wrong);
