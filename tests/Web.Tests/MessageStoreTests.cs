@@ -111,18 +111,19 @@ namespace WebTests
         public void ReprocessAsksTheServerToProcessTheMessageAgain()
         {
             var pw = Hash("admin");
+            var subject = "Again " + Guid.NewGuid().ToString("N");
             var server = new HttpClient(new HttpClientHandler { ServerCertificateCustomValidationCallback = (m, c, ch, e) => true }) { BaseAddress = new Uri("https://127.0.0.1:8005/") };
             var put = server.PutAsync($"runwith.xml?username=admin&password={pw}", new StringContent(
-                "Email2DB-AccountID: A1\r\nEmail2DB-TriggerID: T1\r\nSubject: Again\r\nFrom: bob@example.com\r\n\r\nBody\r\n")).Result;
+                "Email2DB-AccountID: A1\r\nEmail2DB-TriggerID: T1\r\nSubject: " + subject + "\r\nFrom: bob@example.com\r\n\r\nBody\r\n")).Result;
             Assert.True(put.IsSuccessStatusCode);
-            string Listed() => server.GetStringAsync($"getmessages.xml?username=admin&password={pw}&accountid=A1").Result.Split('\n').First(l => l.Contains("Again"));
+            string Listed() => server.GetStringAsync($"getmessages.xml?username=admin&password={pw}&accountid=A1").Result.Split('\n').First(l => l.Contains(subject));
             var before = Listed().Split('\t');
             Exec("MessageStore", "INSERT INTO MessageStore(RecordNo,OrganizationID,AccountID,FolderID,Subject,MessageDate,ProcessedDate,MessageFlags,TriggerMatch,TriggerSuccess)" +
-                " VALUES (@p0,'1','A1','','Again','2026-12-01 10:00:00','2026-12-01 10:00:00',0,1,1)", long.Parse(before[0]));
+                " VALUES (@p0,'1','A1','',@p1,'2026-12-01 10:00:00','2026-12-01 10:00:00',0,1,1)", long.Parse(before[0]), subject);
             System.Threading.Thread.Sleep(1100);
             var b = new Browser();
             b.Login("admin", pw);
-            Assert.Contains("Again", Grid(b.Page));
+            Assert.Contains(subject, Grid(b.Page));
             b.Click("Menu", "miReprocess", "MessageGrid$sel", "0");
             Assert.NotEqual(before[7], Listed().Split('\t')[7]);
         }
