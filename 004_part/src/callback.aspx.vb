@@ -40,7 +40,7 @@ Public Class callback
             display.AppendLine(Server.HtmlEncode(Request.UserHostAddress))
             display.AppendLine(Server.HtmlEncode(Request.UserHostName))
             display.AppendLine(Server.HtmlEncode(Request.HttpMethod))
-            For i As Integer = 0 To Request.UserLanguages.Length - 1
+            For i As Integer = 0 To If(Request.UserLanguages?.Length, 0) - 1
                 display.AppendLine("User Language " + i.ToString() + ": " + Server.HtmlEncode(Request.UserLanguages(i)))
             Next
 

@@ -145,6 +145,9 @@ namespace WebTests
                 Assert.Contains("User Language 0: de-DE", page);
                 Assert.Contains("POST", page);
             }
+            var plain = Get("callback.aspx");
+            Assert.Contains("The request is less than 1KB", plain);
+            Assert.DoesNotContain("User Language", plain);
         }
     }
 }
