@@ -13,7 +13,7 @@ namespace WebTests
 
         private static long StoreWithAttachment() => AddStored("Order 9",
             "From: Bob Smith <bob@example.com>\r\nTo: Orders <orders@acme.example>\r\nCc: carol@example.com\r\nSubject: Order 9\r\n" +
-            "Email2DB-AccountID: A1\r\nEmail2DB-TriggerID: T1\r\nX-Priority: 1\r\nMIME-Version: 1.0\r\nContent-Type: multipart/mixed; boundary=\"b1\"\r\n\r\n" +
+            "Email2DB-AccountID: A1\r\nEmail2DB-TriggerID: T1\r\nEmail2DB-UID: 9@example.com\r\nX-Priority: 1\r\nMIME-Version: 1.0\r\nContent-Type: multipart/mixed; boundary=\"b1\"\r\n\r\n" +
             "--b1\r\nContent-Type: text/plain\r\n\r\nNine <pieces> please\r\n--b1\r\nContent-Type: text/csv; name=\"order.csv\"\r\n" +
             "Content-Disposition: attachment; filename=\"order.csv\"\r\nContent-Transfer-Encoding: base64\r\n\r\nYSxiLGMK\r\n--b1--\r\n", guid: Guid1);
 
@@ -39,7 +39,10 @@ namespace WebTests
         public void ViewMessageAndAttachmentByRecordNumberAndWrongOrganisation()
         {
             long rec = StoreWithAttachment();
+            Exec("MessageStore", "INSERT INTO MessageLog(RecordNoMessage,UIDMessage,OrganizationID,AccountID,TriggerID,Source,NodeType,NodeName,DateStamp,Error,Line)" +
+                " VALUES (@p0,'',@p1,'A1','T1','Mail',0,'','2026-12-01 10:01:00',0,'Trigger matched')", rec, Org);
             var page = Get($"viewmessage.aspx?orgid={Org}&recordno={rec}");
+            Assert.Contains("<td class=\"headervalue\">Trigger matched</td>", page);
             Assert.Contains("<span id=\"lblSubject\">Order 9</span>", page);
             Assert.Contains($"viewmessageattachment.aspx?id={Org}&amp;n=0&amp;recordno={rec}", page);
             Assert.Equal("a,b,c\n", Get($"viewmessageattachment.aspx?id={Org}&n=0&recordno={rec}"));
