@@ -24,9 +24,10 @@ for p in mono-complete mono-fastcgi-server4 nginx sqlite3; do
 done
 dotnet build "$ROOT/004_part/src/App.vbproj" -nologo -v q -clp:ErrorsOnly || exit 1
 
-# Site: markup, Web.config, bin/
+# Site: markup, Web.config, blank placeholder images, bin/
 mkdir -p "$RUN/site/bin" "$RUN/data" "$RUN/home" "$RUN/nginx"
-cp "$ROOT/003_part/src/Email2DBws.asmx" "$ROOT"/004_part/src/*.aspx "$WEB/Web.config" "$RUN/site/"
+cp "$ROOT/003_part/src/Email2DBws.asmx" "$ROOT"/004_part/src/*.aspx "$ROOT/004_part/src/404.gif" "$WEB/Web.config" "$RUN/site/"
+cp -r "$ROOT/004_part/src/Images" "$RUN/site/"
 cp "$ROOT"/004_part/src/bin/Debug/net48/*.dll "$RUN/site/bin/"
 
 # Settings: Core's registry layout, then the web application's settings pointing at the data folder
