@@ -84,6 +84,14 @@ namespace WebTests
         }
 
         [Fact]
+        public void GetMessageWithItsBodyInAzureNeedsTheAzureLicence()
+        {
+            long rec = AddStored("In blob", "Subject: In blob\r\nEmail2DBBlobName: m1.eml\r\nEmail2DBBlobURL: http://127.0.0.1:10000/devstoreaccount1/messages/m1.eml\r\n\r\nx\r\n");
+            var answer = Get("getmessage.aspx?username=alice&password=secret&recordno=" + rec);
+            Assert.Equal("Error:No licence key is installed for Blob. GetMessageBlob", answer);
+        }
+
+        [Fact]
         public void GetLogsByDayAndAfterARecord()
         {
             Exec("MessageStore", "INSERT INTO MessageLog(RecordNoMessage,UIDMessage,OrganizationID,AccountID,TriggerID,Source,NodeType,NodeName,DateStamp,Error,Line)" +
