@@ -1579,8 +1579,9 @@ Namespace UserControls.ViewModels
                 Dim ObsContact As String = ""
 
                 Try
-                    ' HttpGet returns text starting "An error occurred" on failure. That branch
-                    ' does nothing here but still reaches the test-message cleanup below. "No
+                    ' HttpGet returns text starting "An error occurred" on failure, and the page
+                    ' answers "Error:..." when it refuses the request. That branch does nothing
+                    ' here but still reaches the test-message cleanup below. "No
                     ' Messages" returns early, so a message test keeps polling until something
                     ' else comes back.
                     If msgBody.Contains("An error occurred") OrElse msgBody.StartsWith("Error:") Then

@@ -19,14 +19,18 @@ Namespace UserControls.Views
 
         End Sub
 
-        ''' <summary>
-        ''' Pressing Enter saves from the password box, passing a PasswordBoxHelper over the box,
-        ''' the same argument the SAVE button's SaveSettings action sends.
-        ''' </summary>
         Private Sub lyncPassword_PasswordChanged(sender As Object, e As System.Windows.RoutedEventArgs) Handles lyncPassword.PasswordChanged
             DirectCast(DataContext, UserControls.ViewModels.MainSettingsViewModel).PasswordChangedCommand.Execute(New PasswordBoxHelper(Me.lyncPassword))
         End Sub
 
+        Private Sub em2dbAccountName_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles em2dbAccountName.SelectionChanged
+            DirectCast(DataContext, UserControls.ViewModels.MainSettingsViewModel).AccountChangedAction()
+        End Sub
+
+        ''' <summary>
+        ''' Pressing Enter saves from the password box, passing a PasswordBoxHelper over the box,
+        ''' the same argument the SAVE button's SaveSettings action sends.
+        ''' </summary>
         Private Sub lyncPassword_KeyDown(sender As Object, e As KeyEventArgs) Handles lyncPassword.KeyDown
             If e.Key = Key.Enter Then
                 'Force the setting of the password value to the VM since there is no way to bind to PasswordBox
