@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Services for tests/Azure.Tests: the Azure Storage emulator (npm azurite 3.37.0, blob/queue/table on
-# 127.0.0.1:10000-10002, in memory) and the Table AtomPub stand-in (stubs/AzureTableStandIn, 127.0.0.1:10042).
+# 127.0.0.1:10000-10002, in memory) and the Table AtomPub stand-in (stubs/AzureTableStandIn, 127.0.0.1:10042; it also
+# checks Blob requests on 10043 and Queue requests on 10044 by the library's signing rule and hands them on to azurite).
 # Usage: azure.sh start|stop
 cd "$(dirname "$0")/../.."
 ROOT=$PWD
@@ -37,7 +38,7 @@ start)
   fi
   mono "$EXE" "http://127.0.0.1:$TABLE_PORT/" >"$RUN/table.log" 2>&1 &
   echo $! >"$RUN/table.pid"
-  for p in 10000 10001 10002 $TABLE_PORT; do
+  for p in 10000 10001 10002 $TABLE_PORT 10043 10044; do
     wait_port $p || { echo "port $p did not open"; cat "$RUN"/*.log; exit 1; }
   done
   ;;

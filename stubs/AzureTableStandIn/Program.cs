@@ -4,6 +4,9 @@
 // development account (devstoreaccount1), and serves only the requests the component sends:
 // GET/POST /Tables, DELETE /Tables('t'), POST /t, GET /t() and /t(PartitionKey='p',RowKey='r'),
 // PUT/MERGE/DELETE /t(PartitionKey='p',RowKey='r'). Any other path is answered 404.
+// It also takes Blob requests on 127.0.0.1:10043 and Queue requests on 127.0.0.1:10044: it checks their Shared Key
+// signature by the same rule, answers 403 to a wrong one, and hands each checked request on to azurite
+// (10000, 10001) signed again by azurite's rule with the same key, returning azurite's answer unchanged.
 // Usage: mono AzureTableStandIn.exe http://127.0.0.1:10042/
 using System;
 using System.Collections.Generic;
@@ -34,12 +37,15 @@ namespace AzureTableStandIn
         const string MetaNs = "http://schemas.microsoft.com/ado/2007/08/dataservices/metadata";
         static readonly Dictionary<string, Dictionary<string, Entity>> tables = new Dictionary<string, Dictionary<string, Entity>>(StringComparer.OrdinalIgnoreCase);
         static string baseUrl;
+        // Checked port -> azurite's service name and port.
+        static readonly Dictionary<int, string[]> forwards = new Dictionary<int, string[]> { { 10043, new[] { "blob", "10000" } }, { 10044, new[] { "queue", "10001" } } };
 
         static void Main(string[] args)
         {
             baseUrl = args.Length > 0 ? args[0] : "http://127.0.0.1:10042/";
             HttpListener listener = new HttpListener();
             listener.Prefixes.Add(baseUrl);
+            foreach (int port in forwards.Keys) listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
             listener.Start();
             Console.WriteLine("Table stand-in listening on " + baseUrl);
             while (true) {
@@ -57,6 +63,8 @@ namespace AzureTableStandIn
             byte[] body;
             using (MemoryStream memory = new MemoryStream()) { request.InputStream.CopyTo(memory); body = memory.ToArray(); }
             if (!Authorized(request, request.Url.AbsolutePath)) { Reply(context, 403, "AuthenticationFailed", "Server failed to authenticate the request."); return; }
+            string[] target;
+            if (forwards.TryGetValue(request.LocalEndPoint.Port, out target)) { Forward(context, target[0], int.Parse(target[1]), body); return; }
 
             string method = request.HttpMethod.ToUpperInvariant();
             Match m;
@@ -132,19 +140,60 @@ namespace AzureTableStandIn
             if (!auth.StartsWith(prefix)) return false;
             string signature = auth.Substring(prefix.Length);
             string resource = "/" + Account + urlPath;
-            var query = request.QueryString.AllKeys.Where(k => k != null).OrderBy(k => k.ToLowerInvariant(), StringComparer.Ordinal).ToList();
             string comp = request.QueryString["comp"];
             string lite = request.HttpMethod + "\n" + H(request, "Content-MD5") + "\n" + H(request, "Content-Type") + "\n"
                 + (H(request, "x-ms-date").Length > 0 ? H(request, "x-ms-date") : H(request, "Date")) + "\n" + resource + (comp != null ? "?comp=" + comp : "");
+            return signature == Sign(lite) || signature == Sign(Full(request, resource, false));
+        }
+
+        // The full Shared Key string; with emptyZero a Content-Length of 0 is signed as empty (azurite's rule).
+        static string Full(HttpListenerRequest request, string resource, bool emptyZero)
+        {
+            var query = request.QueryString.AllKeys.Where(k => k != null).OrderBy(k => k.ToLowerInvariant(), StringComparer.Ordinal).ToList();
             StringBuilder full = new StringBuilder(request.HttpMethod);
             foreach (string h in new[] { "Content-Encoding", "Content-Language", "Content-Length", "Content-MD5", "Content-Type", "Date",
-                "If-Modified-Since", "If-Match", "If-None-Match", "If-Unmodified-Since", "Range" }) full.Append('\n').Append(H(request, h));
+                "If-Modified-Since", "If-Match", "If-None-Match", "If-Unmodified-Since", "Range" })
+                full.Append('\n').Append(emptyZero && h == "Content-Length" && H(request, h) == "0" ? "" : H(request, h));
             foreach (string name in request.Headers.AllKeys.Where(k => k.StartsWith("x-ms-", StringComparison.OrdinalIgnoreCase))
                 .Select(k => k.ToLowerInvariant()).OrderBy(k => k, StringComparer.Ordinal))
                 full.Append('\n').Append(name).Append(':').Append(request.Headers[name].Trim());
             full.Append('\n').Append(resource);
             foreach (string name in query) full.Append('\n').Append(name.ToLowerInvariant()).Append(':').Append(request.QueryString[name]);
-            return signature == Sign(lite) || signature == Sign(full.ToString());
+            return full.ToString();
+        }
+
+        // Sends the checked request to azurite's host-style address through 127.0.0.1 and copies azurite's answer back.
+        static void Forward(HttpListenerContext context, string service, int port, byte[] body)
+        {
+            HttpListenerRequest request = context.Request;
+            HttpWebRequest forward = (HttpWebRequest)WebRequest.Create("http://" + Account + "." + service + ".localhost:" + port + request.RawUrl);
+            forward.Proxy = new WebProxy("127.0.0.1", port);
+            forward.Method = request.HttpMethod;
+            foreach (string name in request.Headers.AllKeys) {
+                if (name.Equals("Content-Type", StringComparison.OrdinalIgnoreCase)) forward.ContentType = request.Headers[name];
+                else if (!new[] { "Host", "Connection", "Content-Length", "Authorization", "Expect", "Proxy-Connection" }.Contains(name, StringComparer.OrdinalIgnoreCase))
+                    forward.Headers[name] = request.Headers[name];
+            }
+            forward.Headers["Authorization"] = "SharedKey " + Account + ":" + Sign(Full(request, "/" + Account + request.Url.AbsolutePath, true));
+            if (request.Headers["Content-Length"] != null) {
+                forward.ContentLength = body.Length;
+                if (body.Length > 0) using (Stream stream = forward.GetRequestStream()) stream.Write(body, 0, body.Length);
+            }
+            HttpWebResponse answer;
+            try { answer = (HttpWebResponse)forward.GetResponse(); }
+            catch (WebException e) when (e.Response != null) { answer = (HttpWebResponse)e.Response; }
+            using (answer)
+            using (MemoryStream memory = new MemoryStream()) {
+                answer.GetResponseStream().CopyTo(memory);
+                HttpListenerResponse response = context.Response;
+                response.StatusCode = (int)answer.StatusCode;
+                response.StatusDescription = answer.StatusDescription;
+                foreach (string name in answer.Headers.AllKeys.Where(k => !new[] { "Content-Length", "Transfer-Encoding", "Connection", "Keep-Alive" }.Contains(k, StringComparer.OrdinalIgnoreCase)))
+                    response.Headers[name] = answer.Headers[name];
+                response.ContentLength64 = memory.Length;
+                memory.WriteTo(response.OutputStream);
+                response.Close();
+            }
         }
 
         static string H(HttpListenerRequest request, string name)

@@ -6,17 +6,19 @@ using Xunit;
 
 namespace Azure.Tests
 {
-    // ContainerBlobClient against azurite.
+    // ContainerBlobClient against azurite; requests with an empty body go through the stand-in's checked port (via).
     public class BlobTests
     {
         readonly Sink sink = new Sink();
-        readonly ContainerBlobClient blob;
+        readonly ContainerBlobClient blob, via;
         readonly string container = Emulator.Name("c");
 
         public BlobTests()
         {
             blob = Emulator.Setup(new ContainerBlobClient(sink, null), Emulator.BlobUrl);
             blob.SetAccountName(container); // this client's SetAccountName names the container
+            via = Emulator.Setup(new ContainerBlobClient(sink, null), Emulator.CheckedBlobUrl);
+            via.SetAccountName(container);
         }
 
         void CreateContainer() { Emulator.Create(Emulator.BlobUrl, "/" + container, "?restype=container"); }
@@ -35,8 +37,33 @@ namespace Azure.Tests
             Assert.Contains(sink.Containers, c => c[0] == container);
         }
 
-        [Fact(Skip = Emulator.ZeroLength)]
-        public void CreateContainer_then_DeleteContainer() { blob.SetDataServiceHeaders(); blob.DeleteContainer(); }
+        [Fact]
+        public void CreateContainer_makes_it()
+        {
+            via.SetDataServiceHeaders();
+            blob.SetVersionHeader();
+            Assert.Contains(sink.Containers, c => c[0] == container);
+        }
+
+        [Fact]
+        public void SetContainerMetadata_stores_it()
+        {
+            CreateContainer();
+            via.AddMetadata("owner", "tests");
+            via.ValidateResponseStatus();
+            blob.GetResultCount();
+            Assert.Contains(new[] { container, "owner", "tests" }, sink.Metadata);
+        }
+
+        [Fact]
+        public void SetContainerACL_sets_public_access()
+        {
+            CreateContainer();
+            via.SetPublicAccessLevel(1);
+            via.AddTimeoutQuery();
+            blob.ValidateCredentials();
+            Assert.Equal(1, blob.GetAccountName()); // the public access level read back: blob
+        }
 
         [Fact]
         public void DeleteContainer_removes_it_from_the_list()
@@ -103,17 +130,35 @@ namespace Azure.Tests
             Assert.Contains(200, sink.Statuses);
         }
 
-        [Fact(Skip = Emulator.ZeroLength)]
-        public void SetBlobMetadata_replaces_metadata() { Put("m.txt", "m"); blob.AddMetadata("a", "b"); blob.SetBlobPropertiesOrMetadata("m.txt"); }
+        [Fact]
+        public void SetBlobMetadata_replaces_metadata()
+        {
+            CreateContainer();
+            Put("m.txt", "m");
+            via.AddMetadata("a", "b");
+            via.SetBlobPropertiesOrMetadata("m.txt");
+            blob.GetBlobMetadata("m.txt");
+            Assert.Contains(new[] { "m.txt", "a", "b" }, sink.Metadata);
+        }
 
-        [Fact(Skip = Emulator.ZeroLength)]
-        public void LeaseBlob_acquires_a_lease() { Put("l.txt", "l"); blob.AddQueryParameter("l.txt", 0); Assert.NotEqual("", blob.GetLeaseId()); }
+        // API 2009-09-19 leases last 60 s and name no duration; azurite (2012-02-12 rule) takes the acquire but keeps a lease without expiry.
+        [Fact(Skip = "the library sends no x-ms-lease-duration (API 2009-09-19); azurite then keeps a lease without expiry and answers 500 to any later request on the blob")]
+        public void LeaseBlob_acquires_a_lease() { CreateContainer(); Put("l.txt", "l"); via.AddQueryParameter("l.txt", 0); Assert.NotEqual("", via.GetLeaseId()); blob.GetBlob("l.txt"); }
 
-        [Fact(Skip = Emulator.ZeroLength)]
-        public void CreateSnapshot_names_a_snapshot() { Put("s.txt", "s"); blob.CreateSnapshot("s.txt"); Assert.NotEqual("", blob.GetSnapshot()); }
+        [Fact]
+        public void CreateSnapshot_names_a_snapshot()
+        {
+            CreateContainer();
+            Put("s.txt", "s");
+            via.CreateSnapshot("s.txt");
+            Put("s.txt", "changed");
+            blob.SetSnapshot(via.GetSnapshot());
+            blob.GetBlob("s.txt");
+            Assert.Equal("s", Encoding.UTF8.GetString(blob.ResetState()));
+        }
 
-        [Fact(Skip = Emulator.ZeroLength)]
-        public void CopyBlob_copies_the_data() { Put("a.txt", "a"); blob.CopyBlob("a.txt", container, "b.txt"); blob.GetBlob("b.txt"); }
+        [Fact(Skip = "azurite takes x-ms-copy-source only as a URL (API 2012-02-12 on) and answers 400 to the library's /account/container/blob (2009-09-19); a copy it answers 202, the library expects 201")]
+        public void CopyBlob_copies_the_data() { CreateContainer(); Put("a.txt", "a"); via.CopyBlob("a.txt", container, "b.txt"); blob.GetBlob("b.txt"); }
 
         [Fact]
         public void GetBlob_of_a_missing_blob_fails_with_404()
@@ -138,6 +183,16 @@ namespace Azure.Tests
             blob.SetAccessKey(Convert.ToBase64String(new byte[64]));
             StorageException e = Assert.Throws<StorageException>(() => blob.ListBlobs());
             Assert.Equal(403, e.GetCode());
+        }
+
+        [Fact]
+        public void The_stand_in_refuses_a_wrong_signature()
+        {
+            via.SetAccessKey(Convert.ToBase64String(new byte[64]));
+            StorageException e = Assert.Throws<StorageException>(() => via.SetDataServiceHeaders());
+            Assert.Equal(403, e.GetCode());
+            blob.SetVersionHeader();
+            Assert.DoesNotContain(sink.Containers, c => c[0] == container); // not handed on to azurite
         }
     }
 }

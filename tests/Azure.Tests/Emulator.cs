@@ -17,10 +17,10 @@ namespace Azure.Tests
         public const string BlobUrl = "http://devstoreaccount1.blob.localhost:10000";
         public const string QueueUrl = "http://devstoreaccount1.queue.localhost:10001";
         public const string TableUrl = "http://127.0.0.1:10042";
-
-        // Azurite signs a Content-Length of 0 as empty (the rule of API version 2015-02-21 on); the
-        // library speaks 2009-09-19, which signs "0", so azurite refuses its zero-length requests with 403.
-        public const string ZeroLength = "azurite signs Content-Length 0 as empty (API 2015-02-21 rule); the library signs 0 (2009-09-19): 403";
+        // The stand-in's checked Blob and Queue ports: requests with an empty body (signed "Content-Length: 0" by the
+        // library's API 2009-09-19 rule, which azurite refuses with 403) are checked there and handed on to azurite.
+        public const string CheckedBlobUrl = "http://127.0.0.1:10043";
+        public const string CheckedQueueUrl = "http://127.0.0.1:10044";
 
         static int counter;
         public static string Name(string prefix) { return prefix + DateTime.UtcNow.Ticks.ToString("x") + (++counter); }

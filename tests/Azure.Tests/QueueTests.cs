@@ -4,23 +4,30 @@ using Xunit;
 
 namespace Azure.Tests
 {
-    // QueueClient against azurite.
+    // QueueClient against azurite; requests with an empty body go through the stand-in's checked port (via).
     public class QueueTests
     {
         readonly Sink sink = new Sink();
-        readonly QueueClient queue;
+        readonly QueueClient queue, via;
         readonly string name = Emulator.Name("q");
 
         public QueueTests()
         {
             queue = Emulator.Setup(new QueueClient(sink, null), Emulator.QueueUrl);
             queue.SetQueueName(name);
+            via = Emulator.Setup(new QueueClient(sink, null), Emulator.CheckedQueueUrl);
+            via.SetQueueName(name);
         }
 
         void CreateQueue() { Emulator.Create(Emulator.QueueUrl, "/" + name, ""); }
 
-        [Fact(Skip = Emulator.ZeroLength)]
-        public void CreateQueue_then_ListQueues_shows_it() { queue.SetVersionHeader(); queue.ValidateCredentials(); }
+        [Fact]
+        public void CreateQueue_then_ListQueues_shows_it()
+        {
+            via.SetVersionHeader();
+            queue.ValidateCredentials();
+            Assert.Contains(sink.Queues, q => q[0] == name);
+        }
 
         [Fact]
         public void ListQueues_and_DeleteQueue()
@@ -55,12 +62,22 @@ namespace Azure.Tests
         public void Queue_metadata_is_read()
         {
             Emulator.Create(Emulator.QueueUrl, "/" + name, "", "tests");
+            queue.PutMessage("one");
+            queue.PutMessage("two");
             queue.ValidateResponseStatus();
             Assert.Contains(new[] { "owner", "tests" }, sink.Metadata);
+            Assert.Equal(2, queue.ResetState()); // the approximate message count
         }
 
-        [Fact(Skip = Emulator.ZeroLength)]
-        public void SetQueueMetadata_stores_metadata() { CreateQueue(); queue.AddMetadata("a", "b"); queue.AddTimeoutQuery(); }
+        [Fact]
+        public void SetQueueMetadata_stores_metadata()
+        {
+            CreateQueue();
+            via.AddMetadata("a", "b");
+            via.AddTimeoutQuery();
+            queue.ValidateResponseStatus();
+            Assert.Contains(new[] { "a", "b" }, sink.Metadata);
+        }
 
         [Fact]
         public void ClearMessages_empties_the_queue()

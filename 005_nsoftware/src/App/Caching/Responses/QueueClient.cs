@@ -662,7 +662,7 @@ namespace App.Caching.Responses {
 				string name = this.GetHeaderValue(n);
 				string value = this.GetHeaderName(n);
 				header.eX(name);
-				if (this.q(name, "x-ms-approximate-message-count") == 0) {
+				if (this.q(name, "x-ms-approximate-messages-count") == 0) {
 					this.approximateMessageCount = (int)Base64Helper.yL(value);
 				} else if (header.eN("x-ms-meta-")) {
 					KeyValueItem item = new KeyValueItem();
