@@ -1,0 +1,121 @@
+''' <summary>
+''' The web message store: login, then the message list with its folder tree, accounts panel, search and menu.
+''' The list opens on the organisation's first sub-folder (F2, Archive).
+''' </summary>
+Public Class MessageStoreTests
+    Public Sub New()
+        Reset()
+    End Sub
+
+    Private Shared Function Grid(ByVal Page As String) As String
+        Return Regex.Match(Page, "<table id=""MessageGrid"">.*?</table>", RegexOptions.Singleline).Value
+    End Function
+
+    <Fact>
+    Public Sub LoginShowsTheOpenFoldersMessagesUntilLogout()
+        AddStored("Order one", Mime("Order one"), Folder:="F2")
+        AddStored("Order two", Mime("Order two"), Folder:="F1")
+        Dim B As New Browser()
+        Assert.Contains("Your username or password is incorrect.", B.Login("alice", "wrong"))
+        B.Open("/messagestore.aspx")
+        Assert.EndsWith("/messagestorelogin.aspx", B.Address)
+        Dim List As String = Grid(B.Login("alice", "secret"))
+        Assert.EndsWith("/messagestore.aspx", B.Address)
+        Assert.Contains("Order one", List)
+        Assert.DoesNotContain("Order two", List)
+        Assert.Contains(">Inbox</a>", B.Page)
+        Assert.Contains(">New order</a>", B.Page)
+        B.Click("Menu", "miLogout")
+        Assert.EndsWith("/messagestorelogin.aspx", B.Address)
+        B.Open("/messagestore.aspx")
+        Assert.EndsWith("/messagestorelogin.aspx", B.Address)
+    End Sub
+
+    <Fact>
+    Public Sub FolderAccountAndSearchChooseTheMessages()
+        AddStored("Order one", Mime("Order one"), Folder:="F2")
+        AddStored("Order two", Mime("Order two"), Folder:="F1")
+        Dim B As New Browser()
+        B.Login("alice", "secret")
+        Dim List As String = Grid(B.Click("Tree", "F1"))
+        Assert.Contains("Order two", List)
+        Assert.DoesNotContain("Order one", List)
+        List = Grid(B.Click("PanelAccounts", "A1"))
+        Assert.Contains("Order two", List)
+        Assert.Contains("Order one", List)
+        List = Grid(B.Click("txtSearch", "", "txtSearch", "one"))
+        Assert.Contains("Order one", List)
+        Assert.DoesNotContain("Order two", List)
+        Assert.DoesNotContain("Order", Grid(B.Click("PanelAccounts", "A2", "txtSearch", "")))
+    End Sub
+
+    <Fact>
+    Public Sub MatchedAndFailedMenuItemsFilterTheList()
+        AddStored("Matched ok", Mime("Matched ok"), Matched:=True, Succeeded:=True, Folder:="F2")
+        AddStored("Not matched", Mime("Not matched"), Matched:=False, Succeeded:=True, Folder:="F2")
+        AddStored("Matched failed", Mime("Matched failed"), Matched:=True, Succeeded:=False, Folder:="F2")
+        Dim B As New Browser()
+        B.Login("alice", "secret")
+        Dim List As String = Grid(B.Click("Menu", "miMatched"))
+        Assert.Contains("Matched ok", List)
+        Assert.Contains("Matched failed", List)
+        Assert.DoesNotContain("Not matched", List)
+        List = Grid(B.Click("Menu", "miFailed"))
+        Assert.Contains("Matched failed", List)
+        Assert.DoesNotContain("Matched ok", List)
+        List = Grid(B.Click("Menu", "miMatched"))
+        Assert.DoesNotContain("Not matched", List)
+        Assert.Contains("Matched failed", List)
+        Assert.Contains("Not matched", Grid(B.Click("Menu", "miFailed")))
+    End Sub
+
+    <Fact>
+    Public Sub MarkAsReadAndRemoveActOnTheSelection()
+        Dim One As Long = AddStored("Order one", Mime("Order one"), Folder:="F2")
+        Dim Two As Long = AddStored("Order two", Mime("Order two"), Folder:="F2")
+        Dim B As New Browser()
+        B.Login("alice", "secret")
+        Assert.Contains("font-weight:bold", Grid(B.Page))
+        Assert.DoesNotContain("font-weight:bold", Grid(B.Click("Menu", "miMarkAsRead", "MessageGrid$sel", "0")))
+        Assert.Equal(2L, CLng(Scalar("MessageStore", "SELECT MessageFlags FROM MessageStore WHERE RecordNo=@p0", One)))
+        Assert.Equal(2L, CLng(Scalar("MessageStore", "SELECT MessageFlags FROM MessageStore WHERE RecordNo=@p0", Two)))
+        Dim Rows = Regex.Matches(Grid(B.Page), "value=""(\d+)""[^>]*/></td><td>(\d+)</td>").Cast(Of Match)() _
+            .ToDictionary(Function(M) Long.Parse(M.Groups(2).Value), Function(M) M.Groups(1).Value)
+        Dim List As String = Grid(B.Click("Menu", "miRemove", "MessageGrid$sel", Rows(One)))
+        Assert.DoesNotContain("Order one", List)
+        Assert.Contains("Order two", List)
+        Assert.Equal(1L, CLng(Scalar("MessageStore", "SELECT count(*) FROM MessageStore")))
+    End Sub
+
+    <Fact>
+    Public Sub PreviewPaneShowsTheSelectedMessage()
+        Dim Rec As Long = AddStored("Order one", Mime("Order one"), Folder:="F2")
+        Dim B As New Browser()
+        B.Login("alice", "secret")
+        Assert.Contains("src=""viewmessage.aspx?orgid=" & Org & "&amp;recordno=" & Rec & """", B.Page)
+        B.Click("Menu", "miPreview")
+        Assert.Contains("<div id=""PanePreview"" style=""display:none;""", B.Page)
+        Assert.Contains(">Hide Reading Pane<", B.Click("Menu", "miPreview"))
+    End Sub
+
+    <Fact>
+    Public Sub ReprocessAsksTheServerToProcessTheMessageAgain()
+        Dim Pw As String = Hash("admin")
+        Dim Subject As String = "Again " & Guid.NewGuid().ToString("N")
+        Dim Server As New HttpClient(New HttpClientHandler With {.ServerCertificateCustomValidationCallback = Function(M, C, Ch, E) True}) With {
+            .BaseAddress = New Uri("https://127.0.0.1:8005/")}
+        Dim Put = Server.PutAsync($"runwith.xml?username=admin&password={Pw}", New StringContent(
+            "Email2DB-AccountID: A1" & vbCrLf & "Email2DB-TriggerID: T1" & vbCrLf & "Subject: " & Subject & vbCrLf & "From: bob@example.com" & vbCrLf & vbCrLf & "Body" & vbCrLf)).Result
+        Assert.True(Put.IsSuccessStatusCode)
+        Dim Listed = Function() Server.GetStringAsync($"getmessages.xml?username=admin&password={Pw}&accountid=A1").Result.Split(vbLf(0)).First(Function(L) L.Contains(Subject))
+        Dim Before() As String = Listed().Split(vbTab(0))
+        Exec("MessageStore", "INSERT INTO MessageStore(RecordNo,OrganizationID,AccountID,FolderID,Subject,MessageDate,ProcessedDate,MessageFlags,TriggerMatch,TriggerSuccess)" &
+            " VALUES (@p0,'1','A1','',@p1,'2026-12-01 10:00:00','2026-12-01 10:00:00',0,1,1)", Long.Parse(Before(0)), Subject)
+        Threading.Thread.Sleep(1100)
+        Dim B As New Browser()
+        B.Login("admin", Pw)
+        Assert.Contains(Subject, Grid(B.Page))
+        B.Click("Menu", "miReprocess", "MessageGrid$sel", "0")
+        Assert.NotEqual(Before(7), Listed().Split(vbTab(0))(7))
+    End Sub
+End Class
