@@ -10,7 +10,7 @@
 <telerik:RadPageView ID="PageMessage" runat="server">
 <div id="topPane" runat="server">
 <div id="subjectpane" runat="server">
-<asp:Image ID="imgImportance" runat="server" /><asp:Image ID="imgLowImportance" runat="server" /><asp:Image ID="imgPrivate" runat="server" />
+<asp:Image ID="imgImportance" runat="server" Visible="false" ImageUrl="Images/Importance.gif" /><asp:Image ID="imgLowImportance" runat="server" Visible="false" ImageUrl="Images/LowImportance.gif" /><asp:Image ID="imgPrivate" runat="server" Visible="false" ImageUrl="Images/Private.gif" />
 <asp:Label ID="lblSubject" runat="server" />
 </div>
 <div id="rwFrom" runat="server">From: <asp:HyperLink ID="lnkFrom" runat="server" /></div>

@@ -46,7 +46,9 @@ namespace Chilkat
             Flush();
             using (var s = new MemoryStream())
             {
-                msg.WriteTo(s);
+                var crlf = FormatOptions.Default.Clone();
+                crlf.NewLineFormat = NewLineFormat.Dos;
+                msg.WriteTo(crlf, s);
                 return Encoding.UTF8.GetString(s.ToArray());
             }
         }
@@ -54,12 +56,17 @@ namespace Chilkat
         // Adds the header field, or replaces it when the message has one.
         public void AddHeaderField(string name, string value) => msg.Headers[name] = value ?? "";
 
-        public void AddTo(string friendlyName, string emailAddress) => msg.To.Add(new MailboxAddress(friendlyName ?? "", emailAddress ?? ""));
+        // Text that is not a parsable address is kept as given, here as in From.
+        public void AddTo(string friendlyName, string emailAddress)
+        {
+            try { msg.To.Add(new MailboxAddress(friendlyName ?? "", emailAddress ?? "")); }
+            catch (ParseException) { msg.Headers.Add(HeaderId.To, string.IsNullOrEmpty(friendlyName) ? emailAddress : friendlyName + " <" + emailAddress + ">"); }
+        }
 
         public string From
         {
             get => msg.From.ToString();
-            set { msg.From.Clear(); if (!string.IsNullOrEmpty(value)) msg.From.Add(InternetAddress.Parse(value)); }
+            set { msg.From.Clear(); if (InternetAddress.TryParse(value ?? "", out var a)) msg.From.Add(a); else if (!string.IsNullOrEmpty(value)) msg.Headers[HeaderId.From] = value; }
         }
 
         public string Subject
@@ -96,11 +103,17 @@ namespace Chilkat
         public string FromAddress => msg.From.Mailboxes.FirstOrDefault()?.Address ?? "";
         public DateTime LocalDate => msg.Headers.Contains(HeaderId.Date) ? msg.Date.LocalDateTime : DateTime.Now;
 
-        public string GetHeaderField(string name) => msg.Headers[name];
+        // The message's top-level headers as they stand in its MIME (with the body's Content-Type and the like).
+        private HeaderList TopHeaders()
+        {
+            Flush();
+            using (var s = new MemoryStream()) { msg.WriteTo(s, true); s.Position = 0; return HeaderList.Load(s); }
+        }
+        public string GetHeaderField(string name) => TopHeaders()[name];
         public void RemoveHeaderField(string name) => msg.Headers.RemoveAll(name);
-        public int NumHeaderFields => msg.Headers.Count;
-        public string GetHeaderFieldName(int index) => msg.Headers[index].Field;
-        public string GetHeaderFieldValue(int index) => msg.Headers[index].Value;
+        public int NumHeaderFields => TopHeaders().Count;
+        public string GetHeaderFieldName(int index) => TopHeaders()[index].Field;
+        public string GetHeaderFieldValue(int index) => TopHeaders()[index].Value;
 
         // Setting the body makes it the message's one plain-text body.
         public string Body

@@ -50,7 +50,8 @@ namespace Telerik.Web.UI
         }
     }
 
-    // Menu: items from the markup (<Items><telerik:RadMenuItem Text=".." Value=".."/></Items>), each a postback link.
+    // Menu: items from the markup (<Items><telerik:RadMenuItem Text=".." Value=".."/></Items>), each a postback link;
+    // the Text and Font.Bold the page sets are kept in view state.
     public class RadMenuItem
     {
         private readonly Style style = new Style();
@@ -77,6 +78,14 @@ namespace Telerik.Web.UI
         {
             var item = Items.FirstOrDefault(i => i.Value == eventArgument);
             if (item != null) ItemClick?.Invoke(this, new RadMenuEventArgs(item));
+        }
+        protected override object SaveViewState() => new Pair(base.SaveViewState(), Items.Select(i => (i.Font.Bold ? "1" : "0") + i.Text).ToArray());
+        protected override void LoadViewState(object state)
+        {
+            var p = (Pair)state;
+            base.LoadViewState(p.First);
+            var saved = (string[])p.Second;
+            for (int n = 0; n < saved.Length; n++) { Items[n].Font.Bold = saved[n][0] == '1'; Items[n].Text = saved[n].Substring(1); }
         }
         protected override void RenderContents(HtmlTextWriter writer)
         {

@@ -73,14 +73,18 @@ namespace Telerik.Web.UI
             }
         }
 
-        // The rows are bound again on every request; a postback's ticked rows are selected.
+        // The rows are bound again on every request; a postback selects the rows with the ticked rows' key values.
         protected override void OnLoad(EventArgs e)
         {
             base.OnLoad(e);
             Rebind();
-            foreach (var s in posted ?? new string[0])
-                if (int.TryParse(s, out int i) && i >= 0 && i < Items.Count) Items[i].Selected = true;
+            foreach (var item in Items)
+                if ((posted ?? new string[0]).Contains(Key(item))) item.Selected = true;
         }
+
+        // What a row's check box posts: its DataKeyNames values, joined by commas.
+        private string Key(GridDataItem item) =>
+            string.Join(",", DataKeyNames.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).Select(k => Convert.ToString(view.DataKeyValues[item.ItemIndex][k.Trim()])));
 
         protected override void OnPreRender(EventArgs e)
         {
@@ -115,7 +119,7 @@ namespace Telerik.Web.UI
                 if (item.Selected) w.AddAttribute(HtmlTextWriterAttribute.Class, "selected");
                 w.RenderBeginTag(HtmlTextWriterTag.Tr);
                 w.RenderBeginTag(HtmlTextWriterTag.Td);
-                w.Write("<input type=\"checkbox\" name=\"" + UniqueID + "$sel\" value=\"" + item.ItemIndex + "\"" + (item.Selected ? " checked=\"checked\"" : "") + " />");
+                w.Write("<input type=\"checkbox\" name=\"" + UniqueID + "$sel\" value=\"" + HttpUtility.HtmlAttributeEncode(Key(item)) + "\"" + (item.Selected ? " checked=\"checked\"" : "") + " />");
                 w.RenderEndTag();
                 foreach (DataColumn c in data.Columns)
                 {

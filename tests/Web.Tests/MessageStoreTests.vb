@@ -11,6 +11,17 @@ Public Class MessageStoreTests
         Return Regex.Match(Page, "<table id=""MessageGrid"">.*?</table>", RegexOptions.Singleline).Value
     End Function
 
+    ' Each row's check box value by the row's RecordNo (its first column).
+    Private Shared Function Boxes(ByVal Page As String) As Dictionary(Of Long, String)
+        Return Regex.Matches(Grid(Page), "value=""([^""]*)""[^>]*/></td><td>(\d+)</td>").Cast(Of Match)() _
+            .ToDictionary(Function(M) Long.Parse(M.Groups(2).Value), Function(M) HttpUtility.HtmlDecode(M.Groups(1).Value))
+    End Function
+
+    ' Whether the menu item's link is shown bold.
+    Private Shared Function Bold(ByVal Page As String, ByVal Item As String) As Boolean
+        Return Regex.IsMatch(Page, Item & "&#39;\)""[^>]*font-weight:bold")
+    End Function
+
     <Fact>
     Public Sub LoginShowsTheOpenFoldersMessagesUntilLogout()
         AddStored("Order one", Mime("Order one"), Folder:="F2")
@@ -63,6 +74,7 @@ Public Class MessageStoreTests
         List = Grid(B.Click("Menu", "miFailed"))
         Assert.Contains("Matched failed", List)
         Assert.DoesNotContain("Matched ok", List)
+        Assert.True(Bold(B.Page, "miMatched") And Bold(B.Page, "miFailed"))
         List = Grid(B.Click("Menu", "miMatched"))
         Assert.DoesNotContain("Not matched", List)
         Assert.Contains("Matched failed", List)
@@ -70,21 +82,24 @@ Public Class MessageStoreTests
     End Sub
 
     <Fact>
-    Public Sub MarkAsReadAndRemoveActOnTheSelection()
+    Public Sub MarkAsReadAndRemoveActOnTheTickedMessage()
         Dim One As Long = AddStored("Order one", Mime("Order one"), Folder:="F2")
         Dim Two As Long = AddStored("Order two", Mime("Order two"), Folder:="F2")
         Dim B As New Browser()
         B.Login("alice", "secret")
         Assert.Contains("font-weight:bold", Grid(B.Page))
-        Assert.DoesNotContain("font-weight:bold", Grid(B.Click("Menu", "miMarkAsRead", "MessageGrid$sel", "0")))
+        Assert.DoesNotContain("font-weight:bold", Grid(B.Click("Menu", "miMarkAsRead", "MessageGrid$sel", Boxes(B.Page)(Two))))
         Assert.Equal(2L, CLng(Scalar("MessageStore", "SELECT MessageFlags FROM MessageStore WHERE RecordNo=@p0", One)))
         Assert.Equal(2L, CLng(Scalar("MessageStore", "SELECT MessageFlags FROM MessageStore WHERE RecordNo=@p0", Two)))
-        Dim Rows = Regex.Matches(Grid(B.Page), "value=""(\d+)""[^>]*/></td><td>(\d+)</td>").Cast(Of Match)() _
-            .ToDictionary(Function(M) Long.Parse(M.Groups(2).Value), Function(M) M.Groups(1).Value)
-        Dim List As String = Grid(B.Click("Menu", "miRemove", "MessageGrid$sel", Rows(One)))
+        ' A newer message arrives between the page shown and Remove posted: the ticked one is removed.
+        Dim Ticked As String = Boxes(B.Page)(One)
+        Dim Newer As Long = AddStored("Order three", Mime("Order three"), Folder:="F2")
+        Exec("MessageStore", "UPDATE MessageStore SET MessageDate='2026-12-02 10:00:00' WHERE RecordNo=@p0", Newer)
+        Dim List As String = Grid(B.Click("Menu", "miRemove", "MessageGrid$sel", Ticked))
         Assert.DoesNotContain("Order one", List)
         Assert.Contains("Order two", List)
-        Assert.Equal(1L, CLng(Scalar("MessageStore", "SELECT count(*) FROM MessageStore")))
+        Assert.Contains("Order three", List)
+        Assert.Equal(2L, CLng(Scalar("MessageStore", "SELECT count(*) FROM MessageStore")))
     End Sub
 
     <Fact>
@@ -96,6 +111,7 @@ Public Class MessageStoreTests
         B.Click("Menu", "miPreview")
         Assert.Contains("<div id=""PanePreview"" style=""display:none;""", B.Page)
         Assert.Contains(">Hide Reading Pane<", B.Click("Menu", "miPreview"))
+        Assert.Contains(">Hide Reading Pane<", B.Click("Tree", "F1"))
     End Sub
 
     <Fact>
@@ -115,7 +131,7 @@ Public Class MessageStoreTests
         Dim B As New Browser()
         B.Login("admin", Pw)
         Assert.Contains(Subject, Grid(B.Page))
-        B.Click("Menu", "miReprocess", "MessageGrid$sel", "0")
+        B.Click("Menu", "miReprocess", "MessageGrid$sel", Boxes(B.Page)(Long.Parse(Before(0))))
         Assert.NotEqual(Before(7), Listed().Split(vbTab(0))(7))
     End Sub
 End Class

@@ -29,6 +29,7 @@ Public Class ViewMessageTests
         Assert.Contains("Orders - New order (Matched) (Success)", Page)
         Assert.Contains("viewmessageattachment.aspx?id=" & Org & Guid1 & "&amp;n=0", Page)
         Assert.Contains("order.csv (", Page)
+        Assert.Contains("<td class=""headername"">Content-Type:</td>", Page)
         Assert.Contains("src=""viewmessagecontent.aspx?&amp;id=" & Guid1 & """", Page)
         Assert.Contains("Nine &lt;pieces&gt; please", B.Open("/viewmessagecontent.aspx?&id=" & Guid1))
     End Sub

@@ -37,6 +37,7 @@ Public Class WebServiceTests
         Dim Queued As String = CStr(Scalar("EdgeQueue", "SELECT Mime FROM EdgeQueue"))
         Assert.Contains("Subject: Order 1", Queued)
         Assert.Contains("Email2DB-AccountID: A1", Queued)
+        Assert.DoesNotMatch("[^\r]\n", Queued) ' stored with CRLF line ends, as sent
     End Sub
 
     <Fact>
@@ -47,6 +48,14 @@ Public Class WebServiceTests
         Assert.Contains("Subject: Dropped in", Queued)
         Assert.Contains("orders@acme.example", Queued)
         Assert.Contains("Email2DB-TriggerID: T1", Queued)
+    End Sub
+
+    ' A drop box address that is no parsable address (a hint text) is kept as given, not refused.
+    <Fact>
+    Public Sub AddMessageKeepsADropBoxAddressThatIsNoAddress()
+        Exec("MetaData", "UPDATE Accounts SET XML=replace(XML,'orders@acme.example','Enter the drop box address') WHERE AccountID='A1'")
+        Assert.Equal("OK", CallMethod("AddMessage", "UserName", "alice", "Password", "secret", "AccountID", "A1", "TriggerID", "", "MimeText", "just text"))
+        Assert.Contains("To: Enter the drop box address", CStr(Scalar("EdgeQueue", "SELECT Mime FROM EdgeQueue")))
     End Sub
 
     <Fact>
