@@ -42,6 +42,17 @@ Public Class MessageStoreTests
         Assert.EndsWith("/messagestorelogin.aspx", B.Address)
     End Sub
 
+    ' A fresh install: the shipped first data lets the administrator in to the sample account, and Test answers.
+    <Fact>
+    Public Sub FreshDatabasesLetTheShippedAdministratorIn()
+        Fresh()
+        Dim B As New Browser()
+        B.Login("admin", "admin")
+        Assert.EndsWith("/messagestore.aspx", B.Address)
+        Assert.Contains(">Orders</a>", B.Page)
+        Assert.Equal("OK", CallMethod("Test", "Authentication", ClientSerialHash()))
+    End Sub
+
     <Fact>
     Public Sub FolderAccountAndSearchChooseTheMessages()
         AddStored("Order one", Mime("Order one"), Folder:="F2")

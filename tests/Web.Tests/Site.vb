@@ -74,13 +74,7 @@ Public Module Site
     ''' validation V1 asking yes/no with one hidden survey field), two folders.
     ''' </summary>
     Public Sub Reset()
-        For Each T In {"Organizations", "Users", "Accounts", "Triggers", "Folders"}
-            Exec("MetaData", "DELETE FROM " & T)
-        Next
-        For Each T In {"Organizations", "MessageStore", "SentItems", "MessageLog", "Folders", "PendingClientUpdates", "OutBox"}
-            Exec("MessageStore", "DELETE FROM " & T)
-        Next
-        Exec("EdgeQueue", "DELETE FROM EdgeQueue")
+        Empty()
         For Each Db In {"MetaData", "MessageStore"}
             Exec(Db, "INSERT INTO Organizations(ID,Name,XML) VALUES ('1','Default',@p0)", OrgXml("1", "Default"))
             Exec(Db, "INSERT INTO Organizations(ID,Name,XML) VALUES (@p0,'Acme',@p1)", Org, OrgXml(Org, "Acme"))
@@ -99,6 +93,24 @@ Public Module Site
             "</Trigger.Action></Trigger.Actions></Trigger>")
         Exec("MessageStore", "INSERT INTO Folders(FolderID,FolderName,Parent,AccountID,UserID,Email,OrganizationID,OrderBy) VALUES ('F1','Inbox','','A1','','in@acme.example',@p0,1)", Org)
         Exec("MessageStore", "INSERT INTO Folders(FolderID,FolderName,Parent,AccountID,UserID,Email,OrganizationID,OrderBy) VALUES ('F2','Archive','F1','','','',@p0,2)", Org)
+    End Sub
+
+    Private Sub Empty()
+        For Each T In {"Organizations", "Users", "Accounts", "Triggers", "Folders"}
+            Exec("MetaData", "DELETE FROM " & T)
+        Next
+        For Each T In {"Organizations", "MessageStore", "SentItems", "MessageLog", "Folders", "PendingClientUpdates", "OutBox"}
+            Exec("MessageStore", "DELETE FROM " & T)
+        Next
+        Exec("EdgeQueue", "DELETE FROM EdgeQueue")
+    End Sub
+
+    ''' <summary>The databases as web/start.sh makes them: the shipped web/schema files on empty tables.</summary>
+    Public Sub Fresh()
+        Empty()
+        For Each Db In {"MetaData", "MessageStore", "EdgeQueue"}
+            Exec(Db, File.ReadAllText(Path.Combine(TestSettings.RepoRoot(), "web", "schema", Db & ".sql")))
+        Next
     End Sub
 
     ''' <summary>A message in the message store; returns its RecordNo.</summary>

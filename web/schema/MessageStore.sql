@@ -17,3 +17,5 @@ CREATE TABLE IF NOT EXISTS PendingClientUpdates (RecordNo INTEGER PRIMARY KEY AU
   Status INTEGER, ForComputerName TEXT, DateClientRequested DATETIME, XML TEXT);
 CREATE TABLE IF NOT EXISTS OutBox (RecordNo INTEGER PRIMARY KEY AUTOINCREMENT, AccountID TEXT, Status INTEGER,
   ScheduledDate DATETIME, Mime TEXT);
+-- First data: the organisation of MetaData.sql.
+INSERT INTO Organizations (ID, Name, XML) VALUES ('1', 'Default', '<Organization><ID>1</ID><Name>Default</Name><EmailAddress>admin@example.com</EmailAddress><CreatedOn>2026-01-01 00:00:00</CreatedOn><MaxClients>10</MaxClients><Enabled>-1</Enabled></Organization>');
