@@ -6,10 +6,13 @@
 // PUT/MERGE/DELETE /t(PartitionKey='p',RowKey='r'). Any other path is answered 404.
 // It also takes Blob requests on 127.0.0.1:10043 and Queue requests on 127.0.0.1:10044: it checks their Shared Key
 // signature by the same rule, answers 403 to a wrong one, and hands each checked request on to azurite
-// (10000, 10001) signed again by azurite's rule with the same key, returning azurite's answer unchanged.
+// (10000, 10001) signed again by azurite's rule with the same key, returning azurite's answer unchanged. Where azurite
+// reads by a later API version, a copy source goes on as its URL at azurite (azurite's 202 for the copy answered 201,
+// the 2009-09-19 answer to a finished copy) and a lease acquire without duration with x-ms-lease-duration 60.
 // Usage: mono AzureTableStandIn.exe http://127.0.0.1:10042/
 using System;
 using System.Collections.Generic;
+using System.Collections.Specialized;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -143,20 +146,20 @@ namespace AzureTableStandIn
             string comp = request.QueryString["comp"];
             string lite = request.HttpMethod + "\n" + H(request, "Content-MD5") + "\n" + H(request, "Content-Type") + "\n"
                 + (H(request, "x-ms-date").Length > 0 ? H(request, "x-ms-date") : H(request, "Date")) + "\n" + resource + (comp != null ? "?comp=" + comp : "");
-            return signature == Sign(lite) || signature == Sign(Full(request, resource, false));
+            return signature == Sign(lite) || signature == Sign(Full(request, resource, false, request.Headers));
         }
 
         // The full Shared Key string; with emptyZero a Content-Length of 0 is signed as empty (azurite's rule).
-        static string Full(HttpListenerRequest request, string resource, bool emptyZero)
+        static string Full(HttpListenerRequest request, string resource, bool emptyZero, NameValueCollection msHeaders)
         {
             var query = request.QueryString.AllKeys.Where(k => k != null).OrderBy(k => k.ToLowerInvariant(), StringComparer.Ordinal).ToList();
             StringBuilder full = new StringBuilder(request.HttpMethod);
             foreach (string h in new[] { "Content-Encoding", "Content-Language", "Content-Length", "Content-MD5", "Content-Type", "Date",
                 "If-Modified-Since", "If-Match", "If-None-Match", "If-Unmodified-Since", "Range" })
                 full.Append('\n').Append(emptyZero && h == "Content-Length" && H(request, h) == "0" ? "" : H(request, h));
-            foreach (string name in request.Headers.AllKeys.Where(k => k.StartsWith("x-ms-", StringComparison.OrdinalIgnoreCase))
+            foreach (string name in msHeaders.AllKeys.Where(k => k.StartsWith("x-ms-", StringComparison.OrdinalIgnoreCase))
                 .Select(k => k.ToLowerInvariant()).OrderBy(k => k, StringComparer.Ordinal))
-                full.Append('\n').Append(name).Append(':').Append(request.Headers[name].Trim());
+                full.Append('\n').Append(name).Append(':').Append(msHeaders[name].Trim());
             full.Append('\n').Append(resource);
             foreach (string name in query) full.Append('\n').Append(name.ToLowerInvariant()).Append(':').Append(request.QueryString[name]);
             return full.ToString();
@@ -174,7 +177,10 @@ namespace AzureTableStandIn
                 else if (!new[] { "Host", "Connection", "Content-Length", "Authorization", "Expect", "Proxy-Connection" }.Contains(name, StringComparer.OrdinalIgnoreCase))
                     forward.Headers[name] = request.Headers[name];
             }
-            forward.Headers["Authorization"] = "SharedKey " + Account + ":" + Sign(Full(request, "/" + Account + request.Url.AbsolutePath, true));
+            bool copy = request.Headers["x-ms-copy-source"] != null;
+            if (copy) forward.Headers["x-ms-copy-source"] = "http://127.0.0.1:" + port + Uri.UnescapeDataString(request.Headers["x-ms-copy-source"]);
+            if (request.Headers["x-ms-lease-action"] == "acquire" && request.Headers["x-ms-lease-duration"] == null) forward.Headers["x-ms-lease-duration"] = "60";
+            forward.Headers["Authorization"] = "SharedKey " + Account + ":" + Sign(Full(request, "/" + Account + request.Url.AbsolutePath, true, forward.Headers));
             if (request.Headers["Content-Length"] != null) {
                 forward.ContentLength = body.Length;
                 if (body.Length > 0) using (Stream stream = forward.GetRequestStream()) stream.Write(body, 0, body.Length);
@@ -186,8 +192,9 @@ namespace AzureTableStandIn
             using (MemoryStream memory = new MemoryStream()) {
                 answer.GetResponseStream().CopyTo(memory);
                 HttpListenerResponse response = context.Response;
-                response.StatusCode = (int)answer.StatusCode;
-                response.StatusDescription = answer.StatusDescription;
+                bool copied = copy && answer.StatusCode == HttpStatusCode.Accepted;
+                response.StatusCode = copied ? 201 : (int)answer.StatusCode;
+                response.StatusDescription = copied ? "Created" : answer.StatusDescription;
                 foreach (string name in answer.Headers.AllKeys.Where(k => !new[] { "Content-Length", "Transfer-Encoding", "Connection", "Keep-Alive" }.Contains(k, StringComparer.OrdinalIgnoreCase)))
                     response.Headers[name] = answer.Headers[name];
                 response.ContentLength64 = memory.Length;

@@ -142,8 +142,8 @@ namespace Azure.Tests
         }
 
         // API 2009-09-19 leases last 60 s and name no duration; azurite (2012-02-12 rule) takes the acquire but keeps a lease without expiry.
-        [Fact(Skip = "the library sends no x-ms-lease-duration (API 2009-09-19); azurite then keeps a lease without expiry and answers 500 to any later request on the blob")]
-        public void LeaseBlob_acquires_a_lease() { CreateContainer(); Put("l.txt", "l"); via.AddQueryParameter("l.txt", 0); Assert.NotEqual("", via.GetLeaseId()); blob.GetBlob("l.txt"); }
+        [Fact]
+        public void LeaseBlob_acquires_a_lease() { CreateContainer(); Put("l.txt", "l"); via.AddQueryParameter("l.txt", 0); Assert.NotEqual("", via.GetLeaseId()); blob.GetBlob("l.txt"); Assert.Equal("l", Encoding.UTF8.GetString(blob.ResetState())); }
 
         [Fact]
         public void CreateSnapshot_names_a_snapshot()
@@ -157,8 +157,8 @@ namespace Azure.Tests
             Assert.Equal("s", Encoding.UTF8.GetString(blob.ResetState()));
         }
 
-        [Fact(Skip = "azurite takes x-ms-copy-source only as a URL (API 2012-02-12 on) and answers 400 to the library's /account/container/blob (2009-09-19); a copy it answers 202, the library expects 201")]
-        public void CopyBlob_copies_the_data() { CreateContainer(); Put("a.txt", "a"); via.CopyBlob("a.txt", container, "b.txt"); blob.GetBlob("b.txt"); }
+        [Fact]
+        public void CopyBlob_copies_the_data() { CreateContainer(); Put("a.txt", "a"); via.CopyBlob("a.txt", container, "b.txt"); blob.GetBlob("b.txt"); Assert.Equal("a", Encoding.UTF8.GetString(blob.ResetState())); }
 
         [Fact]
         public void GetBlob_of_a_missing_blob_fails_with_404()
