@@ -65,6 +65,18 @@ namespace Azure.Tests
         }
 
         [Fact]
+        public void Keys_and_values_with_ampersands_and_angle_brackets_are_stored()
+        {
+            table.ValidateResponseStatus();
+            table.AddProperty("Subject", 7, "Tom & Jerry <tj@example.com>");
+            table.SetHeader("p", "r&1");
+            table.AddTimeoutQuery();
+            Assert.Equal("r&1", sink.Entities.Single()[1]);
+            table.SelectEntity(0);
+            Assert.Equal("Tom & Jerry <tj@example.com>", Property("Subject"));
+        }
+
+        [Fact]
         public void ListEntities_reports_every_entity()
         {
             table.ValidateResponseStatus();

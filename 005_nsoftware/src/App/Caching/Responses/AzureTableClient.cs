@@ -693,10 +693,10 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		body.eR("<content type=\"application/xml\">");
 		body.eR("<properties xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">");
 		body.eR("<d:RowKey xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
-		body.eR(row);
+		body.eR(System.Security.SecurityElement.Escape(row));
 		body.eR("</d:RowKey>");
 		body.eR("<d:PartitionKey xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
-		body.eR(partition);
+		body.eR(System.Security.SecurityElement.Escape(partition));
 		body.eR("</d:PartitionKey>");
 		
 		// typeName is reused across properties, so an unknown type code keeps the previous
@@ -742,7 +742,9 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 			}
 			
 			body.eR(" xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
-			body.ey(property.GetData());
+			TextBuilder valueText = new TextBuilder();
+			valueText.ey(property.GetData());
+			body.eR(System.Security.SecurityElement.Escape(valueText.LT()));
 			
 			body.eR("</d:");
 			body.eR(property.GetName());
