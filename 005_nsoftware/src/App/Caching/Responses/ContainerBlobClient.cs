@@ -2212,15 +2212,12 @@ namespace App.Caching.Responses {
 				entry.SetEnd(block.eA());
 
 				//send block to service
-				retVal = PutBlock(name, entry.GetEncodedName(), block);
+				retVal = PutBlock(name, encodeBlockId ? entry.GetEncodedName() : entry.GetName(), block);
 				startByte += block.eA();
 
 				blocks.Add(entry);
 
-				if (encodeBlockId)
-					FireBlockList(entry.GetName(), entry.GetStart(), entry.GetEnd());
-				else
-					FireBlockList(entry.GetEncodedName(), entry.GetStart(), entry.GetEnd());
+				FireBlockList(entry.GetName(), entry.GetStart(), entry.GetEnd());
 
 				//remove the data that was sent
 				buffer.x(0, block.eA());
