@@ -66,6 +66,7 @@ namespace Azure.Tests
             queue.PutMessage("two");
             queue.ValidateResponseStatus();
             Assert.Contains(new[] { "owner", "tests" }, sink.Metadata);
+            Assert.Contains(queue.IsAnonymous().Cast<KeyValueItem>(), m => m.GetName() == "owner" && m.GetValue() == "tests"); // the metadata list
             Assert.Equal(2, queue.ResetState()); // the approximate message count
         }
 

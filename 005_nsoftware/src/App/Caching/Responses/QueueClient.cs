@@ -669,6 +669,7 @@ namespace App.Caching.Responses {
 					header.ev(10);
 					item.SetName(header.LT());
 					item.SetValue(value);
+					this.MetadataItems.Add(item);
 					this.AddQueryParameter(item.GetName(), item.GetValue());
 				}
 			}
