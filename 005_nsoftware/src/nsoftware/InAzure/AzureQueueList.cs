@@ -191,7 +191,7 @@ namespace nsoftware.InAzure {
 			App.Caching.Responses.ItemList cloned_list = new App.Caching.Responses.ItemList();
 			int n = Count;
 			for (int i = 0;i < n;i++) {
-				cloned_list.Add(this[i].Clone());
+				cloned_list.Add(UnwrapHelper(this[i].Clone()));
 			}
 			return new AzureQueueList(cloned_list, this.readOnly);
 		}

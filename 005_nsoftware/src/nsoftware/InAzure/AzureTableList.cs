@@ -198,7 +198,7 @@ namespace nsoftware.InAzure {
 		public object Clone() {
 			App.Caching.Responses.ItemList newList = new App.Caching.Responses.ItemList();
 			for (int i = 0; i < Count ; i++) {
-				newList.Add(this[i].Clone());
+				newList.Add(UnwrapHelper(this[i].Clone()));
 			}
 			return new AzureTableList(newList, readOnly);
 		}

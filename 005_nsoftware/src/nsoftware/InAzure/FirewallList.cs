@@ -197,7 +197,7 @@ namespace nsoftware.InAzure {
     public object Clone() {
       ItemList clist = new ItemList();
       for (int i = 0; i < Count; i++) {
-        clist.Add(((ICloneable)this[i]).Clone());
+        clist.Add(UnwrapHelper(((ICloneable)this[i]).Clone()));
       }
       return new FirewallList(clist, readOnly);
     }

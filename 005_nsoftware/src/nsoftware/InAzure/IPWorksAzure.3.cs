@@ -286,7 +286,7 @@ namespace nsoftware.InAzure {
     public object Clone() {
       App.Caching.Responses.ItemList iList = new App.Caching.Responses.ItemList();
       for(int i = 0; i < this.Count; i++) {
-        iList.Add(this[i].Clone());
+        iList.Add(UnwrapHelper(this[i].Clone()));
       }
       return new AzureContainerList(iList, this.readOnly);
     }
