@@ -16,16 +16,16 @@ namespace Azure.Tests
         public BlobTests()
         {
             blob = Emulator.Setup(new ContainerBlobClient(sink, null), Emulator.BlobUrl);
-            blob.SetAccountName(container); // this client's SetAccountName names the container
+            blob.SetContainerName(container);
             via = Emulator.Setup(new ContainerBlobClient(sink, null), Emulator.CheckedBlobUrl);
-            via.SetAccountName(container);
+            via.SetContainerName(container);
         }
 
         void CreateContainer() { Emulator.Create(Emulator.BlobUrl, "/" + container, "?restype=container"); }
 
         void Put(string name, string text)
         {
-            blob.WriteBuffer(Encoding.UTF8.GetBytes(text));
+            blob.SetBlobData(Encoding.UTF8.GetBytes(text));
             blob.UploadBlob(name);
         }
 
@@ -33,15 +33,15 @@ namespace Azure.Tests
         public void ListContainers_reports_each_container()
         {
             CreateContainer();
-            blob.SetVersionHeader();
+            blob.ListContainers();
             Assert.Contains(sink.Containers, c => c[0] == container);
         }
 
         [Fact]
         public void CreateContainer_makes_it()
         {
-            via.SetDataServiceHeaders();
-            blob.SetVersionHeader();
+            via.CreateContainer();
+            blob.ListContainers();
             Assert.Contains(sink.Containers, c => c[0] == container);
         }
 
@@ -50,8 +50,8 @@ namespace Azure.Tests
         {
             CreateContainer();
             via.AddMetadata("owner", "tests");
-            via.ValidateResponseStatus();
-            blob.GetResultCount();
+            via.SetContainerMetadata();
+            blob.GetContainerMetadata();
             Assert.Contains(new[] { container, "owner", "tests" }, sink.Metadata);
         }
 
@@ -60,9 +60,9 @@ namespace Azure.Tests
         {
             CreateContainer();
             via.SetPublicAccessLevel(1);
-            via.AddTimeoutQuery();
-            blob.ValidateCredentials();
-            Assert.Equal(1, blob.GetAccountName()); // the public access level read back: blob
+            via.SetContainerAcl();
+            blob.GetContainerAcl();
+            Assert.Equal(1, blob.GetPublicAccessLevel()); // the public access level read back: blob
         }
 
         [Fact]
@@ -70,7 +70,7 @@ namespace Azure.Tests
         {
             CreateContainer();
             blob.DeleteContainer();
-            blob.SetVersionHeader();
+            blob.ListContainers();
             Assert.DoesNotContain(sink.Containers, c => c[0] == container);
         }
 
@@ -80,13 +80,13 @@ namespace Azure.Tests
             CreateContainer();
             Put("note.txt", "hello blob");
             blob.GetBlob("note.txt");
-            Assert.Equal("hello blob", Encoding.UTF8.GetString(blob.ResetState()));
+            Assert.Equal("hello blob", Encoding.UTF8.GetString(blob.GetBlobData()));
 
             blob.ListBlobs();
             Assert.Equal(new[] { "note.txt" }, sink.Blobs.Select(b => b[0]));
             Assert.Equal(new[] { "BlockBlob", "10" }, sink.Blobs[0].Skip(1).Take(2));
 
-            blob.AddHeader("note.txt", 0);
+            blob.DeleteBlob("note.txt", 0);
             sink.Blobs.Clear();
             blob.ListBlobs();
             Assert.Empty(sink.Blobs);
@@ -96,10 +96,10 @@ namespace Azure.Tests
         public void Blocks_are_put_listed_and_committed()
         {
             CreateContainer();
-            blob.WriteBuffer(Encoding.UTF8.GetBytes("first "));
-            blob.ComputeSignature("blocks.txt", "block-1");
-            blob.WriteBuffer(Encoding.UTF8.GetBytes("second"));
-            blob.ComputeSignature("blocks.txt", "block-2");
+            blob.SetBlobData(Encoding.UTF8.GetBytes("first "));
+            blob.CreateBlock("blocks.txt", "block-1");
+            blob.SetBlobData(Encoding.UTF8.GetBytes("second"));
+            blob.CreateBlock("blocks.txt", "block-2");
 
             blob.GetBlockList("blocks.txt", 2);
             Assert.Equal(new[] { "block-1", "block-2" }, sink.Blocks.Select(b => b[0]));
@@ -109,7 +109,7 @@ namespace Azure.Tests
             blob.GetBlockList("blocks.txt", 0);
             Assert.Equal(new[] { "0", "0" }, sink.Blocks.Select(b => b[1]));
             blob.GetBlob("blocks.txt");
-            Assert.Equal("first second", Encoding.UTF8.GetString(blob.ResetState()));
+            Assert.Equal("first second", Encoding.UTF8.GetString(blob.GetBlobData()));
         }
 
         [Fact]
@@ -126,7 +126,7 @@ namespace Azure.Tests
         public void Container_metadata_is_read()
         {
             CreateContainer();
-            blob.GetResultCount();
+            blob.GetContainerMetadata();
             Assert.Contains(200, sink.Statuses);
         }
 
@@ -143,7 +143,7 @@ namespace Azure.Tests
 
         // API 2009-09-19 leases last 60 s and name no duration; azurite (2012-02-12 rule) takes the acquire but keeps a lease without expiry.
         [Fact]
-        public void LeaseBlob_acquires_a_lease() { CreateContainer(); Put("l.txt", "l"); via.AddQueryParameter("l.txt", 0); Assert.NotEqual("", via.GetLeaseId()); blob.GetBlob("l.txt"); Assert.Equal("l", Encoding.UTF8.GetString(blob.ResetState())); }
+        public void LeaseBlob_acquires_a_lease() { CreateContainer(); Put("l.txt", "l"); via.LeaseBlob("l.txt", 0); Assert.NotEqual("", via.GetLeaseId()); blob.GetBlob("l.txt"); Assert.Equal("l", Encoding.UTF8.GetString(blob.GetBlobData())); }
 
         [Fact]
         public void CreateSnapshot_names_a_snapshot()
@@ -154,11 +154,11 @@ namespace Azure.Tests
             Put("s.txt", "changed");
             blob.SetSnapshot(via.GetSnapshot());
             blob.GetBlob("s.txt");
-            Assert.Equal("s", Encoding.UTF8.GetString(blob.ResetState()));
+            Assert.Equal("s", Encoding.UTF8.GetString(blob.GetBlobData()));
         }
 
         [Fact]
-        public void CopyBlob_copies_the_data() { CreateContainer(); Put("a.txt", "a"); via.CopyBlob("a.txt", container, "b.txt"); blob.GetBlob("b.txt"); Assert.Equal("a", Encoding.UTF8.GetString(blob.ResetState())); }
+        public void CopyBlob_copies_the_data() { CreateContainer(); Put("a.txt", "a"); via.CopyBlob("a.txt", container, "b.txt"); blob.GetBlob("b.txt"); Assert.Equal("a", Encoding.UTF8.GetString(blob.GetBlobData())); }
 
         [Fact]
         public void GetBlob_of_a_missing_blob_fails_with_404()
@@ -189,9 +189,9 @@ namespace Azure.Tests
         public void The_stand_in_refuses_a_wrong_signature()
         {
             via.SetAccessKey(Convert.ToBase64String(new byte[64]));
-            StorageException e = Assert.Throws<StorageException>(() => via.SetDataServiceHeaders());
+            StorageException e = Assert.Throws<StorageException>(() => via.CreateContainer());
             Assert.Equal(403, e.GetCode());
-            blob.SetVersionHeader();
+            blob.ListContainers();
             Assert.DoesNotContain(sink.Containers, c => c[0] == container); // not handed on to azurite
         }
     }

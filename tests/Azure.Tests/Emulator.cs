@@ -31,7 +31,7 @@ namespace Azure.Tests
             client.Reset();
             ((SharedKeyRequest)client).SetAccountName(Account);
             client.SetAccessKey(Key);
-            client.RequestUrl.eX(url);
+            client.RequestUrl.Set(url);
             Uri uri = new Uri(url);
             if (uri.Host != "127.0.0.1") {
                 FirewallSettings firewall = new FirewallSettings();

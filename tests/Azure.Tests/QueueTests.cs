@@ -24,8 +24,8 @@ namespace Azure.Tests
         [Fact]
         public void CreateQueue_then_ListQueues_shows_it()
         {
-            via.SetVersionHeader();
-            queue.ValidateCredentials();
+            via.CreateQueue();
+            queue.ListQueues();
             Assert.Contains(sink.Queues, q => q[0] == name);
         }
 
@@ -33,11 +33,11 @@ namespace Azure.Tests
         public void ListQueues_and_DeleteQueue()
         {
             CreateQueue();
-            queue.ValidateCredentials();
+            queue.ListQueues();
             Assert.Contains(sink.Queues, q => q[0] == name);
-            queue.SetDataServiceHeaders();
+            queue.DeleteQueue();
             sink.Queues.Clear();
-            queue.ValidateCredentials();
+            queue.ListQueues();
             Assert.DoesNotContain(sink.Queues, q => q[0] == name);
         }
 
@@ -46,7 +46,7 @@ namespace Azure.Tests
         {
             CreateQueue();
             queue.PutMessage("hello queue");
-            queue.GetResultCount();
+            queue.ListMessages();
             string[] message = sink.Messages.Single();
             Assert.Equal("hello queue", message[2]);
             Assert.NotEqual("", message[1]);
@@ -64,10 +64,10 @@ namespace Azure.Tests
             Emulator.Create(Emulator.QueueUrl, "/" + name, "", "tests");
             queue.PutMessage("one");
             queue.PutMessage("two");
-            queue.ValidateResponseStatus();
+            queue.GetQueueMetadata();
             Assert.Contains(new[] { "owner", "tests" }, sink.Metadata);
-            Assert.Contains(queue.IsAnonymous().Cast<KeyValueItem>(), m => m.GetName() == "owner" && m.GetValue() == "tests"); // the metadata list
-            Assert.Equal(2, queue.ResetState()); // the approximate message count
+            Assert.Contains(queue.GetMetadata().Cast<KeyValueItem>(), m => m.GetName() == "owner" && m.GetValue() == "tests");
+            Assert.Equal(2, queue.GetApproximateMessageCount());
         }
 
         [Fact]
@@ -75,8 +75,8 @@ namespace Azure.Tests
         {
             CreateQueue();
             via.AddMetadata("a", "b");
-            via.AddTimeoutQuery();
-            queue.ValidateResponseStatus();
+            via.SetQueueMetadata();
+            queue.GetQueueMetadata();
             Assert.Contains(new[] { "a", "b" }, sink.Metadata);
         }
 
@@ -85,7 +85,7 @@ namespace Azure.Tests
         {
             CreateQueue();
             queue.PutMessage("one");
-            queue.SetDateHeader();
+            queue.ClearMessages();
             queue.PeekMessages();
             Assert.Empty(sink.Messages);
         }

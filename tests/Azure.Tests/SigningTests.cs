@@ -15,8 +15,8 @@ namespace Azure.Tests
         {
             request.SetAccountName("acct");
             request.SetAccessKey(Convert.ToBase64String(Encoding.ASCII.GetBytes("secret")));
-            request.XK("PUT");
-            request.ResourcePath.eX("/box/a b.txt");
+            request.SetVerb("PUT");
+            request.ResourcePath.Set("/box/a b.txt");
         }
 
         [Fact]
@@ -30,7 +30,7 @@ namespace Azure.Tests
             TextBuilder text = new TextBuilder();
             request.BuildCanonicalString(text);
             Assert.Equal("PUT\n\n\n5\n\n\n\n\n\n\n\n\nx-ms-date:Tue, 15 Dec 2026 10:00:00 GMT\nx-ms-version:2009-09-19\n/acct/box/a%20b.txt\nblockid:QQ==\ncomp:block",
-                text.LT());
+                text.Text());
         }
 
         [Fact]
@@ -42,29 +42,29 @@ namespace Azure.Tests
             request.AddQueryParameter("prefix", "x");
             TextBuilder text = new TextBuilder();
             request.BuildCanonicalStringLite(text);
-            Assert.Equal("PUT\n\napplication/atom+xml\nTue, 15 Dec 2026 10:00:00 GMT\n/acct/box/a%20b.txt?comp=list", text.LT());
+            Assert.Equal("PUT\n\napplication/atom+xml\nTue, 15 Dec 2026 10:00:00 GMT\n/acct/box/a%20b.txt?comp=list", text.Text());
         }
 
         [Fact]
         public void Signature_is_HMAC_SHA256_of_the_string_with_the_decoded_key()
         {
             TextBuilder text = new TextBuilder(), signature = new TextBuilder();
-            text.eX("PUT\n/acct/box");
+            text.Set("PUT\n/acct/box");
             request.ComputeSignature(text, signature);
             using (HMACSHA256 hmac = new HMACSHA256(Encoding.ASCII.GetBytes("secret")))
-                Assert.Equal(Convert.ToBase64String(hmac.ComputeHash(Encoding.UTF8.GetBytes("PUT\n/acct/box"))), signature.LT());
+                Assert.Equal(Convert.ToBase64String(hmac.ComputeHash(Encoding.UTF8.GetBytes("PUT\n/acct/box"))), signature.Text());
         }
 
         [Fact]
         public void Request_URL_encodes_the_path_and_joins_repeated_query_values()
         {
-            request.RequestUrl.eX("http://127.0.0.1:1");
+            request.RequestUrl.Set("http://127.0.0.1:1");
             request.AddQueryParameter("include", "metadata");
             request.AddQueryParameter("include", "snapshots");
             request.AddQueryParameter("prefix", "a&b");
             TextBuilder url = new TextBuilder();
-            request.BuildResourcePath(url);
-            Assert.Equal("http://127.0.0.1:1/box/a%20b.txt?include=metadata%2csnapshots&prefix=a%26b", url.LT());
+            request.BuildRequestUrl(url);
+            Assert.Equal("http://127.0.0.1:1/box/a%20b.txt?include=metadata%2csnapshots&prefix=a%26b", url.Text());
         }
     }
 }

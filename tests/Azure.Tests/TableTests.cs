@@ -14,22 +14,22 @@ namespace Azure.Tests
         public TableTests()
         {
             table = Emulator.Setup(new AzureTableClient(sink, null), Emulator.TableUrl);
-            table.SetApiVersion(name); // this client's SetApiVersion names the table
+            table.SetTableName(name);
         }
 
         string Property(string property)
         {
-            return table.GetProperties().Cast<BinaryProperty>().Where(p => p.GetName() == property).Select(p => System.Text.Encoding.UTF8.GetString(p.GetData())).Single();
+            return table.GetProperties().Cast<EntityProperty>().Where(p => p.GetName() == property).Select(p => System.Text.Encoding.UTF8.GetString(p.GetData())).Single();
         }
 
         [Fact]
         public void Tables_are_created_listed_and_deleted()
         {
-            table.ValidateResponseStatus();
+            table.CreateTable();
             table.ListTables();
             Assert.Contains(sink.Tables, t => t[0] == name);
 
-            table.ValidateCredentials();
+            table.DeleteTable();
             sink.Tables.Clear();
             table.ListTables();
             Assert.DoesNotContain(sink.Tables, t => t[0] == name);
@@ -38,10 +38,10 @@ namespace Azure.Tests
         [Fact]
         public void Entities_are_inserted_read_updated_merged_and_deleted()
         {
-            table.ValidateResponseStatus();
+            table.CreateTable();
             table.AddProperty("Subject", 7, "hello");
             table.AddProperty("Size", 5, "42");
-            table.SetHeader("p1", "r1");
+            table.InsertEntity("p1", "r1");
 
             table.GetEntity("p1", "r1");
             Assert.Equal(new[] { "p1", "r1" }, sink.Entities.Single().Take(2));
@@ -52,25 +52,25 @@ namespace Azure.Tests
             table.ReplaceEntity();
             table.GetProperties().Clear();
             table.AddProperty("Flag", 1, "true");
-            table.UpdateEntity();
+            table.MergeEntity();
             table.GetEntity("p1", "r1");
             Assert.Equal("replaced", Property("Subject"));
             Assert.Equal("true", Property("Flag"));
-            Assert.DoesNotContain(table.GetProperties().Cast<BinaryProperty>(), p => p.GetName() == "Size");
+            Assert.DoesNotContain(table.GetProperties().Cast<EntityProperty>(), p => p.GetName() == "Size");
 
             table.DeleteEntity("p1", "r1");
             sink.Entities.Clear();
-            table.AddTimeoutQuery();
+            table.ListEntities();
             Assert.Empty(sink.Entities);
         }
 
         [Fact]
         public void Keys_and_values_with_ampersands_and_angle_brackets_are_stored()
         {
-            table.ValidateResponseStatus();
+            table.CreateTable();
             table.AddProperty("Subject", 7, "Tom & Jerry <tj@example.com>");
-            table.SetHeader("p", "r&1");
-            table.AddTimeoutQuery();
+            table.InsertEntity("p", "r&1");
+            table.ListEntities();
             Assert.Equal("r&1", sink.Entities.Single()[1]);
             table.SelectEntity(0);
             Assert.Equal("Tom & Jerry <tj@example.com>", Property("Subject"));
@@ -79,27 +79,27 @@ namespace Azure.Tests
         [Fact]
         public void ListEntities_reports_every_entity()
         {
-            table.ValidateResponseStatus();
-            table.SetHeader("p", "a");
-            table.SetHeader("p", "b");
-            table.AddTimeoutQuery();
+            table.CreateTable();
+            table.InsertEntity("p", "a");
+            table.InsertEntity("p", "b");
+            table.ListEntities();
             Assert.Equal(new[] { "a", "b" }, sink.Entities.Select(e => e[1]).OrderBy(r => r));
         }
 
         [Fact]
         public void Inserting_an_existing_entity_fails_with_409()
         {
-            table.ValidateResponseStatus();
-            table.SetHeader("p", "a");
-            StorageException e = Assert.Throws<StorageException>(() => table.SetHeader("p", "a"));
+            table.CreateTable();
+            table.InsertEntity("p", "a");
+            StorageException e = Assert.Throws<StorageException>(() => table.InsertEntity("p", "a"));
             Assert.Equal(409, e.GetCode());
         }
 
         [Fact]
         public void Table_names_are_checked_before_sending()
         {
-            table.SetApiVersion("1abc");
-            StorageException e = Assert.Throws<StorageException>(() => table.ValidateResponseStatus());
+            table.SetTableName("1abc");
+            StorageException e = Assert.Throws<StorageException>(() => table.CreateTable());
             Assert.Equal("A table name may not begin with a numeric character.", e.GetMessage());
             Assert.Empty(sink.Statuses);
         }

@@ -10,9 +10,9 @@ namespace nsoftware.InAzure {
 	/// </summary>
 	[TypeConverter(typeof(ExpandableObjectConverter))]
 	public class AzureEntityProperty : ICloneable, App.Caching.Responses.IDescriptiveObject, IDisposable {
-		private App.Caching.Responses.BinaryProperty obj = null;
+		private App.Caching.Responses.EntityProperty obj = null;
 
-		internal App.Caching.Responses.BinaryProperty Unwrap() {
+		internal App.Caching.Responses.EntityProperty Unwrap() {
 			return this.obj;
 		}
 
@@ -42,14 +42,14 @@ namespace nsoftware.InAzure {
 		public TEntityTypes Type {
 			get {
 				try {
-					return (TEntityTypes)(obj.GetRevision());
+					return (TEntityTypes)(obj.GetValueType());
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
 			}
 			set {
 				try {
-					obj.SetRevision((int)value);
+					obj.SetValueType((int)value);
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -84,14 +84,14 @@ namespace nsoftware.InAzure {
 		public string Value {
 			get {
 				try {
-					return App.Caching.Responses.TextCodec.Decode(obj.GetData(), obj.GetLabel());
+					return App.Caching.Responses.TextCodec.Decode(obj.GetData(), obj.GetCharset());
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
 			}
 			set {
 				try {
-					obj.SetData(App.Caching.Responses.TextCodec.Encode(value, obj.GetLabel()));
+					obj.SetData(App.Caching.Responses.TextCodec.Encode(value, obj.GetCharset()));
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -99,21 +99,21 @@ namespace nsoftware.InAzure {
 		}
 
 		public AzureEntityProperty() {
-			obj = new App.Caching.Responses.BinaryProperty();
+			obj = new App.Caching.Responses.EntityProperty();
 		}
 
 		public AzureEntityProperty(string name, int type, string value) {
-			obj = new App.Caching.Responses.BinaryProperty(name, type, value);
+			obj = new App.Caching.Responses.EntityProperty(name, type, value);
 		}
 
 		/// <summary>
 		/// The byte array is copied before it is stored. Null is passed through as null.
 		/// </summary>
 		public AzureEntityProperty(string name, int type, byte[] value) {
-			obj = new App.Caching.Responses.BinaryProperty(name, type, value != null ? (byte[])value.Clone() : null);
+			obj = new App.Caching.Responses.EntityProperty(name, type, value != null ? (byte[])value.Clone() : null);
 		}
 
-		internal AzureEntityProperty(App.Caching.Responses.BinaryProperty obj) {
+		internal AzureEntityProperty(App.Caching.Responses.EntityProperty obj) {
 			this.obj = obj;
 		}
 
@@ -123,7 +123,7 @@ namespace nsoftware.InAzure {
 		/// </summary>
 		public void SetValue(byte[] value, int offset, int length) {
 			try {
-				obj.AppendBytes(value, offset, length);
+				obj.SetDataRange(value, offset, length);
 			} catch (App.Caching.Responses.StorageException e) {
 				throw new InAzureException(e);
 			}
@@ -144,7 +144,7 @@ namespace nsoftware.InAzure {
 		/// Wraps a clone of the record, so the copy is independent.
 		/// </summary>
 		public object Clone() {
-			return new AzureEntityProperty((App.Caching.Responses.BinaryProperty)obj.Clone());
+			return new AzureEntityProperty((App.Caching.Responses.EntityProperty)obj.Clone());
 		}
 
 		[EditorBrowsable(EditorBrowsableState.Never)]

@@ -22,7 +22,7 @@ namespace nsoftware.InAzure {
 		private static object Wrap(object o) {
 			if (o is AzureEntityProperty)
 				return o;
-			return new AzureEntityProperty((App.Caching.Responses.BinaryProperty)o);
+			return new AzureEntityProperty((App.Caching.Responses.EntityProperty)o);
 		}
 
 		/// <summary>
@@ -30,7 +30,7 @@ namespace nsoftware.InAzure {
 		/// InvalidCastException.
 		/// </summary>
 		private static object Unwrap(object o) {
-			if (o is App.Caching.Responses.BinaryProperty)
+			if (o is App.Caching.Responses.EntityProperty)
 				return o;
 			return ((AzureEntityProperty)o).Unwrap();
 		}

@@ -10,9 +10,9 @@ namespace nsoftware.InAzure {
 	/// </summary>
 	[TypeConverter(typeof(ExpandableObjectConverter))]
 	public class AzureMessage : ICloneable, App.Caching.Responses.IDescriptiveObject, IDisposable {
-		private App.Caching.Responses.SoapRequest obj = null;
+		private App.Caching.Responses.QueueMessage obj = null;
 
-		internal App.Caching.Responses.SoapRequest Unwrap() {
+		internal App.Caching.Responses.QueueMessage Unwrap() {
 			return this.obj;
 		}
 
@@ -20,7 +20,7 @@ namespace nsoftware.InAzure {
 		public int DequeueCount {
 			get {
 				try {
-					return obj.GetPortNumber();
+					return obj.GetDequeueCount();
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -31,7 +31,7 @@ namespace nsoftware.InAzure {
 		public string ExpirationTime {
 			get {
 				try {
-					return obj.GetPassword();
+					return obj.GetExpirationTime();
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -42,7 +42,7 @@ namespace nsoftware.InAzure {
 		public string Id {
 			get {
 				try {
-					return obj.GetHost();
+					return obj.GetMessageId();
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -53,7 +53,7 @@ namespace nsoftware.InAzure {
 		public string InsertionTime {
 			get {
 				try {
-					return obj.GetUserName();
+					return obj.GetInsertionTime();
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -64,7 +64,7 @@ namespace nsoftware.InAzure {
 		public string PopReceipt {
 			get {
 				try {
-					return obj.GetDomain();
+					return obj.GetPopReceipt();
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -75,7 +75,7 @@ namespace nsoftware.InAzure {
 		public string Text {
 			get {
 				try {
-					return obj.GetSoapAction();
+					return obj.GetMessageText();
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -86,7 +86,7 @@ namespace nsoftware.InAzure {
 		public string TimeNextVisible {
 			get {
 				try {
-					return obj.GetReferer();
+					return obj.GetTimeNextVisible();
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -94,18 +94,18 @@ namespace nsoftware.InAzure {
 		}
 
 		public AzureMessage() {
-			obj = new App.Caching.Responses.SoapRequest();
+			obj = new App.Caching.Responses.QueueMessage();
 		}
 
 		public AzureMessage(string id, string insertionTime, string expirationTime, string popReceipt, string timeNextVisible, int dequeueCount, string text) {
-			obj = new App.Caching.Responses.SoapRequest(id, insertionTime, expirationTime, popReceipt, timeNextVisible, dequeueCount, text);
+			obj = new App.Caching.Responses.QueueMessage(id, insertionTime, expirationTime, popReceipt, timeNextVisible, dequeueCount, text);
 		}
 
 		/// <summary>
 		/// Holds the given record itself, not a copy. Changes made through either reference are
 		/// seen by both.
 		/// </summary>
-		internal AzureMessage(App.Caching.Responses.SoapRequest obj) {
+		internal AzureMessage(App.Caching.Responses.QueueMessage obj) {
 			this.obj = obj;
 		}
 
@@ -124,7 +124,7 @@ namespace nsoftware.InAzure {
 		/// Wraps a clone of the record, so the copy and this instance no longer share state.
 		/// </summary>
 		public object Clone() {
-			return new AzureMessage((App.Caching.Responses.SoapRequest)obj.Clone());
+			return new AzureMessage((App.Caching.Responses.QueueMessage)obj.Clone());
 		}
 
 		[EditorBrowsable(EditorBrowsableState.Never)]

@@ -24,7 +24,7 @@ namespace nsoftware.InAzure {
 		private static object Wrap(object o) {
 			if (o is AzureMessage)
 				return o;
-			return new AzureMessage((App.Caching.Responses.SoapRequest)o);
+			return new AzureMessage((App.Caching.Responses.QueueMessage)o);
 		}
 
 		/// <summary>
@@ -32,7 +32,7 @@ namespace nsoftware.InAzure {
 		/// InvalidCastException.
 		/// </summary>
 		private static object Unwrap(object o) {
-			if (o is App.Caching.Responses.SoapRequest)
+			if (o is App.Caching.Responses.QueueMessage)
 				return o;
 			return ((AzureMessage)o).Unwrap();
 		}

@@ -13,17 +13,17 @@ namespace nsoftware.InAzure {
     /// Read-only wrapper; Name and Value have no setters, so the inner header is changed only
     /// through its owner.
     /// </summary>
-    private HttpHeader obj = null;
+    private QueryParameter obj = null;
     public AzureParam() {
-      obj = new HttpHeader();
+      obj = new QueryParameter();
     }
     /// <summary>
     /// Wraps an existing header without copying it.
     /// </summary>
-    internal AzureParam(HttpHeader obj) {
+    internal AzureParam(QueryParameter obj) {
       this.obj = obj;
     }
-    internal HttpHeader Unwrap() {
+    internal QueryParameter Unwrap() {
       return obj;
     }
 
@@ -68,7 +68,7 @@ namespace nsoftware.InAzure {
     /// A deep copy: the inner header is cloned as well.
     /// </summary>
     public object Clone() {
-      return new AzureParam((HttpHeader)obj.Clone());
+      return new AzureParam((QueryParameter)obj.Clone());
     }
     [EditorBrowsable(EditorBrowsableState.Never)]
     public string[] GetDescriptiveProps() {

@@ -11,7 +11,7 @@ namespace nsoftware.InAzure {
   /// </summary>
   public sealed class AzureParamList: ICloneable, IList<AzureParam>, IList {
 	  /// <summary>
-	  /// The list is a view over list, not a copy; the inner list holds unwrapped HttpHeader
+	  /// The list is a view over list, not a copy; the inner list holds unwrapped QueryParameter
 	  /// objects.
 	  /// </summary>
 	  internal AzureParamList(IList list, bool readOnly) {
@@ -99,16 +99,16 @@ namespace nsoftware.InAzure {
         array.SetValue(WrapHelper(enumerator.Current), index++);
     }
     /// <summary>
-    /// Anything not already wrapped must be HttpHeader, or the cast throws.
+    /// Anything not already wrapped must be QueryParameter, or the cast throws.
     /// </summary>
     private static object Wrap(object o) {
       if (o is AzureParam)
         return o;
-      return new AzureParam((HttpHeader)o);
+      return new AzureParam((QueryParameter)o);
     }
 
     private static object Unwrap(object o) {
-      if (o is HttpHeader)
+      if (o is QueryParameter)
         return o;
       return ((AzureParam) o).Unwrap();
     }

@@ -10,9 +10,9 @@ namespace nsoftware.InAzure {
 	/// </summary>
 	[TypeConverter(typeof(ExpandableObjectConverter))]
 	public class AzureTable : ICloneable, App.Caching.Responses.IDescriptiveObject, IDisposable {
-		private App.Caching.Responses.ConnectionTarget obj = null;
+		private App.Caching.Responses.TableEntry obj = null;
 
-		internal App.Caching.Responses.ConnectionTarget Unwrap() {
+		internal App.Caching.Responses.TableEntry Unwrap() {
 			return this.obj;
 		}
 
@@ -20,7 +20,7 @@ namespace nsoftware.InAzure {
 		public string LastModified {
 			get {
 				try {
-					return obj.GetLabel();
+					return obj.GetLastModified();
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -31,7 +31,7 @@ namespace nsoftware.InAzure {
 		public string Name {
 			get {
 				try {
-					return obj.GetAddress();
+					return obj.GetName();
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -42,7 +42,7 @@ namespace nsoftware.InAzure {
 		public string URL {
 			get {
 				try {
-					return obj.GetPort();
+					return obj.GetUrl();
 				} catch (App.Caching.Responses.StorageException e) {
 					throw new InAzureException(e);
 				}
@@ -50,20 +50,20 @@ namespace nsoftware.InAzure {
 		}
 
 		public AzureTable() {
-			obj = new App.Caching.Responses.ConnectionTarget();
+			obj = new App.Caching.Responses.TableEntry();
 		}
 
 		/// <summary>
 		/// The arguments are given as name, URL and last-modified time, in that order.
 		/// </summary>
 		public AzureTable(string name, string URL, string lastModified) {
-			obj = new App.Caching.Responses.ConnectionTarget(name, URL, lastModified);
+			obj = new App.Caching.Responses.TableEntry(name, URL, lastModified);
 		}
 
 		/// <summary>
 		/// Holds the given record, not a copy, so both references see the same state.
 		/// </summary>
-		internal AzureTable(App.Caching.Responses.ConnectionTarget obj) {
+		internal AzureTable(App.Caching.Responses.TableEntry obj) {
 			this.obj = obj;
 		}
 
@@ -82,7 +82,7 @@ namespace nsoftware.InAzure {
 		/// Wraps a clone of the record, so the copy is independent.
 		/// </summary>
 		public object Clone() {
-			return new AzureTable((App.Caching.Responses.ConnectionTarget)obj.Clone());
+			return new AzureTable((App.Caching.Responses.TableEntry)obj.Clone());
 		}
 
 		[EditorBrowsable(EditorBrowsableState.Never)]

@@ -2,7 +2,7 @@ using System;
 using System.Collections;
 namespace nsoftware.InAzure {
 	/// <summary>
-	/// Public list of AzureTable that stores the unwrapped ConnectionTarget items in m_List. Values
+	/// Public list of AzureTable that stores the unwrapped TableEntry items in m_List. Values
 	/// are wrapped on the way out and unwrapped on the way in, so the inner list never holds
 	/// AzureTable objects.
 	/// </summary>
@@ -100,19 +100,19 @@ namespace nsoftware.InAzure {
 		#endregion
 		#region Wrap/Unwrap methods
 		/// <summary>
-		/// Items already wrapped pass through unchanged. Anything else must be a ConnectionTarget,
+		/// Items already wrapped pass through unchanged. Anything else must be a TableEntry,
 		/// or the cast throws InvalidCastException.
 		/// </summary>
 		private static object Wrap(object o) {
 			if (o is AzureTable) return o;
-			else return new AzureTable((App.Caching.Responses.ConnectionTarget)o);
+			else return new AzureTable((App.Caching.Responses.TableEntry)o);
 		}
 		/// <summary>
-		/// Accepts either form, so a raw ConnectionTarget can be added directly. Any other type
+		/// Accepts either form, so a raw TableEntry can be added directly. Any other type
 		/// throws InvalidCastException.
 		/// </summary>
 		private static object Unwrap(object o) {
-			if (o is App.Caching.Responses.ConnectionTarget) return o;
+			if (o is App.Caching.Responses.TableEntry) return o;
 			else return ((AzureTable)o).Unwrap();
 		}
 		/// <summary>

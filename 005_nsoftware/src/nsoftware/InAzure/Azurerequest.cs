@@ -11,9 +11,9 @@ namespace nsoftware.InAzure {
 	
 		// * Constructors
 		// *************************************************
-		private SoapClient obj;
+		private RestClient obj;
 		/// <summary>
-		/// This lock object is shared with the SoapClient. Event dispatch through InvokeThrough
+		/// This lock object is shared with the RestClient. Event dispatch through InvokeThrough
 		/// holds it while waiting for the UI thread.
 		/// </summary>
 		private Object syncObj;
@@ -57,7 +57,7 @@ namespace nsoftware.InAzure {
 			// raised here is ignored, so construction goes on with whatever was already set.
 			try {
 				syncObj = new Object();
-				this.obj = new SoapClient(this, syncObj);
+				this.obj = new RestClient(this, syncObj);
 				((SharedKeyRequest) obj).SetAccessKey("");
 				obj.SetAccountName("");
 				obj.SetApiVersion("");
@@ -1242,7 +1242,7 @@ namespace nsoftware.InAzure {
         {
 			get {
 				try { 
-					return new AzureParamList(obj.GetAccountName(), false);
+					return new AzureParamList(obj.GetParameters(), false);
 				} catch(StorageException tie) {
 					throw new InAzureException(tie);
 				}
@@ -1770,7 +1770,7 @@ namespace nsoftware.InAzure {
         {
 			get {
 				try {
-					return (int)((IConstantBase)obj).GetTimeout();
+					return (int)((ClientBase)obj).GetTimeout();
 				}catch(StorageException tie) {
 					throw new InAzureAzurerequestException(tie);
 				}
@@ -2039,7 +2039,7 @@ namespace nsoftware.InAzure {
 			}
 
 			try {
-				obj.AddHeader(paramName, paramValue);
+				obj.AddParameter(paramName, paramValue);
 			}catch(StorageException tie) {
 				throw new InAzureAzurerequestException(tie);
 			}
@@ -2086,7 +2086,7 @@ namespace nsoftware.InAzure {
 			}
 
 			try {
-				((IConstantBase)obj).DoEvents();
+				((ClientBase)obj).DoEvents();
 			}catch(StorageException tie) {
 				throw new InAzureAzurerequestException(tie);
 			}
@@ -2100,7 +2100,7 @@ namespace nsoftware.InAzure {
 			}
 
 			try {
-				obj.ConfigureRequest(URL);
+				obj.Get(URL);
 			}catch(StorageException tie) {
 				throw new InAzureAzurerequestException(tie);
 			}
@@ -2142,7 +2142,7 @@ namespace nsoftware.InAzure {
 			}
 
 			try {
-				obj.SetAccessKey(URL);
+				obj.Post(URL);
 			}catch(StorageException tie) {
 				throw new InAzureAzurerequestException(tie);
 			}

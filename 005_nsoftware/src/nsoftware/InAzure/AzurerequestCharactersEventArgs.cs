@@ -13,7 +13,7 @@ namespace nsoftware.InAzure {
 
 		public string Text {
 			get {
-				return App.Caching.Responses.TextCodec.s(TextB, Charset);
+				return App.Caching.Responses.TextCodec.GetString(TextB, Charset);
 			}
 		}
 		internal String Charset = null;

@@ -14,7 +14,7 @@ namespace nsoftware.InAzure {
 
 		public string CertEncoded {
 			get {
-				return App.Caching.Responses.TextCodec.s(CertEncodedB, Charset);
+				return App.Caching.Responses.TextCodec.GetString(CertEncodedB, Charset);
 			}
 		}
 

@@ -7,27 +7,27 @@ namespace nsoftware.InAzure {
   /// </summary>
   [System.ComponentModel.TypeConverterAttribute(typeof(System.ComponentModel.ExpandableObjectConverter))]
   public class AzureBlock : System.ICloneable, System.IDisposable, App.Caching.Responses.IDescriptiveObject {
-    private App.Caching.Responses.NamedRange obj = null;
+    private App.Caching.Responses.BlockInfo obj = null;
 
     public AzureBlock() 
     {
-      obj = new App.Caching.Responses.NamedRange();
+      obj = new App.Caching.Responses.BlockInfo();
     }
     
     public AzureBlock(string id, int blockType, int size) 
     {
-      obj = new App.Caching.Responses.NamedRange(id, blockType, size);
+      obj = new App.Caching.Responses.BlockInfo(id, blockType, size);
     }
     /// <summary>
     /// Shares the given item without copying it, so edits through this wrapper change the list
     /// entry it came from.
     /// </summary>
-    internal AzureBlock(App.Caching.Responses.NamedRange obj) 
+    internal AzureBlock(App.Caching.Responses.BlockInfo obj) 
     {
       this.obj = obj;
     }
     
-    internal App.Caching.Responses.NamedRange Unwrap() 
+    internal App.Caching.Responses.BlockInfo Unwrap() 
     {
       return obj;
     }    
@@ -41,14 +41,14 @@ namespace nsoftware.InAzure {
     {
       get {
         try {
-          return (TBlockTypes)obj.GetStart();
+          return (TBlockTypes)obj.GetBlockType();
         }catch(App.Caching.Responses.StorageException e) { 
           throw new InAzureException(e); 
         }
       }
       set {
         try {
-          obj.SetStart((int)value);
+          obj.SetBlockType((int)value);
         }catch(App.Caching.Responses.StorageException e) { 
           throw new InAzureException(e); 
         }
@@ -79,14 +79,14 @@ namespace nsoftware.InAzure {
     {
       get {
         try {
-          return obj.GetEnd();
+          return obj.GetSize();
         }catch(App.Caching.Responses.StorageException e) { 
           throw new InAzureException(e); 
         }
       }
       set {
         try {
-          obj.SetEnd(value);
+          obj.SetSize(value);
         }catch(App.Caching.Responses.StorageException e) { 
           throw new InAzureException(e); 
         }
@@ -109,7 +109,7 @@ namespace nsoftware.InAzure {
     /// </summary>
     public object Clone() 
     {
-      return new AzureBlock((App.Caching.Responses.NamedRange)obj.Clone());
+      return new AzureBlock((App.Caching.Responses.BlockInfo)obj.Clone());
     }
 
     [System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)]
@@ -229,11 +229,11 @@ namespace nsoftware.InAzure {
     /// </summary>
     private static object Wrap(object o) {
       if (o is AzureBlock) return o;
-      return new AzureBlock((App.Caching.Responses.NamedRange)o);
+      return new AzureBlock((App.Caching.Responses.BlockInfo)o);
     }
 
     private static object Unwrap(object o) {
-      if (o is App.Caching.Responses.NamedRange) return o;
+      if (o is App.Caching.Responses.BlockInfo) return o;
       return ((AzureBlock)o).Unwrap();
     }
 

@@ -7,11 +7,11 @@ namespace nsoftware.InAzure {
   /// </summary>
   [System.ComponentModel.TypeConverterAttribute(typeof(System.ComponentModel.ExpandableObjectConverter))]
   public class AzureContainer : System.ICloneable, System.IDisposable, App.Caching.Responses.IDescriptiveObject {
-    private App.Caching.Responses.PropertyEntry obj = null;
+    private App.Caching.Responses.ContainerInfo obj = null;
 
     public AzureContainer() 
     {
-      obj = new App.Caching.Responses.PropertyEntry();
+      obj = new App.Caching.Responses.ContainerInfo();
     }
     
     /// <summary>
@@ -20,17 +20,17 @@ namespace nsoftware.InAzure {
     /// </summary>
     public AzureContainer(string name, string ETag, string URL, string lastModified) 
     {
-      obj = new App.Caching.Responses.PropertyEntry(name, ETag, URL, lastModified);
+      obj = new App.Caching.Responses.ContainerInfo(name, ETag, URL, lastModified);
     }
     /// <summary>
     /// Wraps an existing entry by reference, with no copy.
     /// </summary>
-    internal AzureContainer(App.Caching.Responses.PropertyEntry obj) 
+    internal AzureContainer(App.Caching.Responses.ContainerInfo obj) 
     {
       this.obj = obj;
     }
     
-    internal App.Caching.Responses.PropertyEntry Unwrap() 
+    internal App.Caching.Responses.ContainerInfo Unwrap() 
     {
       return obj;
     }    
@@ -40,7 +40,7 @@ namespace nsoftware.InAzure {
     {
       get {
         try {
-          return obj.GetName();
+          return obj.GetEtag();
         }catch(App.Caching.Responses.StorageException e) { 
           throw new InAzureException(e); 
         }
@@ -52,7 +52,7 @@ namespace nsoftware.InAzure {
     {
       get {
         try {
-          return obj.GetValue();
+          return obj.GetLastModified();
         }catch(App.Caching.Responses.StorageException e) { 
           throw new InAzureException(e); 
         }
@@ -64,7 +64,7 @@ namespace nsoftware.InAzure {
     {
       get {
         try {
-          return obj.GetKind();
+          return obj.GetContainerName();
         }catch(App.Caching.Responses.StorageException e) { 
           throw new InAzureException(e); 
         }
@@ -76,7 +76,7 @@ namespace nsoftware.InAzure {
     {
       get {
         try {
-          return obj.GetScope();
+          return obj.GetUrl();
         }catch(App.Caching.Responses.StorageException e) { 
           throw new InAzureException(e); 
         }
@@ -99,7 +99,7 @@ namespace nsoftware.InAzure {
     /// </summary>
     public object Clone() 
     {
-      return new AzureContainer((App.Caching.Responses.PropertyEntry)obj.Clone());
+      return new AzureContainer((App.Caching.Responses.ContainerInfo)obj.Clone());
     }
 
     [System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)]
@@ -221,14 +221,14 @@ namespace nsoftware.InAzure {
     /// </summary>
     private static object Wrap(object o) {
       if (o is AzureContainer) return o;
-      return new AzureContainer((App.Caching.Responses.PropertyEntry)o);
+      return new AzureContainer((App.Caching.Responses.ContainerInfo)o);
     }
 
     /// <summary>
     /// Reduces a wrapper to its entry. Entries and nulls (via UnwrapHelper) are stored as they are.
     /// </summary>
     private static object Unwrap(object o) {
-      if (o is App.Caching.Responses.PropertyEntry) return o;
+      if (o is App.Caching.Responses.ContainerInfo) return o;
       return ((AzureContainer)o).Unwrap();
     }
 

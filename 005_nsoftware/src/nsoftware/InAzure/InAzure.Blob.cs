@@ -217,13 +217,13 @@ namespace nsoftware.InAzure {
         obj.SetPublicAccessLevel(2);
         ((SharedKeyRequest)obj).SetAccountName("");
         obj.SetSnapshot("");
-        obj.SetAccountName("");
+        obj.SetContainerName("");
         obj.SetFollowRedirects(0);
         obj.SetIfMatch("");
         obj.SetLeaseId("");
         obj.SetLocalFilePath("");
         obj.SetOverwriteEnabled(false);
-        obj.SetRawHeaders("");
+        obj.SetRange("");
         // A StorageException from any setter above is swallowed, so the settings after the failing
         // one keep whatever state the client started with.
         obj.SetTimeout(60);
@@ -1105,7 +1105,7 @@ namespace nsoftware.InAzure {
     public BlobAccessPolicies AccessPolicy {
       get {
         try {
-          return (BlobAccessPolicies)obj.GetAccountName();
+          return (BlobAccessPolicies)obj.GetPublicAccessLevel();
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1151,7 +1151,7 @@ namespace nsoftware.InAzure {
     public byte[] BlobDataB {
       get {
         try {
-          return obj.ResetState();
+          return obj.GetBlobData();
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1161,7 +1161,7 @@ namespace nsoftware.InAzure {
         try {
           // The array is cloned so later changes by the caller do not alter data already handed to
           // the client; null is passed on as null.
-          obj.WriteBuffer(value == null ? null : (byte[])value.Clone());
+          obj.SetBlobData(value == null ? null : (byte[])value.Clone());
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1179,7 +1179,7 @@ namespace nsoftware.InAzure {
         try {
           // Decoded with the client's charset; the BlobData setter encodes with the same charset,
           // so text round-trips only while it is unchanged.
-          return TextCodec.Bytes2String(obj.ResetState(), obj.GetCharset());
+          return TextCodec.Bytes2String(obj.GetBlobData(), obj.GetCharset());
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1187,7 +1187,7 @@ namespace nsoftware.InAzure {
       }
       set {
         try {
-          obj.WriteBuffer(TextCodec.String2Bytes(value, obj.GetCharset()));
+          obj.SetBlobData(TextCodec.String2Bytes(value, obj.GetCharset()));
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1201,7 +1201,7 @@ namespace nsoftware.InAzure {
     /// </summary>
     public void SetBlobData(byte[] value, int offset, int length) {
       try {
-        obj.WriteBuffer(Base64Helper.MarshalByteArray(value, offset, length));
+        obj.SetBlobData(Base64Helper.MarshalByteArray(value, offset, length));
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1216,7 +1216,7 @@ namespace nsoftware.InAzure {
     public string BlobDelimiter {
       get {
         try {
-          return obj.GetApiVersion();
+          return obj.GetDelimiter();
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1224,7 +1224,7 @@ namespace nsoftware.InAzure {
       }
       set {
         try {
-          obj.SetApiVersion(value);
+          obj.SetDelimiter(value);
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1286,7 +1286,7 @@ namespace nsoftware.InAzure {
     public string ContainerName {
       get {
         try {
-          return obj.IsAnonymous();
+          return obj.GetContainerName();
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1294,7 +1294,7 @@ namespace nsoftware.InAzure {
       }
       set {
         try {
-          obj.SetAccountName(value);
+          obj.SetContainerName(value);
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1310,7 +1310,7 @@ namespace nsoftware.InAzure {
     public string EncryptionPassword {
       get {
         try {
-          return obj.GetEncryptionKey();
+          return obj.GetEncryptionPassword();
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1318,7 +1318,7 @@ namespace nsoftware.InAzure {
       }
       set {
         try {
-          obj.SetEncryptionKey(value);
+          obj.SetEncryptionPassword(value);
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1373,7 +1373,7 @@ namespace nsoftware.InAzure {
     public string IfMatch {
       get {
         try {
-          return obj.GetAuthScheme();
+          return obj.GetIfMatch();
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1419,7 +1419,7 @@ namespace nsoftware.InAzure {
     public string LocalFile {
       get {
         try {
-          return obj.AddMetadataHeaders();
+          return obj.GetLocalFilePath();
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1538,7 +1538,7 @@ namespace nsoftware.InAzure {
     public string Prefix {
       get {
         try {
-          return obj.GetAccessKey();
+          return obj.GetPrefix();
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1561,7 +1561,7 @@ namespace nsoftware.InAzure {
     public string Range {
       get {
         try {
-          return obj.GetRawHeaders();
+          return obj.GetRange();
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1569,7 +1569,7 @@ namespace nsoftware.InAzure {
       }
       set {
         try {
-          obj.SetRawHeaders(value);
+          obj.SetRange(value);
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1601,7 +1601,7 @@ namespace nsoftware.InAzure {
     public int Timeout {
       get {
         try {
-          return ((IConstantBase)obj).GetTimeout();
+          return ((ClientBase)obj).GetTimeout();
         }
         catch (StorageException ex) {
           throw new InAzureBlobException(ex);
@@ -1718,7 +1718,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        obj.ComputeSignature(blobName, blockId);
+        obj.CreateBlock(blobName, blockId);
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1731,7 +1731,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        obj.SetDataServiceHeaders();
+        obj.CreateContainer();
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1757,7 +1757,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        obj.AddHeader(blobName, deleteBlobAction);
+        obj.DeleteBlob(blobName, deleteBlobAction);
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1783,7 +1783,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        ((IConstantBase)obj).DoEvents();
+        ((ClientBase)obj).DoEvents();
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1822,7 +1822,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        obj.ValidateCredentials();
+        obj.GetContainerAcl();
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1835,7 +1835,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        obj.GetResultCount();
+        obj.GetContainerMetadata();
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1874,7 +1874,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        obj.AddQueryParameter(blobName, leaseAction);
+        obj.LeaseBlob(blobName, leaseAction);
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1913,7 +1913,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        obj.SetVersionHeader();
+        obj.ListContainers();
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1952,7 +1952,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        obj.SetDateHeader();
+        obj.ClearRawHeadersAndLocalFile();
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1978,7 +1978,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        obj.AddTimeoutQuery();
+        obj.SetContainerAcl();
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);
@@ -1991,7 +1991,7 @@ namespace nsoftware.InAzure {
         rtk_pass = true;
       }
       try {
-        obj.ValidateResponseStatus();
+        obj.SetContainerMetadata();
       }
       catch (StorageException ex) {
         throw new InAzureBlobException(ex);

@@ -64,17 +64,17 @@ namespace nsoftware.InAzure
         public object Clone() { return new AzureBlob((StorageObjectInfo)obj.Duplicate()); }
 
         public string Name { get { return obj.GetName(); } }
-        public string BlobType { get { return obj.GetCategory(); } }
-        public string ETag { get { return obj.GetLocation(); } }
-        public string URL { get { return obj.GetOwner(); } }
-        public string LeaseStatus { get { return obj.GetCreated(); } }
-        public string Snapshot { get { return obj.GetModified(); } }
+        public string BlobType { get { return obj.GetBlobType(); } }
+        public string ETag { get { return obj.GetBlobEtag(); } }
+        public string URL { get { return obj.GetUrl(); } }
+        public string LeaseStatus { get { return obj.GetLeaseStatus(); } }
+        public string Snapshot { get { return obj.GetSnapshot(); } }
         public long Size { get { return obj.GetSize(); } }
-        public string ContentType { get { return obj.GetEtag(); } }
-        public string ContentEncoding { get { return obj.GetContentMd5(); } }
-        public string ContentLanguage { get { return obj.GetContentType(); } }
-        public string CacheControl { get { return obj.GetLanguage(); } }
-        public string LastModified { get { return obj.GetNote(); } }
+        public string ContentType { get { return obj.GetBlobContentType(); } }
+        public string ContentEncoding { get { return obj.GetContentEncoding(); } }
+        public string ContentLanguage { get { return obj.GetContentLanguage(); } }
+        public string CacheControl { get { return obj.GetCacheControl(); } }
+        public string LastModified { get { return obj.GetLastModified(); } }
     }
 
     [TypeConverter(typeof(ExpandableObjectConverter))]
@@ -100,8 +100,8 @@ namespace nsoftware.InAzure
     {
         readonly ItemList list;
         internal HeaderList(ItemList list, bool readOnly) { this.list = list; }
-        public int Count { get { return list.N(); } }
-        public Header this[int index] { get { return new Header((NameValuePair)list.H(index)); } }
+        public int Count { get { return list.Size(); } }
+        public Header this[int index] { get { return new Header((NameValuePair)list.ItemAt(index)); } }
         public IEnumerator<Header> GetEnumerator() { for (int i = 0; i < Count; i++) yield return this[i]; }
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
     }
@@ -111,8 +111,8 @@ namespace nsoftware.InAzure
     {
         readonly ItemList list;
         internal XMLAttributeList(ItemList list, bool readOnly) { this.list = list; }
-        public int Count { get { return list.N(); } }
-        public string this[int index] { get { return ((System.Xml.XmlAttribute)list.H(index)).Name; } }
+        public int Count { get { return list.Size(); } }
+        public string this[int index] { get { return ((System.Xml.XmlAttribute)list.ItemAt(index)).Name; } }
         public IEnumerator<string> GetEnumerator() { for (int i = 0; i < Count; i++) yield return this[i]; }
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
     }
@@ -122,8 +122,8 @@ namespace nsoftware.InAzure
     {
         readonly ItemList list;
         internal XMLElementList(ItemList list, bool readOnly) { this.list = list; }
-        public int Count { get { return list.N(); } }
-        public string this[int index] { get { return ((PageEntry)list.H(index)).Lf(); } }
+        public int Count { get { return list.Size(); } }
+        public string this[int index] { get { return ((XmlElementEntry)list.ItemAt(index)).GetName(); } }
         public IEnumerator<string> GetEnumerator() { for (int i = 0; i < Count; i++) yield return this[i]; }
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
     }

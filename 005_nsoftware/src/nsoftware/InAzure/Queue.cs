@@ -863,7 +863,7 @@ namespace nsoftware.InAzure {
         {
           // Each read of this list property creates a new wrapper; callers should not expect the
           // same object on repeated reads.
-          return new AzureMessageList(obj.GetAccessKey(), true);
+          return new AzureMessageList(obj.GetMessages(), true);
         }
         catch (StorageException ex)
         {
@@ -883,7 +883,7 @@ namespace nsoftware.InAzure {
       get {
         try
         {
-          return new AzureMetadataList(obj.IsAnonymous(), true);
+          return new AzureMetadataList(obj.GetMetadata(), true);
         }
         catch (StorageException ex)
         {
@@ -963,7 +963,7 @@ namespace nsoftware.InAzure {
       get {
         try
         {
-          return new AzureQueueList(obj.GetApiVersion(), true);
+          return new AzureQueueList(obj.GetQueues(), true);
         }
         catch (StorageException ex)
         {
@@ -1153,7 +1153,7 @@ namespace nsoftware.InAzure {
         try
         {
           // This is declared read-only and hidden from the designer, so it is never serialized.
-          return obj.ResetState();
+          return obj.GetApproximateMessageCount();
         }
         catch (StorageException ex)
         {
@@ -1327,7 +1327,7 @@ namespace nsoftware.InAzure {
       get {
         try
         {
-          return obj.GetAccountName();
+          return obj.GetQueueMarker();
         }
         catch (StorageException ex)
         {
@@ -1337,7 +1337,7 @@ namespace nsoftware.InAzure {
       set {
         try
         {
-          obj.SetAccessKey(value);
+          obj.SetQueueMarker(value);
         }
         catch (StorageException ex)
         {
@@ -1357,7 +1357,7 @@ namespace nsoftware.InAzure {
       get {
         try
         {
-          return obj.GetAuthScheme();
+          return obj.GetQueueName();
         }
         catch (StorageException ex)
         {
@@ -1388,7 +1388,7 @@ namespace nsoftware.InAzure {
       get {
         try
         {
-          return obj.GetRawHeaders();
+          return obj.GetQueuePrefix();
         }
         catch (StorageException ex)
         {
@@ -1398,7 +1398,7 @@ namespace nsoftware.InAzure {
       set {
         try
         {
-          obj.SetAccountName(value);
+          obj.SetQueuePrefix(value);
         }
         catch (StorageException ex)
         {
@@ -1440,7 +1440,7 @@ namespace nsoftware.InAzure {
       get {
         try
         {
-          return ((IConstantBase)obj).GetTimeout();
+          return ((ClientBase)obj).GetTimeout();
         }
         catch (StorageException ex)
         {
@@ -1502,7 +1502,7 @@ namespace nsoftware.InAzure {
       get {
         try
         {
-          return obj.AddMetadataHeaders();
+          return obj.GetVisibilityTimeout();
         }
         catch (StorageException ex)
         {
@@ -1566,7 +1566,7 @@ namespace nsoftware.InAzure {
       }
       try
       {
-        obj.SetDateHeader();
+        obj.ClearMessages();
       }
       catch (StorageException ex)
       {
@@ -1640,7 +1640,7 @@ namespace nsoftware.InAzure {
       }
       try
       {
-        obj.SetVersionHeader();
+        obj.CreateQueue();
       }
       catch (StorageException ex)
       {
@@ -1686,7 +1686,7 @@ namespace nsoftware.InAzure {
       }
       try
       {
-        obj.SetDataServiceHeaders();
+        obj.DeleteQueue();
       }
       catch (StorageException ex)
       {
@@ -1708,7 +1708,7 @@ namespace nsoftware.InAzure {
       }
       try
       {
-        ((IConstantBase)obj).DoEvents();
+        ((ClientBase)obj).DoEvents();
       }
       catch (StorageException ex)
       {
@@ -1728,7 +1728,7 @@ namespace nsoftware.InAzure {
       }
       try
       {
-        obj.ValidateResponseStatus();
+        obj.GetQueueMetadata();
       }
       catch (StorageException ex)
       {
@@ -1770,7 +1770,7 @@ namespace nsoftware.InAzure {
       }
       try
       {
-        obj.GetResultCount();
+        obj.ListMessages();
       }
       catch (StorageException ex)
       {
@@ -1790,7 +1790,7 @@ namespace nsoftware.InAzure {
       }
       try
       {
-        obj.ValidateCredentials();
+        obj.ListQueues();
       }
       catch (StorageException ex)
       {
@@ -1876,7 +1876,7 @@ namespace nsoftware.InAzure {
       }
       try
       {
-        obj.AddTimeoutQuery();
+        obj.SetQueueMetadata();
       }
       catch (StorageException ex)
       {

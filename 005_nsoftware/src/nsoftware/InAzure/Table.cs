@@ -67,7 +67,7 @@ namespace nsoftware.InAzure{
 				((SharedKeyRequest)obj).SetAccountName("");
 				obj.SetFollowRedirects(0);
 				obj.SetEtag("");
-				obj.SetApiVersion("");
+				obj.SetTableName("");
 				obj.SetTimeout(60);
 			}catch(StorageException ex) {}
 			// Licensing has three outcomes. A process-wide license passes at once. An explicit
@@ -860,21 +860,21 @@ else
 		[Browsable(false),Category("Table"),Description("Returns the number of entities in the response from the server."),ReadOnly(true),DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden),DefaultValue(0)]
 		public int EntityCount {
 			get { try {
-				return obj.GetRawHeaders(); }
+				return obj.GetEntityCount(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 		}
 		[Browsable(false),Category("Table"),Description("Gets the etag of the current entity."),ReadOnly(true),DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden),DefaultValue("")]
 		public string EntityETag {
 			get { try {
-				return obj.SetDateHeader(); }
+				return obj.GetEntityEtag(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 		}
 		[Browsable(false),Category("Table"),Description("Indicates the index of the current entity."),DefaultValue(0),DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
 		public int EntityIndex {
 			get { try {
-				return obj.AddMetadataHeaders(); }
+				return obj.GetEntityIndex(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 			set { try {
@@ -885,28 +885,28 @@ else
 		[Browsable(false),Category("Table"),Description("Gets the last modification date of the current entity."),ReadOnly(true),DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden),DefaultValue("")]
 		public string EntityLastModified {
 			get { try {
-				return obj.GetResultCount(); }
+				return obj.GetEntityLastModified(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 		}
 		[Browsable(false),Category("Table"),Description("Gets the partition key of the current entity."),ReadOnly(true),DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden),DefaultValue("")]
 		public string EntityPartitionKey {
 			get { try {
-				return obj.SetVersionHeader(); }
+				return obj.GetEntityPartitionKey(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 		}
 		[Browsable(false),Category("Table"),Description("Gets the row key of the current entity."),ReadOnly(true),DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden),DefaultValue("")]
 		public string EntityRowKey {
 			get { try {
-				return obj.SetDataServiceHeaders(); }
+				return obj.GetEntityRowKey(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 		}
 		[Browsable(false),Category("Table"),Description("Gets the URL of the current entity."),ReadOnly(true),DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden),DefaultValue("")]
 		public string EntityURL {
 			get { try {
-				return obj.ResetState(); }
+				return obj.GetEntityUrl(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 		}
@@ -933,7 +933,7 @@ else
 		[Browsable(true),Category("Table"),Description("Specifies the condition for which the update/merge/delete should be performed."),DefaultValue("")]
 		public string IfMatch {
 			get { try {
-				return obj.GetAuthScheme(); }
+				return obj.GetEtag(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 			set { try {
@@ -955,18 +955,18 @@ else
 		[Browsable(false),Category("Table"),Description("Indicates the next partition key to be returned in a subsequent query against the table."),DefaultValue(""),DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
 		public string NextPartitionKey {
 			get { try {
-				return obj.GetAccessKey(); }
+				return obj.GetNextPartitionKey(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 			set { try {
-				obj.SetAccessKey(value); }
+				obj.SetNextPartitionKey(value); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 		}
 		[Browsable(false),Category("Table"),Description("Indicates the next row key to be returned in a subsequent query against the table."),DefaultValue(""),DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
 		public string NextRowKey {
 			get { try {
-				return obj.IsAnonymous(); }
+				return obj.GetNextRowKey(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 			set { try {
@@ -977,11 +977,11 @@ else
 		[Browsable(false),Category("Table"),Description("Indicates the name of the next table in the list, if the list of tables returned is not complete."),DefaultValue(""),DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)]
 		public string NextTableName {
 			get { try {
-				return obj.GetApiVersion(); }
+				return obj.GetNextTableName(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 			set { try {
-				obj.SetAccountName(value); }
+				obj.SetNextTableName(value); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 		}
@@ -1006,11 +1006,11 @@ else
 		[Browsable(true),Category("Table"),Description("The name of current table."),DefaultValue("")]
 		public string TableName {
 			get { try {
-				return obj.GetAccountName(); }
+				return obj.GetTableName(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 			set { try {
-				obj.SetApiVersion(value); }
+				obj.SetTableName(value); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 		}
@@ -1021,7 +1021,7 @@ else
 		[Browsable(true),Category("Table"),Description("A timeout for the component."),DefaultValue(60)]
 		public int Timeout {
 			get { try {
-				return ((IConstantBase)obj).GetTimeout(); }
+				return ((ClientBase)obj).GetTimeout(); }
 			catch(StorageException ex) { throw new InAzureTableException(ex); }
 			}
 			set { try {
@@ -1073,7 +1073,7 @@ else
 		public void CreateTable() {
 			if(!rtk_pass) { LicenseStore.ValidateRuntimeKey(13, typeof(Table), rtk); rtk_pass = true; }
 			try {
-		  	obj.ValidateResponseStatus();
+		  	obj.CreateTable();
 		  }
 			catch (StorageException ex) {
 				throw new InAzureTableException(ex);
@@ -1093,7 +1093,7 @@ else
 		public void DeleteTable() {
 			if(!rtk_pass) { LicenseStore.ValidateRuntimeKey(13, typeof(Table), rtk); rtk_pass = true; }
 			try {
-		  	obj.ValidateCredentials();
+		  	obj.DeleteTable();
 		  }
 			catch (StorageException ex) {
 				throw new InAzureTableException(ex);
@@ -1107,7 +1107,7 @@ else
 		public void DoEvents() {
 			if(!rtk_pass) { LicenseStore.ValidateRuntimeKey(13, typeof(Table), rtk); rtk_pass = true; }
 			try {
-		  	((IConstantBase)obj).DoEvents();
+		  	((ClientBase)obj).DoEvents();
 		  }
 			catch (StorageException ex) {
 				throw new InAzureTableException(ex);
@@ -1127,7 +1127,7 @@ else
 		public void InsertEntity(string partitionKey, string rowKey) {
 			if(!rtk_pass) { LicenseStore.ValidateRuntimeKey(13, typeof(Table), rtk); rtk_pass = true; }
 			try {
-		  	obj.SetHeader(partitionKey, rowKey);
+		  	obj.InsertEntity(partitionKey, rowKey);
 		  }
 			catch (StorageException ex) {
 				throw new InAzureTableException(ex);
@@ -1151,7 +1151,7 @@ else
 		public void ListEntities() {
 			if(!rtk_pass) { LicenseStore.ValidateRuntimeKey(13, typeof(Table), rtk); rtk_pass = true; }
 			try {
-		  	obj.AddTimeoutQuery();
+		  	obj.ListEntities();
 		  }
 			catch (StorageException ex) {
 				throw new InAzureTableException(ex);
@@ -1171,7 +1171,7 @@ else
 		public void MergeEntity() {
 			if(!rtk_pass) { LicenseStore.ValidateRuntimeKey(13, typeof(Table), rtk); rtk_pass = true; }
 			try {
-		  	obj.UpdateEntity();
+		  	obj.MergeEntity();
 		  }
 			catch (StorageException ex) {
 				throw new InAzureTableException(ex);

@@ -13,7 +13,7 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	private TextBuilder nextTableName = new TextBuilder();
 	private TextBuilder etag = new TextBuilder();
 
-	private TextBuilder entityId = new TextBuilder();
+	private TextBuilder entityUrl = new TextBuilder();
 	private TextBuilder entityEtag = new TextBuilder();
 	private TextBuilder partitionKey = new TextBuilder();
 	private TextBuilder rowKey = new TextBuilder();
@@ -36,7 +36,7 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		}
 		
 		this.pf = true;
-		this.StorageHost.eX("table.core.windows.net");
+		this.StorageHost.Set("table.core.windows.net");
 		SetAuthScheme(1);
 		
 		// Reset can throw StorageException during construction; it is swallowed so the object is
@@ -47,72 +47,72 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		catch(StorageException) {}
 	}
 	
-	public string GetAccountName() {
-		return tableName.LT();
+	public string GetTableName() {
+		return tableName.Text();
 	}
 	
-	public string GetAccessKey() {
-		return nextPartitionKey.LT();
+	public string GetNextPartitionKey() {
+		return nextPartitionKey.Text();
 	}
 	
-	public string IsAnonymous() {
-		return nextRowKey.LT();
+	public string GetNextRowKey() {
+		return nextRowKey.Text();
 	}
 	
-	public string GetApiVersion() {
-		return nextTableName.LT();
+	public string GetNextTableName() {
+		return nextTableName.Text();
 	}
 	
-	public string GetAuthScheme() {
-		return etag.LT();
+	public string GetEtag() {
+		return etag.Text();
 	}
 	
-	public int GetRawHeaders() {
-		return entities.N();
+	public int GetEntityCount() {
+		return entities.Size();
 	}
 	
-	public int AddMetadataHeaders() {
+	public int GetEntityIndex() {
 		return entityIndex;
 	}
 	
-	public string ResetState() {
-		return entityId.LT();
+	public string GetEntityUrl() {
+		return entityUrl.Text();
 	}
 	
-	public string SetDateHeader() {
-		return entityEtag.LT();
+	public string GetEntityEtag() {
+		return entityEtag.Text();
 	}
 	
-	public string SetVersionHeader() {
-		return partitionKey.LT();
+	public string GetEntityPartitionKey() {
+		return partitionKey.Text();
 	}
 	
-	public string SetDataServiceHeaders() {
-		return rowKey.LT();
+	public string GetEntityRowKey() {
+		return rowKey.Text();
 	}
 	
-	public string GetResultCount() {
-		return entityTimestamp.LT();
+	public string GetEntityLastModified() {
+		return entityTimestamp.Text();
 	}
 	
-	public void SetAccessKey(string value) {
-		nextPartitionKey.eX(value);
+	public void SetNextPartitionKey(string value) {
+		nextPartitionKey.Set(value);
 	}
 	
 	public void SetNextRowKey(string value) {
-		nextRowKey.eX(value);
+		nextRowKey.Set(value);
 	}
 	
-	public void SetAccountName(string value) {
-		nextTableName.eX(value);
+	public void SetNextTableName(string value) {
+		nextTableName.Set(value);
 	}
 	
-	public void SetApiVersion(string value) {
-		tableName.eX(value);
+	public void SetTableName(string value) {
+		tableName.Set(value);
 	}
 	
 	public void SetEtag(string value) {
-		etag.eX(value);
+		etag.Set(value);
 	}
 	
 	/// <summary>
@@ -123,36 +123,36 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		
 		// Index 0 on an empty result is accepted as a no-op, letting fetches call SelectEntity(0)
 		// even when nothing came back.
-		if(entities.N() == 0 && index == 0)
+		if(entities.Size() == 0 && index == 0)
             return;
 
-        if(index < 0 || index >= entities.N())
+        if(index < 0 || index >= entities.Size())
             throw new StorageException(601, "The index is out of range.");
 
 		entityIndex = index;
-        AccessRecord record = (AccessRecord)entities.H(index);
-		entityId.eX(record.GetValue());
-		entityEtag.eX(record.GetExtra());
-		entityTimestamp.eX(record.GetName());
-		partitionKey.eX(record.GetKind());
-		rowKey.eX(record.GetScope());
+        EntityRecord record = (EntityRecord)entities.ItemAt(index);
+		entityUrl.Set(record.GetUrl());
+		entityEtag.Set(record.GetEtag());
+		entityTimestamp.Set(record.GetLastModified());
+		partitionKey.Set(record.GetPartitionKey());
+		rowKey.Set(record.GetRowKey());
 
 		// Property sets are keyed as partition + "_" + row, matching the key ParseFeed stores;
 		// e.g. "p1" and "r7" give "p1_r7".
 		TextBuilder key = new TextBuilder();
-		key.eX(partitionKey.LT());
-		key.eR("_");
-		key.eR(rowKey.LT());
+		key.Set(partitionKey.Text());
+		key.Append("_");
+		key.Append(rowKey.Text());
 
-		int found = this.FindPropertySet(key.LT());
+		int found = this.FindPropertySet(key.Text());
 		
 		if(found >= 0) {
 			// Each property is copied so edits to the working list leave the parsed set untouched
 			// until the next fetch.
-			ItemContainer container = (ItemContainer)entityProperties.H(found);
-			for(int i = 0; i < container.GetItems().N(); i++) {
-				BinaryProperty source = (BinaryProperty)(container.GetItems().H(i));
-				BinaryProperty copy = new BinaryProperty(source);
+			EntityPropertySet container = (EntityPropertySet)entityProperties.ItemAt(found);
+			for(int i = 0; i < container.GetItems().Size(); i++) {
+				EntityProperty source = (EntityProperty)(container.GetItems().ItemAt(i));
+				EntityProperty copy = new EntityProperty(source);
 				properties.Add(copy);
 			}
 		}
@@ -162,12 +162,12 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// The etag field is not cleared here and survives Reset.
 	/// </summary>
 	public override void Reset() {
-		tableName.eX("");
-		nextPartitionKey.eX("");
-		nextRowKey.eX("");
-		nextTableName.eX("");
+		tableName.Set("");
+		nextPartitionKey.Set("");
+		nextRowKey.Set("");
+		nextTableName.Set("");
 		
-		queryString.eX("");
+		queryString.Set("");
 		
 		tables.Clear();
 		entities.Clear();
@@ -181,82 +181,82 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// Creates the table: POST to /Tables with an Atom entry carrying TableName; only 201 counts as
 	/// success.
 	/// </summary>
-	public int ValidateResponseStatus() {
+	public int CreateTable() {
 		int result = 0;
 		
-		ValidStatusCodes.eX("201");
+		ValidStatusCodes.Set("201");
 		
 		base.ResetState();
-		eI(4);
+		PerformAction(4);
 		
-		XK("POST");
+		SetVerb("POST");
 		
 		base.ValidateCredentials();
 		
 		ValidateTableName();
 		
-		ResourcePath.eX("/");
-		ResourcePath.eR("Tables");
+		ResourcePath.Set("/");
+		ResourcePath.Append("Tables");
 		
 		base.SetDateHeader();
 		base.SetVersionHeader();
 		base.SetDataServiceHeaders();
 		
 		TextBuilder body = new TextBuilder();
-		body.eR("<?xml version=\"1.0\"?>");
-		body.eR("<entry xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" xmlns=\"http://www.w3.org/2005/Atom\">");
-		body.eR("<title /> ");
-		body.eR("<updated>");
+		body.Append("<?xml version=\"1.0\"?>");
+		body.Append("<entry xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" xmlns=\"http://www.w3.org/2005/Atom\">");
+		body.Append("<title /> ");
+		body.Append("<updated>");
 		
 		TextBuilder timestamp = new TextBuilder();
 		SetIsoTimestamp(timestamp);
 		
-		body.eR(timestamp.LT());
+		body.Append(timestamp.Text());
 		
-		body.eR("</updated>");
-		body.eR("<author><name /></author>");
-		body.eR("<id/>");
-		body.eR("<content type=\"application/xml\">");
-		body.eR("<properties xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">");
-		body.eR("<d:TableName xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
-		body.eR(tableName.LT());
-		body.eR("</d:TableName>");
-		body.eR("</properties>");
-		body.eR("</content>");
-		body.eR("</entry>");
+		body.Append("</updated>");
+		body.Append("<author><name /></author>");
+		body.Append("<id/>");
+		body.Append("<content type=\"application/xml\">");
+		body.Append("<properties xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">");
+		body.Append("<d:TableName xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
+		body.Append(tableName.Text());
+		body.Append("</d:TableName>");
+		body.Append("</properties>");
+		body.Append("</content>");
+		body.Append("</entry>");
 		
 		// The body is set before the headers so Content-Length can be taken from the same length.
-		XR(body.Lf());
+		SetRequestBody(body.ToBytes());
 		
 		TextBuilder length = new TextBuilder();
-		length.ee(body.Lc());
-		base.SetHeader("Content-Length", length.LT());		
+		length.Append(body.Length());
+		base.SetHeader("Content-Length", length.Text());		
 		base.SetHeader("Content-Type", "application/atom+xml");
 		base.AddTimeoutQuery();
-		BuildResourcePath(CanonicalResource);
+		BuildRequestUrl(TargetUrl);
 		
 		try {
-			LH(CanonicalResource.LT());	
+			SendPost(TargetUrl.Text());	
 	    }
 	    catch (StorageException ex) {
             TextBuilder error = new TextBuilder();
             ParseErrorResponse(error);
 
-            if(error.ew("")) {
+            if(error.EqualsIgnoreCase("")) {
                 throw ex;
             }
 
-            throw new StorageException(601, error.LT());
+            throw new StorageException(601, error.Text());
         }	
 		
 		base.ValidateResponseStatus();
 
-		HttpRequest reader = new HttpRequest(null, this);
+		XmlDocumentReader reader = new XmlDocumentReader(null, this);
 		reader.eK(true);
 		
 		TextBuilder response = new TextBuilder();
-		response.eO(((BaseTransport)this).XL());
-		reader.eG(response.LT());
+		response.SetUtf8(((BaseTransport)this).GetResponseBody());
+		reader.Parse(response.Text());
 		
 		return result;
 	}
@@ -268,25 +268,25 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	public int DeleteEntity(string partition, string row) {
 		int result = 0;
 		
-		ValidStatusCodes.eX("204");
+		ValidStatusCodes.Set("204");
 		
 		base.ResetState();
-		eI(4);
+		PerformAction(4);
 		
-		XK("DELETE");
+		SetVerb("DELETE");
 		
 		base.ValidateCredentials();
 		
 		ValidateTableName();
 		
-		ResourcePath.eX("/");
-		ResourcePath.eR(tableName.LT());
-		ResourcePath.eR("(PartitionKey='");
-		ResourcePath.eR(partition);
-		ResourcePath.eR("',");
-		ResourcePath.eR("RowKey='");
-		ResourcePath.eR(row);
-		ResourcePath.eR("')");
+		ResourcePath.Set("/");
+		ResourcePath.Append(tableName.Text());
+		ResourcePath.Append("(PartitionKey='");
+		ResourcePath.Append(partition);
+		ResourcePath.Append("',");
+		ResourcePath.Append("RowKey='");
+		ResourcePath.Append(row);
+		ResourcePath.Append("')");
 				
 		base.SetDateHeader();
 		base.SetVersionHeader();
@@ -294,28 +294,28 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		
 		base.SetHeader("Content-Type", "application/atom+xml");
 		// With no etag set, "*" matches any version, so the delete is unconditional.
-		if(etag.Lc() > 0) {
-			base.SetHeader("If-Match", etag.LT());
+		if(etag.Length() > 0) {
+			base.SetHeader("If-Match", etag.Text());
 		}
 		else {
 			base.SetHeader("If-Match", "*");
 		}
 		
 		base.AddTimeoutQuery();
-		BuildResourcePath(CanonicalResource);
+		BuildRequestUrl(TargetUrl);
 		
 		try {
-			es(CanonicalResource.LT());	
+			SendDelete(TargetUrl.Text());	
 	    }
 	    catch (StorageException ex) {
             TextBuilder error = new TextBuilder();
             ParseErrorResponse(error);
 
-            if(error.ew("")) {
+            if(error.EqualsIgnoreCase("")) {
                 throw ex;
             }
 
-            throw new StorageException(601, error.LT());
+            throw new StorageException(601, error.Text());
         }	
 		
 		base.ValidateResponseStatus();
@@ -326,24 +326,24 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// <summary>
 	/// Deletes the table named by the current table name; success is 204.
 	/// </summary>
-	public int ValidateCredentials() {
+	public int DeleteTable() {
 		int result = 0;
 		
-		ValidStatusCodes.eX("204");
+		ValidStatusCodes.Set("204");
 		
 		base.ResetState();
-		eI(4);
+		PerformAction(4);
 		
-		XK("DELETE");
+		SetVerb("DELETE");
 		
 		base.ValidateCredentials();
 		
 		ValidateTableName();
 		
-		ResourcePath.eX("/Tables('");
+		ResourcePath.Set("/Tables('");
 			
-		ResourcePath.eR(tableName.LT());
-		ResourcePath.eR("')");
+		ResourcePath.Append(tableName.Text());
+		ResourcePath.Append("')");
 		
 		base.SetDateHeader();
 		base.SetVersionHeader();
@@ -352,20 +352,20 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		base.SetHeader("Content-Type", "application/atom+xml");
 		
 		base.AddTimeoutQuery();
-		BuildResourcePath(CanonicalResource);
+		BuildRequestUrl(TargetUrl);
 		
 		try {
-			es(CanonicalResource.LT());	
+			SendDelete(TargetUrl.Text());	
 	    }
 	    catch (StorageException ex) {
             TextBuilder error = new TextBuilder();
             ParseErrorResponse(error);
 
-            if(error.Lc() == 0) {
+            if(error.Length() == 0) {
                 throw ex;
             }
 
-            throw new StorageException(601, error.LT());
+            throw new StorageException(601, error.Text());
         }	
 		
 		base.ValidateResponseStatus();
@@ -385,13 +385,13 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// Lists entities of the table, then clears the paging tokens and refills them from
 	/// continuation headers; empty tokens afterwards mean no further page.
 	/// </summary>
-	public int AddTimeoutQuery() {
+	public int ListEntities() {
 		int result = 0;
 		
 		FetchEntities("", "");
 		
-		nextPartitionKey.LI();
-		nextRowKey.LI();
+		nextPartitionKey.Clear();
+		nextRowKey.Clear();
 		
 		ReadContinuationHeaders();
 		
@@ -408,10 +408,10 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		TextBuilder partitionText = new TextBuilder();
 		TextBuilder rowText = new TextBuilder();
 		
-		ValidStatusCodes.eX("200");
+		ValidStatusCodes.Set("200");
 		
-		partitionText.eX(partition);
-		rowText.eX(row);
+		partitionText.Set(partition);
+		rowText.Set(row);
 		
 		// Previous results are cleared before the request, so a failed call leaves no stale
 		// entities.
@@ -420,38 +420,38 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		properties.Clear();
 		
 		base.ResetState();
-		eI(4);
+		PerformAction(4);
 					
-		XK("GET");
+		SetVerb("GET");
 		
 		base.ValidateCredentials();
 		
 		ValidateTableName();
 		
-		ResourcePath.eX("/");
-		ResourcePath.eR(tableName.LT());
+		ResourcePath.Set("/");
+		ResourcePath.Append(tableName.Text());
 	
-		partitionText.eX(partition);
-		rowText.eX(row);
+		partitionText.Set(partition);
+		rowText.Set(row);
 			
-		if(partitionText.Lc() > 0 || rowText.Lc() > 0)
+		if(partitionText.Length() > 0 || rowText.Length() > 0)
 		{
-			ResourcePath.eR("(PartitionKey='");
-			ResourcePath.eR(partition);
-			ResourcePath.eR("',");
-			ResourcePath.eR("RowKey='");
-			ResourcePath.eR(row);
-			ResourcePath.eR("')");
+			ResourcePath.Append("(PartitionKey='");
+			ResourcePath.Append(partition);
+			ResourcePath.Append("',");
+			ResourcePath.Append("RowKey='");
+			ResourcePath.Append(row);
+			ResourcePath.Append("')");
 		}
 		
 		// Paging tokens from the previous response are sent back so the service resumes where it
 		// stopped.
-		if(nextPartitionKey.Lc() > 0) {
-			base.AddQueryParameter("NextPartitionKey", nextPartitionKey.LT());
+		if(nextPartitionKey.Length() > 0) {
+			base.AddQueryParameter("NextPartitionKey", nextPartitionKey.Text());
 		}
 		
-		if(nextRowKey.Lc() > 0) {
-			base.AddQueryParameter("NextRowKey", nextRowKey.LT());
+		if(nextRowKey.Length() > 0) {
+			base.AddQueryParameter("NextRowKey", nextRowKey.Text());
 		}
 		
 		base.SetDateHeader();
@@ -459,43 +459,43 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		base.SetDataServiceHeaders();
 		
 		base.AddTimeoutQuery();
-		BuildResourcePath(CanonicalResource);
+		BuildRequestUrl(TargetUrl);
 		
 		// The extra query string is appended after the canonical resource is built and is consumed
 		// by one successful request.
-		if(queryString.Lc() > 0) {
-			CanonicalResource.eD('?');
-			CanonicalResource.eR(queryString.LT());
+		if(queryString.Length() > 0) {
+			TargetUrl.Append('?');
+			TargetUrl.Append(queryString.Text());
 		}
 		
 		try {
-			ConfigureRequest(CanonicalResource.LT());	
+			Get(TargetUrl.Text());	
 			
-			if(queryString.Lc() > 0) queryString.eX("");
+			if(queryString.Length() > 0) queryString.Set("");
 	    }
 	    catch (StorageException ex) {
             TextBuilder error = new TextBuilder();
             ParseErrorResponse(error);
 
-            if(error.ew("")) {
+            if(error.EqualsIgnoreCase("")) {
                 throw ex;
             }
 
-            throw new StorageException(601, error.LT());
+            throw new StorageException(601, error.Text());
         }	
 		
 		base.ValidateResponseStatus();
 		
-		HttpRequest reader = new HttpRequest(null, this);
+		XmlDocumentReader reader = new XmlDocumentReader(null, this);
 		reader.eK(true);
 		
 		TextBuilder response = new TextBuilder();
-		response.eO(((BaseTransport)this).XL());
-		reader.eG(response.LT());
+		response.SetUtf8(((BaseTransport)this).GetResponseBody());
+		reader.Parse(response.Text());
 		
 		// A keyed request returns a bare entry rather than a feed, so the parser is told to read a
 		// single "/entry".
-		ParseFeed(reader, partitionText.Lc() > 0 || rowText.Lc() > 0, 1);
+		ParseFeed(reader, partitionText.Length() > 0 || rowText.Length() > 0, 1);
 		
 		// Makes the first entity current, so its keys and properties are ready for update or
 		// replace.
@@ -510,21 +510,21 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	public int ListTables() {
 		int result = 0;
 		
-		ValidStatusCodes.eX("200");
+		ValidStatusCodes.Set("200");
 		tables.Clear();
 		
 		base.ResetState();
-		eI(4);
+		PerformAction(4);
 		
-		XK("GET");
+		SetVerb("GET");
 		
 		base.ValidateCredentials();
 		
-		ResourcePath.eX("/");
-		ResourcePath.eR("Tables");
+		ResourcePath.Set("/");
+		ResourcePath.Append("Tables");
 		
-		if(nextTableName.Lc() > 0) {
-			base.AddQueryParameter("NextTableName", nextTableName.LT());
+		if(nextTableName.Length() > 0) {
+			base.AddQueryParameter("NextTableName", nextTableName.Text());
 		}
 		
 		base.SetDateHeader();
@@ -532,43 +532,43 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		base.SetDataServiceHeaders();
 		
 		base.AddTimeoutQuery();
-		BuildResourcePath(CanonicalResource);
+		BuildRequestUrl(TargetUrl);
 		
-		if(queryString.Lc() > 0) {
-			CanonicalResource.eD('?');
-			CanonicalResource.eR(queryString.LT());
+		if(queryString.Length() > 0) {
+			TargetUrl.Append('?');
+			TargetUrl.Append(queryString.Text());
 		}
 		
 		try {
-			ConfigureRequest(CanonicalResource.LT());
+			Get(TargetUrl.Text());
 			
-			if(queryString.Lc() > 0) queryString.eX("");
+			if(queryString.Length() > 0) queryString.Set("");
 	    }
 	    catch (StorageException ex) {
             TextBuilder error = new TextBuilder();
             ParseErrorResponse(error);
 
-            if(error.ew("")) {
+            if(error.EqualsIgnoreCase("")) {
                 throw ex;
             }
 
-            throw new StorageException(601, error.LT());
+            throw new StorageException(601, error.Text());
         }
 		
 		base.ValidateResponseStatus();
 		
-		HttpRequest reader = new HttpRequest(null, this);
+		XmlDocumentReader reader = new XmlDocumentReader(null, this);
 		reader.eK(true);
 		
 		TextBuilder response = new TextBuilder();
-		response.eO(((BaseTransport)this).XL());
-		reader.eG(response.LT());
+		response.SetUtf8(((BaseTransport)this).GetResponseBody());
+		reader.Parse(response.Text());
 		
 		ParseFeed(reader, false, 0);
 		
 		// The old token is cleared before reading headers; empty afterwards means the last page
 		// was read.
-		nextTableName.LI();
+		nextTableName.Clear();
 		ReadContinuationHeaders();
 		
 		return result;
@@ -578,24 +578,24 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// Merge writes the properties onto the current entity; it needs a prior fetch to supply its
 	/// keys.
 	/// </summary>
-	public int UpdateEntity() {
-		if(entities.N() == 0)
+	public int MergeEntity() {
+		if(entities.Size() == 0)
 		throw new StorageException(601, "There is no entity to operate. Please call GetEntity or ListEntities firstly.");
 		
-		return WriteEntity(partitionKey.LT(), rowKey.LT(), 2);
+		return WriteEntity(partitionKey.Text(), rowKey.Text(), 2);
 	}
 	
 	public int ReplaceEntity() {
-		if(entities.N() == 0)
+		if(entities.Size() == 0)
 		throw new StorageException(601, "There is no entity to operate. Please call GetEntity or ListEntities firstly.");
 		
-		return WriteEntity(partitionKey.LT(), rowKey.LT(), 1);
+		return WriteEntity(partitionKey.Text(), rowKey.Text(), 1);
 	}
 	
 	/// <summary>
 	/// Inserts a new entity from the working property list with the given keys; success is 201.
 	/// </summary>
-	public int SetHeader(string partition, string row) {
+	public int InsertEntity(string partition, string row) {
 		return WriteEntity(partition, row, 0);
 	}
 	
@@ -603,13 +603,13 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// The type is a code 0..7 matching the Edm names written in WriteEntity; e.g. 5 is Edm.Int32.
 	/// </summary>
 	public int AddProperty(string name, int type, string value) {
-		BinaryProperty property = new BinaryProperty();
+		EntityProperty property = new EntityProperty();
 		property.SetName(name);
-		property.SetRevision(type);
+		property.SetValueType(type);
 		
 		TextBuilder text = new TextBuilder();
-		text.eX(value);
-		property.AppendString(text.LT(), text.Lc());
+		text.Set(value);
+		property.AppendString(text.Text(), text.Length());
 		
 		properties.Add(property);
 		
@@ -624,19 +624,19 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		int result = 0;
 		
 		base.ResetState();
-		eI(4);
+		PerformAction(4);
 		
 		if(mode == 0) {
-			ValidStatusCodes.eX("201");
-			XK("POST");
+			ValidStatusCodes.Set("201");
+			SetVerb("POST");
 		}
 		else if(mode == 1) {
-			ValidStatusCodes.eX("204");
-			XK("PUT");
+			ValidStatusCodes.Set("204");
+			SetVerb("PUT");
 		}
 		else if(mode == 2) {
-			ValidStatusCodes.eX("204");
-			XK("MERGE");
+			ValidStatusCodes.Set("204");
+			SetVerb("MERGE");
 		}
 		
 		TextBuilder partitionText = new TextBuilder();
@@ -646,151 +646,151 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		
 		ValidateTableName();
 		
-		partitionText.eX(partition);
-		rowText.eX(row);
+		partitionText.Set(partition);
+		rowText.Set(row);
 		
 		// Only both keys empty is rejected; one empty key is still sent.
-		if(partitionText.Lc() == 0 && rowText.Lc() == 0)
+		if(partitionText.Length() == 0 && rowText.Length() == 0)
 		{
 			throw new StorageException(601, "The PartitionKey and RowKey you provided are invalid.");
 		}
 		
-		ResourcePath.eX("/");
-		ResourcePath.eR(tableName.LT());
+		ResourcePath.Set("/");
+		ResourcePath.Append(tableName.Text());
 		
 		if(mode == 1 || mode == 2) {
-			ResourcePath.eR("(PartitionKey='");
-			ResourcePath.eR(partition);
-			ResourcePath.eR("',");
-			ResourcePath.eR("RowKey='");
-			ResourcePath.eR(row);
-			ResourcePath.eR("')");
+			ResourcePath.Append("(PartitionKey='");
+			ResourcePath.Append(partition);
+			ResourcePath.Append("',");
+			ResourcePath.Append("RowKey='");
+			ResourcePath.Append(row);
+			ResourcePath.Append("')");
 		}
 
 		TextBuilder body = new TextBuilder();
-		body.eR("<?xml version=\"1.0\"?>");
-		body.eR("<entry xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" xmlns=\"http://www.w3.org/2005/Atom\">");
-		body.eR("<title />");
-		body.eR("<updated>");		
+		body.Append("<?xml version=\"1.0\"?>");
+		body.Append("<entry xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" xmlns=\"http://www.w3.org/2005/Atom\">");
+		body.Append("<title />");
+		body.Append("<updated>");		
 		
 		TextBuilder timestamp = new TextBuilder();
 		SetIsoTimestamp(timestamp);
 		
-		body.eR(timestamp.LT());
-		body.eR("</updated>");
-		body.eR("<author><name/></author>");
+		body.Append(timestamp.Text());
+		body.Append("</updated>");
+		body.Append("<author><name/></author>");
 		
 		// Updates carry the entity address as the Atom id; inserts leave it empty.
 		if(mode == 0) {
-			body.eR("<id />");
+			body.Append("<id />");
 		}
 		else {
-			body.eR("<id>");
-			body.eR(CanonicalResource.LT());
-			body.eR("</id>");
+			body.Append("<id>");
+			body.Append(TargetUrl.Text());
+			body.Append("</id>");
 		}
 		
-		body.eR("<content type=\"application/xml\">");
-		body.eR("<properties xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">");
-		body.eR("<d:RowKey xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
-		body.eR(System.Security.SecurityElement.Escape(row));
-		body.eR("</d:RowKey>");
-		body.eR("<d:PartitionKey xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
-		body.eR(System.Security.SecurityElement.Escape(partition));
-		body.eR("</d:PartitionKey>");
+		body.Append("<content type=\"application/xml\">");
+		body.Append("<properties xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">");
+		body.Append("<d:RowKey xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
+		body.Append(System.Security.SecurityElement.Escape(row));
+		body.Append("</d:RowKey>");
+		body.Append("<d:PartitionKey xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
+		body.Append(System.Security.SecurityElement.Escape(partition));
+		body.Append("</d:PartitionKey>");
 		
 		// typeName is reused across properties, so an unknown type code keeps the previous
 		// property's type.
 		TextBuilder typeName = new TextBuilder();
 		
-		for(int index = 0; index < properties.N(); index++) {
-			BinaryProperty property = (BinaryProperty)properties.H(index);
-			body.eR("<d:");
-			body.eR(property.GetName());
+		for(int index = 0; index < properties.Size(); index++) {
+			EntityProperty property = (EntityProperty)properties.ItemAt(index);
+			body.Append("<d:");
+			body.Append(property.GetName());
 			
-			switch(property.GetRevision()) {
+			switch(property.GetValueType()) {
 				case 0:
-					typeName.eX("Edm.Binary");
+					typeName.Set("Edm.Binary");
 					break;
 				case 1:
-					typeName.eX("Edm.Boolean");
+					typeName.Set("Edm.Boolean");
 					break;
 				case 2:
-					typeName.eX("Edm.DateTime");
+					typeName.Set("Edm.DateTime");
 					break;
 				case 3:
-					typeName.eX("Edm.Double");
+					typeName.Set("Edm.Double");
 					break;
 				case 4:
-					typeName.eX("Edm.Guid");
+					typeName.Set("Edm.Guid");
 					break;
 				case 5:
-					typeName.eX("Edm.Int32");
+					typeName.Set("Edm.Int32");
 					break;
 				case 6:
-					typeName.eX("Edm.Int64");
+					typeName.Set("Edm.Int64");
 					break;
 				case 7:
-					typeName.eX("Edm.String");
+					typeName.Set("Edm.String");
 					break;
 			}
 			
-			if(typeName.Lc() > 0) {
-				body.eR(" m:type=\"");
-				body.eR(typeName.LT());
-				body.eR("\" xmlns:m=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\"");
+			if(typeName.Length() > 0) {
+				body.Append(" m:type=\"");
+				body.Append(typeName.Text());
+				body.Append("\" xmlns:m=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\"");
 			}
 			
-			body.eR(" xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
+			body.Append(" xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
 			TextBuilder valueText = new TextBuilder();
-			valueText.ey(property.GetData());
-			body.eR(System.Security.SecurityElement.Escape(valueText.LT()));
+			valueText.AppendBytes(property.GetData());
+			body.Append(System.Security.SecurityElement.Escape(valueText.Text()));
 			
-			body.eR("</d:");
-			body.eR(property.GetName());
+			body.Append("</d:");
+			body.Append(property.GetName());
 			
-			body.eR(">");
+			body.Append(">");
 		}
 		
-		body.eR("</properties>");
-		body.eR("</content>");
-		body.eR("</entry>");
+		body.Append("</properties>");
+		body.Append("</content>");
+		body.Append("</entry>");
 		
-		XR(body.Lf());
+		SetRequestBody(body.ToBytes());
 		
 		base.SetDateHeader();
 		base.SetVersionHeader();
 		base.SetDataServiceHeaders();
 		
 		TextBuilder length = new TextBuilder();
-		length.ee(body.Lc());
-		base.SetHeader("Content-Length", length.LT());
+		length.Append(body.Length());
+		base.SetHeader("Content-Length", length.Text());
 		base.SetHeader("Content-Type", "application/atom+xml");
 		
 		// Inserts send no If-Match; updates without an etag use "*" and overwrite whatever version
 		// exists.
-		if(mode != 0 && etag.Lc() > 0) {
-			base.SetHeader("If-Match", etag.LT());
+		if(mode != 0 && etag.Length() > 0) {
+			base.SetHeader("If-Match", etag.Text());
 		}
 		else if(mode != 0) {
 			base.SetHeader("If-Match", "*");
 		}
 		
 		base.AddTimeoutQuery();
-		BuildResourcePath(CanonicalResource);
+		BuildRequestUrl(TargetUrl);
 		
 		try {
-			LH(CanonicalResource.LT());	
+			SendPost(TargetUrl.Text());	
 	    }
 	    catch (StorageException ex) {
             TextBuilder error = new TextBuilder();
             ParseErrorResponse(error);
 
-            if(error.ew("")) {
+            if(error.EqualsIgnoreCase("")) {
                 throw ex;
             }
 
-            throw new StorageException(601, error.LT());
+            throw new StorageException(601, error.Text());
         }	
 		
 		base.ValidateResponseStatus();
@@ -810,13 +810,13 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// Only "QueryString" is handled here; a set stores it for the next listing request.
 	/// </summary>
 	protected internal override string GetProperty(ParameterArgs args) {
-		if(args.K("QueryString")) {
-			if(args.G()) {
-				return queryString.LT();
+		if(args.IsNamed("QueryString")) {
+			if(args.IsQuery()) {
+				return queryString.Text();
 			}
 			else {
-				queryString.eX(args.U());
-				return ConfigurationProvider.kj;
+				queryString.Set(args.GetStringValue());
+				return ConfigurationProvider.EmptyResult;
 			}
 		}
 		else return base.GetProperty(args);
@@ -825,18 +825,18 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// <summary>
 	/// A missing node leaves the target empty instead of failing.
 	/// </summary>
-	private int ReadNodeValue(TextBuilder target, HttpRequest reader, string basePath, string path) {
+	private int ReadNodeValue(TextBuilder target, XmlDocumentReader reader, string basePath, string path) {
 		TextBuilder fullPath = new TextBuilder();
 		int result = 0;
 		
-		target.LI();
+		target.Clear();
 		
-		fullPath.eX(basePath);
-		fullPath.eR(path);
+		fullPath.Set(basePath);
+		fullPath.Append(path);
 		
 		try {
-			reader.eT(fullPath.LT());
-			target.eX(reader.eB());
+			reader.SelectPath(fullPath.Text());
+			target.Set(reader.GetText());
 	    }
 	    catch (StorageException) {}	
 		
@@ -847,7 +847,7 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// Reads entries at 1-based XPath indexes until one is missing; kind 0 fills tables, kind 1
 	/// fills entities and their property sets.
 	/// </summary>
-	private int ParseFeed(HttpRequest reader, bool single, int kind) {
+	private int ParseFeed(XmlDocumentReader reader, bool single, int kind) {
 		int result = 0;
 		bool found = true;
 		TextBuilder path = new TextBuilder();
@@ -855,16 +855,16 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 		
 		do
 		{
-			if(single) path.eX("/entry");
+			if(single) path.Set("/entry");
 			else {
-				path.eX("/feed/entry[");
-				path.ee(index);
-				path.eR("]");
+				path.Set("/feed/entry[");
+				path.Append(index);
+				path.Append("]");
 			}
 			
 			try
 			{
-				reader.eT(path.LT());	
+				reader.SelectPath(path.Text());	
 			}
 			catch (StorageException)
 			{
@@ -882,140 +882,140 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 				TextBuilder id = new TextBuilder();
 				TextBuilder entryEtag = new TextBuilder();
 				
-				ReadNodeValue(id, reader, path.LT(), "/id");
+				ReadNodeValue(id, reader, path.Text(), "/id");
 				
-				ReadNodeValue(updated, reader, path.LT(), "/updated");
+				ReadNodeValue(updated, reader, path.Text(), "/updated");
 			
-				ReadAttribute(entryEtag, reader, path.LT(), "", "etag");
+				ReadAttribute(entryEtag, reader, path.Text(), "", "etag");
 
 				// An entry found without its properties node means a cut-off response and aborts
 				// the parse.
-				path.eR("/content/m:properties");
+				path.Append("/content/m:properties");
 				
 				try {
-					reader.eT(path.LT());
+					reader.SelectPath(path.Text());
 			    }
 			    catch(StorageException) {
 			        throw new StorageException(601, "Interrupted response xml.");
 			    }
 				
-				ItemContainer container = new ItemContainer();
+				EntityPropertySet container = new EntityPropertySet();
 				TextBuilder propertyName = new TextBuilder();
 				TextBuilder propertyType = new TextBuilder();
 				
-				int count = reader.eN();
+				int count = reader.GetChildCount();
 				string entryTableName = "";
 				
 				for(int i = 0; i < count; i++) {
-					PageEntry node = (PageEntry)reader.eL().H(i);
+					XmlElementEntry node = (XmlElementEntry)reader.GetChildren().ItemAt(i);
 					
 				    // Key and table-name nodes are taken out so they are not written back as
 				    // ordinary properties.
-				    if (node.Lf().Equals("d:PartitionKey")) {
-				        entryPartitionKey = node.ee();
+				    if (node.GetName().Equals("d:PartitionKey")) {
+				        entryPartitionKey = node.GetText();
 						continue;
 				    }
 
-				    if (node.Lf().Equals("d:RowKey")) {
-                        entryRowKey = node.ee();
+				    if (node.GetName().Equals("d:RowKey")) {
+                        entryRowKey = node.GetText();
 						continue;
 				    }
 
-				    if (node.Lf().Equals("d:TableName")) {
-                        entryTableName = node.ee();
+				    if (node.GetName().Equals("d:TableName")) {
+                        entryTableName = node.GetText();
 						continue;
 				    }
 					
-					BinaryProperty property = new BinaryProperty();
+					EntityProperty property = new EntityProperty();
 
-					propertyName.eX(node.Lf());
+					propertyName.Set(node.GetName());
 					// Drops the two-character "d:" prefix; the service-set timestamp is skipped so
 					// it is never sent back.
-					propertyName.ev(2);
+					propertyName.RemoveFirst(2);
 					
-					if(propertyName.ej("timestamp")) {
+					if(propertyName.Matches("timestamp")) {
 						continue;
 					}
 					
-					property.SetName(propertyName.LT());
+					property.SetName(propertyName.Text());
 					
-					ReadAttribute(propertyType, reader, path.LT(), node.Lf(), "type");
+					ReadAttribute(propertyType, reader, path.Text(), node.GetName(), "type");
 					
 					TextBuilder text = new TextBuilder();
-					text.eX(propertyType.LT());
+					text.Set(propertyType.Text());
 					
-					if(text.ew("Edm.Binary")) {
-						property.SetRevision(0);	
+					if(text.EqualsIgnoreCase("Edm.Binary")) {
+						property.SetValueType(0);	
 					}
-					else if(text.ew("Edm.Boolean")) {
-						property.SetRevision(1);	
+					else if(text.EqualsIgnoreCase("Edm.Boolean")) {
+						property.SetValueType(1);	
 					}
-					else if(text.ew("Edm.DateTime")) {
-						property.SetRevision(2);	
+					else if(text.EqualsIgnoreCase("Edm.DateTime")) {
+						property.SetValueType(2);	
 					}
-					else if(text.ew("Edm.Double")) {
-						property.SetRevision(3);	
+					else if(text.EqualsIgnoreCase("Edm.Double")) {
+						property.SetValueType(3);	
 					}
-					else if(text.ew("Edm.Guid")) {
-						property.SetRevision(4);	
+					else if(text.EqualsIgnoreCase("Edm.Guid")) {
+						property.SetValueType(4);	
 					}
-					else if(text.ew("Edm.Int32")) {
-						property.SetRevision(5);	
+					else if(text.EqualsIgnoreCase("Edm.Int32")) {
+						property.SetValueType(5);	
 					}
-					else if(text.ew("Edm.Int64")) {
-						property.SetRevision(6);	
+					else if(text.EqualsIgnoreCase("Edm.Int64")) {
+						property.SetValueType(6);	
 					}
 					else {
-						property.SetRevision(7);	
+						property.SetValueType(7);	
 					}
 
-					text.eX(node.ee());
+					text.Set(node.GetText());
 
-					property.AppendString(text.LT(), text.Lc());
+					property.AppendString(text.Text(), text.Length());
 					
 					container.GetItems().Add(property);
 				}
 
 				if(kind == 0) {
-					ConnectionTarget table = new ConnectionTarget();
+					TableEntry table = new TableEntry();
 					
 					TextBuilder formatted = new TextBuilder();
 					
-					table.SetAddress(entryTableName);
-					table.SetPort(id.LT());
+					table.SetName(entryTableName);
+					table.SetUrl(id.Text());
 					
-					BuildUriWithOptions(formatted, updated.LT(), false);
+					FormatDate(formatted, updated.Text(), false);
 					
-					table.SetLabel(formatted.LT());
+					table.SetLastModified(formatted.Text());
 					
 					tables.Add(table);
 					
-					RaiseTableList(table.GetAddress(), table.GetPort(), table.GetLabel());
+					RaiseTableList(table.GetName(), table.GetUrl(), table.GetLastModified());
 				}
 				else if(kind == 1) {
-					AccessRecord record = new AccessRecord();
+					EntityRecord record = new EntityRecord();
 					
 					TextBuilder formatted = new TextBuilder();
 					
-					record.SetValue(id.LT());
+					record.SetUrl(id.Text());
 					
-					BuildUriWithOptions(formatted, updated.LT(), false);
+					FormatDate(formatted, updated.Text(), false);
 					
-					record.SetName(formatted.LT());
-					record.SetExtra(entryEtag.LT());
-					record.SetKind(entryPartitionKey);
-					record.SetScope(entryRowKey);
+					record.SetLastModified(formatted.Text());
+					record.SetEtag(entryEtag.Text());
+					record.SetPartitionKey(entryPartitionKey);
+					record.SetRowKey(entryRowKey);
 					
 					entities.Add(record);
 					
-					RaiseEntityList(record.GetKind(), record.GetScope(), record.GetValue(), record.GetName());
+					RaiseEntityList(record.GetPartitionKey(), record.GetRowKey(), record.GetUrl(), record.GetLastModified());
 					
 					TextBuilder key = new TextBuilder();
-					key.eX(entryPartitionKey);
-					key.eR("_");
-					key.eR(entryRowKey);
+					key.Set(entryPartitionKey);
+					key.Append("_");
+					key.Append(entryRowKey);
 					
-					container.SetName(key.LT());
+					container.SetKey(key.Text());
 					
 					entityProperties.Add(container);
 				}
@@ -1031,39 +1031,39 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// An empty node name reads the attribute from the entry node itself; returns 601 when the node
 	/// cannot be found.
 	/// </summary>
-	private int ReadAttribute(TextBuilder target, HttpRequest reader, string basePath, string nodeName, string attribute) {
-		target.LI();
+	private int ReadAttribute(TextBuilder target, XmlDocumentReader reader, string basePath, string nodeName, string attribute) {
+		target.Clear();
 		
 		int result = 0;
 		
 		TextBuilder path = new TextBuilder();
-		path.eX(nodeName);
+		path.Set(nodeName);
 		
-		if(path.Lc() > 0) {
-			path.eX(basePath);
-			path.eR("/");
-			path.eR(nodeName);
+		if(path.Length() > 0) {
+			path.Set(basePath);
+			path.Append("/");
+			path.Append(nodeName);
 		}
 		else {
-			path.eX(basePath);
+			path.Set(basePath);
 		}
 		
 		try {
-			reader.eT(path.LT());
+			reader.SelectPath(path.Text());
 	    }
 	    catch (StorageException) {
 			return 601;
 		}
 		
-		for(int i = 0; i < reader.acn.N(); i++) {
-			if(reader.eD(i).Equals(attribute)) {
-				target.eX(reader.ev(i));
+		for(int i = 0; i < reader.attributes.Size(); i++) {
+			if(reader.GetAttributeName(i).Equals(attribute)) {
+				target.Set(reader.GetAttributeValue(i));
 				break;
 			}
 		}
 		
 		// Moves the reader back to the base node so later relative reads start from the entry.
-		reader.eT(basePath);
+		reader.SelectPath(basePath);
 		
 		return result;
 	}
@@ -1073,20 +1073,20 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// passes and "1Orders" fails.
 	/// </summary>
 	private void ValidateTableName() {
-		if(tableName.Lc() == 0) {
+		if(tableName.Length() == 0) {
 			throw new StorageException(604, "Table name is not set.");
 		}
 		
-		if(tableName.Lc() < 3 || tableName.Lc() > 63) {
+		if(tableName.Length() < 3 || tableName.Length() > 63) {
 			throw new StorageException(604, "Table names must be from 3 through 63 characters long.");
 		}
 		
-		if(tableName.eq(0) >= '0' && tableName.eq(0) <= '9') {
+		if(tableName.CharAt(0) >= '0' && tableName.CharAt(0) <= '9') {
 			throw new StorageException(604, "A table name may not begin with a numeric character.");
 		}
 		
-		for(int i = 0; i < tableName.Lc(); i++) {
-			if(!IsAlphanumeric(tableName.eq(i))) {
+		for(int i = 0; i < tableName.Length(); i++) {
+			if(!IsAlphanumeric(tableName.CharAt(i))) {
 				throw new StorageException(604, "Table names may contain only alphanumeric characters.");
 			}
 		}
@@ -1101,37 +1101,37 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	/// leaves its token empty.
 	/// </summary>
 	private void ReadContinuationHeaders() {
-		StringSplitter lines = new StringSplitter(((BaseTransport)this).Xe(), "\r\n");
+		StringSplitter lines = new StringSplitter(((BaseTransport)this).GetResponseHeaders(), "\r\n");
 		TextBuilder value = new TextBuilder();
 		TextBuilder name = new TextBuilder();
 		int colon = -1;
 		
-		while(lines.Lc()) {
-			value.eX(lines.Lf());
-			value.eR();
+		while(lines.HasNext()) {
+			value.Set(lines.Next());
+			value.ToLower();
 			
-			name.eX(value.LT());
-			name.eR();
+			name.Set(value.Text());
+			name.ToLower();
 			
 			// A line without a colon gives -1, so the name becomes empty and the whole line is
 			// kept as value.
-			colon = name.eB(':');
-			name.B(0, colon);
-			value.eH(colon + 1);
-			value.Lz();
+			colon = name.IndexOf(':');
+			name.KeepRange(0, colon);
+			value.KeepFrom(colon + 1);
+			value.TrimSpaces();
 		
-			if(name.ew("x-ms-continuation-NextTableName")) {
-				nextTableName.eX(value.LT());
+			if(name.EqualsIgnoreCase("x-ms-continuation-NextTableName")) {
+				nextTableName.Set(value.Text());
 				continue;
 			}
 	
-			if(name.ew("x-ms-continuation-NextPartitionKey")) {
-				nextPartitionKey.eX(value.LT());
+			if(name.EqualsIgnoreCase("x-ms-continuation-NextPartitionKey")) {
+				nextPartitionKey.Set(value.Text());
 				continue;
 			}
 	
-			if(name.ew("x-ms-continuation-NextRowKey")) {
-				nextRowKey.eX(value.LT());
+			if(name.EqualsIgnoreCase("x-ms-continuation-NextRowKey")) {
+				nextRowKey.Set(value.Text());
 				continue;
 			}
 		}
@@ -1143,10 +1143,10 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 	private int FindPropertySet(string key) {
 		int found = -1;
 		
-		for(int i = 0; i < entityProperties.N(); i++) {
-			ItemContainer container = (ItemContainer)entityProperties.H(i);
+		for(int i = 0; i < entityProperties.Size(); i++) {
+			EntityPropertySet container = (EntityPropertySet)entityProperties.ItemAt(i);
 			
-			if(M(key, container.GetName()) == 0) {
+			if(CompareIgnoreCase(key, container.GetKey()) == 0) {
 				found = i;
 				break;
 			}

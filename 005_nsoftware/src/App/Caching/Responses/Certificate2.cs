@@ -4,7 +4,7 @@ using App.Caching.Responses;
 namespace App.Caching.Responses
 {
 
-	internal sealed class Certificate2 : CertificateBase, IDescriptiveObject, IDisposable
+	internal sealed class Certificate2 : DescriptiveObjectBase, IDescriptiveObject, IDisposable
 	{
 		string[] IDescriptiveObject.GetDescriptiveProps() 
 		{
@@ -22,8 +22,8 @@ namespace App.Caching.Responses
 
 		public void Dispose()
 		{
-			if (client != null) {
-				client.Close();
+			if (storeProvider != null) {
+				storeProvider.Close();
 			}
 		}
 
@@ -37,23 +37,23 @@ namespace App.Caching.Responses
 			this.certificateData = Base64Helper.Copy(certificateData);
 			accessPassword = storePassword;
 			if (storeType == 11 || storeType == 12) {
-				client = new BundleStoreProvider();
+				storeProvider = new BundleStoreProvider();
 			} else if (ConfigurationProvider.UseAlternateStore) {
-				client = new AlternateStoreProvider();
+				storeProvider = new AlternateStoreProvider();
 			} else if (storeType == 0 || storeType == 1) {
-				client = new SystemStoreProvider();
+				storeProvider = new SystemStoreProvider();
 			} else if (storeType >= 6) {
-				client = new KeyFileStoreProvider();
+				storeProvider = new KeyFileStoreProvider();
 				if (store.Length > 0 && storeType != 6 && storeType != 8) {
 					this.certificateData = Base64Helper.Copy(store);
 				}
 			} else if (storeType == 3 || storeType == 2) {
-				client = new PfxStoreProvider();
+				storeProvider = new PfxStoreProvider();
 			} else {
 				throw new StorageException(271, "Store type not supported.");
 			}
-			client.Open(storeType, store, storePassword);
-			entity = client.Load(subject, certificateData);
+			storeProvider.Open(storeType, store, storePassword);
+			entity = storeProvider.Load(subject, certificateData);
 			requestedSubject = subject;
 			loaded = true;
 		}
@@ -61,10 +61,10 @@ namespace App.Caching.Responses
 		public Certificate2() 
 		{
 			editable = true;
-			entity = new ITableEntity();
+			entity = new CertificateInfo();
 		}
 
-		public Certificate2(ITableEntity entity) 
+		public Certificate2(CertificateInfo entity) 
 		{
 			this.entity = entity;
 			editable = false;
@@ -100,9 +100,9 @@ namespace App.Caching.Responses
 		{
 		}
 
-		public IAzureClient GetProvider() 
+		public ICertificateStore GetProvider() 
 		{
-			return client;
+			return storeProvider;
 		}
 
 		public byte[] GetStoreData() 
@@ -110,7 +110,7 @@ namespace App.Caching.Responses
 			return storeData;
 		}
 
-		public string GetAlias() 
+		public string GetStorePassword() 
 		{
 			return storePassword;
 		}
@@ -144,7 +144,7 @@ namespace App.Caching.Responses
 			storeData = Base64Helper.CopyRange(buffer, offset, length);
 		}
 
-		public void SetAlias(string password) 
+		public void SetStorePassword(string password) 
 		{
 			if (loaded) {
 				throw new StorageException(290, "This field cannot be set if a certificate is already loaded.");
@@ -152,29 +152,29 @@ namespace App.Caching.Responses
 			storePassword = password;
 			accessPassword = password;
 			if (ConfigurationProvider.UseAlternateStore) {
-				client = new AlternateStoreProvider();
+				storeProvider = new AlternateStoreProvider();
 			} else if (storeType == 0 || storeType == 1) {
-				client = new SystemStoreProvider();
+				storeProvider = new SystemStoreProvider();
 			} else if (storeType >= 6) {
-				client = new KeyFileStoreProvider();
+				storeProvider = new KeyFileStoreProvider();
 				if (storeData.Length > 0 && storeType != 6 && storeType != 8) {
 					certificateData = Base64Helper.Copy(storeData);
 				}
 			} else if (storeType == 3 || storeType == 2) {
-				client = new PfxStoreProvider();
+				storeProvider = new PfxStoreProvider();
 			} else {
 				throw new StorageException(271, "Store type not supported.");
 			}
-			client.Open(storeType, storeData, password);
+			storeProvider.Open(storeType, storeData, password);
 		}
 
-		public void SetPassword(string subject) 
+		public void SetSubject(string subject) 
 		{
 			if (loaded) {
 				throw new StorageException(290, "This field cannot be set if a certificate is already loaded.");
 			}
 			this.subject = subject;
-			entity = client.Load(subject, certificateData);
+			entity = storeProvider.Load(subject, certificateData);
 			loaded = true;
 		}
 
@@ -184,7 +184,7 @@ namespace App.Caching.Responses
 				throw new StorageException(290, "This field cannot be set if a certificate is already loaded.");
 			}
 			certificateData = Base64Helper.Copy(data);
-			entity = client.Load(subject, data);
+			entity = storeProvider.Load(subject, data);
 			loaded = true;
 		}
 
@@ -194,17 +194,17 @@ namespace App.Caching.Responses
 				throw new StorageException(290, "This field cannot be set if a certificate is already loaded.");
 			}
 			certificateData = Base64Helper.CopyRange(buffer, offset, length);
-			entity = client.Load(subject, certificateData);
+			entity = storeProvider.Load(subject, certificateData);
 			loaded = true;
 		}
 
 		public Certificate2[] GetChain() 
 		{
-			if (client == null) {
+			if (storeProvider == null) {
 				return null;
 			}
 			try {
-				return client.GetChain(entity.GetHandle());
+				return storeProvider.GetChain(entity.GetHandle());
 			} catch (Exception ex) {
 				throw new StorageException(274, "Unable to retrieve certificate chain: " + StorageException.GetMessage(ex));
 			}
@@ -220,9 +220,9 @@ namespace App.Caching.Responses
 		private string subject = Defaults.EmptyString;
 		private int keyAlgorithmCode = -1;
 		private int storeType = 0;
-		private ITableEntity entity = null;
+		private CertificateInfo entity = null;
 		private ItemList attributes = null;
-		private IAzureClient client = null;
+		private ICertificateStore storeProvider = null;
 		private bool editable = false;
 		private bool loaded = false;
 		public static string DsaAlgorithmName = "X957_DSA";
@@ -248,15 +248,15 @@ namespace App.Caching.Responses
 			return entity.GetRawData();
 		}
 
-		public string GetExtensionNames() 
+		public string GetExtendedKeyUsage() 
 		{
 			string names = Defaults.EmptyString;
-			byte[] value = this.FindAttributeValue(ExtensionOids.ExtensionNames);
+			byte[] value = this.FindAttributeValue(ExtensionOids.ExtendedKeyUsage);
 			if (value != null && value.Length > 0) {
-				ExtensionNameList list = new ExtensionNameList();
+				ExtendedKeyUsageList list = new ExtendedKeyUsageList();
 				list.Decode(value);
 				for (int i = 0; i < list.Count(); i++) {
-					ExtensionNameEntry entry = (ExtensionNameEntry) list.Get(i);
+					ExtendedKeyUsageEntry entry = (ExtendedKeyUsageEntry) list.Get(i);
 					if (entry.Name != null) {
 						if (names.Length > 0) {
 							names += ", ";
@@ -402,43 +402,43 @@ namespace App.Caching.Responses
 
 		public string GetKeyUsageDescription() 
 		{
-			if (client == null) {
+			if (storeProvider == null) {
 				return "";
 			}
-			return client.GetKeyUsageDescription(entity.GetHandle());
+			return storeProvider.GetKeyUsageDescription(entity.GetHandle());
 		}
 
 		public bool HasPrivateKey() 
 		{
-			if (client == null) {
+			if (storeProvider == null) {
 				return false;
 			}
-			return client.HasPrivateKey(entity.GetHandle());
+			return storeProvider.HasPrivateKey(entity.GetHandle());
 		}
 
 		public string GetFriendlyName() 
 		{
-			if (client == null) {
+			if (storeProvider == null) {
 				return "";
 			}
-			return client.GetFriendlyName(entity.GetHandle(), accessPassword);
+			return storeProvider.GetFriendlyName(entity.GetHandle(), accessPassword);
 		}
 
 		public string GetStoreSecret() 
 		{
-			if (client == null) {
+			if (storeProvider == null) {
 				return "";
 			}
-			return client.GetStoreSecret(subject, certificateData);
+			return storeProvider.GetStoreSecret(subject, certificateData);
 		}
 
 		public int GetKeyAlgorithmCode() 
 		{
-			if (client == null) {
+			if (storeProvider == null) {
 				return 0;
 			}
 			if (keyAlgorithmCode == -1) {
-				keyAlgorithmCode = client.GetKeyAlgorithmCode();
+				keyAlgorithmCode = storeProvider.GetKeyAlgorithmCode();
 				if (keyAlgorithmCode == -1) {
 					string algorithm = GetSignatureAlgorithm();
 					if (algorithm == null || algorithm.Length == 0) {
@@ -596,28 +596,28 @@ namespace App.Caching.Responses
 			return entity.GetOid();
 		}
 
-		public IAsyncChannel GetPublicKey() 
+		public IPublicKey GetPublicKey() 
 		{
-			if (client == null) {
+			if (storeProvider == null) {
 				return null;
 			}
-			return client.GetPublicKey(entity.GetHandle(), accessPassword);
+			return storeProvider.GetPublicKey(entity.GetHandle(), accessPassword);
 		}
 
-		public IByteStream GetPrivateKey() 
+		public IPrivateKey GetPrivateKey() 
 		{
-			if (client == null) {
+			if (storeProvider == null) {
 				return null;
 			}
-			return client.GetPrivateKey(subject, certificateData);
+			return storeProvider.GetPrivateKey(subject, certificateData);
 		}
 
 		public System.IntPtr GetHandlePointer() 
 		{
-			if (client == null) {
+			if (storeProvider == null) {
 				return System.IntPtr.Zero;
 			}
-			return client.GetHandlePointer();
+			return storeProvider.GetHandlePointer();
 		}
 
 		public string GetSshPublicKey() 
@@ -625,17 +625,17 @@ namespace App.Caching.Responses
 			string fingerprint = Defaults.EmptyString;
 			try {
 				BlobWriter writer = new BlobWriter();
-				IByteStream key = GetPrivateKey();
+				IPrivateKey key = GetPrivateKey();
 				if (key == null && GetStoreSecret().Length > 0) {
 					Certificate2 secretCertificate = new Certificate2(Base64Helper.Decode(GetStoreSecret()));
 					key = secretCertificate.GetPrivateKey();
 				}
 				if (key != null) {
 					if (GetKeyAlgorithmCode() == 1) {
-						IBlobQuery rsaKey = (IBlobQuery) ((IByteStream) key);
+						IRsaKey rsaKey = (IRsaKey) ((IPrivateKey) key);
 						if (rsaKey == null && GetStoreSecret().Length > 0) {
 							Certificate2 fallback = new Certificate2(Base64Helper.Decode(GetStoreSecret()));
-							rsaKey = (IBlobQuery) fallback.GetPrivateKey();
+							rsaKey = (IRsaKey) fallback.GetPrivateKey();
 						}
 						if (rsaKey != null) {
 							writer.WriteString("ssh-rsa");
@@ -643,7 +643,7 @@ namespace App.Caching.Responses
 							writer.WriteBytes(rsaKey.GetModulus().ToByteArray());
 						}
 					} else if (GetKeyAlgorithmCode() == 2) {
-						IStreamSource dsaKey = (IStreamSource) ((IByteStream) key);
+						IDsaKey dsaKey = (IDsaKey) ((IPrivateKey) key);
 						if (dsaKey != null) {
 							writer.WriteString("");
 							writer.WriteBytes(dsaKey.GetParameters().GetP().ToByteArray());

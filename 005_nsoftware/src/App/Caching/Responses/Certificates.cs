@@ -9,14 +9,14 @@ using System.Text;
 
 namespace App.Caching.Responses
 {
-    internal interface IAsyncChannel { }
-    internal interface IByteStream { }
+    internal interface IPublicKey { }
+    internal interface IPrivateKey { }
     internal interface IAsyncResult2 { }
     internal interface IRequestOptions { }
     internal interface IAuthInfo { }
 
     // Base of Certificate2, FirewallSettings and NameValuePair.
-    internal class CertificateBase : IDisposable, IDescriptiveObject
+    internal class DescriptiveObjectBase : IDisposable, IDescriptiveObject
     {
         public virtual object Clone() { return MemberwiseClone(); }
         public void Dispose() { }
@@ -25,13 +25,13 @@ namespace App.Caching.Responses
     }
 
     // One certificate, held by the framework's X509Certificate2 (empty until loaded).
-    internal class ITableEntity
+    internal class CertificateInfo
     {
         internal X509Certificate2 cert;
         string issuer;
 
-        public ITableEntity() { }
-        public ITableEntity(X509Certificate2 cert) { this.cert = cert; }
+        public CertificateInfo() { }
+        public CertificateInfo(X509Certificate2 cert) { this.cert = cert; }
 
         public IntPtr GetHandle() { return cert == null ? IntPtr.Zero : cert.Handle; }
         public byte[] GetRawData() { return cert == null ? Defaults.EmptyBytes : cert.RawData; }
@@ -81,7 +81,7 @@ namespace App.Caching.Responses
     {
         internal static readonly string KeyUsage = "2.5.29.15";
         internal static readonly string CertificatePolicies = "2.5.29.32";
-        internal static readonly string ExtensionNames = "2.5.29.37";
+        internal static readonly string ExtendedKeyUsage = "2.5.29.37";
     }
 
     internal static class DateHelper
@@ -114,7 +114,7 @@ namespace App.Caching.Responses
                 int start = pos++;
                 int length = ReadLength(data, ref pos);
                 pos += length;
-                items.Add(Base64Helper.y(data, start, pos - start));
+                items.Add(Base64Helper.SubArray(data, start, pos - start));
             }
             return items;
         }
@@ -194,17 +194,17 @@ namespace App.Caching.Responses
         }
     }
 
-    internal class ExtensionNameEntry { public string Name; }
+    internal class ExtendedKeyUsageEntry { public string Name; }
 
-    internal class ExtensionNameList
+    internal class ExtendedKeyUsageList
     {
-        readonly List<ExtensionNameEntry> items = new List<ExtensionNameEntry>();
+        readonly List<ExtendedKeyUsageEntry> items = new List<ExtendedKeyUsageEntry>();
         public int Count() { return items.Count; }
         public object Get(int index) { return items[index]; }
         public void Decode(byte[] value)
         {
             int pos = 0;
-            foreach (byte[] oid in Der.ReadSequence(value, ref pos, 0x30)) items.Add(new ExtensionNameEntry { Name = Der.Oid(oid) });
+            foreach (byte[] oid in Der.ReadSequence(value, ref pos, 0x30)) items.Add(new ExtendedKeyUsageEntry { Name = Der.Oid(oid) });
         }
     }
 
@@ -223,7 +223,7 @@ namespace App.Caching.Responses
     }
 
     // RSA public key numbers (big-endian from the framework, BigInteger wants little-endian).
-    internal class RsaKeyNumbers : IBlobQuery
+    internal class RsaKeyNumbers : IRsaKey
     {
         readonly RSAParameters parameters;
         public RsaKeyNumbers(RSAParameters parameters) { this.parameters = parameters; }
@@ -256,7 +256,7 @@ namespace App.Caching.Responses
         public BigInteger GetY() { return Number(parameters.Y); }
     }
 
-    internal class DsaKeyNumbers : IStreamSource
+    internal class DsaKeyNumbers : IDsaKey
     {
         readonly DsaParameterSet parameters;
         public DsaKeyNumbers(DSAParameters parameters) { this.parameters = new DsaParameterSet(parameters); }
@@ -268,7 +268,7 @@ namespace App.Caching.Responses
     }
 
     // Certificate stores, by store type, over X509Store and X509Certificate2.
-    internal abstract class CertificateStoreProvider : IAzureClient
+    internal abstract class CertificateStoreProvider : ICertificateStore
     {
         protected int storeType;
         protected byte[] store = new byte[0];
@@ -283,7 +283,7 @@ namespace App.Caching.Responses
             this.password = password ?? "";
         }
 
-        public ITableEntity Load(string subject, byte[] data)
+        public CertificateInfo Load(string subject, byte[] data)
         {
             try {
                 loaded = Find(subject ?? "", data);
@@ -292,7 +292,7 @@ namespace App.Caching.Responses
                 throw new StorageException(e, 270, "Cannot load certificate: " + e.Message);
             }
             if (loaded == null && !string.IsNullOrEmpty(subject)) throw new StorageException(270, "Certificate not found: " + subject);
-            return new ITableEntity(loaded);
+            return new CertificateInfo(loaded);
         }
 
         protected abstract X509Certificate2 Find(string subject, byte[] data);
@@ -316,11 +316,11 @@ namespace App.Caching.Responses
             chain.ChainPolicy.RevocationMode = X509RevocationMode.NoCheck;
             chain.Build(loaded);
             List<Certificate2> result = new List<Certificate2>();
-            foreach (X509ChainElement element in chain.ChainElements) result.Add(new Certificate2(new ITableEntity(element.Certificate)));
+            foreach (X509ChainElement element in chain.ChainElements) result.Add(new Certificate2(new CertificateInfo(element.Certificate)));
             return result.ToArray();
         }
 
-        public string GetKeyUsageDescription(IntPtr certificate) { return loaded == null ? "" : new ITableEntity(loaded).GetKeyUsageBitsText(); }
+        public string GetKeyUsageDescription(IntPtr certificate) { return loaded == null ? "" : new CertificateInfo(loaded).GetKeyUsageBitsText(); }
         public bool HasPrivateKey(IntPtr certificate) { return loaded != null && loaded.HasPrivateKey; }
         public string GetFriendlyName(IntPtr certificate, string password) { return loaded == null ? "" : loaded.FriendlyName; }
         public string GetStoreSecret(string subject, byte[] data) { return ""; }
@@ -330,8 +330,8 @@ namespace App.Caching.Responses
             string oid = loaded.PublicKey.Oid.Value;
             return oid == "1.2.840.113549.1.1.1" ? 1 : oid == "1.2.840.10040.4.1" ? 2 : -1;
         }
-        public IAsyncChannel GetPublicKey(IntPtr certificate, string password) { return null; }
-        public IByteStream GetPrivateKey(string subject, byte[] data)
+        public IPublicKey GetPublicKey(IntPtr certificate, string password) { return null; }
+        public IPrivateKey GetPrivateKey(string subject, byte[] data)
         {
             if (loaded == null || !loaded.HasPrivateKey) return null;
             RSA rsa = loaded.PrivateKey as RSA;
@@ -346,21 +346,21 @@ namespace App.Caching.Responses
 
         // The members below are not used by this library.
         static Exception NotUsed() { return new StorageException(271, "Not supported by this certificate store."); }
-        public void Open(string host, int port, int timeout, Certificate2 certificate, ITableEntity entity, ItemList items, string user, int flags, string password) { throw NotUsed(); }
-        public void Reopen(string host, int port, int timeout, Certificate2 certificate, ITableEntity entity, ItemList items, string user, int flags, string password) { throw NotUsed(); }
+        public void Open(string host, int port, int timeout, Certificate2 certificate, CertificateInfo entity, ItemList items, string user, int flags, string password) { throw NotUsed(); }
+        public void Reopen(string host, int port, int timeout, Certificate2 certificate, CertificateInfo entity, ItemList items, string user, int flags, string password) { throw NotUsed(); }
         public void SetAuthInfo(IAuthInfo info) { throw NotUsed(); }
         public void SetAccount(string value) { throw NotUsed(); }
-        public ITableEntity CreateEntity(string name, byte[] data) { return Load(name, data); }
-        public ITableEntity CreateEntity(string name, string data) { return Load(name, Encoding.UTF8.GetBytes(data ?? "")); }
+        public CertificateInfo CreateEntity(string name, byte[] data) { return Load(name, data); }
+        public CertificateInfo CreateEntity(string name, string data) { return Load(name, Encoding.UTF8.GetBytes(data ?? "")); }
         public void SetHeader(string name, string value) { throw NotUsed(); }
         public Certificate2[] GetCertificates(string store) { throw NotUsed(); }
         public int GetTimeout() { return 0; }
         public string Lookup(string section, string name) { throw NotUsed(); }
         public bool HasValue(string name) { return false; }
         public string GetValue(string name) { throw NotUsed(); }
-        public IAsyncChannel OpenChannel(string name, string value) { throw NotUsed(); }
+        public IPublicKey OpenChannel(string name, string value) { throw NotUsed(); }
         public string ComputeText(string name, byte[] data) { throw NotUsed(); }
-        public IByteStream OpenStream(string name, byte[] data) { throw NotUsed(); }
+        public IPrivateKey OpenStream(string name, byte[] data) { throw NotUsed(); }
         public void Report(string name, string value, string detail, int code) { throw NotUsed(); }
         public void Report(byte[] data, string value, string detail, int code) { throw NotUsed(); }
         public void Log(int level, byte[] data, string message) { throw NotUsed(); }

@@ -18,7 +18,7 @@ namespace App.Caching.Responses {
 			pf = true;
 
 			publicAccessLevel = 2;
-			this.StorageHost.eX("blob.core.windows.net");
+			this.StorageHost.Set("blob.core.windows.net");
 			includeContentMd5 = true;
 
 			try
@@ -30,44 +30,44 @@ namespace App.Caching.Responses {
 
 		}
 
-		public int GetAccountName()
+		public int GetPublicAccessLevel()
 		{
 			return publicAccessLevel;
 		}
 
-		public string GetAccessKey()
+		public string GetPrefix()
 		{
-			return prefix.LT();
+			return prefix.Text();
 		}
 
-		public string IsAnonymous()
+		public string GetContainerName()
 		{
-			return containerName.LT();
+			return containerName.Text();
 		}
 
-		public string GetApiVersion()
+		public string GetDelimiter()
 		{
-			return (delimiter.LT());
+			return (delimiter.Text());
 		}
 
-		public string GetAuthScheme()
+		public string GetIfMatch()
 		{
-			return ifMatch.LT();
+			return ifMatch.Text();
 		}
 
-		public string GetRawHeaders()
+		public string GetRange()
 		{
-			return range.LT();
+			return range.Text();
 		}
 
-		public string AddMetadataHeaders()
+		public string GetLocalFilePath()
 		{
-			return localFile.ec();
+			return localFile.GetPath();
 		}
 
-		public byte[] ResetState()
+		public byte[] GetBlobData()
 		{
-			return blobData.eI();
+			return blobData.GetData();
 		}
 
 		public int SetPublicAccessLevel(int level)
@@ -78,49 +78,49 @@ namespace App.Caching.Responses {
 
 		public int SetPrefix(string value)
 		{
-			prefix.eX(value);
+			prefix.Set(value);
 			return 0;
 		}
 
-		public int SetAccountName(string value)
+		public int SetContainerName(string value)
 		{
-			containerName.eX(value);
+			containerName.Set(value);
 			return 0;
 		}
 
-		public int SetApiVersion(string value)
+		public int SetDelimiter(string value)
 		{
-			delimiter.eX(value);
+			delimiter.Set(value);
 			return 0;
 		}
 
 		public int SetIfMatch(string value)
 		{
-			ifMatch.eX(value);
+			ifMatch.Set(value);
 			return 0;
 		}
 
-		public void SetRawHeaders(string value)
+		public void SetRange(string value)
 		{
-			range.eX(value);
+			range.Set(value);
 		}
 
 		public void SetLocalFilePath(string path)
 		{
-			localFile.Xy(path);
-			if (localFile.ef() > 0)
+			localFile.SetPath(path);
+			if (localFile.PathLength() > 0)
 				sourceStream = null;
 		}
 
 		public void SetSourceStream(StreamAdapter stream)
 		{
 			sourceStream = stream;
-			if (sourceStream != null) localFile.eI();
+			if (sourceStream != null) localFile.Clear();
 		}
 
-		public int WriteBuffer(byte[] data)
+		public int SetBlobData(byte[] data)
 		{
-			return blobData.Xe(data);
+			return blobData.SetData(data);
 		}
 
 		private static System.Int64 MaxSingleUploadSize = 67108864; //max message size in single put operation
@@ -173,30 +173,30 @@ namespace App.Caching.Responses {
 
 		public override void Reset()
 		{
-			marker.eX("");
-			prefix.eX("");
-			this.delimiter.eX("");
-			encryptionKeyData.eX("");
-			encryptionIVData.eX("");
-			this.encryptionPassword.eX("");
-			blobData.XL("");
-			snapshot.eX("");
-			containerName.eX("");
-			this.leaseId.eX("");
-			ifMatch.eX("");
-			sourceIfMatch.eX("");
-			sourceLeaseId.eX("");
-			localFile.Xy("");
-			blobContentEncoding.eX("");
-			range.eX("");
-			blobContentType.eX("application/octet-stream");
+			marker.Set("");
+			prefix.Set("");
+			this.delimiter.Set("");
+			encryptionKeyData.Set("");
+			encryptionIVData.Set("");
+			this.encryptionPassword.Set("");
+			blobData.SetText("");
+			snapshot.Set("");
+			containerName.Set("");
+			this.leaseId.Set("");
+			ifMatch.Set("");
+			sourceIfMatch.Set("");
+			sourceLeaseId.Set("");
+			localFile.SetPath("");
+			blobContentEncoding.Set("");
+			range.Set("");
+			blobContentType.Set("application/octet-stream");
 			containers.Clear();
 			blobs.Clear();
 			blocks.Clear();
-			eI(4);
-			XN(0L);
-			Lj(64000);
-			SetDateHeader();
+			PerformAction(4);
+			SetStartOffset(0L);
+			SetBufferSize(64000);
+			ClearRawHeadersAndLocalFile();
 			publicAccessLevel = 2;
 			maxResults = 0;
 			includeMetadata = false;
@@ -211,45 +211,45 @@ namespace App.Caching.Responses {
 			base.Reset();
 		}
 
-		public void SetDateHeader()
+		public void ClearRawHeadersAndLocalFile()
 		{
-			RawHeaders.LI();
-			localFile.eI();
+			RawHeaders.Clear();
+			localFile.Clear();
 		}
 
 
 		/**
 			List containers
 		*/
-		public int SetVersionHeader()
+		public int ListContainers()
 		{
 			int retVal = 0;
 
 			//clear container collection
 			containers.Clear();
 
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("GET");
+			PerformAction(4);
+			base.SetVerb("GET");
 			base.ValidateCredentials();
-			base.ResourcePath.eX("/");
+			base.ResourcePath.Set("/");
 
 			//set up query parameters
 			AddQueryParameter("comp", "list");
 
-			if (prefix.Lc() > 0)
-				AddQueryParameter("prefix", prefix.LT());
-			if (marker.Lc() > 0)
-				AddQueryParameter("marker", marker.LT());
+			if (prefix.Length() > 0)
+				AddQueryParameter("prefix", prefix.Text());
+			if (marker.Length() > 0)
+				AddQueryParameter("marker", marker.Text());
 			if (maxResults > 0)
 			{
 				TextBuilder maxResultsText = new TextBuilder();
-				maxResultsText.ee(maxResults);
-				AddQueryParameter("maxresults", maxResultsText.LT());
+				maxResultsText.Append(maxResults);
+				AddQueryParameter("maxresults", maxResultsText.Text());
 			}
 			if (includeMetadata == true)
 				AddQueryParameter("include", "metadata");
@@ -258,73 +258,73 @@ namespace App.Caching.Responses {
 			base.SetVersionHeader();
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				ConfigureRequest(base.CanonicalResource.LT());
+				Get(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			//now process the http response
 			base.ValidateResponseStatus();
-			HttpRequest reader = new HttpRequest(null, this);
+			XmlDocumentReader reader = new XmlDocumentReader(null, this);
 			reader.eK(true);
-			reader.eG(Base64Helper.ys(((BaseTransport)this).XL()));
+			reader.Parse(Base64Helper.GetString(((BaseTransport)this).GetResponseBody()));
 
 			XmlValueReader values = new XmlValueReader();
-			string nextMarker = values.A(reader, "/EnumerationResults/NextMarker");
+			string nextMarker = values.ReadText(reader, "/EnumerationResults/NextMarker");
 
 			//store the nextmarker for next list
 			SetMarker(nextMarker);
 
-			reader.eT("/EnumerationResults/Containers/");
-			int count = reader.eN();
+			reader.SelectPath("/EnumerationResults/Containers/");
+			int count = reader.GetChildCount();
 			for (int index = 0; index < count; index++)
 			{
-				string name = values.B(reader, "/EnumerationResults/Containers/[%i]/Name", index);
-				string url = values.B(reader, "/EnumerationResults/Containers/[%i]/Url", index);
+				string name = values.ReadIndexedText(reader, "/EnumerationResults/Containers/[%i]/Name", index);
+				string url = values.ReadIndexedText(reader, "/EnumerationResults/Containers/[%i]/Url", index);
 
-				string lastModified = values.B(reader, "/EnumerationResults/Containers/[%i]/Properties/Last-Modified", index);
-				string etag = values.B(reader, "/EnumerationResults/Containers/[%i]/Properties/Etag", index);
+				string lastModified = values.ReadIndexedText(reader, "/EnumerationResults/Containers/[%i]/Properties/Last-Modified", index);
+				string etag = values.ReadIndexedText(reader, "/EnumerationResults/Containers/[%i]/Properties/Etag", index);
 
 				TextBuilder metadataPath = new TextBuilder();
-				metadataPath.eX("/EnumerationResults/Containers/Container[");
-				metadataPath.ee(index + 1);
-				metadataPath.eR("]/Metadata");
+				metadataPath.Set("/EnumerationResults/Containers/Container[");
+				metadataPath.Append(index + 1);
+				metadataPath.Append("]/Metadata");
 
 				//save containers info to the container collection
-				PropertyEntry container = new PropertyEntry();
+				ContainerInfo container = new ContainerInfo();
 				TextBuilder modifiedText = new TextBuilder();
-				container.SetName(etag);
-				BuildUri(modifiedText, lastModified);
+				container.SetEtag(etag);
+				FormatHttpDate(modifiedText, lastModified);
 				//get date string
-				container.SetValue(modifiedText.LT());
-				container.SetKind(name);
-				container.SetScope(url);
+				container.SetLastModified(modifiedText.Text());
+				container.SetContainerName(name);
+				container.SetUrl(url);
 
-				FireContainerList(container.GetKind(), container.GetName(), container.GetScope(), container.GetValue());
+				FireContainerList(container.GetContainerName(), container.GetEtag(), container.GetUrl(), container.GetLastModified());
 
 				//also save metadata for this container into metadata collection
 				if (includeMetadata == true)
 				{
 					try
 					{
-						reader.eT(metadataPath.LT());
-						for (int i = 0; i < reader.eN(); i++)
+						reader.SelectPath(metadataPath.Text());
+						for (int i = 0; i < reader.GetChildCount(); i++)
 						{
-							PageEntry node = reader.eU(i);
-							string mdKey = node.Lf();
-							string mdVal = node.ee();
-							FireMetadata(container.GetKind(), mdKey, mdVal);
+							XmlElementEntry node = reader.GetChild(i);
+							string mdKey = node.GetName();
+							string mdVal = node.GetText();
+							FireMetadata(container.GetContainerName(), mdKey, mdVal);
 						}
 					}
 					catch (Exception)
@@ -340,21 +340,21 @@ namespace App.Caching.Responses {
 		}
 
 		//create container has different response
-		public int SetDataServiceHeaders()
+		public int CreateContainer()
 		{
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("201");
+			this.ValidStatusCodes.Set("201");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("PUT");
+			PerformAction(4);
+			base.SetVerb("PUT");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
 
 			//set up query parameters
 			AddQueryParameter("restype", "container");
@@ -370,20 +370,20 @@ namespace App.Caching.Responses {
 			base.AddMetadataHeaders();
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				LT(base.CanonicalResource.LT());
+				SendPut(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -395,24 +395,24 @@ namespace App.Caching.Responses {
 			return retVal;
 		}
 
-		public int GetResultCount()
+		public int GetContainerMetadata()
 		{
 			int retVal = 0;
 
 			//clear metadata collection
 			MetadataItems.Clear();
 
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("GET");
+			PerformAction(4);
+			base.SetVerb("GET");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
 
 			//set up query parameters
 			AddQueryParameter("restype", "container");
@@ -420,20 +420,20 @@ namespace App.Caching.Responses {
 			base.SetVersionHeader();
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				ConfigureRequest(base.CanonicalResource.LT());
+				Get(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -441,26 +441,26 @@ namespace App.Caching.Responses {
 			ReadResponseHeader("ETag", "");
 			ReadResponseHeader("Last-Modified", "");
 			//add the container's metadata to the metadata collection, the container name is passed in
-			ReadResponseHeader("x-ms-meta-", containerName.LT());
+			ReadResponseHeader("x-ms-meta-", containerName.Text());
 
 			return retVal;
 		}
 
-		public int ValidateResponseStatus()
+		public int SetContainerMetadata()
 		{
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("PUT");
+			PerformAction(4);
+			base.SetVerb("PUT");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
 
 			//set up query parameters
 			AddQueryParameter("restype", "container");
@@ -473,19 +473,19 @@ namespace App.Caching.Responses {
 			SetHeader("Content-Length", "0");
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				LT(base.CanonicalResource.LT());
+				SendPut(base.TargetUrl.Text());
 			}catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -504,50 +504,50 @@ namespace App.Caching.Responses {
 			//clear metadata collection
 			MetadataItems.Clear();
 
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("GET");
+			PerformAction(4);
+			base.SetVerb("GET");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(name);
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(name);
 
 			//set up query parameters
 			if (includeProperties == false) //only metadata unless properties are requested
 				AddQueryParameter("comp", "metadata");
-			if (snapshot.Lc() > 0) //if a snapshot name is provided
+			if (snapshot.Length() > 0) //if a snapshot name is provided
 			{
-				AddQueryParameter("snapshot", snapshot.LT());
+				AddQueryParameter("snapshot", snapshot.Text());
 			}
-			if (ifMatch.Lc() > 0)
-				SetHeader("If-Match", ifMatch.LT());
+			if (ifMatch.Length() > 0)
+				SetHeader("If-Match", ifMatch.Text());
 
 			base.SetDateHeader();
 			base.SetVersionHeader();
-			if (this.leaseId.Lc() > 0) //lease id provided
-				SetHeader("x-ms-lease-id", this.leaseId.LT());
+			if (this.leaseId.Length() > 0) //lease id provided
+				SetHeader("x-ms-lease-id", this.leaseId.Text());
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				ConfigureRequest(base.CanonicalResource.LT());
+				Get(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -565,19 +565,19 @@ namespace App.Caching.Responses {
 
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("PUT");
+			PerformAction(4);
+			base.SetVerb("PUT");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(name);
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(name);
 
 			//set up query parameters
 			if (setBlobProperties == false) //if not setting properties
@@ -592,28 +592,28 @@ namespace App.Caching.Responses {
 			base.SetDateHeader();
 			base.SetVersionHeader();
 
-			if (ifMatch.Lc() > 0)
-				SetHeader("If-Match", ifMatch.LT());
-			if (this.leaseId.Lc() > 0) //lease id provided
-				SetHeader("x-ms-lease-id", this.leaseId.LT());
+			if (ifMatch.Length() > 0)
+				SetHeader("If-Match", ifMatch.Text());
+			if (this.leaseId.Length() > 0) //lease id provided
+				SetHeader("x-ms-lease-id", this.leaseId.Text());
 
 			SetHeader("Content-Length", "0");
 
 			base.AddTimeoutQuery();
 
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				LT(base.CanonicalResource.LT());
+				SendPut(base.TargetUrl.Text());
 			}catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -624,22 +624,22 @@ namespace App.Caching.Responses {
 			return retVal;
 		}
 
-		public int ValidateCredentials()
+		public int GetContainerAcl()
 		{
 
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("GET");
+			PerformAction(4);
+			base.SetVerb("GET");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
 
 			//set up query parameters
 			AddQueryParameter("restype", "container");
@@ -649,20 +649,20 @@ namespace App.Caching.Responses {
 			base.SetVersionHeader();
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				ConfigureRequest(base.CanonicalResource.LT());
+				Get(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -677,22 +677,22 @@ namespace App.Caching.Responses {
 			return retVal;
 		}
 
-		public int AddTimeoutQuery()
+		public int SetContainerAcl()
 		{
 
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("PUT");
+			PerformAction(4);
+			base.SetVerb("PUT");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
 
 			//set up query parameters
 			AddQueryParameter("restype", "container");
@@ -713,20 +713,20 @@ namespace App.Caching.Responses {
 			SetHeader("Content-Length", "0");
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				LT(base.CanonicalResource.LT());
+				SendPut(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -741,17 +741,17 @@ namespace App.Caching.Responses {
 		{
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("202");
+			this.ValidStatusCodes.Set("202");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("DELETE");
+			PerformAction(4);
+			base.SetVerb("DELETE");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
 
 			//set up query parameters
 			AddQueryParameter("restype", "container");
@@ -760,20 +760,20 @@ namespace App.Caching.Responses {
 			base.SetVersionHeader();
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				es(base.CanonicalResource.LT());
+				SendDelete(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -789,39 +789,39 @@ namespace App.Caching.Responses {
 			//clear blob list
 			blobs.Clear();
 
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("GET");
+			PerformAction(4);
+			base.SetVerb("GET");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
 
 			//set up query parameters
 			AddQueryParameter("restype", "container");
 			AddQueryParameter("comp", "list");
-			if (prefix.ew("") == false)
-				AddQueryParameter("prefix", prefix.LT());
-			if (delimiter.ew("") == false)
-				AddQueryParameter("delimiter", delimiter.LT());
-			if (marker.ew("") == false)
-				AddQueryParameter("marker", marker.LT());
+			if (prefix.EqualsIgnoreCase("") == false)
+				AddQueryParameter("prefix", prefix.Text());
+			if (delimiter.EqualsIgnoreCase("") == false)
+				AddQueryParameter("delimiter", delimiter.Text());
+			if (marker.EqualsIgnoreCase("") == false)
+				AddQueryParameter("marker", marker.Text());
 			if (maxResults > 0)
 			{
 				TextBuilder maxResultsText = new TextBuilder();
-				maxResultsText.ee(maxResults);
-				AddQueryParameter("maxresults", maxResultsText.LT());
+				maxResultsText.Append(maxResults);
+				AddQueryParameter("maxresults", maxResultsText.Text());
 			}
 			if (includeMetadata)
 				AddQueryParameter("include", "metadata");
 			if (includeSnapshots)
 			{
 				//you cannot pass in a delimiter and specify snapshots in the inclusion set
-				if (delimiter.ew("") == false)
+				if (delimiter.EqualsIgnoreCase("") == false)
 					throw new StorageException(601, "If you call List Blobs with a delimiter, you cannot also include snapshots in the enumeration.");
 				AddQueryParameter("include", "snapshots");
 			}
@@ -832,133 +832,133 @@ namespace App.Caching.Responses {
 			base.SetVersionHeader();
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				ConfigureRequest(base.CanonicalResource.LT());
+				Get(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			//now process the http response
 			base.ValidateResponseStatus();
-			HttpRequest reader = new HttpRequest(null, this);
+			XmlDocumentReader reader = new XmlDocumentReader(null, this);
 			reader.eK(true);
 			TextBuilder responseText = new TextBuilder();
-			responseText.eO(((BaseTransport)this).XL());
-			reader.eG(responseText.LT());
+			responseText.SetUtf8(((BaseTransport)this).GetResponseBody());
+			reader.Parse(responseText.Text());
 			XmlValueReader values = new XmlValueReader();
-			string nextMarker = values.A(reader, "/EnumerationResults/NextMarker");
+			string nextMarker = values.ReadText(reader, "/EnumerationResults/NextMarker");
 
 			//store the nextmarker for next list
 			SetMarker(nextMarker);
 
 			//parse the Blob and BlobPrefix elements
-			reader.eT("/EnumerationResults/Blobs/");
-			int count = reader.eN();
+			reader.SelectPath("/EnumerationResults/Blobs/");
+			int count = reader.GetChildCount();
 			for (int index = 0; index < count; index++)
 			{
-				reader.eT("/EnumerationResults/Blobs/");//go back to root Blobs Node
+				reader.SelectPath("/EnumerationResults/Blobs/");//go back to root Blobs Node
 				string nodeName = "";
-				PageEntry node = reader.eU(index);
-				nodeName = node.Lf();
-				if (this.M(nodeName, "BlobPrefix") == 0)
+				XmlElementEntry node = reader.GetChild(index);
+				nodeName = node.GetName();
+				if (this.CompareIgnoreCase(nodeName, "BlobPrefix") == 0)
 				{
-					string prefixName = values.B(reader, "/EnumerationResults/Blobs/[%i]/Name", index);
+					string prefixName = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Name", index);
 					FirePrefixList(prefixName, "");
 					continue;
 				}
-				string name = values.B(reader, "/EnumerationResults/Blobs/[%i]/Name", index);
-				string url = values.B(reader, "/EnumerationResults/Blobs/[%i]/Url", index);
+				string name = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Name", index);
+				string url = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Url", index);
 				string snapshotName = "";
 
-				values.B(reader, "/EnumerationResults/Blobs/[%i]", index); //placeholder, do not use return value
+				values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]", index); //placeholder, do not use return value
 
-				int childCount = reader.eN();
+				int childCount = reader.GetChildCount();
 				for (int child = 0; child < childCount; child++)
 				{
-					node = reader.eU(child);
-					nodeName = node.Lf();
-					if (this.M(nodeName, "Snapshot") == 0)
+					node = reader.GetChild(child);
+					nodeName = node.GetName();
+					if (this.CompareIgnoreCase(nodeName, "Snapshot") == 0)
 					{
-						snapshotName = values.B(reader, "/EnumerationResults/Blobs/[%i]/Snapshot", index);
+						snapshotName = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Snapshot", index);
 						break;
 					}
 				}
-				string lastModified = values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties/Last-Modified", index);
-				string etag = values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties/Etag", index);
-				string contentLength = values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties/Content-Length", index);
+				string lastModified = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties/Last-Modified", index);
+				string etag = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties/Etag", index);
+				string contentLength = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties/Content-Length", index);
 				System.Int64 size = 0;
-				if (this.M(contentLength, "") != 0)
-					size = Base64Helper.yL(contentLength);
+				if (this.CompareIgnoreCase(contentLength, "") != 0)
+					size = Base64Helper.ParseLong(contentLength);
 
-				string contentType = values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties/Content-Type", index);
-				string contentEncoding = values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties/Content-Encoding", index);
-				string contentLanguage = values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties/Content-Language", index);
-				string cacheControl = values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties/Cache-Control", index);
-				string blobType = values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties/BlobType", index);
-				string contentMd5 = values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties/Content-MD5", index);
+				string contentType = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties/Content-Type", index);
+				string contentEncoding = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties/Content-Encoding", index);
+				string contentLanguage = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties/Content-Language", index);
+				string cacheControl = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties/Cache-Control", index);
+				string blobType = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties/BlobType", index);
+				string contentMd5 = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties/Content-MD5", index);
 				string leaseStatus = "";
 
-				values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties", index); //placeholder, do not use return value
+				values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties", index); //placeholder, do not use return value
 
-				int propertyCount = reader.eN();
+				int propertyCount = reader.GetChildCount();
 				for (int property = 0; property < propertyCount; property++)
 				{
-					node = reader.eU(property);
-					nodeName = node.Lf();
-					if (this.M(nodeName, "LeaseStatus") == 0)
+					node = reader.GetChild(property);
+					nodeName = node.GetName();
+					if (this.CompareIgnoreCase(nodeName, "LeaseStatus") == 0)
 					{
-						leaseStatus = values.B(reader, "/EnumerationResults/Blobs/[%i]/Properties/LeaseStatus", index);
+						leaseStatus = values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Properties/LeaseStatus", index);
 					}
 				}
 
 				StorageObjectInfo blob = new StorageObjectInfo();
 				TextBuilder modifiedText = new TextBuilder();
 				blob.SetName(name);
-				blob.SetCategory(blobType);
-				blob.SetLocation(etag);
-				blob.SetOwner(url);
-				blob.SetCreated(leaseStatus);
-				blob.SetModified(snapshotName);
+				blob.SetBlobType(blobType);
+				blob.SetBlobEtag(etag);
+				blob.SetUrl(url);
+				blob.SetLeaseStatus(leaseStatus);
+				blob.SetSnapshot(snapshotName);
 				blob.SetSize(size);
-				blob.SetEtag(contentType);
-				blob.SetContentMd5(contentEncoding);
-				blob.SetContentType(contentLanguage);
-				blob.SetTag(contentMd5);
-				blob.SetLanguage(cacheControl);
-				BuildUri(modifiedText, lastModified);
-				blob.SetNote(modifiedText.LT());
+				blob.SetBlobContentType(contentType);
+				blob.SetContentEncoding(contentEncoding);
+				blob.SetContentLanguage(contentLanguage);
+				blob.SetBlobContentMd5(contentMd5);
+				blob.SetCacheControl(cacheControl);
+				FormatHttpDate(modifiedText, lastModified);
+				blob.SetLastModified(modifiedText.Text());
 
-				FireBlobList(blob.GetName(), blob.GetCategory(), blob.GetLocation(), blob.GetOwner(), blob.GetCreated(), blob.GetModified(), blob.GetSize(), blob.GetEtag(), blob.GetContentMd5(), blob.GetContentType(), blob.GetLanguage(), blob.GetNote());
+				FireBlobList(blob.GetName(), blob.GetBlobType(), blob.GetBlobEtag(), blob.GetUrl(), blob.GetLeaseStatus(), blob.GetSnapshot(), blob.GetSize(), blob.GetBlobContentType(), blob.GetContentEncoding(), blob.GetContentLanguage(), blob.GetCacheControl(), blob.GetLastModified());
 
 				//save blob object to blob collection
 				blobs.Add(blob);
 
 				//fire metadata items of the blob
-				values.B(reader, "/EnumerationResults/Blobs/[%i]", index); //placeholder, do not use return value
-				propertyCount = reader.eN();
+				values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]", index); //placeholder, do not use return value
+				propertyCount = reader.GetChildCount();
 				for (int child = 0; child < propertyCount; child++)
 				{
-					node = reader.eU(child);
-					nodeName = node.Lf();
-					if (this.M(nodeName, "Metadata") == 0)
+					node = reader.GetChild(child);
+					nodeName = node.GetName();
+					if (this.CompareIgnoreCase(nodeName, "Metadata") == 0)
 					{
-						values.B(reader, "/EnumerationResults/Blobs/[%i]/Metadata", index); //placeholder, do not use return value
-						int metadataCount = reader.eN();
+						values.ReadIndexedText(reader, "/EnumerationResults/Blobs/[%i]/Metadata", index); //placeholder, do not use return value
+						int metadataCount = reader.GetChildCount();
 						for (int i = 0; i < metadataCount; i++)
 						{
-							PageEntry item = reader.eU(i);
-							string mdKey = item.Lf();
-							string mdVal = item.ee();
+							XmlElementEntry item = reader.GetChild(i);
+							string mdKey = item.GetName();
+							string mdVal = item.GetText();
 							FireMetadata(blob.GetName(), mdKey, mdVal);
 						}
 					}
@@ -975,14 +975,14 @@ namespace App.Caching.Responses {
 		{
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("201");
+			this.ValidStatusCodes.Set("201");
 
 			StreamAdapter input;
 			bool ownsInput = false;
 
 			base.ResetState(); //reset sockets and other properties
 
-			eI(4);
+			PerformAction(4);
 			base.ValidateCredentials();
 			this.ValidateContainerName();
 
@@ -991,29 +991,29 @@ namespace App.Caching.Responses {
 			{
 				input = sourceStream;
 			}
-			else if (localFile.ef() == 0)
+			else if (localFile.PathLength() == 0)
 			{
-				input = new ByteStream(blobData.eI());
+				input = new ByteStream(blobData.GetData());
 				ownsInput = true;
 			}
 			else
 			{
-				FileHandle file = new FileHandle(localFile.ec());
-				if (!file.U())
-					throw new StorageException(604, "Cannot open file \"" + AddMetadataHeaders() + "\" for reading.");
+				FileHandle file = new FileHandle(localFile.GetPath());
+				if (!file.Exists())
+					throw new StorageException(604, "Cannot open file \"" + GetLocalFilePath() + "\" for reading.");
 				try
 				{
-					input = new FileInputStream(AddMetadataHeaders());
+					input = new FileInputStream(GetLocalFilePath());
 					ownsInput = true;
 				}
 				catch (Exception)
 				{
-					throw new StorageException(604, "Cannot open file \"" + localFile.ec() + "\" for reading.");
+					throw new StorageException(604, "Cannot open file \"" + localFile.GetPath() + "\" for reading.");
 				}
 			}
 
 			//encrypt the data on the fly if a key is set
-			if (encryptionPassword.Lc() > 0 || encryptionKeyData.Lc() > 0 || encryptionIVData.Lc() > 0)
+			if (encryptionPassword.Length() > 0 || encryptionKeyData.Length() > 0 || encryptionIVData.Length() > 0)
 			{
 				KeyDerivation derivation = new KeyDerivation();
 
@@ -1025,23 +1025,23 @@ namespace App.Caching.Responses {
 
 				try
 				{
-					if (encryptionKeyData.Lc() > 0 && encryptionIVData.Lc() > 0)
+					if (encryptionKeyData.Length() > 0 && encryptionIVData.Length() > 0)
 					{
 						//key and iv were given as encoded strings, convert them back into raw bytes
 						TextBuilder decoded = new TextBuilder();
-						DecodeKeyBytes(encryptionKeyData.Lf(), decoded);
-						key = decoded.Lf();
-						decoded.LI();
-						DecodeKeyBytes(encryptionIVData.Lf(), decoded);
-						iv = decoded.Lf();
+						DecodeKeyBytes(encryptionKeyData.ToBytes(), decoded);
+						key = decoded.ToBytes();
+						decoded.Clear();
+						DecodeKeyBytes(encryptionIVData.ToBytes(), decoded);
+						iv = decoded.ToBytes();
 					}
 					else
 					{
 						//derive key and iv from the password
 						key = new byte[keySize];
 						iv = new byte[ivSize];
-						derivation.N(encryptionPassword.LT());
-						derivation.y(0, key, iv, false);
+						derivation.SetPassword(encryptionPassword.Text());
+						derivation.DeriveKeyAndIV(0, key, iv, false);
 					}
 					SymmetricCipher cipher = new SymmetricCipher(key, iv, System.Security.Cryptography.CipherMode.ECB, System.Security.Cryptography.PaddingMode.PKCS7);
 					input = new EncryptingStream(input, cipher);
@@ -1052,61 +1052,61 @@ namespace App.Caching.Responses {
 				}
 			}
 
-			BlockStream buffer = new BlockStream();
+			ByteBuffer buffer = new ByteBuffer();
 			byte[] chunk = new byte[65536];
 			int read = 0;
 			bool useBlocks = false;
 			try
 			{
-				while ((read = input.q(chunk)) > 0)
+				while ((read = input.ReadFully(chunk)) > 0)
 				{
-					if (buffer.N() > MaxSingleUploadSize - read)
+					if (buffer.Length() > MaxSingleUploadSize - read)
 					{
 						useBlocks = true;
 						break;
 					}
-					buffer.e(chunk, 0, read);
+					buffer.Append(chunk, 0, read);
 				}
 
 				if (!useBlocks)
 				{
 					//the whole blob fits into a single put
-					base.XK("PUT");
-					base.ResourcePath.eX("/"); //set object name to container name
-					base.ResourcePath.eR(containerName.LT());
-					base.ResourcePath.eR("/");
-					base.ResourcePath.eR(name);
+					base.SetVerb("PUT");
+					base.ResourcePath.Set("/"); //set object name to container name
+					base.ResourcePath.Append(containerName.Text());
+					base.ResourcePath.Append("/");
+					base.ResourcePath.Append(name);
 					base.SetDateHeader();
 					base.SetVersionHeader();
-					if (ifMatch.Lc() > 0)
-						SetHeader("If-Match", ifMatch.LT());
-					XR(buffer.G());
+					if (ifMatch.Length() > 0)
+						SetHeader("If-Match", ifMatch.Text());
+					SetRequestBody(buffer.ToArray());
 					SetHeader("x-ms-blob-type", "BlockBlob");
-					SetHeader("Content-Length", "" + buffer.N());
+					SetHeader("Content-Length", "" + buffer.Length());
 					if (includeContentMd5)
 						AddContentMd5Header(ContentMd5Header);
-					if (blobContentType.Lc() > 0)
-						SetHeader("Content-Type", blobContentType.LT());
-					if (blobContentEncoding.Lc() > 0)
-						SetHeader("Content-Encoding", blobContentEncoding.LT());
+					if (blobContentType.Length() > 0)
+						SetHeader("Content-Type", blobContentType.Text());
+					if (blobContentEncoding.Length() > 0)
+						SetHeader("Content-Encoding", blobContentEncoding.Text());
 					base.AddMetadataHeaders();
-					if (this.leaseId.Lc() > 0) //lease id provided
-						SetHeader("x-ms-lease-id", this.leaseId.LT());
+					if (this.leaseId.Length() > 0) //lease id provided
+						SetHeader("x-ms-lease-id", this.leaseId.Text());
 
-					BuildResourcePath(base.CanonicalResource);
+					BuildRequestUrl(base.TargetUrl);
 					try
 					{
 						//parse response
-						LT(base.CanonicalResource.LT());
+						SendPut(base.TargetUrl.Text());
 					}
 					catch (StorageException ex)
 					{
 						TextBuilder errorText = new TextBuilder();
 						ParseErrorResponse(errorText);
-						if (errorText.ew(""))
+						if (errorText.EqualsIgnoreCase(""))
 							throw ex;
 						else
-							throw new StorageException(601, errorText.LT());
+							throw new StorageException(601, errorText.Text());
 					}
 				}
 				else
@@ -1117,25 +1117,25 @@ namespace App.Caching.Responses {
 					System.Int64 skip = startByte;
 					if (skip > 0)
 					{
-						int removed = skip > buffer.N() ? buffer.N() : (int)skip;
-						buffer.x(0, removed);
+						int removed = skip > buffer.Length() ? buffer.Length() : (int)skip;
+						buffer.RemoveRange(0, removed);
 						skip -= removed;
 					}
 					if (skip > 0)
-						input.M(skip);
+						input.Skip(skip);
 
 					System.Security.Cryptography.HashAlgorithm md5 = null;
 					TextBuilder md5Text = new TextBuilder();
 					if (includeContentMd5)
 					{
-						md5 = CryptoFactory.v("md5");
+						md5 = CryptoFactory.CreateHash("md5");
 						md5.Initialize();
 					}
 					do
 					{
-						buffer.e(chunk, 0, read);
+						buffer.Append(chunk, 0, read);
 						UploadBlockChunk(buffer, name, md5, md5Text);
-					} while ((read = input.q(chunk)) > 0);
+					} while ((read = input.ReadFully(chunk)) > 0);
 					UploadFinalBlock(buffer, name, md5, md5Text);
 				}
 			}
@@ -1150,7 +1150,7 @@ namespace App.Caching.Responses {
 			{
 				try
 				{
-					input.q();
+					input.CloseStream();
 				}
 				catch (Exception)
 				{
@@ -1174,20 +1174,20 @@ namespace App.Caching.Responses {
 
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("201");
+			this.ValidStatusCodes.Set("201");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("PUT");
+			PerformAction(4);
+			base.SetVerb("PUT");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
 
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(name);
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(name);
 
 			//set up query parameters
 			AddQueryParameter("comp", "blocklist");
@@ -1196,16 +1196,16 @@ namespace App.Caching.Responses {
 			base.SetVersionHeader();
 
 			TextBuilder body = new TextBuilder();
-			body.eR("<?xml version=\"1.0\" encoding=\"utf-8\"?>");
+			body.Append("<?xml version=\"1.0\" encoding=\"utf-8\"?>");
 
-			body.eR("<BlockList>");
+			body.Append("<BlockList>");
 
-			for (int index = 0; index < blocks.N(); index++)
+			for (int index = 0; index < blocks.Size(); index++)
 			{
-				NamedRange block = (NamedRange)blocks.H(index);
+				BlockInfo block = (BlockInfo)blocks.ItemAt(index);
 				string tag = "Latest";
 
-				switch (block.GetStart())
+				switch (block.GetBlockType())
 				{
 					case 0:
 						tag = "Committed";
@@ -1217,52 +1217,52 @@ namespace App.Caching.Responses {
 						tag = "Latest";
 						break;
 				}
-				body.eR("<");
-				body.eR(tag);
-				body.eR(">");
+				body.Append("<");
+				body.Append(tag);
+				body.Append(">");
 				if (encodeBlockId)
-					body.eR(block.GetEncodedName());
+					body.Append(block.GetEncodedName());
 				else
-					body.eR(block.GetName());
-				body.eR("</");
-				body.eR(tag);
-				body.eR(">");
+					body.Append(block.GetName());
+				body.Append("</");
+				body.Append(tag);
+				body.Append(">");
 			}
 
-			body.eR("</BlockList>");
+			body.Append("</BlockList>");
 			base.AddMetadataHeaders();
-			XR(body.Lf());
+			SetRequestBody(body.ToBytes());
 
 			TextBuilder lengthText = new TextBuilder();
-			lengthText.ee(body.Lc());
-			SetHeader("Content-Length", lengthText.LT());
+			lengthText.Append(body.Length());
+			SetHeader("Content-Length", lengthText.Text());
 
-			if (this.leaseId.Lc() > 0) //lease id provided
-				SetHeader("x-ms-lease-id", this.leaseId.LT());
-			if (ifMatch.Lc() > 0)
-				SetHeader("If-Match", ifMatch.LT());
-			if (blobContentType.Lc() > 0)
-				SetHeader("x-ms-blob-content-type", blobContentType.LT());
-			if (blobContentEncoding.Lc() > 0)
-				SetHeader("x-ms-blob-content-encoding", blobContentEncoding.LT());
-			if (includeContentMd5 && includeMd5 != false && md5Text.Lc() > 0)//include blob content md5 header if set and requested
-				SetHeader(BlobContentMd5Header, md5Text.LT());
+			if (this.leaseId.Length() > 0) //lease id provided
+				SetHeader("x-ms-lease-id", this.leaseId.Text());
+			if (ifMatch.Length() > 0)
+				SetHeader("If-Match", ifMatch.Text());
+			if (blobContentType.Length() > 0)
+				SetHeader("x-ms-blob-content-type", blobContentType.Text());
+			if (blobContentEncoding.Length() > 0)
+				SetHeader("x-ms-blob-content-encoding", blobContentEncoding.Text());
+			if (includeContentMd5 && includeMd5 != false && md5Text.Length() > 0)//include blob content md5 header if set and requested
+				SetHeader(BlobContentMd5Header, md5Text.Text());
 
 			base.AddTimeoutQuery();
 
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				LT(base.CanonicalResource.LT());
+				SendPut(base.TargetUrl.Text());
 			}catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -1282,25 +1282,25 @@ namespace App.Caching.Responses {
 			//clear blocklist
 			blocks.Clear();
 
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("GET");
+			PerformAction(4);
+			base.SetVerb("GET");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(name);
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(name);
 
 			//set up query parameters
 			AddQueryParameter("comp", "blocklist");
-			if (snapshot.Lc() > 0) //if a snapshot name is provided
+			if (snapshot.Length() > 0) //if a snapshot name is provided
 			{
-				AddQueryParameter("snapshot", snapshot.LT());
+				AddQueryParameter("snapshot", snapshot.Text());
 			}
 			switch (listType)
 			{
@@ -1317,26 +1317,26 @@ namespace App.Caching.Responses {
 					break;
 			}
 
-			if (ifMatch.Lc() > 0)
-				SetHeader("If-Match", ifMatch.LT());
+			if (ifMatch.Length() > 0)
+				SetHeader("If-Match", ifMatch.Text());
 
 			base.SetDateHeader();
 			base.SetVersionHeader();
 
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				ConfigureRequest(base.CanonicalResource.LT());
+				Get(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			//now process the http response into the block list
@@ -1345,51 +1345,51 @@ namespace App.Caching.Responses {
 			ReadResponseHeader("ETag", "");
 			ReadResponseHeader("Last-Modified", "");
 
-			HttpRequest reader = new HttpRequest(null, this);
+			XmlDocumentReader reader = new XmlDocumentReader(null, this);
 			reader.eK(true);
-			reader.eG(Base64Helper.ys(((BaseTransport)this).XL()));
+			reader.Parse(Base64Helper.GetString(((BaseTransport)this).GetResponseBody()));
 			XmlValueReader values = new XmlValueReader();
 
-			reader.eT("/BlockList");
+			reader.SelectPath("/BlockList");
 
-			for (int listIndex = 0; listIndex < reader.eN(); listIndex++)
+			for (int listIndex = 0; listIndex < reader.GetChildCount(); listIndex++)
 			{
-				PageEntry listNode = (PageEntry)reader.eL().P(listIndex);
-				string listName = listNode.Lf();
-				bool committed = (this.q(listName, "CommittedBlocks") == 0);
+				XmlElementEntry listNode = (XmlElementEntry)reader.GetChildren().GetItem(listIndex);
+				string listName = listNode.GetName();
+				bool committed = (this.CompareNoCase(listName, "CommittedBlocks") == 0);
 				string listTag = committed ? "CommittedBlocks" : "UncommittedBlocks";
 
 				TextBuilder listPath = new TextBuilder();
-				listPath.eX("/BlockList/");
-				listPath.eR(listTag);
-				reader.eT(listPath.LT());
-				int blockCount = reader.eN();
+				listPath.Set("/BlockList/");
+				listPath.Append(listTag);
+				reader.SelectPath(listPath.Text());
+				int blockCount = reader.GetChildCount();
 				for (int blockIndex = 0; blockIndex < blockCount; blockIndex++)
 				{
 					TextBuilder path = new TextBuilder();
-					path.eX(listPath.LT());
-					path.eR("/[%i]/Name");
-					string blockName = values.B(reader, path.LT(), blockIndex);
+					path.Set(listPath.Text());
+					path.Append("/[%i]/Name");
+					string blockName = values.ReadIndexedText(reader, path.Text(), blockIndex);
 
-					path.eX(listPath.LT());
-					path.eR("/[%i]/Size");
-					int blockSize = (int)(Base64Helper.yL(values.B(reader, path.LT(), blockIndex)));
+					path.Set(listPath.Text());
+					path.Append("/[%i]/Size");
+					int blockSize = (int)(Base64Helper.ParseLong(values.ReadIndexedText(reader, path.Text(), blockIndex)));
 
-					NamedRange block = new NamedRange();
+					BlockInfo block = new BlockInfo();
 					TextBuilder blockId = new TextBuilder();
-					blockId.eR(blockName);
+					blockId.Append(blockName);
 					if (encodeBlockId == true)
-						blockId.eL(); //convert decoded base64enc blockid back to text
+						blockId.DecodeBase64(); //convert decoded base64enc blockid back to text
 
-					block.SetName(blockId.LT());
-					block.SetStart(committed ? 0 : 1);
-					block.SetEnd(blockSize);
+					block.SetName(blockId.Text());
+					block.SetBlockType(committed ? 0 : 1);
+					block.SetSize(blockSize);
 
 					blocks.Add(block);
 
-					FireBlockList(block.GetName(), block.GetStart(), block.GetEnd());
+					FireBlockList(block.GetName(), block.GetBlockType(), block.GetSize());
 				}
-				reader.eT("/BlockList");//reset base back
+				reader.SelectPath("/BlockList");//reset base back
 			}
 			return retVal;
 		}
@@ -1397,38 +1397,38 @@ namespace App.Caching.Responses {
 		/**
 			puts the blob data as a block with the given block id
 		*/
-		public int ComputeSignature(string name, string blockId)
+		public int CreateBlock(string name, string blockId)
 		{
 			TextBuilder blockIdText = new TextBuilder();
-			blockIdText.eX(blockId);
+			blockIdText.Set(blockId);
 			if (encodeBlockId == true)
 			{
 				int length = 0;
-				length = blockIdText.Lc();
-				blockIdText.LI();
-				blockIdText.M(blockId, length);
+				length = blockIdText.Length();
+				blockIdText.Clear();
+				blockIdText.AppendBase64(blockId, length);
 			}
-			return this.PutBlock(name, blockIdText.LT(), blobData);
+			return this.PutBlock(name, blockIdText.Text(), blobData);
 
 		}
 
-		public int AddQueryParameter(string name, int action)
+		public int LeaseBlob(string name, int action)
 		{
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("200, 201, 202");
+			this.ValidStatusCodes.Set("200, 201, 202");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("PUT");
+			PerformAction(4);
+			base.SetVerb("PUT");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(name);
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(name);
 
 			//set up query parameters
 			AddQueryParameter("comp", "lease");
@@ -1436,10 +1436,10 @@ namespace App.Caching.Responses {
 			base.SetDateHeader();
 			base.SetVersionHeader();
 
-			if (this.leaseId.Lc() > 0) //lease id provided
-				SetHeader("x-ms-lease-id", this.leaseId.LT());
-			if (ifMatch.Lc() > 0)
-				SetHeader("If-Match", ifMatch.LT());
+			if (this.leaseId.Length() > 0) //lease id provided
+				SetHeader("x-ms-lease-id", this.leaseId.Text());
+			if (ifMatch.Length() > 0)
+				SetHeader("If-Match", ifMatch.Text());
 			switch (action)
 			{
 				case 0:
@@ -1466,20 +1466,20 @@ namespace App.Caching.Responses {
 
 			base.AddTimeoutQuery();
 
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				LT(base.CanonicalResource.LT());
+				SendPut(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -1498,69 +1498,69 @@ namespace App.Caching.Responses {
 		{
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("201");
+			this.ValidStatusCodes.Set("201");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("PUT");
-			base.ResourcePath.eX("/"); //set object name to the target container and blob
-			base.ResourcePath.eR(targetContainer);
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(targetName);
+			PerformAction(4);
+			base.SetVerb("PUT");
+			base.ResourcePath.Set("/"); //set object name to the target container and blob
+			base.ResourcePath.Append(targetContainer);
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(targetName);
 
 			base.ValidateCredentials();
 			ValidateContainerName();
 
 			TextBuilder source = new TextBuilder();
-			source.eR("/");
-			source.eR(base.GetAccountName());
-			source.eR("/");
-			source.eR(containerName.LT());
-			source.eR("/");
-			source.eR(sourceName);
+			source.Append("/");
+			source.Append(base.GetAccountName());
+			source.Append("/");
+			source.Append(containerName.Text());
+			source.Append("/");
+			source.Append(sourceName);
 			//add query parameters to first part of path
-			if (snapshot.Lc() > 0)
+			if (snapshot.Length() > 0)
 			{
-				source.eR("?snapshot=");
-				source.eR(snapshot.LT());
+				source.Append("?snapshot=");
+				source.Append(snapshot.Text());
 			}
 			//encode the actual source url path
 			TextBuilder encSRC = new TextBuilder();
-			UrlEncode(encSRC, source.LT());
+			UrlEncode(encSRC, source.Text());
 
-			SetHeader("x-ms-copy-source", encSRC.LT());
+			SetHeader("x-ms-copy-source", encSRC.Text());
 
 			base.AddMetadataHeaders();
 
-			if (this.leaseId.Lc() > 0) //lease id provided
-				SetHeader("x-ms-lease-id", this.leaseId.LT());
-			if (sourceLeaseId.Lc() > 0) //source lease id provided
-				SetHeader("x-ms-source-lease-id", sourceLeaseId.LT());
-			if (ifMatch.Lc() > 0)
-				SetHeader("If-Match", ifMatch.LT());
-			if (sourceIfMatch.Lc() > 0)
-				SetHeader("x-ms-source-if-match", sourceIfMatch.LT());
+			if (this.leaseId.Length() > 0) //lease id provided
+				SetHeader("x-ms-lease-id", this.leaseId.Text());
+			if (sourceLeaseId.Length() > 0) //source lease id provided
+				SetHeader("x-ms-source-lease-id", sourceLeaseId.Text());
+			if (ifMatch.Length() > 0)
+				SetHeader("If-Match", ifMatch.Text());
+			if (sourceIfMatch.Length() > 0)
+				SetHeader("x-ms-source-if-match", sourceIfMatch.Text());
 			base.SetDateHeader();
 			base.SetVersionHeader();
 			SetHeader("Content-Length", "0");
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				LT(base.CanonicalResource.LT());
+				SendPut(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -1572,28 +1572,28 @@ namespace App.Caching.Responses {
 			return retVal;
 		}
 
-		public int AddHeader(string name, int deleteSnapshots)
+		public int DeleteBlob(string name, int deleteSnapshots)
 		{
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("202");
+			this.ValidStatusCodes.Set("202");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("DELETE");
+			PerformAction(4);
+			base.SetVerb("DELETE");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(name);
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(name);
 
 			//set up query parameters
-			if (snapshot.Lc() > 0) //if a snapshot name is provided
+			if (snapshot.Length() > 0) //if a snapshot name is provided
 			{
-				AddQueryParameter("snapshot", snapshot.LT());
+				AddQueryParameter("snapshot", snapshot.Text());
 			}
 			else
 			{
@@ -1612,26 +1612,26 @@ namespace App.Caching.Responses {
 			base.SetDateHeader();
 			base.SetVersionHeader();
 
-			if (this.leaseId.Lc() > 0) //lease id provided
-				SetHeader("x-ms-lease-id", this.leaseId.LT());
-			if (ifMatch.Lc() > 0)
-				SetHeader("If-Match", ifMatch.LT());
+			if (this.leaseId.Length() > 0) //lease id provided
+				SetHeader("x-ms-lease-id", this.leaseId.Text());
+			if (ifMatch.Length() > 0)
+				SetHeader("If-Match", ifMatch.Text());
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				es(base.CanonicalResource.LT());
+				SendDelete(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -1655,67 +1655,67 @@ namespace App.Caching.Responses {
 			//clear metadata
 			MetadataItems.Clear();
 
-			this.ValidStatusCodes.eX("200, 206");
+			this.ValidStatusCodes.Set("200, 206");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("GET");
+			PerformAction(4);
+			base.SetVerb("GET");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(name);
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(name);
 
 			//set up query parameters
-			if (snapshot.Lc() > 0) //if a snapshot name is provided
+			if (snapshot.Length() > 0) //if a snapshot name is provided
 			{
-				AddQueryParameter("snapshot", snapshot.LT());
+				AddQueryParameter("snapshot", snapshot.Text());
 			}
 
-			if (this.leaseId.Lc() > 0) //lease id provided
-				SetHeader("x-ms-lease-id", this.leaseId.LT());
-			if (ifMatch.Lc() > 0)
-				SetHeader("If-Match", ifMatch.LT());
+			if (this.leaseId.Length() > 0) //lease id provided
+				SetHeader("x-ms-lease-id", this.leaseId.Text());
+			if (ifMatch.Length() > 0)
+				SetHeader("If-Match", ifMatch.Text());
 
 			//partition file (byte offsets)
-			if (range.Lc() > 0)
+			if (range.Length() > 0)
 			{
 				TextBuilder rangeText = new TextBuilder();
-				rangeText.eX("bytes=");
-				rangeText.eR(range.LT());
-				SetHeader("x-ms-range", rangeText.LT());
+				rangeText.Set("bytes=");
+				rangeText.Append(range.Text());
+				SetHeader("x-ms-range", rangeText.Text());
 			}
 
 			//end set up the http request
 			base.SetDateHeader();
 			base.SetVersionHeader();
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 
 			StreamAdapter target = null; //output target: given stream, local file or memory
 
-			if (vm != null)
+			if (downloadStream != null)
 			{
-				target = vm;
+				target = downloadStream;
 			}
 			//prepare the local file as output target
-			else if (localFile.ef() > 0)
+			else if (localFile.PathLength() > 0)
 			{
-				FileHandle file = new FileHandle(AddMetadataHeaders());
-				if (file.U())
+				FileHandle file = new FileHandle(GetLocalFilePath());
+				if (file.Exists())
 				{
 					if (!overwrite)
 						throw new StorageException(605, "LocalFile exists and Overwrite is set to False.");
 				}
 				else
 				{
-					if (!file.U())
+					if (!file.Exists())
 					{
 						try
 						{
-							file.M();
+							file.Create();
 						}
 						catch (Exception)
 						{
@@ -1726,7 +1726,7 @@ namespace App.Caching.Responses {
 
 				try
 				{
-					target = new FileWriter(AddMetadataHeaders(), false);
+					target = new FileWriter(GetLocalFilePath(), false);
 					ownsTarget = true;
 				}
 				catch (Exception)
@@ -1743,7 +1743,7 @@ namespace App.Caching.Responses {
 
 
 			//check if we need to decrypt the data on the fly
-			if (encryptionPassword.Lc() > 0 || encryptionKeyData.Lc() > 0 || encryptionIVData.Lc() > 0)
+			if (encryptionPassword.Length() > 0 || encryptionKeyData.Length() > 0 || encryptionIVData.Length() > 0)
 			{
 
 				KeyDerivation derivation = new KeyDerivation();
@@ -1756,25 +1756,25 @@ namespace App.Caching.Responses {
 
 				try
 				{
-					if (encryptionKeyData.Lc() > 0 && encryptionIVData.Lc() > 0)
+					if (encryptionKeyData.Length() > 0 && encryptionIVData.Length() > 0)
 					{
 						//key and iv were given as encoded strings, convert them back into raw bytes
 						TextBuilder decoded = new TextBuilder();
 
-						DecodeKeyBytes(encryptionKeyData.Lf(), decoded);
-						key = decoded.Lf();
-						decoded.LI();
+						DecodeKeyBytes(encryptionKeyData.ToBytes(), decoded);
+						key = decoded.ToBytes();
+						decoded.Clear();
 
-						DecodeKeyBytes(encryptionIVData.Lf(), decoded);
-						iv = decoded.Lf();
+						DecodeKeyBytes(encryptionIVData.ToBytes(), decoded);
+						iv = decoded.ToBytes();
 					}
 					else
 					{
 						//derive key and iv from the password
 						key = new byte[keySize];
 						iv = new byte[ivSize];
-						derivation.N(encryptionPassword.LT());
-						derivation.y(0, key, iv, false);
+						derivation.SetPassword(encryptionPassword.Text());
+						derivation.DeriveKeyAndIV(0, key, iv, false);
 					}
 					decryptor = new AesTransform(key, iv, System.Security.Cryptography.CipherMode.ECB, System.Security.Cryptography.PaddingMode.PKCS7);
 				}
@@ -1787,24 +1787,24 @@ namespace App.Caching.Responses {
 
 			//deliver data as it's received to the output target
 			if (decryptor != null)
-				eO(new EncryptedWriter(target, decryptor));
+				SetResponseStream(new EncryptedWriter(target, decryptor));
 			else
-				eO(target);
+				SetResponseStream(target);
 
 
 			try
 			{
 				//parse ordinary response
-				ConfigureRequest(base.CanonicalResource.LT());
+				Get(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			//finalize the http response
@@ -1812,13 +1812,13 @@ namespace App.Caching.Responses {
 
 			//set blob content
 			if (target is MemoryWriter)
-				blobData.Xe(((MemoryWriter)target).T()); //store for outside access
+				blobData.SetData(((MemoryWriter)target).ToArray()); //store for outside access
 
 			if (!oc)
 			{
 				try
 				{
-					target.P();
+					target.FlushStream();
 				}
 				catch (Exception)
 				{
@@ -1828,7 +1828,7 @@ namespace App.Caching.Responses {
 			{
 				try
 				{
-					target.q();
+					target.CloseStream();
 				}
 				catch (Exception)
 				{
@@ -1850,46 +1850,46 @@ namespace App.Caching.Responses {
 
 			int retVal = 0;
 
-			this.ValidStatusCodes.eX("201");
+			this.ValidStatusCodes.Set("201");
 
 			base.ResetState(); //reset sockets and other properties
 
 			//set up the http request
-			eI(4);
-			base.XK("PUT");
+			PerformAction(4);
+			base.SetVerb("PUT");
 			base.ValidateCredentials();
 			ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(name);
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(name);
 
 			//set up query parameters
 			AddQueryParameter("comp", "snapshot");
 			base.SetDateHeader();
 			base.SetVersionHeader();
 			base.AddMetadataHeaders();
-			if (leaseId.Lc() > 0) //lease id provided
-				SetHeader("x-ms-lease-id", leaseId.LT());
+			if (leaseId.Length() > 0) //lease id provided
+				SetHeader("x-ms-lease-id", leaseId.Text());
 			SetHeader("Content-Length", "0");
 
 			base.AddTimeoutQuery();
-			BuildResourcePath(base.CanonicalResource);
-			if (ifMatch.Lc() > 0)
-				SetHeader("If-Match", ifMatch.LT());
+			BuildRequestUrl(base.TargetUrl);
+			if (ifMatch.Length() > 0)
+				SetHeader("If-Match", ifMatch.Text());
 			try
 			{
 				//parse response
-				LT(base.CanonicalResource.LT());
+				SendPut(base.TargetUrl.Text());
 			}
 			catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -1904,8 +1904,8 @@ namespace App.Caching.Responses {
 
 		public int AddBlockEntry(int type, string name)
 		{
-			NamedRange block = new NamedRange();
-			block.SetStart(type);
+			BlockInfo block = new BlockInfo();
+			block.SetBlockType(type);
 			block.SetName(name);
 			blocks.Add(block);
 
@@ -1915,15 +1915,15 @@ namespace App.Caching.Responses {
 		//generate an SAS for blobs
 		public string GetSharedAccessSignature(string name, System.Int64 expiry)
 		{
-			bool containerSource = (((ConfigurationProvider)this).eO(name) == 0);
+			bool containerSource = (((ConfigurationProvider)this).LengthOf(name) == 0);
 
 			TextBuilder resource = new TextBuilder();
-			resource.eX("/");
-			resource.eR(base.GetAccountName());
-			resource.eR("/");
-			resource.eR(containerName.LT());
-			resource.eR("/");
-			resource.eR(name);
+			resource.Set("/");
+			resource.Append(base.GetAccountName());
+			resource.Append("/");
+			resource.Append(containerName.Text());
+			resource.Append("/");
+			resource.Append(name);
 
 
 			TextBuilder startTime = new TextBuilder();
@@ -1939,17 +1939,17 @@ namespace App.Caching.Responses {
 
 			TextBuilder stringToSign = new TextBuilder();
 			TextBuilder signature = new TextBuilder();
-			stringToSign.eR(permissions);
-			stringToSign.eR("\n");
-			stringToSign.eR(startTime.LT());
-			stringToSign.eR("\n");
-			stringToSign.eR(endTime.LT());
-			stringToSign.eR("\n");
-			stringToSign.eR(resource.LT());
-			stringToSign.eR("\n");
-			stringToSign.eR(signedIdentifier);
-			stringToSign.eR("\n");
-			stringToSign.eR(version);
+			stringToSign.Append(permissions);
+			stringToSign.Append("\n");
+			stringToSign.Append(startTime.Text());
+			stringToSign.Append("\n");
+			stringToSign.Append(endTime.Text());
+			stringToSign.Append("\n");
+			stringToSign.Append(resource.Text());
+			stringToSign.Append("\n");
+			stringToSign.Append(signedIdentifier);
+			stringToSign.Append("\n");
+			stringToSign.Append(version);
 			ComputeSignature(stringToSign, signature);
 
 			base.ResetState();
@@ -1957,20 +1957,20 @@ namespace App.Caching.Responses {
 			ValidateContainerName();
 
 			AddQueryParameter("sv", version);
-			AddQueryParameter("st", startTime.LT()); //"s"tart "t"ime
-			AddQueryParameter("se", endTime.LT()); //"e"nd "t"ime
+			AddQueryParameter("st", startTime.Text()); //"s"tart "t"ime
+			AddQueryParameter("se", endTime.Text()); //"e"nd "t"ime
 			AddQueryParameter("sr", containerSource ? "c" : "b"); //"s" signed "r"esource
 			AddQueryParameter("sp", permissions); //"s" signed "p"ermissions
-			if (((ConfigurationProvider)this).eO(signedIdentifier) > 0)
+			if (((ConfigurationProvider)this).LengthOf(signedIdentifier) > 0)
 				AddQueryParameter("si", signedIdentifier); //"s" signed "i"dentifier
-			AddQueryParameter("sig", signature.LT()); //"sig" signature
-			base.ResourcePath.eX("/");
-			base.ResourcePath.eR(containerName.LT());
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(name);
+			AddQueryParameter("sig", signature.Text()); //"sig" signature
+			base.ResourcePath.Set("/");
+			base.ResourcePath.Append(containerName.Text());
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(name);
 
-			BuildResourcePath(base.CanonicalResource);
-			return base.CanonicalResource.LT();
+			BuildRequestUrl(base.TargetUrl);
+			return base.TargetUrl.Text();
 		}
 
 		public void ApplySourceStream(StreamAdapter source)
@@ -1983,7 +1983,7 @@ namespace App.Caching.Responses {
 		//methods: get/set 
 		public string GetSnapshot()
 		{
-			return snapshot.LT();
+			return snapshot.Text();
 		}
 
 		public ItemList GetBlobList()
@@ -2006,19 +2006,19 @@ namespace App.Caching.Responses {
 			return MetadataItems;
 		}
 
-		public string GetEncryptionKey()
+		public string GetEncryptionPassword()
 		{
-			return encryptionPassword.LT();
+			return encryptionPassword.Text();
 		}
 
 		public string GetLeaseId()
 		{
-			return leaseId.LT();
+			return leaseId.Text();
 		}
 
 		public string GetMarker()
 		{
-			return marker.LT();
+			return marker.Text();
 		}
 
 		public bool IsOverwriteEnabled()
@@ -2028,17 +2028,17 @@ namespace App.Caching.Responses {
 
 		public void SetSnapshot(string value)
 		{
-			snapshot.eX(value);
+			snapshot.Set(value);
 		}
 
-		public void SetEncryptionKey(string value)
+		public void SetEncryptionPassword(string value)
 		{
-			encryptionPassword.eX(value);
+			encryptionPassword.Set(value);
 		}
 
 		public void SetLeaseId(string value)
 		{
-			leaseId.eX(value);
+			leaseId.Set(value);
 		}
 
 		public void SetOverwriteEnabled(bool value)
@@ -2048,7 +2048,7 @@ namespace App.Caching.Responses {
 
 		public void SetMarker(string value)
 		{
-			marker.eX(value);
+			marker.Set(value);
 		}
 
 		#endregion
@@ -2059,63 +2059,63 @@ namespace App.Caching.Responses {
 		//the response, the first one will be returned
 		private void ReadResponseHeader(string name, string ownerName)
 		{
-			int itemCount = base.GetResultCount();
+			int itemCount = base.GetResponseHeaderCount();
 			TextBuilder keyhelp = new TextBuilder();
 			int i = 0;
 			for (i = 0; i < itemCount; i++) //go through list of collected items from current response
 			{
-				string k = GetHeaderValue(i);
-				string v = GetHeaderName(i);
-				keyhelp.eX(k);
-				if (keyhelp.eN(name))
+				string k = GetResponseHeaderName(i);
+				string v = GetResponseHeaderValue(i);
+				keyhelp.Set(k);
+				if (keyhelp.StartsWith(name))
 				{
-					if (this.q("ETag", name) == 0)
+					if (this.CompareNoCase("ETag", name) == 0)
 					{
-						base.ETag.eX(v);
+						base.ETag.Set(v);
 						break;
 					}
-					else if (this.q("Last-Modified", name) == 0)
+					else if (this.CompareNoCase("Last-Modified", name) == 0)
 					{
 						TextBuilder modifiedText = new TextBuilder();
-						BuildUri(modifiedText, v);
-						LastModified.eX(modifiedText.LT());
+						FormatHttpDate(modifiedText, v);
+						LastModified.Set(modifiedText.Text());
 						break;
 					}
-					else if (this.q("x-ms-snapshot", name) == 0)
+					else if (this.CompareNoCase("x-ms-snapshot", name) == 0)
 					{
-						snapshot.eX(v);
+						snapshot.Set(v);
 						break;
 					}
-					else if (this.q("x-ms-lease-id", name) == 0)
+					else if (this.CompareNoCase("x-ms-lease-id", name) == 0)
 					{
-						this.leaseId.eX(v);
+						this.leaseId.Set(v);
 						break;
 					}
-					else if (this.q("x-ms-blob-public-access", name) == 0)
+					else if (this.CompareNoCase("x-ms-blob-public-access", name) == 0)
 					{
 						//container or blob, public access level string
-						if (this.q("container", v) == 0)
+						if (this.CompareNoCase("container", v) == 0)
 						{
 							publicAccessLevel = 0;
 							break;
 						}
-						if (this.q("blob", v) == 0)
+						if (this.CompareNoCase("blob", v) == 0)
 						{
 							publicAccessLevel = 1;
 							break;
 						}
 						//there is no private public access level string
 					}
-					else if (keyhelp.eN("x-ms-meta-")) //metadata item
+					else if (keyhelp.StartsWith("x-ms-meta-")) //metadata item
 					{
 						KeyValueItem item = new KeyValueItem();
 
-						keyhelp.ev(10);//get characters after x-ms-meta-
+						keyhelp.RemoveFirst(10);//get characters after x-ms-meta-
 
-						item.SetName(keyhelp.LT());
+						item.SetName(keyhelp.Text());
 						item.SetValue(v);
 						MetadataItems.Add(item);
-						FireMetadata(ownerName, keyhelp.LT(), v);
+						FireMetadata(ownerName, keyhelp.Text(), v);
 
 					}
 				}
@@ -2137,7 +2137,7 @@ namespace App.Caching.Responses {
 				{
 					md5.TransformFinalBlock(data, 0, data.Length);
 					byte[] hash = md5.Hash;
-					md5Text.q(hash, hash.Length);
+					md5Text.SetBase64(hash, hash.Length);
 				}
 			}
 			catch (Exception)
@@ -2152,75 +2152,75 @@ namespace App.Caching.Responses {
 			byte[] hash = new byte[0];
 			try
 			{
-				hash = CryptoFactory.j("md5", data);
+				hash = CryptoFactory.ComputeHash("md5", data);
 			}
 			catch (Exception)
 			{
 				throw new StorageException(2801, "Error when using MD5 hashing post data.");
 			}
 
-			md5Text.q(hash, hash.Length);
+			md5Text.SetBase64(hash, hash.Length);
 
 		}
 
 		private void AddContentMd5Header(string headerName)
 		{
 			TextBuilder md5Text = new TextBuilder();
-			ComputeMd5Base64(((BaseTransport)this).ev(), md5Text);
+			ComputeMd5Base64(((BaseTransport)this).GetRequestBody(), md5Text);
 
-			SetHeader(headerName, md5Text.LT());
+			SetHeader(headerName, md5Text.Text());
 		}
 
 		//upload a non complete blob by the unit of Block
-		private int UploadBlockChunk(BlockStream buffer, string name, System.Security.Cryptography.HashAlgorithm md5, TextBuilder md5Text)
+		private int UploadBlockChunk(ByteBuffer buffer, string name, System.Security.Cryptography.HashAlgorithm md5, TextBuilder md5Text)
 		{
 			return UploadBlocks(buffer, name, false, md5, md5Text);
 		}
 
 		//end block upload by switching to last block
-		private int UploadFinalBlock(BlockStream buffer, string name, System.Security.Cryptography.HashAlgorithm md5, TextBuilder md5Text)
+		private int UploadFinalBlock(ByteBuffer buffer, string name, System.Security.Cryptography.HashAlgorithm md5, TextBuilder md5Text)
 		{
 			return UploadBlocks(buffer, name, true, md5, md5Text);
 		}
 
 		//internal helper for block blob uploads
-		private int UploadBlocks(BlockStream buffer, string name, bool isLast, System.Security.Cryptography.HashAlgorithm md5, TextBuilder md5Text)
+		private int UploadBlocks(ByteBuffer buffer, string name, bool isLast, System.Security.Cryptography.HashAlgorithm md5, TextBuilder md5Text)
 		{
 			int retVal = 0;
 
 			//keep full blocks buffered until the last call, then send the rest
 			int threshold = isLast ? 0 : 4194303;
-			while (buffer.N() > threshold)
+			while (buffer.Length() > threshold)
 			{
 				base.ValidateResponseStatus();
 
-				byte[] data = buffer.D(0, buffer.N() > 4194304 ? 4194304 : buffer.N()); //no more than 4mb in one put
+				byte[] data = buffer.GetRange(0, buffer.Length() > 4194304 ? 4194304 : buffer.Length()); //no more than 4mb in one put
 
 				DataBlock block = new DataBlock();
-				block.Xy(data);
+				block.Load(data);
 
 				if (includeContentMd5)
-					UpdateHash(md5, block.eI(), false, md5Text);
+					UpdateHash(md5, block.GetData(), false, md5Text);
 
 				//build input block id
 				TextBuilder blockId = new TextBuilder();
 				CreateBlockId(blockId);
 
-				NamedRange entry = new NamedRange();
-				entry.SetName(blockId.LT());
-				entry.SetStart(1);
-				entry.SetEnd(block.eA());
+				BlockInfo entry = new BlockInfo();
+				entry.SetName(blockId.Text());
+				entry.SetBlockType(1);
+				entry.SetSize(block.Length());
 
 				//send block to service
 				retVal = PutBlock(name, encodeBlockId ? entry.GetEncodedName() : entry.GetName(), block);
-				startByte += block.eA();
+				startByte += block.Length();
 
 				blocks.Add(entry);
 
-				FireBlockList(entry.GetName(), entry.GetStart(), entry.GetEnd());
+				FireBlockList(entry.GetName(), entry.GetBlockType(), entry.GetSize());
 
 				//remove the data that was sent
-				buffer.x(0, block.eA());
+				buffer.RemoveRange(0, block.Length());
 			}
 
 			if (isLast == true)
@@ -2244,13 +2244,13 @@ namespace App.Caching.Responses {
 		//get a unique block id
 		private void CreateBlockId(TextBuilder blockId)
 		{
-			blockId.LI(); //clear block id to build a new one
+			blockId.Clear(); //clear block id to build a new one
 
 			string id = "";
 			id = System.Guid.NewGuid().ToString("N");
 
 			//build input block id
-			blockId.eX(id);
+			blockId.Set(id);
 		}
 
 		//send an individual block to the server
@@ -2260,17 +2260,17 @@ namespace App.Caching.Responses {
 
 			base.ResetState(); //reset sockets and other properties
 
-			this.ValidStatusCodes.eX("201");
+			this.ValidStatusCodes.Set("201");
 
 			//set up the http request
-			eI(4);
-			base.XK("PUT");
+			PerformAction(4);
+			base.SetVerb("PUT");
 			base.ValidateCredentials();
 			this.ValidateContainerName();
-			base.ResourcePath.eX("/"); //set object name to container name
-			base.ResourcePath.eR(containerName.LT());
-			base.ResourcePath.eR("/");
-			base.ResourcePath.eR(name);
+			base.ResourcePath.Set("/"); //set object name to container name
+			base.ResourcePath.Append(containerName.Text());
+			base.ResourcePath.Append("/");
+			base.ResourcePath.Append(name);
 
 			//set up query parameters
 			AddQueryParameter("comp", "block"); //this param must be set before calling base.SetDateHeader();
@@ -2279,30 +2279,30 @@ namespace App.Caching.Responses {
 			base.SetDateHeader();
 			base.SetVersionHeader();
 
-			XR(block.eI());
+			SetRequestBody(block.GetData());
 			if (includeContentMd5)
 				AddContentMd5Header(BlobContentMd5Header);
 
 			TextBuilder lengthText = new TextBuilder();
-			lengthText.ee(block.eA());
-			SetHeader("Content-Length", lengthText.LT());
+			lengthText.Append(block.Length());
+			SetHeader("Content-Length", lengthText.Text());
 
-			if (this.leaseId.Lc() > 0) //lease id provided
-				SetHeader("x-ms-lease-id", this.leaseId.LT());
+			if (this.leaseId.Length() > 0) //lease id provided
+				SetHeader("x-ms-lease-id", this.leaseId.Text());
 
-			BuildResourcePath(base.CanonicalResource);
+			BuildRequestUrl(base.TargetUrl);
 			try
 			{
 				//parse response
-				LT(base.CanonicalResource.LT());
+				SendPut(base.TargetUrl.Text());
 			}catch (StorageException ex)
 			{
 				TextBuilder errorText = new TextBuilder();
 				ParseErrorResponse(errorText);
-				if (errorText.ew(""))
+				if (errorText.EqualsIgnoreCase(""))
 					throw ex;
 				else
-					throw new StorageException(601, errorText.LT());
+					throw new StorageException(601, errorText.Text());
 			}
 
 			base.ValidateResponseStatus();
@@ -2315,21 +2315,21 @@ namespace App.Caching.Responses {
 		private int DecodeKeyBytes(byte[] encoded, TextBuilder decoded)
 		{
 			int retVal = 0;
-			ByteStreamProcessor processor = new ByteStreamProcessor(null, new object());
-			processor.LM(false);
-			processor.LP(encoded);
+			Base64Coder processor = new Base64Coder(null, new object());
+			processor.SetEncode(false);
+			processor.SetInput(encoded);
 
-			processor.LH(8);
+			processor.SetLineLength(8);
 			try
 			{
-				processor.Lq();
+				processor.Process();
 			}
 			catch (StorageException)
 			{
-				decoded.es(ConfigurationProvider.kh); //error
+				decoded.SetBytes(ConfigurationProvider.EmptyBytes); //error
 			}
 
-			decoded.es(processor.LH()); //store result
+			decoded.SetBytes(processor.GetOutput()); //store result
 
 
 			return retVal;
@@ -2345,13 +2345,13 @@ namespace App.Caching.Responses {
 			int retVal = 0;
 
 			//check container name for std compliance
-			if (containerName.Lc() == 0)
+			if (containerName.Length() == 0)
 				throw new StorageException(603, "Container name is not set.");
 
-			if (containerName.Lc() < 3 || containerName.Lc() > 63)
+			if (containerName.Length() < 3 || containerName.Length() > 63)
 				throw new StorageException(603, "Container names must be from 3 through 63 characters long");
 
-			if (containerName.ew("$root")) //it's the root container name
+			if (containerName.EqualsIgnoreCase("$root")) //it's the root container name
 				return 0;
 
 			//get the first and last chars in the container name string
@@ -2359,20 +2359,20 @@ namespace App.Caching.Responses {
 
 			char lastChar;
 
-			currChar = containerName.eq(0);
-			lastChar = containerName.eq(containerName.Lc() - 1);
+			currChar = containerName.CharAt(0);
+			lastChar = containerName.CharAt(containerName.Length() - 1);
 			if (currChar == '-' || lastChar == '-')
 			{
 				throw new StorageException(603, "Every dash (-) character must be immediately preceded and followed by a letter or number.");
 			}
 
 			//now loop through each char and make sure it is either alphanumeric, a dash, or lowercase
-			for (int i = 0; i < containerName.Lc(); i++)
+			for (int i = 0; i < containerName.Length(); i++)
 			{
-				if (!IsUnreservedChar(containerName.eq(i))) //this method ensures both dash, alphanumeric, or lower case
+				if (!IsLowercaseAlphanumericOrDash(containerName.CharAt(i))) //this method ensures both dash, alphanumeric, or lower case
 					throw new StorageException(603, "Container names must start with a letter or number, and can contain only letters, numbers, and the dash (-) character, and all letters in a container name must be lowercase.");
 
-				if (containerName.eq(i) == '-' && containerName.eq(i - 1) == '-') //the second check is never reached for the first char since it can never be a dash
+				if (containerName.CharAt(i) == '-' && containerName.CharAt(i - 1) == '-') //the second check is never reached for the first char since it can never be a dash
 					throw new StorageException(603, "Every dash (-) character must be immediately preceded and followed by a letter or number.");
 			}
 			return retVal;
@@ -2484,117 +2484,117 @@ namespace App.Caching.Responses {
 		{
 			int index;
 
-			if (property.K("BlobContentEncoding"))
+			if (property.IsNamed("BlobContentEncoding"))
 			{
-				if (property.G())
-					return blobContentEncoding.LT(); //get current value
-				blobContentEncoding.eX(property.B()); //set new value
-				return ConfigurationProvider.kj;
+				if (property.IsQuery())
+					return blobContentEncoding.Text(); //get current value
+				blobContentEncoding.Set(property.GetValue()); //set new value
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("BlobContentType"))
+			if (property.IsNamed("BlobContentType"))
 			{
-				if (property.G())
-					return blobContentType.LT();
-				blobContentType.eX(property.B());
-				return ConfigurationProvider.kj;
+				if (property.IsQuery())
+					return blobContentType.Text();
+				blobContentType.Set(property.GetValue());
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("SourceLeaseID"))
+			if (property.IsNamed("SourceLeaseID"))
 			{
-				if (property.G())
-					return sourceLeaseId.LT();
-				sourceLeaseId.eX(property.B());
-				return ConfigurationProvider.kj;
+				if (property.IsQuery())
+					return sourceLeaseId.Text();
+				sourceLeaseId.Set(property.GetValue());
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("EncryptionIV"))
+			if (property.IsNamed("EncryptionIV"))
 			{
-				if (property.G())
-					return encryptionIVData.LT();
-				encryptionIVData.eX(property.B());
-				return ConfigurationProvider.kj;
+				if (property.IsQuery())
+					return encryptionIVData.Text();
+				encryptionIVData.Set(property.GetValue());
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("EncryptionKey"))
+			if (property.IsNamed("EncryptionKey"))
 			{
-				if (property.G())
-					return encryptionKeyData.LT();
-				encryptionKeyData.eX(property.B());
-				return ConfigurationProvider.kj;
+				if (property.IsQuery())
+					return encryptionKeyData.Text();
+				encryptionKeyData.Set(property.GetValue());
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("IncludeMetadata"))
+			if (property.IsNamed("IncludeMetadata"))
 			{
-				if (property.G())
+				if (property.IsQuery())
 					return "" + includeMetadata;
-				includeMetadata = property.K();
-				return ConfigurationProvider.kj;
+				includeMetadata = property.GetBoolValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("IncludeSnapshots"))
+			if (property.IsNamed("IncludeSnapshots"))
 			{
-				if (property.G())
+				if (property.IsQuery())
 					return "" + includeSnapshots;
-				includeSnapshots = property.K();
-				return ConfigurationProvider.kj;
+				includeSnapshots = property.GetBoolValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("IncludeUncommittedBlobs"))
+			if (property.IsNamed("IncludeUncommittedBlobs"))
 			{
-				if (property.G())
+				if (property.IsQuery())
 					return "" + includeUncommitted;
-				includeUncommitted = property.K();
-				return ConfigurationProvider.kj;
+				includeUncommitted = property.GetBoolValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("MaxResults"))
+			if (property.IsNamed("MaxResults"))
 			{
-				if (property.G())
+				if (property.IsQuery())
 					return "" + maxResults;
-				maxResults = property.M();
-				return ConfigurationProvider.kj;
+				maxResults = property.GetIntValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("StartByte"))
+			if (property.IsNamed("StartByte"))
 			{
-				if (property.G())
+				if (property.IsQuery())
 					return "" + startByte;
-				startByte = property.q();
-				return ConfigurationProvider.kj;
+				startByte = property.GetLongValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("SetBlobProperties"))
+			if (property.IsNamed("SetBlobProperties"))
 			{
-				if (property.G())
+				if (property.IsQuery())
 					return "" + setBlobProperties;
-				setBlobProperties = property.K();
-				return ConfigurationProvider.kj;
+				setBlobProperties = property.GetBoolValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("SourceIfMatch"))
+			if (property.IsNamed("SourceIfMatch"))
 			{
-				if (property.G())
-					return "" + sourceIfMatch.LT();
-				sourceIfMatch.eX(property.B());
-				return ConfigurationProvider.kj;
+				if (property.IsQuery())
+					return "" + sourceIfMatch.Text();
+				sourceIfMatch.Set(property.GetValue());
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("EncodeBlockID"))
+			if (property.IsNamed("EncodeBlockID"))
 			{
-				if (property.G())
+				if (property.IsQuery())
 					return "" + encodeBlockId;
-				encodeBlockId = property.K();
-				return ConfigurationProvider.kj;
+				encodeBlockId = property.GetBoolValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("IncludeProperties"))
+			if (property.IsNamed("IncludeProperties"))
 			{
-				if (property.G())
+				if (property.IsQuery())
 					return "" + includeProperties;
-				includeProperties = property.K();
-				return ConfigurationProvider.kj;
+				includeProperties = property.GetBoolValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("IncludeContentMD5"))
+			if (property.IsNamed("IncludeContentMD5"))
 			{
-				if (property.G())
+				if (property.IsQuery())
 					return "" + includeContentMd5;
-				includeContentMd5 = property.K();
-				return ConfigurationProvider.kj;
+				includeContentMd5 = property.GetBoolValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			if (property.K("BlobContentMD5"))
+			if (property.IsNamed("BlobContentMD5"))
 			{
-				index = property.j();
-				if (property.G())
-					return ((StorageObjectInfo)blobs.H(index)).GetTag();
-				return ConfigurationProvider.kj;
+				index = property.GetIndex();
+				if (property.IsQuery())
+					return ((StorageObjectInfo)blobs.ItemAt(index)).GetBlobContentMd5();
+				return ConfigurationProvider.EmptyResult;
 			}
 			return base.GetProperty(property); //check base class for property implementation
 		}

@@ -6,7 +6,7 @@ namespace App.Caching.Responses {
   /// which one the getters read, so it always reflects the last parse.
   /// </summary>
   internal class ContentSession : BaseTransport, ITableCommands, IEntityEvents {
-    protected internal HttpRequest cache;
+    protected internal XmlDocumentReader cache;
     private IBlobCommands owner;
     protected internal bool isXml = true;
     private FallbackCache fallbackCache;
@@ -19,7 +19,7 @@ namespace App.Caching.Responses {
       if (parent is IBlobCommands) {
         this.owner = (IBlobCommands) parent;
       }
-      this.cache = new HttpRequest(this, ky);
+      this.cache = new XmlDocumentReader(this, ky);
       this.fallbackCache = new FallbackCache(this, ky);
       // A StorageException from Initialize is swallowed, so construction never fails on it and the
       // session keeps whatever state Initialize reached.
@@ -34,32 +34,32 @@ namespace App.Caching.Responses {
       base.Dispose(disposing);
     }
     /// <summary>
-    /// Names that are not handled here go to the base class. A handled name whose G() check is true
+    /// Names that are not handled here go to the base class. A handled name whose IsQuery() check is true
     /// returns its value right away. Otherwise the value from e is applied and
     /// ConfigurationProvider.kj is returned.
     /// </summary>
     protected internal override string ResolveContent(ParameterArgs e) {
-      if (e.K("From")) {
-        if (e.G()) return ConfigurationProvider.kj + this.eP();
-        this.XO(e.B());
+      if (e.IsNamed("From")) {
+        if (e.IsQuery()) return ConfigurationProvider.EmptyResult + this.eP();
+        this.XO(e.GetValue());
       }
-      else if (e.K("CacheContent")) {
-        if (e.G()) return ConfigurationProvider.kj + this.cache.eR();
-        this.cache.eN(e.K());
+      else if (e.IsNamed("CacheContent")) {
+        if (e.IsQuery()) return ConfigurationProvider.EmptyResult + this.cache.eR();
+        this.cache.GetChildCount(e.GetBoolValue());
       }
-      else if (e.K("ParseJSON")) {
-        if (!e.G()) {
+      else if (e.IsNamed("ParseJSON")) {
+        if (!e.IsQuery()) {
           this.ParseJson();
         }
       }
-      else if (e.K("AttachedFile")) {
-        if (e.G()) return ((ILocalFileSettings)this).Lf();
-        base.eD(e.U());
+      else if (e.IsNamed("AttachedFile")) {
+        if (e.IsQuery()) return ((ILocalFileSettings)this).Lf();
+        base.eD(e.GetStringValue());
       }
       else {
         return base.ResolveContent(e);
       }
-      return ConfigurationProvider.kj;
+      return ConfigurationProvider.EmptyResult;
     }
     /// <summary>
     /// pendingKey is cleared here, so a key set earlier does not survive a re-initialize. Both
@@ -68,10 +68,10 @@ namespace App.Caching.Responses {
     public virtual void Initialize() {
       this.XN(-1);
       pendingKey = "";
-      this.XR(ConfigurationProvider.kh);
+      this.XR(ConfigurationProvider.EmptyBytes);
       this.eI(4);
-      this.Xy("text/xml");
-      this.cache.Lz();
+      this.SetRequestMethod("text/xml");
+      this.cache.Clear();
       fallbackCache.LT();
     }
     public override void SetXmlContent(String fileName) {
@@ -99,7 +99,7 @@ namespace App.Caching.Responses {
         this.ParseJson();
       }
       else {
-        this.WriteBytes(this.XL());
+        this.WriteBytes(this.GetResponseBody());
       }
     }
     /// <summary>
@@ -107,13 +107,13 @@ namespace App.Caching.Responses {
     /// </summary>
     protected internal void WriteXmlResponse() {
       isXml = true;
-      this.cache.Lz();
-      this.cache.eG(Base64Helper.yX(this.XL()));
+      this.cache.Clear();
+      this.cache.Parse(Base64Helper.BytesToString(this.GetResponseBody()));
       // An empty pendingKey skips this check. If the parsed content holds that key, its value is
       // stored and then raised as a StorageException carrying the parser's error text.
-      if (pendingKey.Length > 0 && this.cache.eP(pendingKey)) {
-        this.cache.eT(pendingKey);
-        throw new StorageException(0, this.cache.eB());
+      if (pendingKey.Length > 0 && this.cache.HasPath(pendingKey)) {
+        this.cache.SelectPath(pendingKey);
+        throw new StorageException(0, this.cache.GetText());
       }
     }
     /// <summary>
@@ -123,14 +123,14 @@ namespace App.Caching.Responses {
     private void ParseJson() {
       isXml = false;
       fallbackCache.LT();
-      fallbackCache.eO(Base64Helper.yX(this.XL()));
+      fallbackCache.eO(Base64Helper.BytesToString(this.GetResponseBody()));
       if (pendingKey.Length > 0 && fallbackCache.eL(pendingKey)) {
         fallbackCache.ee(pendingKey);
         throw new StorageException(0, fallbackCache.eL());
       }
     }
     public String GetStoredValue(String s) {
-      return (isXml ? this.cache.ej(s) : ConfigurationProvider.kj);
+      return (isXml ? this.cache.ej(s) : ConfigurationProvider.EmptyResult);
     }
     public bool IsCached() {
       return this.cache.eO();
@@ -152,19 +152,19 @@ namespace App.Caching.Responses {
       return (isXml ? this.cache.ee() : new ItemList());
     }
     /// <summary>
-    /// JSON entries are wrapped in PageEntry objects, so callers get the same item type in both
+    /// JSON entries are wrapped in XmlElementEntry objects, so callers get the same item type in both
     /// modes. Fields that have no JSON counterpart are left empty or zero.
     /// </summary>
     public ItemList GetEntryList() {
       if (isXml) {
-        return this.cache.eL();
+        return this.cache.GetChildren();
       }
       else {
         ItemList locs = fallbackCache.Lc();
         ItemList locales = new ItemList();
-        for(int i = 0;i < locs.N(); i++) {
-          StoredEntry loch = (StoredEntry) locs.H(i);
-          PageEntry ca = new PageEntry(null, "", loch.LH(), "", "", new ItemList(), new ItemList(), 0, 0);
+        for(int i = 0;i < locs.Size(); i++) {
+          StoredEntry loch = (StoredEntry) locs.ItemAt(i);
+          XmlElementEntry ca = new XmlElementEntry(null, "", loch.LH(), "", "", new ItemList(), new ItemList(), 0, 0);
           ca.eG(loch.LA());
           locales.Add(ca);
         }
@@ -175,30 +175,30 @@ namespace App.Caching.Responses {
       return (isXml ? this.cache.ew() : fallbackCache.LA());
     }
     public String GetCacheUrl() {
-      return (this.isXml ? this.cache.ej() : ConfigurationProvider.kj);
+      return (this.isXml ? this.cache.ej() : ConfigurationProvider.EmptyResult);
     }
     public String GetContentType() {
-      return (this.isXml ? this.cache.eG() : this.fallbackCache.Lz());
+      return (this.isXml ? this.cache.Parse() : this.fallbackCache.Lz());
     }
     public String GetStoredKey() {
       return (this.isXml ? this.cache.eK() : this.fallbackCache.eR());
     }
     public void StoreValue(String s) {
       if (this.isXml) {
-        this.cache.eT(s);
+        this.cache.SelectPath(s);
       }
       else {
         this.fallbackCache.ee(s);
       }
     }
     public String GetCacheTag() {
-      return (this.isXml ? this.cache.eU() : ConfigurationProvider.kj);
+      return (this.isXml ? this.cache.GetChild() : ConfigurationProvider.EmptyResult);
     }
     public String GetContentHash() {
-      return (this.isXml ? this.cache.ev() : this.fallbackCache.ey());
+      return (this.isXml ? this.cache.GetAttributeValue() : this.fallbackCache.ey());
     }
     public String GetErrorMessage() {
-      return (this.isXml ? this.cache.eB() : this.fallbackCache.eL());
+      return (this.isXml ? this.cache.GetText() : this.fallbackCache.eL());
     }
     public ItemList GetRawEntries() {
       return (this.isXml ? this.cache.ey() : new ItemList());
@@ -209,7 +209,7 @@ namespace App.Caching.Responses {
     public void SetPendingKey(String s) {
       this.pendingKey = s;
     }
-    public override  void ForwardStatus(int code, String description) {
+    public override  void RaiseConnected(int code, String description) {
         if (owner != null) {
             owner.R(code, description);
         }
@@ -217,15 +217,15 @@ namespace App.Caching.Responses {
     /// <summary>
     /// value is not passed on to the owner.
     /// </summary>
-    public override  void ForwardEntry(String type, int errCode, String errMsg, String value) {
+    public override  void RaiseConnectionStatus(String type, int errCode, String errMsg, String value) {
         if (owner != null) {
             owner.R(type, errCode, errMsg);
         }
     }
-    public override  void ForwardFlags(String urlPath, bool[] permissions) {
+    public override  void RaiseRedirect(String urlPath, bool[] permissions) {
       if (this.owner != null) this.owner.e(urlPath, permissions);
     }
-    public override void ForwardError(int id, String bytesSoFar) {
+    public override void RaiseDisconnected(int id, String bytesSoFar) {
         if (owner != null) {
             owner.y(id, bytesSoFar);
         }
@@ -233,7 +233,7 @@ namespace App.Caching.Responses {
     /// <summary>
     /// Forwarded only while kv is null. Otherwise the event is dropped.
     /// </summary>
-    public override void ForwardPair(String id, String file) {
+    public override void RaiseHeader(String id, String file) {
         if (owner != null) {
             if (this.kv == null) {
                 owner.L(id, file);
@@ -241,7 +241,7 @@ namespace App.Caching.Responses {
         }
     }
     /// <summary>
-    /// Same kv gate as ForwardPair.
+    /// Same kv gate as RaiseHeader.
     /// </summary>
     public override void ForwardRecord(String id, String status, String uploadedFile, String fileSize,
     String transferredBytes, bool doneTransfer) {
@@ -251,12 +251,12 @@ namespace App.Caching.Responses {
             }
         }
     }
-    public override void ForwardCode(int queueItem, String status) {
+    public override void RaiseError(int queueItem, String status) {
         if (owner != null) {
             owner.X(queueItem, status);
         }
     }
-    public override void ForwardItem(String id, int bytesTransferred, String status) {
+    public override void RaiseStatus(String id, int bytesTransferred, String status) {
         if (owner != null) {
             owner.y(id, bytesTransferred, status);
         }

@@ -31,61 +31,61 @@ namespace App.Caching.Responses {
 		/// </summary>
 		public void InitializeNames() {
 			
-			this.MonthNames.Lf();
-			this.AbbreviatedMonthNames.Lf();
-			this.TwoLetterDayNames.Lf();
-			this.AbbreviatedDayNames.Lf();
-			this.DayNames.Lf();
+			this.MonthNames.Clear();
+			this.AbbreviatedMonthNames.Clear();
+			this.TwoLetterDayNames.Clear();
+			this.AbbreviatedDayNames.Clear();
+			this.DayNames.Clear();
 
-			this.MonthNames.ey("January");
-			this.MonthNames.ey("February");
-			this.MonthNames.ey("March");
-			this.MonthNames.ey("April");
-			this.MonthNames.ey("May");
-			this.MonthNames.ey("June");
-			this.MonthNames.ey("July");
-			this.MonthNames.ey("August");
-			this.MonthNames.ey("September");
-			this.MonthNames.ey("October");
-			this.MonthNames.ey("November");
-			this.MonthNames.ey("December");
+			this.MonthNames.Add("January");
+			this.MonthNames.Add("February");
+			this.MonthNames.Add("March");
+			this.MonthNames.Add("April");
+			this.MonthNames.Add("May");
+			this.MonthNames.Add("June");
+			this.MonthNames.Add("July");
+			this.MonthNames.Add("August");
+			this.MonthNames.Add("September");
+			this.MonthNames.Add("October");
+			this.MonthNames.Add("November");
+			this.MonthNames.Add("December");
 
-			this.AbbreviatedMonthNames.ey("Jan");
-			this.AbbreviatedMonthNames.ey("Feb");
-			this.AbbreviatedMonthNames.ey("Mar");
-			this.AbbreviatedMonthNames.ey("Apr");
-			this.AbbreviatedMonthNames.ey("May");
-			this.AbbreviatedMonthNames.ey("Jun");
-			this.AbbreviatedMonthNames.ey("Jul");
-			this.AbbreviatedMonthNames.ey("Aug");
-			this.AbbreviatedMonthNames.ey("Sep");
-			this.AbbreviatedMonthNames.ey("Oct");
-			this.AbbreviatedMonthNames.ey("Nov");
-			this.AbbreviatedMonthNames.ey("Dec");
+			this.AbbreviatedMonthNames.Add("Jan");
+			this.AbbreviatedMonthNames.Add("Feb");
+			this.AbbreviatedMonthNames.Add("Mar");
+			this.AbbreviatedMonthNames.Add("Apr");
+			this.AbbreviatedMonthNames.Add("May");
+			this.AbbreviatedMonthNames.Add("Jun");
+			this.AbbreviatedMonthNames.Add("Jul");
+			this.AbbreviatedMonthNames.Add("Aug");
+			this.AbbreviatedMonthNames.Add("Sep");
+			this.AbbreviatedMonthNames.Add("Oct");
+			this.AbbreviatedMonthNames.Add("Nov");
+			this.AbbreviatedMonthNames.Add("Dec");
 
-			this.TwoLetterDayNames.ey("Su");
-			this.TwoLetterDayNames.ey("Mo");
-			this.TwoLetterDayNames.ey("Tu");
-			this.TwoLetterDayNames.ey("We");
-			this.TwoLetterDayNames.ey("Th");
-			this.TwoLetterDayNames.ey("Fr");
-			this.TwoLetterDayNames.ey("Sa");
+			this.TwoLetterDayNames.Add("Su");
+			this.TwoLetterDayNames.Add("Mo");
+			this.TwoLetterDayNames.Add("Tu");
+			this.TwoLetterDayNames.Add("We");
+			this.TwoLetterDayNames.Add("Th");
+			this.TwoLetterDayNames.Add("Fr");
+			this.TwoLetterDayNames.Add("Sa");
 
-			this.AbbreviatedDayNames.ey("Sun");
-			this.AbbreviatedDayNames.ey("Mon");
-			this.AbbreviatedDayNames.ey("Tue");
-			this.AbbreviatedDayNames.ey("Wed");
-			this.AbbreviatedDayNames.ey("Thu");
-			this.AbbreviatedDayNames.ey("Fri");
-			this.AbbreviatedDayNames.ey("Sat");
+			this.AbbreviatedDayNames.Add("Sun");
+			this.AbbreviatedDayNames.Add("Mon");
+			this.AbbreviatedDayNames.Add("Tue");
+			this.AbbreviatedDayNames.Add("Wed");
+			this.AbbreviatedDayNames.Add("Thu");
+			this.AbbreviatedDayNames.Add("Fri");
+			this.AbbreviatedDayNames.Add("Sat");
 
-			this.DayNames.ey("Sunday");
-			this.DayNames.ey("Monday");
-			this.DayNames.ey("Tuesday");
-			this.DayNames.ey("Wednesday");
-			this.DayNames.ey("Thursday");
-			this.DayNames.ey("Friday");
-			this.DayNames.ey("Saturday");
+			this.DayNames.Add("Sunday");
+			this.DayNames.Add("Monday");
+			this.DayNames.Add("Tuesday");
+			this.DayNames.Add("Wednesday");
+			this.DayNames.Add("Thursday");
+			this.DayNames.Add("Friday");
+			this.DayNames.Add("Saturday");
 		}
 		
 		/// <summary>
@@ -97,16 +97,16 @@ namespace App.Caching.Responses {
 			 int result = 0;
 			 int hour12 = 0;
 			 TextBuilder format = new TextBuilder();
-			 format.eX(pattern);
+			 format.Set(pattern);
 			 // An empty pattern writes the text held in Output, which is the last string given to
 			 // Parse, in place of any formatting.
-			 if (format.Lc() <= 0) {
-			 	output.eX(this.Output.LT());
+			 if (format.Length() <= 0) {
+			 	output.Set(this.Output.Text());
 			 }
-			 for (int n = 0; n < format.Lc(); n++) {
+			 for (int n = 0; n < format.Length(); n++) {
 			 	int count = 1;
-			 	char ch = format.eq(n);
-			 	while (n + 1 < format.Lc() && format.eq(n + 1) == ch) {
+			 	char ch = format.CharAt(n);
+			 	while (n + 1 < format.Length() && format.CharAt(n + 1) == ch) {
 			 		n++;
 			 		count++;
 			 	}
@@ -116,23 +116,23 @@ namespace App.Caching.Responses {
 			 		case 'a':
 			 			switch (count) {
 			 				case 1:
-			 					output.eR(this.Hour < 12 ? "A" : "P");
+			 					output.Append(this.Hour < 12 ? "A" : "P");
 			 					break;
 			 				default:
-			 					output.eR(this.Hour < 12 ? "AM" : "PM");
+			 					output.Append(this.Hour < 12 ? "AM" : "PM");
 			 					break;
 			 			}
 			 			break;
 			 		case 'D':
 			 			switch (count) {
 			 				case 1:
-			 					output.eR(this.TwoLetterDayNames.eR(this.DayOfWeek));
+			 					output.Append(this.TwoLetterDayNames.Get(this.DayOfWeek));
 			 					break;
 			 				case 2:
-			 					output.eR(this.AbbreviatedDayNames.eR(this.DayOfWeek));
+			 					output.Append(this.AbbreviatedDayNames.Get(this.DayOfWeek));
 			 					break;
 			 				default:
-			 					output.eR(this.DayNames.eR(this.DayOfWeek));
+			 					output.Append(this.DayNames.Get(this.DayOfWeek));
 			 					break;
 			 			}
 			 			break;
@@ -160,10 +160,10 @@ namespace App.Caching.Responses {
 			 				case 3:
 			 					// Month is 1-based and the name tables are 0-based, so May (5)
 			 					// reads entry 4.
-			 					output.eR(this.AbbreviatedMonthNames.eR(this.Month - 1));
+			 					output.Append(this.AbbreviatedMonthNames.Get(this.Month - 1));
 			 					break;
 			 				default:
-			 					output.eR(this.MonthNames.eR(this.Month - 1));
+			 					output.Append(this.MonthNames.Get(this.Month - 1));
 			 					break;
 			 			}
 			 			break;
@@ -191,11 +191,11 @@ namespace App.Caching.Responses {
 			 		case 'Z':
 			 		case 'z':
 			 			// Times are always treated as GMT. No offset is applied or printed.
-			 			output.eR("GMT");
+			 			output.Append("GMT");
 			 			break;
 			 		default:
 			 			while (count-- > 0) {
-			 				output.eD(ch);
+			 				output.Append(ch);
 			 			}
 			 			break;
 			 	}
@@ -219,17 +219,17 @@ namespace App.Caching.Responses {
 		private int AppendNumber(TextBuilder output,int value,int width,char padding,bool truncate) {
 			 TextBuilder digits = new TextBuilder();
 			 if (value < 0) {
-			 	output.eR("-");
+			 	output.Append("-");
 			 	value = -value;
 			 }
-			 digits.ee(value);
-			 for (int index = 0; index < width - digits.Lc(); index++) {
-			 	output.eD(padding);
+			 digits.Append(value);
+			 for (int index = 0; index < width - digits.Length(); index++) {
+			 	output.Append(padding);
 			 }
-			 if (truncate && width < digits.Lc()) {
-			 	digits.eH(digits.Lc() - width);
+			 if (truncate && width < digits.Length()) {
+			 	digits.KeepFrom(digits.Length() - width);
 			 }
-			 return output.eR(digits.LT());
+			 return output.Append(digits.Text());
 		}
 
 		public void Parse(string text, bool isHttpDate) {
@@ -247,11 +247,11 @@ namespace App.Caching.Responses {
 		/// get stored.
 		/// </summary>
 		private void ParseHttpDate(string text) {
-			 this.Output.eX(text);
+			 this.Output.Set(text);
 			 TextBuilder token = new TextBuilder();
 			 this.ParseState = 0;
-			 for (int i = 0; i < this.Output.Lc(); i++) {
-			 	char ch = this.Output.eq(i);
+			 for (int i = 0; i < this.Output.Length(); i++) {
+			 	char ch = this.Output.CharAt(i);
 			 	switch (ch) {
 			 		case ',':
 			 		case ' ':
@@ -259,7 +259,7 @@ namespace App.Caching.Responses {
 			 			this.StoreHttpDateField(token);
 			 			break;
 			 		default:
-			 			token.eD(ch);
+			 			token.Append(ch);
 			 			break;
 			 	}
 			 }
@@ -271,11 +271,11 @@ namespace App.Caching.Responses {
 		/// are not split off, so they stay inside the last token.
 		/// </summary>
 		private void ParseIsoDate(string text) {
-			 this.Output.eX(text);
+			 this.Output.Set(text);
 			 TextBuilder token = new TextBuilder();
 			 this.ParseState = 0;
-			 for (int i = 0; i < this.Output.Lc(); i++) {
-			 	char ch = this.Output.eq(i);
+			 for (int i = 0; i < this.Output.Length(); i++) {
+			 	char ch = this.Output.CharAt(i);
 			 	switch (ch) {
 			 		case '-':
 			 		case 'T':
@@ -284,7 +284,7 @@ namespace App.Caching.Responses {
 			 			this.StoreIsoDateField(token);
 			 			break;
 			 		default:
-			 			token.eD(ch);
+			 			token.Append(ch);
 			 			break;
 			 	}
 			 }
@@ -293,61 +293,61 @@ namespace App.Caching.Responses {
 		private void StoreHttpDateField(TextBuilder token) {
 			 // Empty tokens from adjacent separators, such as ", ", are skipped without advancing
 			 // the state. This keeps the fields aligned.
-			 if (token.Lc() == 0) return;
+			 if (token.Length() == 0) return;
 			 switch (this.ParseState) {
 			 	case 0:
-			 		this.DayOfWeek = this.AbbreviatedDayNames.ee(token.LT());
+			 		this.DayOfWeek = this.AbbreviatedDayNames.IndexOf(token.Text());
 			 		break;
 			 	case 1:
-			 		this.Day = token.ey();
+			 		this.Day = token.ToInt();
 			 		break;
 			 	case 2:
 			 		// The lookup index is 0-based, so one is added to give a 1-based month.
-			 		this.Month = this.AbbreviatedMonthNames.ee(token.LT()) + 1;
+			 		this.Month = this.AbbreviatedMonthNames.IndexOf(token.Text()) + 1;
 			 		break;
 			 	case 3:
-			 		this.Year = token.ey();
+			 		this.Year = token.ToInt();
 			 		break;
 			 	case 4:
-			 		this.Hour = token.ey();
+			 		this.Hour = token.ToInt();
 			 		break;
 			 	case 5:
-			 		this.Minute = token.ey();
+			 		this.Minute = token.ToInt();
 			 		break;
 			 	case 6:
-			 		this.Second = token.ey();
+			 		this.Second = token.ToInt();
 			 		break;
 			 }
-			 token.LI();
+			 token.Clear();
 			 this.ParseState++;
 		}
 
 		private void StoreIsoDateField(TextBuilder token) {
-			 if (token.Lc() == 0) return;
+			 if (token.Length() == 0) return;
 			 switch (this.ParseState) {
 			 	case 0:
-			 		this.Year = token.ey();
+			 		this.Year = token.ToInt();
 			 		break;
 			 	case 1:
-			 		this.Month = token.ey();
+			 		this.Month = token.ToInt();
 			 		break;
 			 	case 2:
-			 		this.Day = token.ey();
+			 		this.Day = token.ToInt();
 			 		// The weekday is not present in ISO text, so it is computed once the year,
 			 		// month and day are known.
 			 		this.DayOfWeek = ComputeDayOfWeek(this.Year, this.Month, this.Day);
 			 		break;
 			 	case 3:
-			 		this.Hour = token.ey();
+			 		this.Hour = token.ToInt();
 			 		break;
 			 	case 4:
-			 		this.Minute = token.ey();
+			 		this.Minute = token.ToInt();
 			 		break;
 			 	case 5:
-			 		this.Second = token.ey();
+			 		this.Second = token.ToInt();
 			 		break;
 			 }
-			 token.LI();
+			 token.Clear();
 			 this.ParseState++;
 		}
 

@@ -7,7 +7,7 @@ namespace App.Caching.Responses {
 	/// Proxy or firewall settings. Every setter throws StorageException 211 while the connected
 	/// flag is set, so settings stay fixed for the life of a connection.
 	/// </summary>
-	internal sealed class FirewallSettings : CertificateBase 
+	internal sealed class FirewallSettings : DescriptiveObjectBase 
 	{
 	private bool connected = false;
 	private string authorization = "";
@@ -48,19 +48,19 @@ namespace App.Caching.Responses {
 		    throw new StorageException(211, "Cannot change Firewall Authorization while connected.");
 		 }
 		 // A null argument is replaced by Defaults.jo, so the string fields are never left null.
-		 authorization = value == null ? Defaults.jo : value;
+		 authorization = value == null ? Defaults.EmptyText : value;
 	  }
 	  public void SetHost(string value) {
 		 if (connected) {
 		    throw new StorageException(211, "Cannot change Firewall Host while connected.");
 		 }
-		 host = value == null ? Defaults.jo : value;
+		 host = value == null ? Defaults.EmptyText : value;
 	  }
 	  public void SetPassword(string value) {
 		 if (connected) {
 		    throw new StorageException(211, "Cannot change Firewall Password while connected.");
 		 }
-		 password = value == null ? Defaults.jo : value;
+		 password = value == null ? Defaults.EmptyText : value;
 		 // Changing the user or the password rebuilds the authorization value, so it always
 		 // matches the last pair set.
 		 UpdateAuthorization();
@@ -86,7 +86,7 @@ namespace App.Caching.Responses {
 		 if (connected) {
 		    throw new StorageException(211, "Cannot change Firewall User while connected.");
 		 }
-		 user = value == null ? Defaults.jo : value;
+		 user = value == null ? Defaults.EmptyText : value;
 		 UpdateAuthorization();
 	  }
 	  public void SetAutoDetect(bool value) {
@@ -99,20 +99,20 @@ namespace App.Caching.Responses {
 		 // With both user and password empty, no credentials are sent and the authorization value
 		 // is reset.
 		 if (user.Length == 0 && password.Length == 0) {
-		    authorization = Defaults.jo;
+		    authorization = Defaults.EmptyText;
 		    return;
 		 }
-		 ByteStreamProcessor encoder = new ByteStreamProcessor(null, new Object());
-		 encoder.sa = 1;
-		 encoder.Lq(Base64Helper.yD(user + ":" + password));
+		 Base64Coder encoder = new Base64Coder(null, new Object());
+		 encoder.direction = 1;
+		 encoder.LoadInput(Base64Helper.ToUtf8(user + ":" + password));
 		 // A StorageException from this step is swallowed, and the authorization is still built
 		 // from whatever the encoder holds.
 		 try {
-		    encoder.eL(2);
+		    encoder.Process(2);
 		 }
 		 catch (StorageException) {
 		 }
-		 authorization = Base64Helper.ys(encoder.LT());
+		 authorization = Base64Helper.GetString(encoder.GetResult());
 	  }
 	  public void SetConnected(bool value) {
 		 connected = value;

@@ -23,7 +23,7 @@ namespace App.Caching.Responses {
 		 return value;
 	  }
 	  public bool MatchesName(string name) {
-		 return Base64Helper.f(name, this.name);
+		 return Base64Helper.SameIgnoreCase(name, this.name);
 	  }
 	  public override string ToString() {
 		 return name + "=\"" + value + "\"";
@@ -53,19 +53,19 @@ namespace App.Caching.Responses {
 	  /// the given charset.
 	  /// </summary>
 	  private static string DecodeValue(string text, string charset, string language) {
-		 byte[] bytes = Base64Helper.yv(text);
-		 BlockStream output = new BlockStream();
-		 output.K(charset);
+		 byte[] bytes = Base64Helper.Latin1Bytes(text);
+		 ByteBuffer output = new ByteBuffer();
+		 output.SetCharset(charset);
 		 int pos = 0;
 		 while (pos < bytes.Length) {
 		    byte current = bytes[pos++];
 		    if (current == (byte) '%') {
-		       current = (byte) ByteStreamProcessor.K(bytes, pos);
+		       current = (byte) Base64Coder.ParseHexByte(bytes, pos);
 		       pos += 2;
 		    }
-		    output.f(current);
+		    output.Append(current);
 		 }
-		 return output.K();
+		 return output.GetString();
 	  }
 	  /// <summary>
 	  /// State 0 reads a name up to '='. State 1 reads a value up to an unquoted separator. A ';'
@@ -101,7 +101,7 @@ namespace App.Caching.Responses {
 		       }
 		       else if (ch == separator && !quoted) {
 		          paramValue = HeaderParameter.ExtractToken(chars, start, pos, true, true);
-		          list.M(new HeaderParameter(paramName, paramValue));
+		          list.AddParameter(new HeaderParameter(paramName, paramValue));
 		          start = pos + 1;
 		          state = 0;
 		       }
@@ -112,37 +112,37 @@ namespace App.Caching.Responses {
 		 // The last value needs no trailing separator.
 		 if (state == 1) {
 		    paramValue = HeaderParameter.ExtractToken(chars, start, pos, true, true);
-		    list.M(new HeaderParameter(paramName, paramValue));
+		    list.AddParameter(new HeaderParameter(paramName, paramValue));
 		 }
 		 string prefix = "";
 		 string charsetText = "";
 		 string languageText = "";
 		 HeaderParameter first = null;
 		 int index;
-		 for (index = 0; index < list.N(); index++) {
-		    HeaderParameter param = (HeaderParameter) list.P(index);
+		 for (index = 0; index < list.Size(); index++) {
+		    HeaderParameter param = (HeaderParameter) list.GetItem(index);
 		    paramName = param.GetName();
 		    paramValue = param.GetValue();
 		    // A name containing "*0" starts a split value. It becomes the first part, and its name
 		    // is cut before "*0".
 		    int partIndex = paramName.IndexOf("*0");
 		    if (partIndex > 0) {
-		       prefix = Base64Helper.G(paramName, 0, partIndex + 1);
+		       prefix = Base64Helper.SubstringRange(paramName, 0, partIndex + 1);
 		       first = param;
-		       param.SetName(Base64Helper.G(paramName, 0, partIndex));
+		       param.SetName(Base64Helper.SubstringRange(paramName, 0, partIndex));
 		    }
 		    // A trailing '*' marks an encoded value of the form charset'language'text. The charset
 		    // and language are taken off only when the charset is not empty.
 		    if (paramName.EndsWith("*")) {
 		       if (partIndex < 0) {
-		          param.SetName(Base64Helper.G(paramName, 0, paramName.Length - 1));
+		          param.SetName(Base64Helper.SubstringRange(paramName, 0, paramName.Length - 1));
 		       }
 		       int firstQuote = paramValue.IndexOf('\'', 0);
 		       int secondQuote = paramValue.IndexOf('\'', firstQuote + 1);
 		       if (firstQuote > 0 && secondQuote > firstQuote) {
-		          charsetText = Base64Helper.G(paramValue, 0, firstQuote);
-		          languageText = Base64Helper.G(paramValue, firstQuote + 1, secondQuote);
-		          paramValue = Base64Helper.T(paramValue, secondQuote + 1);
+		          charsetText = Base64Helper.SubstringRange(paramValue, 0, firstQuote);
+		          languageText = Base64Helper.SubstringRange(paramValue, firstQuote + 1, secondQuote);
+		          paramValue = Base64Helper.SubstringFrom(paramValue, secondQuote + 1);
 		          param.charset = charsetText;
 		          param.language = languageText;
 		       }
@@ -155,7 +155,7 @@ namespace App.Caching.Responses {
 		    if (first != null && partIndex < 0) {
 		       if (paramName.StartsWith(prefix)) {
 		          first.SetValue(first.GetValue() + paramValue);
-		          list.f(index);
+		          list.DeleteAt(index);
 		       }
 		       else {
 		          first = null;
@@ -166,15 +166,15 @@ namespace App.Caching.Responses {
 		 }
 		 // Decoding runs only after the parts are joined, so a '%' escape split across two parts
 		 // is still decoded.
-		 for (index = 0; index < list.N(); index++) {
-		    HeaderParameter param = (HeaderParameter) list.P(index);
+		 for (index = 0; index < list.Size(); index++) {
+		    HeaderParameter param = (HeaderParameter) list.GetItem(index);
 		    if (param.encoded) param.DecodeExtendedValue();
 		 }
 		 return list;
 	  }
 	  public static bool ContainsName(ItemList list, string name) {
-		 for (int index = 0; index < list.N(); index++) {
-		    HeaderParameter param = (HeaderParameter) list.P(index);
+		 for (int index = 0; index < list.Size(); index++) {
+		    HeaderParameter param = (HeaderParameter) list.GetItem(index);
 		    if (param.MatchesName(name)) {
 		       return true;
 		    }
@@ -185,8 +185,8 @@ namespace App.Caching.Responses {
 	  /// Returns the first match, or an empty string when no name matches.
 	  /// </summary>
 	  public static string FindValue(ItemList list, string name) {
-		 for (int index = 0; index < list.N(); index++) {
-		    HeaderParameter param = (HeaderParameter) list.P(index);
+		 for (int index = 0; index < list.Size(); index++) {
+		    HeaderParameter param = (HeaderParameter) list.GetItem(index);
 		    if (param.MatchesName(name)) {
 		       return param.GetValue();
 		    }

@@ -1,7 +1,7 @@
 using System.Net.Sockets;
 using System.Security.Cryptography.X509Certificates;
 namespace App.Caching.Responses {
-	internal sealed class NameValuePair : CertificateBase {
+	internal sealed class NameValuePair : DescriptiveObjectBase {
 	public NameValuePair() : this("", "") {
 	}
 	private string name = "";
@@ -32,7 +32,7 @@ namespace App.Caching.Responses {
 		 value += text;
 	  }
 	  public bool MatchesName(string name) {
-		 return Base64Helper.f(name, this.name);
+		 return Base64Helper.SameIgnoreCase(name, this.name);
 	  }
 	}
 }

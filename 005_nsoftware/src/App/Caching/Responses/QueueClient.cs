@@ -33,56 +33,56 @@ namespace App.Caching.Responses {
 				this.events = ((IQueueEvents)owner);
 			}
 			this.pf = true;
-			this.StorageHost.eX("queue.core.windows.net");
+			this.StorageHost.Set("queue.core.windows.net");
 			try {
 				this.Reset();
 			} catch (StorageException) {
 			}
 		}
 
-		public string GetAccountName() {
-			return this.marker.LT();
+		public string GetQueueMarker() {
+			return this.marker.Text();
 		}
 
-		public ItemList GetAccessKey() {
+		public ItemList GetMessages() {
 			return this.messages;
 		}
 
-		public ItemList IsAnonymous() {
+		public ItemList GetMetadata() {
 			return this.MetadataItems;
 		}
 
-		public ItemList GetApiVersion() {
+		public ItemList GetQueues() {
 			return this.queues;
 		}
 
-		public string GetAuthScheme() {
-			return this.queueName.LT();
+		public string GetQueueName() {
+			return this.queueName.Text();
 		}
 
-		public string GetRawHeaders() {
-			return this.prefix.LT();
+		public string GetQueuePrefix() {
+			return this.prefix.Text();
 		}
 
-		public int AddMetadataHeaders() {
+		public int GetVisibilityTimeout() {
 			return this.visibilityTimeout;
 		}
 
-		public int ResetState() {
+		public int GetApproximateMessageCount() {
 			return this.approximateMessageCount;
 		}
 
-		public void SetAccessKey(string value) {
+		public void SetQueueMarker(string value) {
 
-			this.marker.eX(value);
+			this.marker.Set(value);
 		}
 
 		public void SetQueueName(string value) {
-			this.queueName.eX(value);
+			this.queueName.Set(value);
 		}
 
-		public void SetAccountName(string value) {
-			this.prefix.eX(value);
+		public void SetQueuePrefix(string value) {
+			this.prefix.Set(value);
 		}
 
 		public void SetVisibilityTimeout(int value) {
@@ -90,9 +90,9 @@ namespace App.Caching.Responses {
 		}
 
 		public override void Reset() {
-			this.marker.eX("");
-			this.queueName.eX("");
-			this.prefix.eX("");
+			this.marker.Set("");
+			this.queueName.Set("");
+			this.prefix.Set("");
 			this.messages.Clear();
 			this.MetadataItems.Clear();
 			this.queues.Clear();
@@ -103,41 +103,41 @@ namespace App.Caching.Responses {
 			base.Reset();
 		}
 
-		public int SetDateHeader() {
+		public int ClearMessages() {
 			int result = 0;
 			// Deletes every message in the queue; the service answers 204 on success.
-			this.ValidStatusCodes.eX("204");
+			this.ValidStatusCodes.Set("204");
 			base.ResetState();
-			this.eI(4);
+			this.PerformAction(4);
 
-			this.XK("DELETE");
+			this.SetVerb("DELETE");
 			base.ValidateCredentials();
             this.ValidateQueueName();
-			this.ResourcePath.eX("/");
-			this.ResourcePath.eR(this.queueName.LT());
-			this.ResourcePath.eR("/");
-			this.ResourcePath.eR("messages");
+			this.ResourcePath.Set("/");
+			this.ResourcePath.Append(this.queueName.Text());
+			this.ResourcePath.Append("/");
+			this.ResourcePath.Append("messages");
 
 
-			// The date and version headers must be set before BuildResourcePath, because the
+			// The date and version headers must be set before BuildRequestUrl, because the
 			// signed canonical resource covers them.
 			base.SetDateHeader();
 			base.SetVersionHeader();
 			base.AddTimeoutQuery();
 
-			this.BuildResourcePath(this.CanonicalResource);
+			this.BuildRequestUrl(this.TargetUrl);
 			try {
-				this.es(this.CanonicalResource.LT());
+				this.SendDelete(this.TargetUrl.Text());
 			} catch (StorageException error) {
 				TextBuilder errorText = new TextBuilder();
 				// When the service returns an XML error body, its message replaces the transport
 				// exception and is raised as code 601. With no body, the original exception is
 				// thrown again.
 				this.ParseErrorResponse(errorText);
-				if (errorText.Lc() == 0) {
+				if (errorText.Length() == 0) {
 					throw error;
 				}
-				throw new StorageException(601, errorText.LT());
+				throw new StorageException(601, errorText.Text());
 			}
             base.ValidateResponseStatus();
             return result;
@@ -148,18 +148,18 @@ namespace App.Caching.Responses {
 		/// already existed. Metadata headers are sent with the request, and the body is empty, so
 		/// Content-Length is 0.
 		/// </summary>
-		public int SetVersionHeader() {
+		public int CreateQueue() {
 			int result = 0;
-			this.ValidStatusCodes.eX("201, 204");
+			this.ValidStatusCodes.Set("201, 204");
 			base.ResetState();
-			this.eI(4);
+			this.PerformAction(4);
 
-			this.XK("PUT");
+			this.SetVerb("PUT");
 			base.ValidateCredentials();
             this.ValidateQueueName();
 
-			this.ResourcePath.eX("/");
-			this.ResourcePath.eR(this.queueName.LT());
+			this.ResourcePath.Set("/");
+			this.ResourcePath.Append(this.queueName.Text());
 			
 			base.SetDateHeader();
 			base.SetVersionHeader();
@@ -167,16 +167,16 @@ namespace App.Caching.Responses {
 			this.SetHeader("Content-Length", "0");
 			base.AddTimeoutQuery();
 
-			this.BuildResourcePath(this.CanonicalResource);
+			this.BuildRequestUrl(this.TargetUrl);
 			try {
-				this.LT(this.CanonicalResource.LT());
+				this.SendPut(this.TargetUrl.Text());
 			} catch (StorageException error) {
 				TextBuilder errorText = new TextBuilder();
 				this.ParseErrorResponse(errorText);
-				if (errorText.Lc() == 0) {
+				if (errorText.Length() == 0) {
 					throw error;
 				}
-				throw new StorageException(601, errorText.LT());
+				throw new StorageException(601, errorText.Text());
 			}
             base.ValidateResponseStatus();
             return result;
@@ -188,36 +188,36 @@ namespace App.Caching.Responses {
 		/// </summary>
 		public int DeleteMessage(string messageId,string popReceipt) {
 			int result = 0;
-			this.ValidStatusCodes.eX("204");
+			this.ValidStatusCodes.Set("204");
 			base.ResetState();
-			this.eI(4);
+			this.PerformAction(4);
 
-			this.XK("DELETE");
+			this.SetVerb("DELETE");
 			base.ValidateCredentials();
             this.ValidateQueueName();
 
-			this.ResourcePath.eX("/");
-			this.ResourcePath.eR(this.queueName.LT());
-			this.ResourcePath.eR("/");
-			this.ResourcePath.eR("messages");
-			this.ResourcePath.eR("/");
-			this.ResourcePath.eR(messageId);
+			this.ResourcePath.Set("/");
+			this.ResourcePath.Append(this.queueName.Text());
+			this.ResourcePath.Append("/");
+			this.ResourcePath.Append("messages");
+			this.ResourcePath.Append("/");
+			this.ResourcePath.Append(messageId);
 			base.AddQueryParameter("popreceipt", popReceipt);
 			
 			base.SetDateHeader();
 			base.SetVersionHeader();
 			base.AddTimeoutQuery();
 
-			this.BuildResourcePath(this.CanonicalResource);
+			this.BuildRequestUrl(this.TargetUrl);
 			try {
-				this.es(this.CanonicalResource.LT());
+				this.SendDelete(this.TargetUrl.Text());
 			} catch (StorageException error) {
 				TextBuilder errorText = new TextBuilder();
 				this.ParseErrorResponse(errorText);
-				if (errorText.Lc() == 0) {
+				if (errorText.Length() == 0) {
 					throw error;
 				}
-				throw new StorageException(601, errorText.LT());
+				throw new StorageException(601, errorText.Text());
 			}
             base.ValidateResponseStatus();
             return result;
@@ -226,34 +226,34 @@ namespace App.Caching.Responses {
 		/// <summary>
 		/// Deletes the whole queue.
 		/// </summary>
-		public int SetDataServiceHeaders() {
+		public int DeleteQueue() {
 			int result = 0;
-			this.ValidStatusCodes.eX("204");
+			this.ValidStatusCodes.Set("204");
 			base.ResetState();
-			this.eI(4);
+			this.PerformAction(4);
 
-			this.XK("DELETE");
+			this.SetVerb("DELETE");
 			base.ValidateCredentials();
             this.ValidateQueueName();
 
-			this.ResourcePath.eX("/");
-			this.ResourcePath.eR(this.queueName.LT());
+			this.ResourcePath.Set("/");
+			this.ResourcePath.Append(this.queueName.Text());
 			
 			
 			base.SetDateHeader();
 			base.SetVersionHeader();
 			base.AddTimeoutQuery();
 
-			this.BuildResourcePath(this.CanonicalResource);
+			this.BuildRequestUrl(this.TargetUrl);
 			try {
-				this.es(this.CanonicalResource.LT());
+				this.SendDelete(this.TargetUrl.Text());
 			} catch (StorageException error) {
 				TextBuilder errorText = new TextBuilder();
 				this.ParseErrorResponse(errorText);
-				if (errorText.Lc() == 0) {
+				if (errorText.Length() == 0) {
 					throw error;
 				}
-				throw new StorageException(601, errorText.LT());
+				throw new StorageException(601, errorText.Text());
 			}
             base.ValidateResponseStatus();
             return result;
@@ -264,87 +264,87 @@ namespace App.Caching.Responses {
 		/// first, so it holds only this call's results. A value of 0 leaves numofmessages and
 		/// visibilitytimeout to the service defaults.
 		/// </summary>
-		public int GetResultCount() {
+		public int ListMessages() {
 			int result = 0;
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 			this.messages.Clear();
 			base.ResetState();
-			this.eI(4);
+			this.PerformAction(4);
 
-			this.XK("GET");
+			this.SetVerb("GET");
 			base.ValidateCredentials();
             this.ValidateQueueName();
 
-			this.ResourcePath.eX("/");
-			this.ResourcePath.eR(this.queueName.LT());
-			this.ResourcePath.eR("/");
-			this.ResourcePath.eR("messages");
+			this.ResourcePath.Set("/");
+			this.ResourcePath.Append(this.queueName.Text());
+			this.ResourcePath.Append("/");
+			this.ResourcePath.Append("messages");
 			
 			if (this.maxResults > 0) {
 				TextBuilder number = new TextBuilder();
-				number.ee(this.maxResults);
-				base.AddQueryParameter("numofmessages", number.LT());
+				number.Append(this.maxResults);
+				base.AddQueryParameter("numofmessages", number.Text());
 			}
 			if (this.visibilityTimeout > 0) {
 				TextBuilder number = new TextBuilder();
-				number.ee(this.visibilityTimeout);
-				base.AddQueryParameter("visibilitytimeout", number.LT());
+				number.Append(this.visibilityTimeout);
+				base.AddQueryParameter("visibilitytimeout", number.Text());
 			}
 			
 			base.SetDateHeader();
 			base.SetVersionHeader();
 			base.AddTimeoutQuery();
 
-			this.BuildResourcePath(this.CanonicalResource);
+			this.BuildRequestUrl(this.TargetUrl);
 			try {
-				this.LP(this.CanonicalResource.LT());
+				this.SendGet(this.TargetUrl.Text());
 			} catch (StorageException error) {
 				TextBuilder errorText = new TextBuilder();
 				this.ParseErrorResponse(errorText);
-				if (errorText.Lc() == 0) {
+				if (errorText.Length() == 0) {
 					throw error;
 				}
-				throw new StorageException(601, errorText.LT());
+				throw new StorageException(601, errorText.Text());
 			}
             base.ValidateResponseStatus();
-            HttpRequest xml = new HttpRequest(null, this);
+            XmlDocumentReader xml = new XmlDocumentReader(null, this);
 			xml.eK(true);
 			TextBuilder body = new TextBuilder();
-			body.ey(base.XL());
-			xml.eG(body.LT());
+			body.AppendBytes(base.GetResponseBody());
+			xml.Parse(body.Text());
 			XmlValueReader reader = new XmlValueReader();
-			xml.eT("/QueueMessagesList");
-			int count = xml.eN();
+			xml.SelectPath("/QueueMessagesList");
+			int count = xml.GetChildCount();
 			for (int n = 0; n < count; n++) {
-				string messageId = reader.B(xml, "/QueueMessagesList/[%i]/MessageId", n);
-				string insertionTime = reader.B(xml, "/QueueMessagesList/[%i]/InsertionTime", n);
-				string expirationTime = reader.B(xml, "/QueueMessagesList/[%i]/ExpirationTime", n);
-				string dequeueText = reader.B(xml, "/QueueMessagesList/[%i]/DequeueCount", n);
+				string messageId = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/MessageId", n);
+				string insertionTime = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/InsertionTime", n);
+				string expirationTime = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/ExpirationTime", n);
+				string dequeueText = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/DequeueCount", n);
 				int dequeueCount = 0;
 				// The dequeue count is parsed only when the element is not empty. A missing count
 				// stays 0.
-				if (this.M("", dequeueText) != 0) {
-					dequeueCount = (int)Base64Helper.yL(dequeueText);
+				if (this.CompareIgnoreCase("", dequeueText) != 0) {
+					dequeueCount = (int)Base64Helper.ParseLong(dequeueText);
 				}
-				string popReceipt = reader.B(xml, "/QueueMessagesList/[%i]/PopReceipt", n);
-				string timeNextVisible = reader.B(xml, "/QueueMessagesList/[%i]/TimeNextVisible", n);
-				string messageText = reader.B(xml, "/QueueMessagesList/[%i]/MessageText", n);
-				SoapRequest entry = new SoapRequest();
+				string popReceipt = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/PopReceipt", n);
+				string timeNextVisible = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/TimeNextVisible", n);
+				string messageText = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/MessageText", n);
+				QueueMessage entry = new QueueMessage();
 				TextBuilder date = new TextBuilder();
-				entry.SetHost(messageId);
-				// The service dates are passed through BuildUri before being stored. The date
+				entry.SetMessageId(messageId);
+				// The service dates are passed through FormatHttpDate before being stored. The date
 				// builder is reused for each of the three fields.
-				this.BuildUri(date, insertionTime);
-				entry.SetUserName(date.LT());
-				this.BuildUri(date, expirationTime);
-				entry.SetPassword(date.LT());
-				entry.SetPortNumber(dequeueCount);
-				entry.SetDomain(popReceipt);
-				this.BuildUri(date, timeNextVisible);
-				entry.SetReferer(date.LT());
-				entry.SetSoapAction(messageText);
+				this.FormatHttpDate(date, insertionTime);
+				entry.SetInsertionTime(date.Text());
+				this.FormatHttpDate(date, expirationTime);
+				entry.SetExpirationTime(date.Text());
+				entry.SetDequeueCount(dequeueCount);
+				entry.SetPopReceipt(popReceipt);
+				this.FormatHttpDate(date, timeNextVisible);
+				entry.SetTimeNextVisible(date.Text());
+				entry.SetMessageText(messageText);
 				this.messages.Add(entry);
-				this.NotifyMessage(entry.GetHost(), entry.GetUserName(), entry.GetPassword(), entry.GetDomain(), entry.GetReferer(), entry.GetPortNumber(), entry.GetSoapAction());
+				this.NotifyMessage(entry.GetMessageId(), entry.GetInsertionTime(), entry.GetExpirationTime(), entry.GetPopReceipt(), entry.GetTimeNextVisible(), entry.GetDequeueCount(), entry.GetMessageText());
 			}
 			
 			return result;
@@ -354,19 +354,19 @@ namespace App.Caching.Responses {
 		/// Reads the queue metadata and the approximate message count from the response headers,
 		/// not from a body.
 		/// </summary>
-		public int ValidateResponseStatus() {
+		public int GetQueueMetadata() {
 			int result = 0;
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 			this.MetadataItems.Clear();
 			base.ResetState();
-			this.eI(4);
+			this.PerformAction(4);
 
-			this.XK("GET");
+			this.SetVerb("GET");
 			base.ValidateCredentials();
             this.ValidateQueueName();
 
-			this.ResourcePath.eX("/");
-			this.ResourcePath.eR(this.queueName.LT());
+			this.ResourcePath.Set("/");
+			this.ResourcePath.Append(this.queueName.Text());
 			base.AddQueryParameter("comp", "metadata");
 
 			
@@ -374,16 +374,16 @@ namespace App.Caching.Responses {
 			base.SetVersionHeader();
 			base.AddTimeoutQuery();
 
-			this.BuildResourcePath(this.CanonicalResource);
+			this.BuildRequestUrl(this.TargetUrl);
 			try {
-				this.LP(this.CanonicalResource.LT());
+				this.SendGet(this.TargetUrl.Text());
 			} catch (StorageException error) {
 				TextBuilder errorText = new TextBuilder();
 				this.ParseErrorResponse(errorText);
-				if (errorText.ew("")) {
+				if (errorText.EqualsIgnoreCase("")) {
 					throw error;
 				}
-				throw new StorageException(601, errorText.LT());
+				throw new StorageException(601, errorText.Text());
 			}
             base.ValidateResponseStatus();
             this.ParseQueueProperties();
@@ -395,29 +395,29 @@ namespace App.Caching.Responses {
 		/// response replaces marker, so calling again fetches the next page. An empty NextMarker
 		/// means the last page.
 		/// </summary>
-		public int ValidateCredentials() {
+		public int ListQueues() {
 			int result = 0;
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 			this.queues.Clear();
 			base.ResetState();
-			this.eI(4);
+			this.PerformAction(4);
 
-			this.XK("GET");
+			this.SetVerb("GET");
 			base.ValidateCredentials();
 
-			this.ResourcePath.eX("/");
+			this.ResourcePath.Set("/");
 			base.AddQueryParameter("comp", "list");
 
-			if (this.prefix.Lc() > 0) {
-				base.AddQueryParameter("prefix", this.prefix.LT());
+			if (this.prefix.Length() > 0) {
+				base.AddQueryParameter("prefix", this.prefix.Text());
 			}
-			if (this.marker.Lc() > 0) {
-				base.AddQueryParameter("marker", this.marker.LT());
+			if (this.marker.Length() > 0) {
+				base.AddQueryParameter("marker", this.marker.Text());
 			}
 			if (this.maxResults > 0) {
 				TextBuilder number = new TextBuilder();
-				number.ee(this.maxResults);
-				base.AddQueryParameter("maxresults", number.LT());
+				number.Append(this.maxResults);
+				base.AddQueryParameter("maxresults", number.Text());
 			}
 			if (this.includeMetadata) {
 				base.AddQueryParameter("include", "metadata");
@@ -428,51 +428,51 @@ namespace App.Caching.Responses {
 			base.SetVersionHeader();
 			base.AddTimeoutQuery();
 
-			this.BuildResourcePath(this.CanonicalResource);
+			this.BuildRequestUrl(this.TargetUrl);
 			try {
-				this.LP(this.CanonicalResource.LT());
+				this.SendGet(this.TargetUrl.Text());
 			} catch (StorageException error) {
 				TextBuilder errorText = new TextBuilder();
 				this.ParseErrorResponse(errorText);
-				if (errorText.ew("")) {
+				if (errorText.EqualsIgnoreCase("")) {
 					throw error;
 				}
-				throw new StorageException(601, errorText.LT());
+				throw new StorageException(601, errorText.Text());
 			}
             base.ValidateResponseStatus();
-            HttpRequest xml = new HttpRequest(null, this);
+            XmlDocumentReader xml = new XmlDocumentReader(null, this);
 			xml.eK(true);
 			TextBuilder body = new TextBuilder();
-			body.eL(base.XL());
-			xml.eG(body.LT());
+			body.SetFromUtf8(base.GetResponseBody());
+			xml.Parse(body.Text());
 			XmlValueReader reader = new XmlValueReader();
-			string nextMarker = reader.A(xml, "/EnumerationResults/NextMarker");
-			this.marker.eX(nextMarker);
-			xml.eT("/EnumerationResults/Queues/");
-			int count = xml.eN();
+			string nextMarker = reader.ReadText(xml, "/EnumerationResults/NextMarker");
+			this.marker.Set(nextMarker);
+			xml.SelectPath("/EnumerationResults/Queues/");
+			int count = xml.GetChildCount();
 			for (int n = 0; n < count; n++) {
-				string name = reader.B(xml, "/EnumerationResults/Queues/[%i]/Name", n);
-				string url = reader.B(xml, "/EnumerationResults/Queues/[%i]/Url", n);
+				string name = reader.ReadIndexedText(xml, "/EnumerationResults/Queues/[%i]/Name", n);
+				string url = reader.ReadIndexedText(xml, "/EnumerationResults/Queues/[%i]/Url", n);
 				NameValueEntry entry = new NameValueEntry();
 				entry.SetName(name);
 				entry.SetValue(url);
 				this.queues.Add(entry);
 				this.NotifyQueue(name, url);
-				reader.B(xml, "/EnumerationResults/Queues/[%i]", n);
-				int childCount = xml.eN();
+				reader.ReadIndexedText(xml, "/EnumerationResults/Queues/[%i]", n);
+				int childCount = xml.GetChildCount();
 				string value = "";
 				// Looks among the queue's children for a Metadata element and reports each of its
 				// pairs through the metadata event. Only the first Metadata element is read.
 				for (int n2 = 0; n2 < childCount; n2++) {
-					PageEntry child = xml.eU(n2);
-					value = child.Lf();
-					if (this.M(value, "Metadata") == 0) {
-						reader.B(xml, "/EnumerationResults/Queues/[%i]/Metadata", n);
-						for (int n3 = 0; n3 < xml.eN(); n3++) {
-							PageEntry item = xml.eU(n3);
-							string itemName = item.Lf();
-							string itemValue = item.ee();
-							this.AddQueryParameter(itemName, itemValue);
+					XmlElementEntry child = xml.GetChild(n2);
+					value = child.GetName();
+					if (this.CompareIgnoreCase(value, "Metadata") == 0) {
+						reader.ReadIndexedText(xml, "/EnumerationResults/Queues/[%i]/Metadata", n);
+						for (int n3 = 0; n3 < xml.GetChildCount(); n3++) {
+							XmlElementEntry item = xml.GetChild(n3);
+							string itemName = item.GetName();
+							string itemValue = item.GetText();
+							this.NotifyMetadata(itemName, itemValue);
 						}
 						break;
 					}
@@ -484,18 +484,18 @@ namespace App.Caching.Responses {
 		/// <summary>
 		/// Replaces the queue metadata with the current metadata headers.
 		/// </summary>
-		public int AddTimeoutQuery() {
+		public int SetQueueMetadata() {
 			int result = 0;
-			this.ValidStatusCodes.eX("204");
+			this.ValidStatusCodes.Set("204");
 			base.ResetState();
-			this.eI(4);
+			this.PerformAction(4);
 
-			this.XK("PUT");
+			this.SetVerb("PUT");
 			base.ValidateCredentials();
             this.ValidateQueueName();
 
-			this.ResourcePath.eX("/");
-			this.ResourcePath.eR(this.queueName.LT());
+			this.ResourcePath.Set("/");
+			this.ResourcePath.Append(this.queueName.Text());
 			base.AddQueryParameter("comp", "metadata");
 			
 			base.AddMetadataHeaders();
@@ -504,16 +504,16 @@ namespace App.Caching.Responses {
 			this.SetHeader("Content-Length", "0");
 			base.AddTimeoutQuery();
 
-			this.BuildResourcePath(this.CanonicalResource);
+			this.BuildRequestUrl(this.TargetUrl);
 			try {
-				this.LT(this.CanonicalResource.LT());
+				this.SendPut(this.TargetUrl.Text());
 			} catch (StorageException error) {
 				TextBuilder errorText = new TextBuilder();
 				this.ParseErrorResponse(errorText);
-				if (errorText.ew("")) {
+				if (errorText.EqualsIgnoreCase("")) {
 					throw error;
 				}
-				throw new StorageException(601, errorText.LT());
+				throw new StorageException(601, errorText.Text());
 			}
             base.ValidateResponseStatus();
             return result;
@@ -521,19 +521,19 @@ namespace App.Caching.Responses {
 
 		public int PeekMessages() {
 			int result = 0;
-			this.ValidStatusCodes.eX("200");
+			this.ValidStatusCodes.Set("200");
 			this.messages.Clear();
 			base.ResetState();
-			this.eI(4);
+			this.PerformAction(4);
 
-			this.XK("GET");
+			this.SetVerb("GET");
 			base.ValidateCredentials();
             this.ValidateQueueName();
 
-			this.ResourcePath.eX("/");
-			this.ResourcePath.eR(this.queueName.LT());
-			this.ResourcePath.eR("/");
-			this.ResourcePath.eR("messages");
+			this.ResourcePath.Set("/");
+			this.ResourcePath.Append(this.queueName.Text());
+			this.ResourcePath.Append("/");
+			this.ResourcePath.Append("messages");
 			// Peeking neither hides messages nor returns a pop receipt, so the pop receipt and
 			// next-visible time are reported as empty.
 			base.AddQueryParameter("peekonly", "True");
@@ -542,47 +542,47 @@ namespace App.Caching.Responses {
 				TextBuilder number = new TextBuilder();
 				// The service returns at most 32 messages per request, so larger values are capped
 				// at 32.
-				number.ee((this.maxResults > 32) ? 32 : this.maxResults);
-				base.AddQueryParameter("numofmessages", number.LT());
+				number.Append((this.maxResults > 32) ? 32 : this.maxResults);
+				base.AddQueryParameter("numofmessages", number.Text());
 			}
 			
 			base.SetDateHeader();
 			base.SetVersionHeader();
 			base.AddTimeoutQuery();
 
-			this.BuildResourcePath(this.CanonicalResource);
+			this.BuildRequestUrl(this.TargetUrl);
 			try {
-				this.LP(this.CanonicalResource.LT());
+				this.SendGet(this.TargetUrl.Text());
 			} catch (StorageException error) {
 				TextBuilder errorText = new TextBuilder();
 				this.ParseErrorResponse(errorText);
-				if (errorText.Lc() == 0) {
+				if (errorText.Length() == 0) {
 					throw error;
 				}
-				throw new StorageException(601, errorText.LT());
+				throw new StorageException(601, errorText.Text());
 			}
             base.ValidateResponseStatus();
-            HttpRequest xml = new HttpRequest(null, this);
+            XmlDocumentReader xml = new XmlDocumentReader(null, this);
 			xml.eK(true);
 			TextBuilder body = new TextBuilder();
-			body.eO(base.XL());
-			xml.eG(body.LT());
+			body.SetUtf8(base.GetResponseBody());
+			xml.Parse(body.Text());
 			XmlValueReader reader = new XmlValueReader();
-			xml.eT("/QueueMessagesList");
-			int count = xml.eN();
+			xml.SelectPath("/QueueMessagesList");
+			int count = xml.GetChildCount();
 			for (int n = 0; n < count; n++) {
-				string messageId = reader.B(xml, "/QueueMessagesList/[%i]/MessageId", n);
-				string insertionTime = reader.B(xml, "/QueueMessagesList/[%i]/InsertionTime", n);
-				string expirationTime = reader.B(xml, "/QueueMessagesList/[%i]/ExpirationTime", n);
-				int dequeueCount = (int)Base64Helper.yL(reader.B(xml, "/QueueMessagesList/[%i]/DequeueCount", n));
-				string messageText = reader.B(xml, "/QueueMessagesList/[%i]/MessageText", n);
-				SoapRequest entry = new SoapRequest();
-				entry.SetHost(messageId);
-				entry.SetUserName(insertionTime);
-				entry.SetPassword(expirationTime);
-				entry.SetPortNumber(dequeueCount);
-				entry.SetDomain("");
-				entry.SetSoapAction(messageText);
+				string messageId = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/MessageId", n);
+				string insertionTime = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/InsertionTime", n);
+				string expirationTime = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/ExpirationTime", n);
+				int dequeueCount = (int)Base64Helper.ParseLong(reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/DequeueCount", n));
+				string messageText = reader.ReadIndexedText(xml, "/QueueMessagesList/[%i]/MessageText", n);
+				QueueMessage entry = new QueueMessage();
+				entry.SetMessageId(messageId);
+				entry.SetInsertionTime(insertionTime);
+				entry.SetExpirationTime(expirationTime);
+				entry.SetDequeueCount(dequeueCount);
+				entry.SetPopReceipt("");
+				entry.SetMessageText(messageText);
 				this.messages.Add(entry);
 				this.NotifyMessage(messageId, insertionTime, expirationTime, "", "", dequeueCount, messageText);
 			}
@@ -596,105 +596,104 @@ namespace App.Caching.Responses {
 		/// </summary>
 		public int PutMessage(string message) {
 			int result = 0;
-			this.ValidStatusCodes.eX("201");
+			this.ValidStatusCodes.Set("201");
 			base.ResetState();
-			this.eI(4);
+			this.PerformAction(4);
 
-			this.XK("POST");
+			this.SetVerb("POST");
 			base.ValidateCredentials();
             this.ValidateQueueName();
 
-			this.ResourcePath.eX("/");
-			this.ResourcePath.eR(this.queueName.LT());
-			this.ResourcePath.eR("/");
-			this.ResourcePath.eR("messages");
+			this.ResourcePath.Set("/");
+			this.ResourcePath.Append(this.queueName.Text());
+			this.ResourcePath.Append("/");
+			this.ResourcePath.Append("messages");
 			
 			if (this.messageTtl > 0) {
 				TextBuilder number = new TextBuilder();
-				number.ee(this.messageTtl);
-				base.AddQueryParameter("messagettl", number.LT());
+				number.Append(this.messageTtl);
+				base.AddQueryParameter("messagettl", number.Text());
 			}
 			TextBuilder text = new TextBuilder();
-			text.eX(message);
+			text.Set(message);
 
 			// The limit is checked in characters before the XML wrapper is added, so it is an
 			// 8192-character cap on the text itself.
-			if (text.Lc() > 8192)
+			if (text.Length() > 8192)
                 throw new StorageException(604, "A message to put may be up to 8 KB in size.");
             base.SetDateHeader();
 			base.SetVersionHeader();
 			TextBuilder content = new TextBuilder();
-			content.eR("<QueueMessage>");
-			content.eR("<MessageText>");
-			content.eR(message);
-			content.eR("</MessageText>");
-			content.eR("</QueueMessage>");
-			this.XR(content.Lf());
+			content.Append("<QueueMessage>");
+			content.Append("<MessageText>");
+			content.Append(message);
+			content.Append("</MessageText>");
+			content.Append("</QueueMessage>");
+			this.SetRequestBody(content.ToBytes());
 			TextBuilder length = new TextBuilder();
-			length.ee(content.Lc());
-			this.SetHeader("Content-Length", length.LT());
+			length.Append(content.Length());
+			this.SetHeader("Content-Length", length.Text());
 			base.AddTimeoutQuery();
 
-			this.BuildResourcePath(this.CanonicalResource);
+			this.BuildRequestUrl(this.TargetUrl);
 			try {
-				this.LH(this.CanonicalResource.LT());
+				this.SendPost(this.TargetUrl.Text());
 			} catch (StorageException error) {
 				TextBuilder errorText = new TextBuilder();
 				this.ParseErrorResponse(errorText);
-				if (errorText.Lc() == 0) {
+				if (errorText.Length() == 0) {
 					throw error;
 				}
-				throw new StorageException(601, errorText.LT());
+				throw new StorageException(601, errorText.Text());
 			}
 			base.ValidateResponseStatus();
             return result;
         }
 
 		/// <summary>
-		/// The header name and value are read through GetHeaderValue and GetHeaderName in that
-		/// order. A header starting "x-ms-meta-" has those 10 characters removed, so
+		/// A header starting "x-ms-meta-" has those 10 characters removed, so
 		/// "x-ms-meta-color" is reported as "color".
 		/// </summary>
 		private void ParseQueueProperties() {
-			int count = base.GetResultCount();
+			int count = base.GetResponseHeaderCount();
 			TextBuilder header = new TextBuilder();
 			for (int n = 0; n < count; n++) {
-				string name = this.GetHeaderValue(n);
-				string value = this.GetHeaderName(n);
-				header.eX(name);
-				if (this.q(name, "x-ms-approximate-messages-count") == 0) {
-					this.approximateMessageCount = (int)Base64Helper.yL(value);
-				} else if (header.eN("x-ms-meta-")) {
+				string name = this.GetResponseHeaderName(n);
+				string value = this.GetResponseHeaderValue(n);
+				header.Set(name);
+				if (this.CompareNoCase(name, "x-ms-approximate-messages-count") == 0) {
+					this.approximateMessageCount = (int)Base64Helper.ParseLong(value);
+				} else if (header.StartsWith("x-ms-meta-")) {
 					KeyValueItem item = new KeyValueItem();
-					header.ev(10);
-					item.SetName(header.LT());
+					header.RemoveFirst(10);
+					item.SetName(header.Text());
 					item.SetValue(value);
 					this.MetadataItems.Add(item);
-					this.AddQueryParameter(item.GetName(), item.GetValue());
+					this.NotifyMetadata(item.GetName(), item.GetValue());
 				}
 			}
 		}
 
 		/// <summary>
 		/// Enforces the service's queue name rules before any request is sent: 3 to 63 characters,
-		/// no leading or trailing dash, and only characters accepted by IsUnreservedChar. Failures
+		/// no leading or trailing dash, and only characters accepted by IsLowercaseAlphanumericOrDash. Failures
 		/// use code 603.
 		/// </summary>
 		private int ValidateQueueName() {
 			int result = 0;
-			if (this.queueName.Lc() == 0) {
+			if (this.queueName.Length() == 0) {
 				throw new StorageException(603, "Queue name is not set.");
 			}
-			if (this.queueName.Lc() < 3 || this.queueName.Lc() > 63) {
+			if (this.queueName.Length() < 3 || this.queueName.Length() > 63) {
 				throw new StorageException(603, "A queue name must be from 3 through 63 characters long.");
 			}
-			char first = this.queueName.eq(0);
-			char last = this.queueName.eq(this.queueName.Lc() - 1);
+			char first = this.queueName.CharAt(0);
+			char last = this.queueName.CharAt(this.queueName.Length() - 1);
 			if (first == '-' || last == '-') {
 				throw new StorageException(603, "The dash (-) character may not be the first or last letter.");
 			}
-			for (int n = 0; n < this.queueName.Lc(); n++) {
-				if (!this.IsUnreservedChar(this.queueName.eq(n))) {
+			for (int n = 0; n < this.queueName.Length(); n++) {
+				if (!this.IsLowercaseAlphanumericOrDash(this.queueName.CharAt(n))) {
 					throw new StorageException(603, "The letters in the queue name must be alphanumeric and all letters in a queue name must be lowercase.");
 				}
 			}
@@ -707,26 +706,26 @@ namespace App.Caching.Responses {
 		/// name is passed to the base class.
 		/// </summary>
 		protected internal override string GetProperty(ParameterArgs args) {
-			if (args.K("IncludeMetadata")) {
-				if (!args.G()) {
+			if (args.IsNamed("IncludeMetadata")) {
+				if (!args.IsQuery()) {
 					return "" + this.includeMetadata;
 				}
-				this.includeMetadata = args.K();
-				return ConfigurationProvider.kj;
+				this.includeMetadata = args.GetBoolValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			else if (args.K("MaxResults")) {
-				if (!args.G()) {
+			else if (args.IsNamed("MaxResults")) {
+				if (!args.IsQuery()) {
 					return "" + this.maxResults;
 				}
-				this.maxResults = args.M();
-				return ConfigurationProvider.kj;
+				this.maxResults = args.GetIntValue();
+				return ConfigurationProvider.EmptyResult;
 			}
-			else if (args.K("MessageTTL")) {
-				if (!args.G()) {
+			else if (args.IsNamed("MessageTTL")) {
+				if (!args.IsQuery()) {
 					return "" + this.messageTtl;
 				}
-				this.messageTtl = args.M();
-				return ConfigurationProvider.kj;
+				this.messageTtl = args.GetIntValue();
+				return ConfigurationProvider.EmptyResult;
 			}
 			return base.GetProperty(args);
 		}
@@ -735,7 +734,7 @@ namespace App.Caching.Responses {
             if (this.events != null) this.events.FireQueueList(name, url);
         }
 
-        public void AddQueryParameter(string name, string value) {
+        public void NotifyMetadata(string name, string value) {
             if (this.events != null) this.events.FireMetadata(name, value);
         }
 

@@ -33,7 +33,7 @@ namespace App.Caching.Responses
         protected internal TextBuilder ContentType = new TextBuilder();
         protected internal TextBuilder IfMatch = new TextBuilder();
         protected internal TextBuilder ResourcePath = new TextBuilder();
-        protected internal TextBuilder CanonicalResource = new TextBuilder();
+        protected internal TextBuilder TargetUrl = new TextBuilder();
         protected internal TextBuilder ApiVersion = new TextBuilder();
         protected internal TextBuilder RawHeaders = new TextBuilder();
         protected internal TextBuilder LastModified = new TextBuilder();
@@ -60,12 +60,12 @@ namespace App.Caching.Responses
 
         public string GetAccountName()
         {
-            return accountName.LT();
+            return accountName.Text();
         }
 
         public string GetAccessKey()
         {
-            return accessKey.LT();
+            return accessKey.Text();
         }
 
         public bool IsAnonymous()
@@ -75,7 +75,7 @@ namespace App.Caching.Responses
 
         public string GetApiVersion()
         {
-            return ApiVersion.LT();
+            return ApiVersion.Text();
         }
 
         public int GetAuthScheme()
@@ -85,13 +85,13 @@ namespace App.Caching.Responses
 
         public string GetRawHeaders()
         {
-            return RawHeaders.LT();
+            return RawHeaders.Text();
         }
 
         public int SetAccessKey(string value)
         {
-            accessKey.eX(value);
-            accessKey.LA();
+            accessKey.Set(value);
+            accessKey.Trim();
             return 0;
         }
 
@@ -103,14 +103,14 @@ namespace App.Caching.Responses
 
         public int SetAccountName(string value)
         {
-            accountName.eX(value);
-            accountName.LA();
+            accountName.Set(value);
+            accountName.Trim();
             return 0;
         }
 
         public int SetApiVersion(string value)
         {
-            ApiVersion.eX(value);
+            ApiVersion.Set(value);
             return 0;
         }
 
@@ -122,79 +122,79 @@ namespace App.Caching.Responses
 
         public void SetRawHeaders(string value)
         {
-            RawHeaders.eX(value);
+            RawHeaders.Set(value);
         }
 
         protected internal override void WriteHeaders(HeaderWriter writer)
         {
             int i;
             WriteAuthorizationHeader(writer);
-            if (contentEncoding.ew("")==false) {
-                writer.K("Content-Encoding: ");
-                writer.K(contentEncoding.LT());
-                writer.K("\r\n");
+            if (contentEncoding.EqualsIgnoreCase("")==false) {
+                writer.Append("Content-Encoding: ");
+                writer.Append(contentEncoding.Text());
+                writer.Append("\r\n");
             }
-            if (contentLanguage.ew("") == false) {
-                writer.K("Content-Language: ");
-                writer.K(contentLanguage.LT());
-                writer.K("\r\n");
+            if (contentLanguage.EqualsIgnoreCase("") == false) {
+                writer.Append("Content-Language: ");
+                writer.Append(contentLanguage.Text());
+                writer.Append("\r\n");
             }
-            if (contentMd5.ew("") == false) {
-                writer.K("Content-MD5: ");
-                writer.K(contentMd5.LT());
-                writer.K("\r\n");
+            if (contentMd5.EqualsIgnoreCase("") == false) {
+                writer.Append("Content-MD5: ");
+                writer.Append(contentMd5.Text());
+                writer.Append("\r\n");
             }
-            if (contentLength.ew("") == false) {
-                writer.K("Content-Length: ");
-                writer.K(contentLength.LT());
-                writer.K("\r\n");
+            if (contentLength.EqualsIgnoreCase("") == false) {
+                writer.Append("Content-Length: ");
+                writer.Append(contentLength.Text());
+                writer.Append("\r\n");
             }
-            if (ContentType.ew("") == false) {
-                writer.K("Content-Type: ");
-                writer.K(ContentType.LT());
-                writer.K("\r\n");
+            if (ContentType.EqualsIgnoreCase("") == false) {
+                writer.Append("Content-Type: ");
+                writer.Append(ContentType.Text());
+                writer.Append("\r\n");
             }
-            if (date.ew("") == false) {
-                writer.K("Date: ");
-                writer.K(date.LT());
-                writer.K("\r\n");
+            if (date.EqualsIgnoreCase("") == false) {
+                writer.Append("Date: ");
+                writer.Append(date.Text());
+                writer.Append("\r\n");
             }
-            if (ifModifiedSince.ew("") == false) {
-                writer.K("If-Modified-Since: ");
-                writer.K(ifModifiedSince.LT());
-                writer.K("\r\n");
+            if (ifModifiedSince.EqualsIgnoreCase("") == false) {
+                writer.Append("If-Modified-Since: ");
+                writer.Append(ifModifiedSince.Text());
+                writer.Append("\r\n");
             }
-            if (IfMatch.ew("") == false) {
-                writer.K("If-Match: ");
-                writer.K(IfMatch.LT());
-                writer.K("\r\n");
+            if (IfMatch.EqualsIgnoreCase("") == false) {
+                writer.Append("If-Match: ");
+                writer.Append(IfMatch.Text());
+                writer.Append("\r\n");
             }
-            if (ifNoneMatch.ew("") == false) {
-                writer.K("If-None-Match: ");
-                writer.K(ifNoneMatch.LT());
-                writer.K("\r\n");
+            if (ifNoneMatch.EqualsIgnoreCase("") == false) {
+                writer.Append("If-None-Match: ");
+                writer.Append(ifNoneMatch.Text());
+                writer.Append("\r\n");
             }
-            if (ifUnmodifiedSince.ew("") == false) {
-                writer.K("If-Unmodified-Since: ");
-                writer.K(ifUnmodifiedSince.LT());
-                writer.K("\r\n");
+            if (ifUnmodifiedSince.EqualsIgnoreCase("") == false) {
+                writer.Append("If-Unmodified-Since: ");
+                writer.Append(ifUnmodifiedSince.Text());
+                writer.Append("\r\n");
             }
-            if (range.ew("") == false) {
-                writer.K("Range: ");
-                writer.K(range.LT());
-                writer.K("\r\n");
+            if (range.EqualsIgnoreCase("") == false) {
+                writer.Append("Range: ");
+                writer.Append(range.Text());
+                writer.Append("\r\n");
             }
-            for (i = 0; i < otherHeaderNames.LT(); i++) {
-                writer.K(otherHeaderNames.eR(i));
-                writer.K(": ");
-                writer.K(otherHeaderValues.eR(i));
-                writer.K("\r\n");
+            for (i = 0; i < otherHeaderNames.Count(); i++) {
+                writer.Append(otherHeaderNames.Get(i));
+                writer.Append(": ");
+                writer.Append(otherHeaderValues.Get(i));
+                writer.Append("\r\n");
             }
-            for (i = 0; i < msHeaderNames.LT(); i++) {
-                writer.K(msHeaderNames.eR(i));
-                writer.K(": ");
-                writer.K(msHeaderValues.eR(i));
-                writer.K("\r\n");
+            for (i = 0; i < msHeaderNames.Count(); i++) {
+                writer.Append(msHeaderNames.Get(i));
+                writer.Append(": ");
+                writer.Append(msHeaderValues.Get(i));
+                writer.Append("\r\n");
             }
         }
 
@@ -204,11 +204,11 @@ namespace App.Caching.Responses
             TextBuilder signature = new TextBuilder();
             if (GetAuthScheme() == 0) BuildCanonicalString(stringToSign); else BuildCanonicalStringLite(stringToSign);
             ComputeSignature(stringToSign, signature);
-            writer.K("Authorization: SharedKey ");
-            writer.K(GetAccountName());
-            writer.K(":");
-            writer.K(signature.LT());
-            writer.K("\r\n");
+            writer.Append("Authorization: SharedKey ");
+            writer.Append(GetAccountName());
+            writer.Append(":");
+            writer.Append(signature.Text());
+            writer.Append("\r\n");
         }
 
         protected internal void BuildCanonicalString(TextBuilder target)
@@ -231,75 +231,75 @@ namespace App.Caching.Responses
             }
         }
 
-        protected internal int BuildResourcePath(TextBuilder uri)
+        protected internal int BuildRequestUrl(TextBuilder uri)
         {
             int i;
             int j;
-            uri.LI();
-            if (this.RequestUrl.Lc() > 0) {
-                if (uri.eG("/")) {
-                    uri.B(0, uri.Lc() - 1);
+            uri.Clear();
+            if (this.RequestUrl.Length() > 0) {
+                if (uri.EndsWith("/")) {
+                    uri.KeepRange(0, uri.Length() - 1);
                 }
-                uri.eR(this.RequestUrl.LT());
+                uri.Append(this.RequestUrl.Text());
             }
             else {
                 if (anonymous) {
-                    uri.eR("");
+                    uri.Append("");
                 }
                 else {
-                    uri.eR("");
+                    uri.Append("");
                 }
-                uri.eR(GetAccountName());
-                uri.eR(".");
-                uri.eR(this.StorageHost.LT());
+                uri.Append(GetAccountName());
+                uri.Append(".");
+                uri.Append(this.StorageHost.Text());
             }
             TextBuilder path = new TextBuilder();
             EncodeResourcePath(path);
-            uri.eR(path.LT());
+            uri.Append(path.Text());
             TextBuilder separator = new TextBuilder();
-            separator.eX("?");
+            separator.Set("?");
             NameTable names = new NameTable();
             NameTable values = new NameTable();
             CollectQueryNames(names);
-            for (i = 0; i < names.LT(); i++) {
-                String name = names.eR(i);
+            for (i = 0; i < names.Count(); i++) {
+                String name = names.Get(i);
                 TextBuilder joined = new TextBuilder();
                 TextBuilder delimiter = new TextBuilder();
                 GetQueryValues(name, values);
-                for (j = 0; j < values.LT(); j++) {
-                    joined.eR(delimiter.LT());
-                    joined.eT(values.eR(j));
-                    delimiter.eX("%2c");
+                for (j = 0; j < values.Count(); j++) {
+                    joined.Append(delimiter.Text());
+                    joined.AppendUriEscaped(values.Get(j));
+                    delimiter.Set("%2c");
                 }
-                uri.eR(separator.LT());
-                uri.eT(name);
-                uri.eR("=");
-                uri.eR(joined.LT());
-                separator.eX("&");
+                uri.Append(separator.Text());
+                uri.AppendUriEscaped(name);
+                uri.Append("=");
+                uri.Append(joined.Text());
+                separator.Set("&");
             }
             return 0;
         }
 
         protected internal int SetRfc1123Date(TextBuilder target)
         {
-            target.LI();
+            target.Clear();
             TextBuilder result = target;
             DateTime now = DateTime.Now;
             now = now.ToUniversalTime();
-            return result.eX(now.ToString("R"));
+            return result.Set(now.ToString("R"));
         }
 
         protected internal void SetIsoTimestamp(TextBuilder target)
         {
             DateTime now = DateTime.UtcNow;
-            target.eX(now.ToString("yyyy-MM-ddTHH:mm:ss.fffffZ"));
+            target.Set(now.ToString("yyyy-MM-ddTHH:mm:ss.fffffZ"));
         }
 
         protected internal void SetTimestampWithOffset(TextBuilder target, long seconds)
         {
             DateTime now = DateTime.UtcNow;
             now = now.AddSeconds(seconds);
-            target.eX(now.ToString("yyyy-MM-ddTHH:mm:ssZ"));
+            target.Set(now.ToString("yyyy-MM-ddTHH:mm:ssZ"));
         }
 
         public override void Reset()
@@ -309,28 +309,28 @@ namespace App.Caching.Responses
             TimeoutSeconds = 0;
             queryParameters.Clear();
             MetadataItems.Clear();
-            accountName.eX("");
-            ResourcePath.eX("");
-            RequestUrl.eX("");
-            accessKey.eX("");
-            ETag.eX("");
-            RawHeaders.eX("");
-            LastModified.eX("");
+            accountName.Set("");
+            ResourcePath.Set("");
+            RequestUrl.Set("");
+            accessKey.Set("");
+            ETag.Set("");
+            RawHeaders.Set("");
+            LastModified.Set("");
             ResetState();
             base.Reset();
         }
 
         protected internal void AddMetadataHeaders()
         {
-            for (int i = 0; i < MetadataItems.N(); i++) {
-                KeyValueItem item = (KeyValueItem)MetadataItems.H(i);
+            for (int i = 0; i < MetadataItems.Size(); i++) {
+                KeyValueItem item = (KeyValueItem)MetadataItems.ItemAt(i);
                 TextBuilder name = new TextBuilder();
-                name.eX(item.GetName());
-                if (name.eN("x-ms-meta-") == false) {
-                    name.eX("x-ms-meta-");
-                    name.eR(item.GetName());
+                name.Set(item.GetName());
+                if (name.StartsWith("x-ms-meta-") == false) {
+                    name.Set("x-ms-meta-");
+                    name.Append(item.GetName());
                 }
-                SetHeader(name.LT(), item.GetValue());
+                SetHeader(name.Text(), item.GetValue());
             }
         }
 
@@ -342,26 +342,26 @@ namespace App.Caching.Responses
 
         protected internal virtual void ResetState()
         {
-            CanonicalResource.LI();
-            msHeaderNames.Lf();
-            msHeaderValues.Lf();
-            otherHeaderNames.Lf();
-            otherHeaderValues.Lf();
-            contentEncoding.LI();
-            contentLanguage.LI();
-            contentLength.LI();
-            contentMd5.LI();
-            ContentType.LI();
-            date.LI();
-            ifModifiedSince.LI();
-            IfMatch.LI();
-            ifNoneMatch.LI();
-            ifUnmodifiedSince.LI();
-            range.LI();
-            ApiVersion.eX("2009-09-19");
+            TargetUrl.Clear();
+            msHeaderNames.Clear();
+            msHeaderValues.Clear();
+            otherHeaderNames.Clear();
+            otherHeaderValues.Clear();
+            contentEncoding.Clear();
+            contentLanguage.Clear();
+            contentLength.Clear();
+            contentMd5.Clear();
+            ContentType.Clear();
+            date.Clear();
+            ifModifiedSince.Clear();
+            IfMatch.Clear();
+            ifNoneMatch.Clear();
+            ifUnmodifiedSince.Clear();
+            range.Clear();
+            ApiVersion.Set("2009-09-19");
             cancelled = false;
             queryParameters.Clear();
-            base.Xy("");
+            base.SetRequestMethod("");
             ApplyRawHeaders();
         }
 
@@ -370,16 +370,16 @@ namespace App.Caching.Responses
             int result = 0;
             if (DebugTrace) {
                 TextBuilder message = new TextBuilder();
-                message.eX("Data to sign: ");
-                message.eR(stringToSign.LT());
-                w("", -1, message.LT());
+                message.Set("Data to sign: ");
+                message.Append(stringToSign.Text());
+                LogTrace("", -1, message.Text());
             }
-            byte[] data = stringToSign.Lf();
-            byte[] key = Base64Helper.H(GetAccessKey());
+            byte[] data = stringToSign.ToBytes();
+            byte[] key = Base64Helper.DecodeBase64(GetAccessKey());
             try {
-                KeyedHashAlgorithm hmac = CryptoFactory.j("hmacsha256");
+                KeyedHashAlgorithm hmac = CryptoFactory.CreateHmac("hmacsha256");
                 hmac.Key = key;
-                signature.es(Base64Helper.T(hmac.ComputeHash(data)));
+                signature.SetBytes(Base64Helper.ToBase64Bytes(hmac.ComputeHash(data)));
             }
             catch (Exception) {
             }
@@ -388,12 +388,12 @@ namespace App.Caching.Responses
 
         protected internal int AddQueryParameter(string name, string value)
         {
-            if (((ConfigurationProvider)this).eO(name) == 0) {
+            if (((ConfigurationProvider)this).LengthOf(name) == 0) {
                 return 0;
             }
             int result = 0;
-            if (((ConfigurationProvider)this).eO(value) > 0) {
-                HttpHeader parameter = new HttpHeader();
+            if (((ConfigurationProvider)this).LengthOf(value) > 0) {
+                QueryParameter parameter = new QueryParameter();
                 parameter.SetName(name);
                 parameter.SetValue(value);
                 queryParameters.Add(parameter);
@@ -404,58 +404,58 @@ namespace App.Caching.Responses
         protected internal void SetHeader(string name, string value)
         {
             TextBuilder headerName = new TextBuilder();
-            headerName.eX(name);
-            if (M(name, "Content-Encoding") == 0) {
-                contentEncoding.eX(value);
+            headerName.Set(name);
+            if (CompareIgnoreCase(name, "Content-Encoding") == 0) {
+                contentEncoding.Set(value);
             }
             else {
-                if (M(name, "Content-Language") == 0) {
-                    contentLanguage.eX(value);
+                if (CompareIgnoreCase(name, "Content-Language") == 0) {
+                    contentLanguage.Set(value);
                 }
                 else {
-                    if (M(name, "Content-Length") == 0) {
-                        contentLength.eX(value);
+                    if (CompareIgnoreCase(name, "Content-Length") == 0) {
+                        contentLength.Set(value);
                     }
                     else {
-                        if (M(name, "Content-MD5") == 0) {
-                            contentMd5.eX(value);
+                        if (CompareIgnoreCase(name, "Content-MD5") == 0) {
+                            contentMd5.Set(value);
                         }
                         else {
-                            if (M(name, "Content-Type") == 0) {
-                                ContentType.eX(value);
+                            if (CompareIgnoreCase(name, "Content-Type") == 0) {
+                                ContentType.Set(value);
                             }
                             else {
-                                if (M(name, "Date") == 0) {
-                                    date.eX(value);
+                                if (CompareIgnoreCase(name, "Date") == 0) {
+                                    date.Set(value);
                                 }
                                 else {
-                                    if (M(name, "If-Modified-Since") == 0) {
-                                        ifModifiedSince.eX(value);
+                                    if (CompareIgnoreCase(name, "If-Modified-Since") == 0) {
+                                        ifModifiedSince.Set(value);
                                     }
                                     else {
-                                        if (M(name, "If-Match") == 0) {
-                                            IfMatch.eX(value);
+                                        if (CompareIgnoreCase(name, "If-Match") == 0) {
+                                            IfMatch.Set(value);
                                         }
                                         else {
-                                            if (M(name, "If-None-Match") == 0) {
-                                                ifNoneMatch.eX(value);
+                                            if (CompareIgnoreCase(name, "If-None-Match") == 0) {
+                                                ifNoneMatch.Set(value);
                                             }
                                             else {
-                                                if (M(name, "If-Unmodified-Since") == 0) {
-                                                    ifUnmodifiedSince.eX(value);
+                                                if (CompareIgnoreCase(name, "If-Unmodified-Since") == 0) {
+                                                    ifUnmodifiedSince.Set(value);
                                                 }
                                                 else {
-                                                    if (M(name, "Range") == 0) {
-                                                        range.eX(value);
+                                                    if (CompareIgnoreCase(name, "Range") == 0) {
+                                                        range.Set(value);
                                                     }
                                                     else {
-                                                        if (headerName.eN("")) {
-                                                            msHeaderNames.ey(name);
-                                                            msHeaderValues.ey(value);
+                                                        if (headerName.StartsWith("")) {
+                                                            msHeaderNames.Add(name);
+                                                            msHeaderValues.Add(value);
                                                         }
                                                         else {
-                                                            otherHeaderNames.ey(name);
-                                                            otherHeaderValues.ey(value);
+                                                            otherHeaderNames.Add(name);
+                                                            otherHeaderValues.Add(value);
                                                         }
                                                     }
                                                 }
@@ -474,7 +474,7 @@ namespace App.Caching.Responses
         {
             TextBuilder now = new TextBuilder();
             SetRfc1123Date(now);
-            SetHeader("x-ms-date", now.LT());
+            SetHeader("x-ms-date", now.Text());
         }
 
         protected internal void SetVersionHeader()
@@ -485,24 +485,24 @@ namespace App.Caching.Responses
                 return;
             }
             version = new TextBuilder();
-            if (ApiVersion.Lc() == 0) {
-                ApiVersion.eX("2009-09-19");
+            if (ApiVersion.Length() == 0) {
+                ApiVersion.Set("2009-09-19");
             }
-            version.eX(ApiVersion.LT());
+            version.Set(ApiVersion.Text());
             current = new DateTime(2009, 9, 19);
             try {
-                requested = DateTime.Parse(ApiVersion.LT());
+                requested = DateTime.Parse(ApiVersion.Text());
                 if (requested.CompareTo(current) >= 0) {
-                    version.eX("2009-09-19");
+                    version.Set("2009-09-19");
                 }
                 else {
-                    version.eX(ApiVersion.LT());
+                    version.Set(ApiVersion.Text());
                 }
             }
             catch (Exception) {
-                version.eX("2009-09-19");
+                version.Set("2009-09-19");
             }
-            SetHeader("x-ms-version", version.LT());
+            SetHeader("x-ms-version", version.Text());
         }
 
         protected internal void SetDataServiceHeaders()
@@ -515,38 +515,38 @@ namespace App.Caching.Responses
         {
             TextBuilder response = new TextBuilder();
             TextBuilder message = new TextBuilder();
-            response.es(base.XL());
-            if (response.Lc() != 0) {
+            response.SetBytes(base.GetResponseBody());
+            if (response.Length() != 0) {
                 try {
-                    HttpRequest reader = new HttpRequest(null, this);
+                    XmlDocumentReader reader = new XmlDocumentReader(null, this);
                     reader.eK(true);
-                    reader.eG(response.LT());
-                    reader.eT("/Error/Code");
-                    message.eX(reader.eB());
-                    message.eD(':');
-                    reader.eT("/Error/Message");
-                    message.eR(reader.eB());
+                    reader.Parse(response.Text());
+                    reader.SelectPath("/Error/Code");
+                    message.Set(reader.GetText());
+                    message.Append(':');
+                    reader.SelectPath("/Error/Message");
+                    message.Append(reader.GetText());
                 }
                 catch (Exception) {
                 }
             }
         }
 
-        protected internal string GetHeaderName(int index)
+        protected internal string GetResponseHeaderValue(int index)
         {
-            NameValuePair header = (NameValuePair)base.XR().H(index);
+            NameValuePair header = (NameValuePair)base.GetResponseHeaderList().ItemAt(index);
             return header.GetValue();
         }
 
-        protected internal string GetHeaderValue(int index)
+        protected internal string GetResponseHeaderName(int index)
         {
-            NameValuePair header = (NameValuePair)base.XR().H(index);
+            NameValuePair header = (NameValuePair)base.GetResponseHeaderList().ItemAt(index);
             return header.GetName();
         }
 
-        protected internal int GetResultCount()
+        protected internal int GetResponseHeaderCount()
         {
-            return base.XR().N();
+            return base.GetResponseHeaderList().Size();
         }
 
         protected internal virtual int ValidateResponseStatus()
@@ -558,18 +558,18 @@ namespace App.Caching.Responses
             string statusCode = "";
             try {
                 StringSplitter splitter = new StringSplitter();
-                splitter.U(base.ef(), " ");
-                splitter.LA();
-                statusCode = splitter.LA();
+                splitter.Split(base.GetResponseStatusLine(), " ");
+                splitter.NextToken();
+                statusCode = splitter.NextToken();
             }
             catch (Exception) {
             }
-            if (ValidStatusCodes.eU(statusCode) < 0) {
+            if (ValidStatusCodes.IndexOf(statusCode) < 0) {
                 TextBuilder message = new TextBuilder();
-                message.eX("The operation failed with error code[");
-                message.eR(statusCode);
-                message.eR("].");
-                throw new StorageException(601, message.LT());
+                message.Set("The operation failed with error code[");
+                message.Append(statusCode);
+                message.Append("].");
+                throw new StorageException(601, message.Text());
             }
             return result;
         }
@@ -577,10 +577,10 @@ namespace App.Caching.Responses
         protected internal int ValidateCredentials()
         {
             int result = 0;
-            if (accountName.Lc() == 0) {
+            if (accountName.Length() == 0) {
                 throw new StorageException(601, "The account you provided is invalid.");
             }
-            if (accessKey.Lc() == 0) {
+            if (accessKey.Length() == 0) {
                 throw new StorageException(601, "The AccessKey you provided is invalid.");
             }
             return result;
@@ -590,29 +590,29 @@ namespace App.Caching.Responses
         {
             if (TimeoutSeconds > 0) {
                 TextBuilder timeout = new TextBuilder();
-                timeout.ee(TimeoutSeconds);
-                AddQueryParameter("timeout", timeout.LT());
+                timeout.Append(TimeoutSeconds);
+                AddQueryParameter("timeout", timeout.Text());
             }
             return 0;
         }
 
-        protected internal int BuildUri(TextBuilder target, string value)
+        protected internal int FormatHttpDate(TextBuilder target, string value)
         {
-            return BuildUriWithOptions(target, value, true);
+            return FormatDate(target, value, true);
         }
 
-        protected internal int BuildUriWithOptions(TextBuilder target, string value, bool option)
+        protected internal int FormatDate(TextBuilder target, string value, bool option)
         {
-            target.LI();
+            target.Clear();
             dateFormatter.Parse(value, option);
-            dateFormatter.FormatPattern(target, dateFormat.LT());
+            dateFormatter.FormatPattern(target, dateFormat.Text());
             return 0;
         }
 
-        public override void ConfigureRequest(string value)
+        public override void Get(string value)
         {
-            eA(value);
-            eI(1);
+            SetUrl(value);
+            PerformAction(1);
         }
 
         public void AddMetadata(string name, string value)
@@ -626,7 +626,7 @@ namespace App.Caching.Responses
         int ApplyRawHeaders()
         {
             int result = 0;
-            if (RawHeaders.Lc() == 0) {
+            if (RawHeaders.Length() == 0) {
                 return 0;
             }
             StringSplitter lines;
@@ -638,24 +638,24 @@ namespace App.Caching.Responses
             line = new TextBuilder();
             names = new NameTable();
             values = new NameTable();
-            lines.U(GetRawHeaders(), "\r\n");
-            lines.eR(true);
-            while (lines.Lc()) {
-                line.eX(lines.Lf());
-                colon = line.eB(':');
+            lines.Split(GetRawHeaders(), "\r\n");
+            lines.SetSkipEmpty(true);
+            while (lines.HasNext()) {
+                line.Set(lines.Next());
+                colon = line.IndexOf(':');
                 if (colon == -1) {
-                    values.eL(" ");
-                    values.eL(line.LT());
+                    values.AppendToLast(" ");
+                    values.AppendToLast(line.Text());
                 }
                 else {
-                    names.U(line.LT(), colon);
-                    line.eH(colon + 1);
-                    line.LA();
-                    values.ey(line.LT());
+                    names.AddTruncated(line.Text(), colon);
+                    line.KeepFrom(colon + 1);
+                    line.Trim();
+                    values.Add(line.Text());
                 }
             }
-            for (int i = 0; i < names.LT(); i++) {
-                SetHeader(names.eR(i), values.eR(i));
+            for (int i = 0; i < names.Count(); i++) {
+                SetHeader(names.Get(i), values.Get(i));
             }
             return result;
         }
@@ -663,10 +663,10 @@ namespace App.Caching.Responses
         int CollectHeaderNames(NameTable names)
         {
             int i;
-            names.Lf();
-            for (i = 0; i < msHeaderNames.LT(); i++) {
-                if (names.ee(msHeaderNames.eR(i)) < 0) {
-                    names.ey(msHeaderNames.eR(i));
+            names.Clear();
+            for (i = 0; i < msHeaderNames.Count(); i++) {
+                if (names.IndexOf(msHeaderNames.Get(i)) < 0) {
+                    names.Add(msHeaderNames.Get(i));
                 }
             }
             return 0;
@@ -674,11 +674,11 @@ namespace App.Caching.Responses
 
         int CollectQueryNames(NameTable names)
         {
-            names.Lf();
-            for (int i = 0; i < queryParameters.N(); i++) {
-                HttpHeader parameter = (HttpHeader)queryParameters.H(i);
-                if (names.ee(parameter.GetName()) < 0) {
-                    names.ey(parameter.GetName());
+            names.Clear();
+            for (int i = 0; i < queryParameters.Size(); i++) {
+                QueryParameter parameter = (QueryParameter)queryParameters.ItemAt(i);
+                if (names.IndexOf(parameter.GetName()) < 0) {
+                    names.Add(parameter.GetName());
                 }
             }
             return 0;
@@ -688,10 +688,10 @@ namespace App.Caching.Responses
         {
             int i;
             int result = 0;
-            values.Lf();
-            for (i = 0; i < msHeaderNames.LT(); i++) {
-                if (M(name, msHeaderNames.eR(i)) == 0) {
-                    values.ey(msHeaderValues.eR(i));
+            values.Clear();
+            for (i = 0; i < msHeaderNames.Count(); i++) {
+                if (CompareIgnoreCase(name, msHeaderNames.Get(i)) == 0) {
+                    values.Add(msHeaderValues.Get(i));
                 }
             }
             return result;
@@ -700,11 +700,11 @@ namespace App.Caching.Responses
         int GetQueryValues(string name, NameTable values)
         {
             int result = 0;
-            values.Lf();
-            for (int i = 0; i < queryParameters.N(); i++) {
-                HttpHeader parameter = (HttpHeader)queryParameters.H(i);
-                if (M(name, parameter.GetName()) == 0) {
-                    values.ey(parameter.GetValue());
+            values.Clear();
+            for (int i = 0; i < queryParameters.Size(); i++) {
+                QueryParameter parameter = (QueryParameter)queryParameters.ItemAt(i);
+                if (CompareIgnoreCase(name, parameter.GetName()) == 0) {
+                    values.Add(parameter.GetValue());
                 }
             }
             return result;
@@ -712,40 +712,40 @@ namespace App.Caching.Responses
 
         void BuildFullCanonicalString(TextBuilder target)
         {
-            target.eR(base.Xy());
-            AppendLine(target, contentEncoding.LT());
-            AppendLine(target, contentLanguage.LT());
-            AppendLine(target, contentLength.LT());
-            AppendLine(target, contentMd5.LT());
-            AppendLine(target, ContentType.LT());
-            AppendLine(target, date.LT());
-            AppendLine(target, ifModifiedSince.LT());
-            AppendLine(target, IfMatch.LT());
-            AppendLine(target, ifNoneMatch.LT());
-            AppendLine(target, ifUnmodifiedSince.LT());
-            AppendLine(target, range.LT());
+            target.Append(base.GetRequestMethod());
+            AppendLine(target, contentEncoding.Text());
+            AppendLine(target, contentLanguage.Text());
+            AppendLine(target, contentLength.Text());
+            AppendLine(target, contentMd5.Text());
+            AppendLine(target, ContentType.Text());
+            AppendLine(target, date.Text());
+            AppendLine(target, ifModifiedSince.Text());
+            AppendLine(target, IfMatch.Text());
+            AppendLine(target, ifNoneMatch.Text());
+            AppendLine(target, ifUnmodifiedSince.Text());
+            AppendLine(target, range.Text());
             AppendCanonicalHeaders(target);
             AppendCanonicalResource(target);
         }
 
         void BuildLegacyCanonicalString(TextBuilder target)
         {
-            target.eR(base.Xy());
-            AppendLine(target, contentMd5.LT());
-            AppendLine(target, ContentType.LT());
-            AppendLine(target, date.LT());
+            target.Append(base.GetRequestMethod());
+            AppendLine(target, contentMd5.Text());
+            AppendLine(target, ContentType.Text());
+            AppendLine(target, date.Text());
             AppendCanonicalHeaders(target);
             AppendLegacyCanonicalResource(target);
         }
 
         void BuildLiteCanonicalString(TextBuilder target)
         {
-            target.eR(base.Xy());
-            AppendLine(target, contentMd5.LT());
-            AppendLine(target, ContentType.LT());
+            target.Append(base.GetRequestMethod());
+            AppendLine(target, contentMd5.Text());
+            AppendLine(target, ContentType.Text());
             NameTable dates = new NameTable();
             GetHeaderValues("x-ms-date", dates);
-            AppendLine(target, dates.eR(0));
+            AppendLine(target, dates.Get(0));
             AppendLegacyCanonicalResource(target);
         }
 
@@ -753,7 +753,7 @@ namespace App.Caching.Responses
         {
             NameTable dates = new NameTable();
             GetHeaderValues("x-ms-date", dates);
-            target.eR(dates.eR(0));
+            target.Append(dates.Get(0));
             AppendLegacyCanonicalResource(target);
         }
 
@@ -765,22 +765,22 @@ namespace App.Caching.Responses
             TextBuilder separator = new TextBuilder();
             CollectHeaderNames(names);
             SortNames(names);
-            for (int i = 0; i < names.LT(); i++) {
-                target.eR("\n");
-                item.eX(names.eR(i));
-                item.eR();
-                target.eR(item.LT());
-                GetHeaderValues(names.eR(i), values);
-                separator.eX(":");
-                for (int j = 0; j < values.LT(); j++) {
-                    item.eX(values.eR(j));
+            for (int i = 0; i < names.Count(); i++) {
+                target.Append("\n");
+                item.Set(names.Get(i));
+                item.ToLower();
+                target.Append(item.Text());
+                GetHeaderValues(names.Get(i), values);
+                separator.Set(":");
+                for (int j = 0; j < values.Count(); j++) {
+                    item.Set(values.Get(j));
                     TrimLeadingSpaces(item);
                     ReplaceAll(item, "\r\n", " ");
                     ReplaceAll(item, "\r", " ");
                     ReplaceAll(item, "\n", " ");
-                    target.eR(separator.LT());
-                    target.eR(item.LT());
-                    separator.eX(",");
+                    target.Append(separator.Text());
+                    target.Append(item.Text());
+                    separator.Set(",");
                 }
             }
         }
@@ -793,50 +793,50 @@ namespace App.Caching.Responses
             NameTable values = new NameTable();
             TextBuilder separator = new TextBuilder();
             TextBuilder item = new TextBuilder();
-            target.eR("\n");
-            target.eR("/");
-            target.eR(accountName.LT());
+            target.Append("\n");
+            target.Append("/");
+            target.Append(accountName.Text());
             path = new TextBuilder();
             EncodeResourcePath(path);
-            target.eR(path.LT());
+            target.Append(path.Text());
             CollectQueryNames(names);
             SortNames(names);
-            for (i = 0; i < names.LT(); i++) {
-                target.eR("\n");
-                item.eX(names.eR(i));
-                item.eR();
-                target.eR(item.LT());
-                separator.eX(":");
-                GetQueryValues(names.eR(i), values);
-                for (j = 0; j < values.LT(); j++) {
-                    target.eR(separator.LT());
-                    item.eX(values.eR(j));
-                    target.eR(item.LT());
-                    separator.eX(",");
+            for (i = 0; i < names.Count(); i++) {
+                target.Append("\n");
+                item.Set(names.Get(i));
+                item.ToLower();
+                target.Append(item.Text());
+                separator.Set(":");
+                GetQueryValues(names.Get(i), values);
+                for (j = 0; j < values.Count(); j++) {
+                    target.Append(separator.Text());
+                    item.Set(values.Get(j));
+                    target.Append(item.Text());
+                    separator.Set(",");
                 }
             }
         }
 
         void AppendLegacyCanonicalResource(TextBuilder target)
         {
-            target.eR("\n");
-            target.eR("/");
-            target.eR(accountName.LT());
+            target.Append("\n");
+            target.Append("/");
+            target.Append(accountName.Text());
             TextBuilder path = new TextBuilder();
             EncodeResourcePath(path);
-            target.eR(path.LT());
+            target.Append(path.Text());
             NameTable values = new NameTable();
             GetQueryValues("comp", values);
-            if (values.LT() > 0) {
-                target.eR("?comp=");
-                target.eR(values.eR(0));
+            if (values.Count() > 0) {
+                target.Append("?comp=");
+                target.Append(values.Get(0));
             }
         }
 
         void AppendLine(TextBuilder target, string value)
         {
-            target.eR("\n");
-            target.eR(value);
+            target.Append("\n");
+            target.Append(value);
         }
 
         void ReplaceAll(TextBuilder text, string oldValue, string newValue)
@@ -844,34 +844,34 @@ namespace App.Caching.Responses
             TextBuilder result = new TextBuilder();
             TextBuilder pattern = new TextBuilder();
             int i, j;
-            pattern.eX(oldValue);
-            for (i = 0; i < text.Lc(); i++) {
-                for (j = 0; j < pattern.Lc(); j++) {
-                    if (text.eq(i + j) != pattern.eq(j)) {
+            pattern.Set(oldValue);
+            for (i = 0; i < text.Length(); i++) {
+                for (j = 0; j < pattern.Length(); j++) {
+                    if (text.CharAt(i + j) != pattern.CharAt(j)) {
                         break;
                     }
                 }
-                if (j == pattern.Lc()) {
-                    result.eR(newValue);
-                    i += pattern.Lc() - 1;
+                if (j == pattern.Length()) {
+                    result.Append(newValue);
+                    i += pattern.Length() - 1;
                 }
                 else {
-                    result.eD(text.eq(i));
+                    result.Append(text.CharAt(i));
                 }
             }
-            text.eX(result.LT());
+            text.Set(result.Text());
         }
 
         int SortNames(NameTable names)
         {
             TextBuilder current = new TextBuilder();
             int i, j;
-            for (i = 1; i < names.LT(); i++) {
-                current.eX(names.eR(i));
-                for (j = i - 1; j >= 0 && M(names.eR(j), current.LT()) > 0; j--) {
-                    names.B(j + 1, names.eR(j));
+            for (i = 1; i < names.Count(); i++) {
+                current.Set(names.Get(i));
+                for (j = i - 1; j >= 0 && CompareIgnoreCase(names.Get(j), current.Text()) > 0; j--) {
+                    names.Set(j + 1, names.Get(j));
                 }
-                names.B(j + 1, current.LT());
+                names.Set(j + 1, current.Text());
             }
             return 0;
         }
@@ -880,24 +880,24 @@ namespace App.Caching.Responses
         {
             TextBuilder result = new TextBuilder();
             int i;
-            for (i = 0; text.eq(i) == ' '; i++) {
+            for (i = 0; text.CharAt(i) == ' '; i++) {
             }
-            while (i < text.Lc()) {
-                result.eD(text.eq(i));
+            while (i < text.Length()) {
+                result.Append(text.CharAt(i));
                 i++;
             }
-            text.eX(result.LT());
+            text.Set(result.Text());
             return 0;
         }
 
         bool IsCurrentVersion()
         {
-            return (M("2009-09-19", ApiVersion.LT()) == 0);
+            return (CompareIgnoreCase("2009-09-19", ApiVersion.Text()) == 0);
         }
 
         protected internal int EncodeResourcePath(TextBuilder target)
         {
-            return UrlEncode(target, ResourcePath.LT());
+            return UrlEncode(target, ResourcePath.Text());
         }
 
         protected internal int UrlEncode(TextBuilder target, string value)
@@ -916,93 +916,93 @@ namespace App.Caching.Responses
                 true, true, true, true, true, true, true, true, 
                 true, true, true, false, false, false, true, false
             };
-            target.P(value, unreserved);
+            target.AppendPercentEncoded(value, unreserved);
             return 0;
         }
 
-        protected internal bool IsUnreservedChar(char value)
+        protected internal bool IsLowercaseAlphanumericOrDash(char value)
         {
             return !((value < 'a' || value > 'z') && (value < '0' || value > '9')) || (value == '-');
         }
 
         protected internal override string GetProperty(ParameterArgs args)
         {
-            if (args.K("TransferredData")) {
-                if (args.G()) {
-                    return Base64Helper.ys(base.XL());
+            if (args.IsNamed("TransferredData")) {
+                if (args.IsQuery()) {
+                    return Base64Helper.GetString(base.GetResponseBody());
                 }
-                return ConfigurationProvider.kj;
+                return ConfigurationProvider.EmptyResult;
             }
-            if (args.K("TransferredHeaders")) {
-                if (args.G()) {
-                    return base.Xe();
+            if (args.IsNamed("TransferredHeaders")) {
+                if (args.IsQuery()) {
+                    return base.GetResponseHeaders();
                 }
-                return ConfigurationProvider.kj;
+                return ConfigurationProvider.EmptyResult;
             }
-            if (args.K("SentHeaders")) {
-                if (eG() == false) {
+            if (args.IsNamed("SentHeaders")) {
+                if (IsTransferredRequest() == false) {
                     throw new StorageException(601, "You must set TransferredRequest to On first.");
                 }
-                if (args.G()) {
-                    return Base64Helper.ys(zc);
+                if (args.IsQuery()) {
+                    return Base64Helper.GetString(sentHeaders);
                 }
-                return ConfigurationProvider.kj;
+                return ConfigurationProvider.EmptyResult;
             }
-            if (args.K("FullRequest")) {
-                if (eG() == false) {
+            if (args.IsNamed("FullRequest")) {
+                if (IsTransferredRequest() == false) {
                     throw new StorageException(601, "You must set TransferredRequest to On first.");
                 }
-                if (args.G()) {
-                    return Base64Helper.ys(zc) + Base64Helper.ys(zd.G());
+                if (args.IsQuery()) {
+                    return Base64Helper.GetString(sentHeaders) + Base64Helper.GetString(sentBody.Get());
                 }
-                return ConfigurationProvider.kj;
+                return ConfigurationProvider.EmptyResult;
             }
-            if (args.K("FullResponse")) {
-                if (args.G()) {
-                    return base.ef() + "\r\n" + base.Xe() + "\r\n" + Base64Helper.ys(base.XL());
+            if (args.IsNamed("FullResponse")) {
+                if (args.IsQuery()) {
+                    return base.GetResponseStatusLine() + "\r\n" + base.GetResponseHeaders() + "\r\n" + Base64Helper.GetString(base.GetResponseBody());
                 }
-                return ConfigurationProvider.kj;
+                return ConfigurationProvider.EmptyResult;
             }
-            if (args.K("URL")) {
-                if (args.G()) {
-                    return "" + RequestUrl.LT();
+            if (args.IsNamed("URL")) {
+                if (args.IsQuery()) {
+                    return "" + RequestUrl.Text();
                 }
-                RequestUrl.eX(args.B());
-                return ConfigurationProvider.kj;
+                RequestUrl.Set(args.GetValue());
+                return ConfigurationProvider.EmptyResult;
             }
-            if (args.K("DebugTrace")) {
-                if (args.G()) {
+            if (args.IsNamed("DebugTrace")) {
+                if (args.IsQuery()) {
                     return DebugTrace ? "True" : "False";
                 }
-                DebugTrace = args.K();
-                return ConfigurationProvider.kj;
+                DebugTrace = args.GetBoolValue();
+                return ConfigurationProvider.EmptyResult;
             }
-            if (args.K("ETag")) {
-                if (args.G()) {
-                    return ETag.LT();
+            if (args.IsNamed("ETag")) {
+                if (args.IsQuery()) {
+                    return ETag.Text();
                 }
-                ETag.eX(args.B());
-                return ConfigurationProvider.kj;
+                ETag.Set(args.GetValue());
+                return ConfigurationProvider.EmptyResult;
             }
-            if (args.K("LastModified")) {
-                if (args.G()) {
-                    return LastModified.LT();
+            if (args.IsNamed("LastModified")) {
+                if (args.IsQuery()) {
+                    return LastModified.Text();
                 }
-                return ConfigurationProvider.kj;
+                return ConfigurationProvider.EmptyResult;
             }
-            if (args.K("AzureTimeout")) {
-                if (args.G()) {
+            if (args.IsNamed("AzureTimeout")) {
+                if (args.IsQuery()) {
                     return "" + TimeoutSeconds;
                 }
-                TimeoutSeconds = args.M();
-                return ConfigurationProvider.kj;
+                TimeoutSeconds = args.GetIntValue();
+                return ConfigurationProvider.EmptyResult;
             }
-            if (args.K("DateFormat")) {
-                if (args.G()) {
-                    return dateFormat.LT();
+            if (args.IsNamed("DateFormat")) {
+                if (args.IsQuery()) {
+                    return dateFormat.Text();
                 }
-                dateFormat.eX(args.B());
-                return ConfigurationProvider.kj;
+                dateFormat.Set(args.GetValue());
+                return ConfigurationProvider.EmptyResult;
             }
             return base.GetProperty(args);
         }
@@ -1011,97 +1011,97 @@ namespace App.Caching.Responses
     internal sealed class StorageObjectInfo
     {
         TextBuilder name = new TextBuilder();
-        TextBuilder location = new TextBuilder();
-        TextBuilder owner = new TextBuilder();
-        TextBuilder modified = new TextBuilder();
-        TextBuilder etag = new TextBuilder();
-        TextBuilder contentMd5 = new TextBuilder();
-        TextBuilder contentType = new TextBuilder();
+        TextBuilder blobEtag = new TextBuilder();
+        TextBuilder url = new TextBuilder();
+        TextBuilder snapshot = new TextBuilder();
+        TextBuilder blobContentType = new TextBuilder();
+        TextBuilder contentEncoding = new TextBuilder();
+        TextBuilder contentLanguage = new TextBuilder();
         long size = 0;
-        TextBuilder language = new TextBuilder();
-        TextBuilder note = new TextBuilder();
-        TextBuilder category = new TextBuilder();
-        TextBuilder created = new TextBuilder();
-        TextBuilder tag = new TextBuilder();
+        TextBuilder cacheControl = new TextBuilder();
+        TextBuilder lastModified = new TextBuilder();
+        TextBuilder blobType = new TextBuilder();
+        TextBuilder leaseStatus = new TextBuilder();
+        TextBuilder blobContentMd5 = new TextBuilder();
 
         public StorageObjectInfo()
         {
         }
 
-        public StorageObjectInfo(string name, string category, string location, string owner, string created, string modified, long size, string etag, string contentMd5, string contentType, string language, string note)
+        public StorageObjectInfo(string name, string blobType, string blobEtag, string url, string leaseStatus, string snapshot, long size, string blobContentType, string contentEncoding, string contentLanguage, string cacheControl, string lastModified)
         {
-            this.name.eX(name);
-            this.category.eX(category);
-            this.location.eX(location);
-            this.owner.eX(owner);
-            this.created.eX(created);
-            this.modified.eX(modified);
+            this.name.Set(name);
+            this.blobType.Set(blobType);
+            this.blobEtag.Set(blobEtag);
+            this.url.Set(url);
+            this.leaseStatus.Set(leaseStatus);
+            this.snapshot.Set(snapshot);
             this.size = size;
-            this.etag.eX(etag);
-            this.contentMd5.eX(contentMd5);
-            this.contentType.eX(contentType);
-            this.language.eX(language);
-            this.note.eX(note);
+            this.blobContentType.Set(blobContentType);
+            this.contentEncoding.Set(contentEncoding);
+            this.contentLanguage.Set(contentLanguage);
+            this.cacheControl.Set(cacheControl);
+            this.lastModified.Set(lastModified);
         }
 
         public string GetName()
         {
-            return name.LT();
+            return name.Text();
         }
 
-        public string GetLocation()
+        public string GetBlobEtag()
         {
-            return location.LT();
+            return blobEtag.Text();
         }
 
-        public string GetOwner()
+        public string GetUrl()
         {
-            return owner.LT();
+            return url.Text();
         }
 
-        public string GetModified()
+        public string GetSnapshot()
         {
-            return modified.LT();
+            return snapshot.Text();
         }
 
-        public string GetEtag()
+        public string GetBlobContentType()
         {
-            return etag.LT();
+            return blobContentType.Text();
         }
 
-        public string GetContentMd5()
+        public string GetContentEncoding()
         {
-            return contentMd5.LT();
+            return contentEncoding.Text();
         }
 
-        public string GetContentType()
+        public string GetContentLanguage()
         {
-            return contentType.LT();
+            return contentLanguage.Text();
         }
 
-        public string GetLanguage()
+        public string GetCacheControl()
         {
-            return language.LT();
+            return cacheControl.Text();
         }
 
-        public string GetNote()
+        public string GetLastModified()
         {
-            return note.LT();
+            return lastModified.Text();
         }
 
-        public string GetCategory()
+        public string GetBlobType()
         {
-            return category.LT();
+            return blobType.Text();
         }
 
-        public string GetCreated()
+        public string GetLeaseStatus()
         {
-            return created.LT();
+            return leaseStatus.Text();
         }
 
-        public string GetTag()
+        public string GetBlobContentMd5()
         {
-            return tag.LT();
+            return blobContentMd5.Text();
         }
 
         public long GetSize()
@@ -1111,62 +1111,62 @@ namespace App.Caching.Responses
 
         public void SetName(string value)
         {
-            name.eX(value);
+            name.Set(value);
         }
 
-        public void SetLocation(string value)
+        public void SetBlobEtag(string value)
         {
-            location.eX(value);
+            blobEtag.Set(value);
         }
 
-        public void SetOwner(string value)
+        public void SetUrl(string value)
         {
-            owner.eX(value);
+            url.Set(value);
         }
 
-        public void SetModified(string value)
+        public void SetSnapshot(string value)
         {
-            modified.eX(value);
+            snapshot.Set(value);
         }
 
-        public void SetEtag(string value)
+        public void SetBlobContentType(string value)
         {
-            etag.eX(value);
+            blobContentType.Set(value);
         }
 
-        public void SetContentMd5(string value)
+        public void SetContentEncoding(string value)
         {
-            contentMd5.eX(value);
+            contentEncoding.Set(value);
         }
 
-        public void SetContentType(string value)
+        public void SetContentLanguage(string value)
         {
-            contentType.eX(value);
+            contentLanguage.Set(value);
         }
 
-        public void SetLanguage(string value)
+        public void SetCacheControl(string value)
         {
-            language.eX(value);
+            cacheControl.Set(value);
         }
 
-        public void SetNote(string value)
+        public void SetLastModified(string value)
         {
-            note.eX(value);
+            lastModified.Set(value);
         }
 
-        public void SetCategory(string value)
+        public void SetBlobType(string value)
         {
-            category.eX(value);
+            blobType.Set(value);
         }
 
-        public void SetCreated(string value)
+        public void SetLeaseStatus(string value)
         {
-            created.eX(value);
+            leaseStatus.Set(value);
         }
 
-        public void SetTag(string value)
+        public void SetBlobContentMd5(string value)
         {
-            tag.eX(value);
+            blobContentMd5.Set(value);
         }
 
         public void SetSize(long value)
@@ -1180,59 +1180,59 @@ namespace App.Caching.Responses
         }
     }
 
-    internal sealed class NamedRange : CertificateBase, ICloneable
+    internal sealed class BlockInfo : DescriptiveObjectBase, ICloneable
     {
         TextBuilder name = new TextBuilder();
-        int start;
+        int blockType;
         TextBuilder encodedName = new TextBuilder();
-        int end;
+        int size;
 
-        public NamedRange()
+        public BlockInfo()
         {
         }
 
-        public NamedRange(string name, int start, int end)
+        public BlockInfo(string name, int blockType, int size)
         {
-            this.name.eX(name);
-            this.start = start;
-            this.end = end;
+            this.name.Set(name);
+            this.blockType = blockType;
+            this.size = size;
         }
 
         public string GetName()
         {
-            return name.LT();
+            return name.Text();
         }
 
         public string GetEncodedName()
         {
-            encodedName.LI();
-            encodedName.M(name.LT(), name.Lc());
-            return encodedName.LT();
+            encodedName.Clear();
+            encodedName.AppendBase64(name.Text(), name.Length());
+            return encodedName.Text();
         }
 
-        public int GetStart()
+        public int GetBlockType()
         {
-            return start;
+            return blockType;
         }
 
-        public int GetEnd()
+        public int GetSize()
         {
-            return end;
+            return size;
         }
 
         public void SetName(string value)
         {
-            name.eX(value);
+            name.Set(value);
         }
 
-        public void SetStart(int value)
+        public void SetBlockType(int value)
         {
-            start = value;
+            blockType = value;
         }
 
-        public void SetEnd(int value)
+        public void SetSize(int value)
         {
-            end = value;
+            size = value;
         }
 
         public object Clone()
@@ -1241,132 +1241,63 @@ namespace App.Caching.Responses
         }
     }
 
-    internal sealed class PropertyEntry : CertificateBase, ICloneable
+    internal sealed class ContainerInfo : DescriptiveObjectBase, ICloneable
     {
-        TextBuilder name = new TextBuilder();
-        TextBuilder value = new TextBuilder();
-        TextBuilder kind = new TextBuilder();
-        TextBuilder scope = new TextBuilder();
+        TextBuilder etag = new TextBuilder();
+        TextBuilder lastModified = new TextBuilder();
+        TextBuilder containerName = new TextBuilder();
+        TextBuilder url = new TextBuilder();
 
-        public PropertyEntry()
+        public ContainerInfo()
         {
         }
 
-        public PropertyEntry(string name, string value, string kind, string scope)
+        public ContainerInfo(string etag, string lastModified, string containerName, string url)
         {
-            this.name.eX(name);
-            this.value.eX(value);
-            this.kind.eX(kind);
-            this.scope.eX(scope);
+            this.etag.Set(etag);
+            this.lastModified.Set(lastModified);
+            this.containerName.Set(containerName);
+            this.url.Set(url);
         }
 
-        public string GetName()
+        public string GetEtag()
         {
-            return name.LT();
+            return etag.Text();
         }
 
-        public string GetValue()
+        public string GetLastModified()
         {
-            return value.LT();
+            return lastModified.Text();
         }
 
-        public string GetKind()
+        public string GetContainerName()
         {
-            return kind.LT();
+            return containerName.Text();
         }
 
-        public string GetScope()
+        public string GetUrl()
         {
-            return scope.LT();
+            return url.Text();
         }
 
-        public void SetName(string value)
+        public void SetEtag(string value)
         {
-            name.eX(value);
+            etag.Set(value);
         }
 
-        public void SetKind(string value)
+        public void SetContainerName(string value)
         {
-            kind.eX(value);
+            containerName.Set(value);
         }
 
-        public void SetScope(string value)
+        public void SetUrl(string value)
         {
-            scope.eX(value);
+            url.Set(value);
         }
 
-        public void SetValue(string value)
+        public void SetLastModified(string value)
         {
-            this.value.eX(value);
-        }
-
-        public object Clone()
-        {
-            return MemberwiseClone();
-        }
-
-    }
-
-    internal sealed class AccessRecord : ICloneable
-    {
-        TextBuilder scope = new TextBuilder();
-        TextBuilder kind = new TextBuilder();
-        TextBuilder value = new TextBuilder();
-        TextBuilder name = new TextBuilder();
-        TextBuilder extra = new TextBuilder();
-
-        public AccessRecord()
-        {
-        }
-
-        public string GetName()
-        {
-            return name.LT();
-        }
-
-        public string GetValue()
-        {
-            return value.LT();
-        }
-
-        public string GetKind()
-        {
-            return kind.LT();
-        }
-
-        public string GetScope()
-        {
-            return scope.LT();
-        }
-
-        public string GetExtra()
-        {
-            return extra.LT();
-        }
-
-        public void SetName(string value)
-        {
-            name.eX(value);
-        }
-
-        public void SetValue(string value)
-        {
-            this.value.eX(value);
-        }
-
-        public void SetKind(string value)
-        {
-            kind.eX(value);
-        }
-
-        public void SetScope(string value)
-        {
-            scope.eX(value);
-        }
-
-        public void SetExtra(string value)
-        {
-            extra.eX(value);
+            this.lastModified.Set(value);
         }
 
         public object Clone()
@@ -1376,78 +1307,147 @@ namespace App.Caching.Responses
 
     }
 
-    internal sealed class BinaryProperty : CertificateBase, ICloneable
+    internal sealed class EntityRecord : ICloneable
+    {
+        TextBuilder rowKey = new TextBuilder();
+        TextBuilder partitionKey = new TextBuilder();
+        TextBuilder url = new TextBuilder();
+        TextBuilder lastModified = new TextBuilder();
+        TextBuilder etag = new TextBuilder();
+
+        public EntityRecord()
+        {
+        }
+
+        public string GetLastModified()
+        {
+            return lastModified.Text();
+        }
+
+        public string GetUrl()
+        {
+            return url.Text();
+        }
+
+        public string GetPartitionKey()
+        {
+            return partitionKey.Text();
+        }
+
+        public string GetRowKey()
+        {
+            return rowKey.Text();
+        }
+
+        public string GetEtag()
+        {
+            return etag.Text();
+        }
+
+        public void SetLastModified(string value)
+        {
+            lastModified.Set(value);
+        }
+
+        public void SetUrl(string value)
+        {
+            this.url.Set(value);
+        }
+
+        public void SetPartitionKey(string value)
+        {
+            partitionKey.Set(value);
+        }
+
+        public void SetRowKey(string value)
+        {
+            rowKey.Set(value);
+        }
+
+        public void SetEtag(string value)
+        {
+            etag.Set(value);
+        }
+
+        public object Clone()
+        {
+            return MemberwiseClone();
+        }
+
+    }
+
+    internal sealed class EntityProperty : DescriptiveObjectBase, ICloneable
     {
         TextBuilder name = new TextBuilder();
-        int revision;
+        int valueType;
         TextBuilder data = new TextBuilder();
 
-        public BinaryProperty()
+        public EntityProperty()
         {
         }
 
-        public BinaryProperty(BinaryProperty other)
+        public EntityProperty(EntityProperty other)
         {
-            this.name.eX(other.GetName());
-            revision = other.GetRevision();
-            this.data.es(other.GetData());
+            this.name.Set(other.GetName());
+            valueType = other.GetValueType();
+            this.data.SetBytes(other.GetData());
         }
 
-        public BinaryProperty(string name, int revision, byte[] data)
+        public EntityProperty(string name, int valueType, byte[] data)
         {
-            this.name.eX(name);
-            this.revision = revision;
-            this.data.es(data);
+            this.name.Set(name);
+            this.valueType = valueType;
+            this.data.SetBytes(data);
         }
 
-        public BinaryProperty(string name, int revision, string data)
+        public EntityProperty(string name, int valueType, string data)
         {
-            this.name.eX(name);
-            this.revision = revision;
-            this.data.eX(data);
+            this.name.Set(name);
+            this.valueType = valueType;
+            this.data.Set(data);
         }
 
         public string GetName()
         {
-            return name.LT();
+            return name.Text();
         }
 
-        public int GetRevision()
+        public int GetValueType()
         {
-            return revision;
+            return valueType;
         }
 
         public byte[] GetData()
         {
-            return data.Lf();
+            return data.ToBytes();
         }
 
         public void SetName(string value)
         {
-            name.eX(value);
+            name.Set(value);
         }
 
-        public void SetRevision(int value)
+        public void SetValueType(int value)
         {
-            revision = value;
+            valueType = value;
         }
 
         public void AppendString(string value, int length)
         {
-            data.U(value, length);
+            data.AppendTruncated(value, length);
         }
 
         public void SetData(byte[] value)
         {
-            data.es(value);
+            data.SetBytes(value);
         }
 
-        public void AppendBytes(byte[] buffer, int offset, int count)
+        public void SetDataRange(byte[] buffer, int offset, int count)
         {
-            data.es(Base64Helper.y(buffer, offset, count));
+            data.SetBytes(Base64Helper.SubArray(buffer, offset, count));
         }
 
-        public string GetLabel()
+        public string GetCharset()
         {
             return null;
         }
@@ -1458,23 +1458,23 @@ namespace App.Caching.Responses
         }
     }
 
-    internal sealed class ItemContainer
+    internal sealed class EntityPropertySet
     {
         ItemList items = new ItemList();
-        TextBuilder name = new TextBuilder();
+        TextBuilder key = new TextBuilder();
 
-        public ItemContainer()
+        public EntityPropertySet()
         {
         }
 
-        public string GetName()
+        public string GetKey()
         {
-            return name.LT();
+            return key.Text();
         }
 
-        public void SetName(string value)
+        public void SetKey(string value)
         {
-            name.eX(value);
+            key.Set(value);
         }
 
         public ItemList GetItems()

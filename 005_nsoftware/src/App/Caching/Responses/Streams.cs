@@ -5,7 +5,7 @@ using System.Text;
 
 namespace App.Caching.Responses
 {
-    // Stream base for upload sources and download targets: q(buffer) reads, M(n) skips, P() flushes, q() closes.
+    // Stream base for upload sources and download targets.
     internal class StreamAdapter : Stream
     {
         protected Stream inner;
@@ -13,13 +13,13 @@ namespace App.Caching.Responses
         public StreamAdapter() { }
         public StreamAdapter(Stream inner) { this.inner = inner; }
 
-        public int q(byte[] buffer)
+        public int ReadFully(byte[] buffer)
         {
             int total = 0, read;
             while (total < buffer.Length && (read = Read(buffer, total, buffer.Length - total)) > 0) total += read;
             return total;
         }
-        public void M(long count)
+        public void Skip(long count)
         {
             byte[] buffer = new byte[8192];
             while (count > 0) {
@@ -28,8 +28,8 @@ namespace App.Caching.Responses
                 count -= read;
             }
         }
-        public void P() { Flush(); }
-        public void q() { Close(); }
+        public void FlushStream() { Flush(); }
+        public void CloseStream() { Close(); }
 
         public override bool CanRead { get { return inner.CanRead; } }
         public override bool CanSeek { get { return inner.CanSeek; } }
@@ -66,7 +66,7 @@ namespace App.Caching.Responses
     internal class MemoryWriter : StreamAdapter
     {
         public MemoryWriter() : base(new MemoryStream()) { }
-        public byte[] T() { return ((MemoryStream)inner).ToArray(); }
+        public byte[] ToArray() { return ((MemoryStream)inner).ToArray(); }
     }
 
     // Reads its source encrypted.
@@ -124,8 +124,8 @@ namespace App.Caching.Responses
     internal class KeyDerivation
     {
         string password = "";
-        public void N(string value) { password = value ?? ""; }
-        public void y(int start, byte[] key, byte[] iv, bool unused)
+        public void SetPassword(string value) { password = value ?? ""; }
+        public void DeriveKeyAndIV(int start, byte[] key, byte[] iv, bool unused)
         {
             using (PasswordDeriveBytes derive = new PasswordDeriveBytes(password, new byte[0])) {
                 Array.Copy(derive.GetBytes(key.Length), key, key.Length);
@@ -138,48 +138,48 @@ namespace App.Caching.Responses
     internal class DataBlock
     {
         byte[] data = new byte[0];
-        public int eA() { return data.Length; }
-        public byte[] eI() { return data; }
-        public int Xe(byte[] value) { data = value ?? new byte[0]; return 0; }
-        public void Xy(byte[] value) { data = value ?? new byte[0]; }
-        public void XL(string value) { data = Encoding.UTF8.GetBytes(value ?? ""); }
+        public int Length() { return data.Length; }
+        public byte[] GetData() { return data; }
+        public int SetData(byte[] value) { data = value ?? new byte[0]; return 0; }
+        public void Load(byte[] value) { data = value ?? new byte[0]; }
+        public void SetText(string value) { data = Encoding.UTF8.GetBytes(value ?? ""); }
     }
 
-    // Growable byte buffer: e/f append, D reads a range, x removes a range, K(charset)/K() decode it.
-    internal class BlockStream
+    // Growable byte buffer.
+    internal class ByteBuffer
     {
         readonly MemoryStream data = new MemoryStream();
         string charset = "";
-        public int N() { return (int)data.Length; }
-        public void e(byte[] buffer, int offset, int count) { data.Seek(0, SeekOrigin.End); data.Write(buffer, offset, count); }
-        public void f(byte value) { data.Seek(0, SeekOrigin.End); data.WriteByte(value); }
-        public byte[] G() { return data.ToArray(); }
-        public byte[] D(int offset, int count) { return Base64Helper.y(data.ToArray(), offset, count); }
-        public void x(int offset, int count)
+        public int Length() { return (int)data.Length; }
+        public void Append(byte[] buffer, int offset, int count) { data.Seek(0, SeekOrigin.End); data.Write(buffer, offset, count); }
+        public void Append(byte value) { data.Seek(0, SeekOrigin.End); data.WriteByte(value); }
+        public byte[] ToArray() { return data.ToArray(); }
+        public byte[] GetRange(int offset, int count) { return Base64Helper.SubArray(data.ToArray(), offset, count); }
+        public void RemoveRange(int offset, int count)
         {
             byte[] all = data.ToArray();
             data.SetLength(0);
             data.Write(all, 0, offset);
             data.Write(all, offset + count, all.Length - offset - count);
         }
-        public void K(string value) { charset = value; }
-        public string K() { return TextCodec.Decode(G(), charset); }
+        public void SetCharset(string value) { charset = value; }
+        public string GetString() { return TextCodec.Decode(ToArray(), charset); }
     }
 
     internal class LocalFileInfo
     {
         string path = "";
-        public string ec() { return path; }
-        public int ef() { return path.Length; }
-        public void eI() { path = ""; }
-        public void Xy(string value) { path = value ?? ""; }
+        public string GetPath() { return path; }
+        public int PathLength() { return path.Length; }
+        public void Clear() { path = ""; }
+        public void SetPath(string value) { path = value ?? ""; }
     }
 
     internal class FileHandle
     {
         readonly string path;
         public FileHandle(string path) { this.path = path; }
-        public bool U() { return File.Exists(path); }
-        public void M() { File.Create(path).Dispose(); }
+        public bool Exists() { return File.Exists(path); }
+        public void Create() { File.Create(path).Dispose(); }
     }
 }

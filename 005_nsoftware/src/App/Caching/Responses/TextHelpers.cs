@@ -12,57 +12,56 @@ namespace App.Caching.Responses
     {
         StringBuilder text = new StringBuilder();
 
-        public int eX(string value) { text.Clear(); text.Append(value); return 0; }
-        public string LT() { return text.ToString(); }
-        public int Lc() { return text.Length; }
-        public void LI() { text.Clear(); }
-        public int eR(string value) { text.Append(value); return 0; }
-        public void eR() { eX(LT().ToLowerInvariant()); }
-        public void eD(char value) { text.Append(value); }
-        public void ee(int value) { text.Append(value.ToString(CultureInfo.InvariantCulture)); }
-        public void ee() { eX(Uri.UnescapeDataString(LT().Replace('+', ' '))); }
-        public int ey() { return int.Parse(LT().Trim(), CultureInfo.InvariantCulture); }
-        public char eq(int index) { return index >= 0 && index < text.Length ? text[index] : '\0'; }
-        public bool ew(string value) { return string.Equals(LT(), value ?? "", StringComparison.OrdinalIgnoreCase); }
-        public bool ej(string value) { return ew(value); }
-        public bool eN(string value) { return LT().StartsWith(value ?? "", StringComparison.OrdinalIgnoreCase); }
-        public bool eG(string value) { return LT().EndsWith(value ?? "", StringComparison.OrdinalIgnoreCase); }
-        public int eU(string value) { return LT().IndexOf(value ?? "", StringComparison.Ordinal); }
-        public int eB(char value) { return LT().IndexOf(value); }
-        public int K(string value, int start)
+        public int Set(string value) { text.Clear(); text.Append(value); return 0; }
+        public string Text() { return text.ToString(); }
+        public int Length() { return text.Length; }
+        public void Clear() { text.Clear(); }
+        public int Append(string value) { text.Append(value); return 0; }
+        public void ToLower() { Set(Text().ToLowerInvariant()); }
+        public void Append(char value) { text.Append(value); }
+        public void Append(int value) { text.Append(value.ToString(CultureInfo.InvariantCulture)); }
+        public void UrlDecode() { Set(Uri.UnescapeDataString(Text().Replace('+', ' '))); }
+        public int ToInt() { return int.Parse(Text().Trim(), CultureInfo.InvariantCulture); }
+        public char CharAt(int index) { return index >= 0 && index < text.Length ? text[index] : '\0'; }
+        public bool EqualsIgnoreCase(string value) { return string.Equals(Text(), value ?? "", StringComparison.OrdinalIgnoreCase); }
+        public bool Matches(string value) { return EqualsIgnoreCase(value); }
+        public bool StartsWith(string value) { return Text().StartsWith(value ?? "", StringComparison.OrdinalIgnoreCase); }
+        public bool EndsWith(string value) { return Text().EndsWith(value ?? "", StringComparison.OrdinalIgnoreCase); }
+        public int IndexOf(string value) { return Text().IndexOf(value ?? "", StringComparison.Ordinal); }
+        public int IndexOf(char value) { return Text().IndexOf(value); }
+        public int IndexOf(string value, int start)
         {
             if (start < 0) start = 0;
-            return start > text.Length ? -1 : LT().IndexOf(value, start, StringComparison.Ordinal);
+            return start > text.Length ? -1 : Text().IndexOf(value, start, StringComparison.Ordinal);
         }
         // Keeps [start, end).
-        public void B(int start, int end)
+        public void KeepRange(int start, int end)
         {
-            string value = LT();
+            string value = Text();
             start = Math.Max(0, Math.Min(start, value.Length));
             end = Math.Max(start, Math.Min(end, value.Length));
-            eX(value.Substring(start, end - start));
+            Set(value.Substring(start, end - start));
         }
         // Drops everything before index.
-        public void eH(int index) { string value = LT(); eX(index >= value.Length ? "" : value.Substring(Math.Max(0, index))); }
-        public void ev(int index) { eH(index); }
+        public void KeepFrom(int index) { string value = Text(); Set(index >= value.Length ? "" : value.Substring(Math.Max(0, index))); }
+        public void RemoveFirst(int index) { KeepFrom(index); }
         // Cuts at index.
-        public void eP(int index) { if (index >= 0 && index < text.Length) text.Length = index; }
-        public void LA() { eX(LT().Trim()); }
-        public void Lz() { eX(LT().Trim()); }
-        public byte[] Lf() { return Encoding.UTF8.GetBytes(LT()); }
-        public void es(byte[] value) { eX(value == null ? "" : Encoding.UTF8.GetString(value)); }
-        public void eO(byte[] value) { es(value); }
-        public void ey(byte[] value) { if (value != null) text.Append(Encoding.UTF8.GetString(value)); }
-        public void eL(byte[] value) { es(value); }
-        // Base64: eL() decodes the text, M/q encode into it.
-        public void eL() { eX(Encoding.UTF8.GetString(Convert.FromBase64String(LT()))); }
-        public void M(string value, int length) { text.Append(Convert.ToBase64String(Encoding.UTF8.GetBytes(value.Substring(0, Math.Min(length, value.Length))))); }
-        public void q(byte[] value, int length) { eX(Convert.ToBase64String(value, 0, length)); }
-        public void U(string value, int length) { text.Append(value.Substring(0, Math.Min(length, value.Length))); }
-        public void eT(string value) { text.Append(Uri.EscapeDataString(value ?? "")); }
+        public void Truncate(int index) { if (index >= 0 && index < text.Length) text.Length = index; }
+        public void Trim() { Set(Text().Trim()); }
+        public void TrimSpaces() { Set(Text().Trim()); }
+        public byte[] ToBytes() { return Encoding.UTF8.GetBytes(Text()); }
+        public void SetBytes(byte[] value) { Set(value == null ? "" : Encoding.UTF8.GetString(value)); }
+        public void SetUtf8(byte[] value) { SetBytes(value); }
+        public void AppendBytes(byte[] value) { if (value != null) text.Append(Encoding.UTF8.GetString(value)); }
+        public void SetFromUtf8(byte[] value) { SetBytes(value); }
+        public void DecodeBase64() { Set(Encoding.UTF8.GetString(Convert.FromBase64String(Text()))); }
+        public void AppendBase64(string value, int length) { text.Append(Convert.ToBase64String(Encoding.UTF8.GetBytes(value.Substring(0, Math.Min(length, value.Length))))); }
+        public void SetBase64(byte[] value, int length) { Set(Convert.ToBase64String(value, 0, length)); }
+        public void AppendTruncated(string value, int length) { text.Append(value.Substring(0, Math.Min(length, value.Length))); }
+        public void AppendUriEscaped(string value) { text.Append(Uri.EscapeDataString(value ?? "")); }
 
         // Percent-encodes every character whose entry in keep (indexed from ' ') is false.
-        public void P(string value, bool[] keep)
+        public void AppendPercentEncoded(string value, bool[] keep)
         {
             foreach (byte b in Encoding.UTF8.GetBytes(value ?? "")) {
                 int i = b - 32;
@@ -71,22 +70,22 @@ namespace App.Caching.Responses
             }
         }
 
-        public override string ToString() { return LT(); }
+        public override string ToString() { return Text(); }
     }
 
     // Ordered list of strings.
     internal class NameTable
     {
         readonly System.Collections.Generic.List<string> items = new System.Collections.Generic.List<string>();
-        public void ey(string value) { items.Add(value); }
-        public string eR(int index) { return index >= 0 && index < items.Count ? items[index] : ""; }
-        public int LT() { return items.Count; }
-        public void Lf() { items.Clear(); }
-        public int ee(string value) { return items.IndexOf(value); }
-        public void B(int index, string value) { if (index == items.Count) items.Add(value); else items[index] = value; }
+        public void Add(string value) { items.Add(value); }
+        public string Get(int index) { return index >= 0 && index < items.Count ? items[index] : ""; }
+        public int Count() { return items.Count; }
+        public void Clear() { items.Clear(); }
+        public int IndexOf(string value) { return items.IndexOf(value); }
+        public void Set(int index, string value) { if (index == items.Count) items.Add(value); else items[index] = value; }
         // Appends to the last entry.
-        public void eL(string value) { if (items.Count > 0) items[items.Count - 1] += value; }
-        public void U(string value, int length) { items.Add(value.Substring(0, Math.Min(length, value.Length))); }
+        public void AppendToLast(string value) { if (items.Count > 0) items[items.Count - 1] += value; }
+        public void AddTruncated(string value, int length) { items.Add(value.Substring(0, Math.Min(length, value.Length))); }
     }
 
     internal class ItemList : IList
@@ -95,12 +94,12 @@ namespace App.Caching.Responses
         public int Add(object value) { return items.Add(value); }
         public void Clear() { items.Clear(); }
         public int Count() { return items.Count; }
-        public int N() { return items.Count; }
+        public int Size() { return items.Count; }
         public object Get(int index) { return items[index]; }
-        public object H(int index) { return items[index]; }
-        public object P(int index) { return items[index]; }
-        public void f(int index) { items.RemoveAt(index); }
-        public void M(HeaderParameter value) { items.Add(value); }
+        public object ItemAt(int index) { return items[index]; }
+        public object GetItem(int index) { return items[index]; }
+        public void DeleteAt(int index) { items.RemoveAt(index); }
+        public void AddParameter(HeaderParameter value) { items.Add(value); }
         public void RemoveAt(int index) { items.RemoveAt(index); }
         public object this[int index] { get { return items[index]; } set { items[index] = value; } }
         public bool Contains(object value) { return items.Contains(value); }
@@ -124,31 +123,31 @@ namespace App.Caching.Responses
         bool skipEmpty;
 
         public StringSplitter() { }
-        public StringSplitter(string text, string separator) { U(text, separator); }
-        public void U(string text, string separator)
+        public StringSplitter(string text, string separator) { Split(text, separator); }
+        public void Split(string text, string separator)
         {
             tokens = (text ?? "").Split(new[] { separator }, StringSplitOptions.None);
             if (text == null || text.Length == 0) tokens = new string[0];
             position = 0;
         }
-        public void eR(bool value) { skipEmpty = value; }
-        public bool Lc()
+        public void SetSkipEmpty(bool value) { skipEmpty = value; }
+        public bool HasNext()
         {
             while (skipEmpty && position < tokens.Length && tokens[position].Length == 0) position++;
             return position < tokens.Length;
         }
-        public string Lf() { return Lc() ? tokens[position++] : ""; }
-        public string LA() { return Lf(); }
+        public string Next() { return HasNext() ? tokens[position++] : ""; }
+        public string NextToken() { return Next(); }
     }
 
     // Byte and string helpers.
     internal static class Base64Helper
     {
         public static byte[] Copy(byte[] value) { return value == null ? null : (byte[])value.Clone(); }
-        public static byte[] CopyRange(byte[] value, int offset, int length) { return y(value, offset, length); }
-        public static byte[] MarshalByteArray(byte[] value, int offset, int length) { return y(value, offset, length); }
-        public static byte[] Slice(byte[] value, int offset, int length) { return y(value, offset, length); }
-        public static byte[] y(byte[] value, int offset, int length)
+        public static byte[] CopyRange(byte[] value, int offset, int length) { return SubArray(value, offset, length); }
+        public static byte[] MarshalByteArray(byte[] value, int offset, int length) { return SubArray(value, offset, length); }
+        public static byte[] Slice(byte[] value, int offset, int length) { return SubArray(value, offset, length); }
+        public static byte[] SubArray(byte[] value, int offset, int length)
         {
             if (value == null) return null;
             byte[] result = new byte[length];
@@ -169,7 +168,7 @@ namespace App.Caching.Responses
             return Encoding.ASCII.GetBytes("-----BEGIN " + label + "-----\r\n" + Convert.ToBase64String(data, Base64FormattingOptions.InsertLineBreaks) + "\r\n-----END " + label + "-----\r\n");
         }
         public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
-        public static bool f(string a, string b) { return EqualsIgnoreCase(a, b); }
+        public static bool SameIgnoreCase(string a, string b) { return EqualsIgnoreCase(a, b); }
         public static byte[] FromInt(int value, int size)
         {
             byte[] result = new byte[size];
@@ -183,14 +182,14 @@ namespace App.Caching.Responses
             return result;
         }
         public static string ToHex(long value, int width) { return value.ToString("X" + width); }
-        public static string G(string value, int start, int end) { return value.Substring(start, end - start); }
-        public static string T(string value, int start) { return value.Substring(start); }
+        public static string SubstringRange(string value, int start, int end) { return value.Substring(start, end - start); }
+        public static string SubstringFrom(string value, int start) { return value.Substring(start); }
         public static byte[] GetBytes(string value) { return Encoding.UTF8.GetBytes(value ?? ""); }
-        public static byte[] yD(string value) { return Encoding.UTF8.GetBytes(value ?? ""); }
+        public static byte[] ToUtf8(string value) { return Encoding.UTF8.GetBytes(value ?? ""); }
         // One byte per character (for percent-decoding).
-        public static byte[] yv(string value) { return Encoding.GetEncoding(28591).GetBytes(value ?? ""); }
+        public static byte[] Latin1Bytes(string value) { return Encoding.GetEncoding(28591).GetBytes(value ?? ""); }
         // Base64 text to bytes, skipping characters outside the Base64 alphabet.
-        public static byte[] H(string value)
+        public static byte[] DecodeBase64(string value)
         {
             StringBuilder clean = new StringBuilder();
             foreach (char c in value ?? "") if (char.IsLetterOrDigit(c) && c < 128 || c == '+' || c == '/') clean.Append(c);
@@ -198,14 +197,14 @@ namespace App.Caching.Responses
             while (clean.Length % 4 != 0) clean.Append('=');
             return Convert.FromBase64String(clean.ToString());
         }
-        public static byte[] T(byte[] value) { return Encoding.ASCII.GetBytes(Convert.ToBase64String(value)); }
-        public static long yL(string value)
+        public static byte[] ToBase64Bytes(byte[] value) { return Encoding.ASCII.GetBytes(Convert.ToBase64String(value)); }
+        public static long ParseLong(string value)
         {
             long result;
             return long.TryParse((value ?? "").Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out result) ? result : 0;
         }
-        public static string ys(byte[] value) { return value == null ? "" : Encoding.UTF8.GetString(value); }
-        public static string yX(byte[] value) { return ys(value); }
+        public static string GetString(byte[] value) { return value == null ? "" : Encoding.UTF8.GetString(value); }
+        public static string BytesToString(byte[] value) { return GetString(value); }
         public static string[] Split(string value, string separator) { return (value ?? "").Split(new[] { separator }, StringSplitOptions.RemoveEmptyEntries); }
         // 6: MD5 digest; 8: lower-case hex text.
         public static byte[] Transform(int kind, byte[] value)
@@ -232,35 +231,35 @@ namespace App.Caching.Responses
         public static byte[] Encode(string text, string charset) { return Get(charset).GetBytes(text ?? ""); }
         public static string Bytes2String(byte[] data, string charset) { return Decode(data, charset); }
         public static string BytesToString(byte[] data, string charset) { return Decode(data, charset); }
-        public static string s(byte[] data, string charset) { return Decode(data, charset); }
+        public static string GetString(byte[] data, string charset) { return Decode(data, charset); }
         public static byte[] String2Bytes(string text, string charset) { return Encode(text, charset); }
     }
 
     // Base64 coder: sa/LM pick the direction (1 or true encodes), Lq/LP take the input, eL/Lq run it, LT/LH give the output.
-    internal class ByteStreamProcessor
+    internal class Base64Coder
     {
-        internal int sa;
+        internal int direction;
         byte[] input = new byte[0];
         byte[] output = new byte[0];
-        public ByteStreamProcessor(object owner, object context) { }
-        public void LM(bool encode) { sa = encode ? 1 : 0; }
-        public void LP(byte[] value) { input = value ?? new byte[0]; }
-        public void Lq(byte[] value) { input = value ?? new byte[0]; }
-        public void LH(int lineLength) { }
-        public void eL(int mode) { Lq(); }
-        public void Lq()
+        public Base64Coder(object owner, object context) { }
+        public void SetEncode(bool encode) { direction = encode ? 1 : 0; }
+        public void SetInput(byte[] value) { input = value ?? new byte[0]; }
+        public void LoadInput(byte[] value) { input = value ?? new byte[0]; }
+        public void SetLineLength(int lineLength) { }
+        public void Process(int mode) { Process(); }
+        public void Process()
         {
             try {
-                output = sa == 1 ? Encoding.ASCII.GetBytes(Convert.ToBase64String(input)) : Convert.FromBase64String(Encoding.ASCII.GetString(input));
+                output = direction == 1 ? Encoding.ASCII.GetBytes(Convert.ToBase64String(input)) : Convert.FromBase64String(Encoding.ASCII.GetString(input));
             }
             catch (FormatException e) {
                 throw new StorageException(e, 601, "Invalid Base64 data.");
             }
         }
-        public byte[] LH() { return output; }
-        public byte[] LT() { return output; }
+        public byte[] GetOutput() { return output; }
+        public byte[] GetResult() { return output; }
         // Two hex digits at offset as one byte.
-        public static byte K(byte[] data, int offset)
+        public static byte ParseHexByte(byte[] data, int offset)
         {
             return byte.Parse(Encoding.ASCII.GetString(data, offset, 2), NumberStyles.HexNumber);
         }
@@ -268,7 +267,7 @@ namespace App.Caching.Responses
 
     internal static class CryptoFactory
     {
-        public static KeyedHashAlgorithm j(string name)
+        public static KeyedHashAlgorithm CreateHmac(string name)
         {
             switch (name.ToLowerInvariant()) {
                 case "hmacsha256": return new HMACSHA256();
@@ -277,7 +276,7 @@ namespace App.Caching.Responses
             }
             throw new StorageException(2801, "Unsupported algorithm: " + name);
         }
-        public static HashAlgorithm v(string name)
+        public static HashAlgorithm CreateHash(string name)
         {
             switch (name.ToLowerInvariant()) {
                 case "md5": return MD5.Create();
@@ -286,9 +285,9 @@ namespace App.Caching.Responses
             }
             throw new StorageException(2801, "Unsupported algorithm: " + name);
         }
-        public static byte[] j(string name, byte[] data)
+        public static byte[] ComputeHash(string name, byte[] data)
         {
-            using (HashAlgorithm hash = v(name)) return hash.ComputeHash(data);
+            using (HashAlgorithm hash = CreateHash(name)) return hash.ComputeHash(data);
         }
     }
 
@@ -314,6 +313,6 @@ namespace App.Caching.Responses
     {
         internal static readonly byte[] EmptyBytes = new byte[0];
         internal static readonly string EmptyString = "";
-        internal static readonly string jo = "";
+        internal static readonly string EmptyText = "";
     }
 }

@@ -8,7 +8,7 @@ using System.Xml;
 namespace App.Caching.Responses
 {
     // Root of the transport chain: timeout and message pumping shared by every client.
-    internal class IConstantBase
+    internal class ClientBase
     {
         protected internal static int R;
         protected internal static int y;
@@ -25,10 +25,10 @@ namespace App.Caching.Responses
     }
 
     // The Config("name[=value]") entry point and the process-wide licence flags.
-    internal class ConfigurationProvider : IConstantBase
+    internal class ConfigurationProvider : ClientBase
     {
-        internal static string kj = "";
-        internal static byte[] kh = new byte[0];
+        internal static string EmptyResult = "";
+        internal static byte[] EmptyBytes = new byte[0];
         internal static bool UseAlternateStore;
 
         // Process-wide licence state comes from the licence store alone.
@@ -46,7 +46,7 @@ namespace App.Caching.Responses
             return "";
         }
 
-        public int eO(string value)
+        public int LengthOf(string value)
         {
             return value == null ? 0 : value.Length;
         }
@@ -65,7 +65,7 @@ namespace App.Caching.Responses
     internal class HeaderWriter
     {
         readonly StringBuilder text = new StringBuilder();
-        public void K(string value) { text.Append(value); }
+        public void Append(string value) { text.Append(value); }
         public override string ToString() { return text.ToString(); }
     }
 
@@ -89,17 +89,17 @@ namespace App.Caching.Responses
             }
         }
 
-        public bool K(string settingName) { return string.Equals(name, settingName, StringComparison.OrdinalIgnoreCase); }
-        public bool G() { return value == null; }
-        public string B() { return value ?? ""; }
-        public string U() { return value ?? ""; }
-        public int j() { return index; }
-        public int M() { return int.Parse(B().Trim()); }
-        public long q() { return long.Parse(B().Trim()); }
+        public bool IsNamed(string settingName) { return string.Equals(name, settingName, StringComparison.OrdinalIgnoreCase); }
+        public bool IsQuery() { return value == null; }
+        public string GetValue() { return value ?? ""; }
+        public string GetStringValue() { return value ?? ""; }
+        public int GetIndex() { return index; }
+        public int GetIntValue() { return int.Parse(GetValue().Trim()); }
+        public long GetLongValue() { return long.Parse(GetValue().Trim()); }
 
-        public bool K()
+        public bool GetBoolValue()
         {
-            string v = B().Trim().ToLowerInvariant();
+            string v = GetValue().Trim().ToLowerInvariant();
             return v == "true" || v == "on" || v == "1" || v == "yes";
         }
     }
@@ -158,7 +158,7 @@ namespace App.Caching.Responses
         public void Dispose() { Dispose(true); }
         public virtual void Dispose(bool disposing) { }
 
-        public byte[] ev() { return postData; }
+        public byte[] GetRequestBody() { return postData; }
         public byte[] GetPostData() { return postData; }
         public string GetContentType() { return contentType; }
         public void SetContentType(string value) { contentType = value ?? ""; }
@@ -179,10 +179,10 @@ namespace App.Caching.Responses
         public string GetLocalFile() { return localFile; }
         public void SetLocalFile(string value) { localFile = value ?? ""; }
         public void ResetHeaders() { parsedHeaders.Clear(); responseHeaders = ""; }
-        public string Xe() { return responseHeaders; }
-        public byte[] XL() { return responseBody; }
-        public string Xy() { return method; }
-        public void Xy(string value) { method = value ?? ""; }
+        public string GetResponseHeaders() { return responseHeaders; }
+        public byte[] GetResponseBody() { return responseBody; }
+        public string GetRequestMethod() { return method; }
+        public void SetRequestMethod(string value) { method = value ?? ""; }
 
         public virtual void OnConnected(int code, string description) { }
         public virtual void OnDisconnected(int code, string description) { }
@@ -195,14 +195,14 @@ namespace App.Caching.Responses
         public virtual void OnSslStatus(string message) { }
         public virtual void OnSslServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) { }
 
-        public virtual void ForwardStatus(int code, string description) { }
-        public virtual void ForwardEntry(string type, int code, string description, string extra) { }
-        public virtual void ForwardFlags(string location, bool[] accept) { }
-        public virtual void ForwardError(int code, string description) { }
-        public virtual void ForwardPair(string field, string value) { }
+        public virtual void RaiseConnected(int code, string description) { }
+        public virtual void RaiseConnectionStatus(string type, int code, string description, string extra) { }
+        public virtual void RaiseRedirect(string location, bool[] accept) { }
+        public virtual void RaiseDisconnected(int code, string description) { }
+        public virtual void RaiseHeader(string field, string value) { }
         public virtual void ForwardRecord(string a, string b, string c, string d, string e, bool f) { }
-        public virtual void ForwardCode(int code, string description) { }
-        public virtual void ForwardItem(string version, int code, string description) { }
+        public virtual void RaiseError(int code, string description) { }
+        public virtual void RaiseStatus(string version, int code, string description) { }
     }
 
     // Holds the body last sent, for the FullRequest setting.
@@ -210,7 +210,7 @@ namespace App.Caching.Responses
     {
         byte[] data = new byte[0];
         public void Set(byte[] value) { data = value ?? new byte[0]; }
-        public byte[] G() { return data; }
+        public byte[] Get() { return data; }
     }
 
     // The HTTP engine: builds the request from WriteHeaders, sends it with HttpWebRequest and keeps the response.
@@ -219,10 +219,10 @@ namespace App.Caching.Responses
         protected internal bool abs;
         protected internal bool pf;
         protected internal bool oc;
-        protected internal HttpRequest cache;
-        protected internal StreamAdapter vm;
-        protected internal byte[] zc = new byte[0];
-        protected internal SentBody zd = new SentBody();
+        protected internal XmlDocumentReader xmlReader;
+        protected internal StreamAdapter downloadStream;
+        protected internal byte[] sentHeaders = new byte[0];
+        protected internal SentBody sentBody = new SentBody();
         StreamAdapter sink;
         EncryptedWriter encryptedSink;
         StorageException lastError;
@@ -245,7 +245,7 @@ namespace App.Caching.Responses
 
         public StorageRequestBase(object owner, object context) : base(owner, context)
         {
-            cache = new HttpRequest(this, this);
+            xmlReader = new XmlDocumentReader(this, this);
         }
 
         public string GetCharset() { return charset; }
@@ -257,7 +257,7 @@ namespace App.Caching.Responses
         public void SetFirewall(FirewallSettings value) { firewall = value; }
         public string GetLocalHost() { return localHost; }
         public void SetLocalHost(string value) { localHost = value ?? ""; }
-        public IList GetNamespaces() { return cache.Namespaces(); }
+        public IList GetNamespaces() { return xmlReader.Namespaces(); }
         public Certificate2 GetSSLAcceptServerCert() { return sslAcceptServerCert; }
         public void SetSSLAcceptServerCert(Certificate2 value) { sslAcceptServerCert = value; }
         public Certificate2 GetSSLCert() { return sslCert; }
@@ -268,28 +268,28 @@ namespace App.Caching.Responses
         public bool GetValidate() { return validate; }
         public void SetValidate(bool value) { validate = value; }
         public void SetPostData(byte[] value) { postData = value ?? new byte[0]; }
-        public void SetDownloadStream(StreamAdapter value) { vm = value; }
+        public void SetDownloadStream(StreamAdapter value) { downloadStream = value; }
         public string GetXErrorPath() { return xErrorPath; }
         public void SetXErrorPath(string value) { xErrorPath = value ?? ""; }
         public string GetXPath() { return xPath; }
         public void SetXPath(string value)
         {
             xPath = value ?? "";
-            if (xPath.Length > 0) cache.eT(xPath);
+            if (xPath.Length > 0) xmlReader.SelectPath(xPath);
         }
-        public ItemList GetXAttributes() { return cache.acn; }
-        public ItemList GetXChildren() { return cache.eL(); }
-        public string GetXElement() { return cache.Name(); }
-        public string GetXNamespace() { return cache.NamespaceUri(); }
-        public string GetXPrefix() { return cache.Prefix(); }
-        public string GetXParent() { return cache.ParentName(); }
-        public string GetXSubTree() { return cache.OuterXml(); }
-        public string GetXText() { return cache.eB(); }
+        public ItemList GetXAttributes() { return xmlReader.attributes; }
+        public ItemList GetXChildren() { return xmlReader.GetChildren(); }
+        public string GetXElement() { return xmlReader.Name(); }
+        public string GetXNamespace() { return xmlReader.NamespaceUri(); }
+        public string GetXPrefix() { return xmlReader.Prefix(); }
+        public string GetXParent() { return xmlReader.ParentName(); }
+        public string GetXSubTree() { return xmlReader.OuterXml(); }
+        public string GetXText() { return xmlReader.GetText(); }
         public string GetAttribute(string name)
         {
-            ItemList attributes = cache.acn;
-            for (int i = 0; i < attributes.N(); i++) {
-                if (cache.eD(i) == name) return cache.ev(i);
+            ItemList attributes = xmlReader.attributes;
+            for (int i = 0; i < attributes.Size(); i++) {
+                if (xmlReader.GetAttributeName(i) == name) return xmlReader.GetAttributeValue(i);
             }
             return "";
         }
@@ -305,64 +305,64 @@ namespace App.Caching.Responses
             postData = new byte[0];
             sink = null;
             encryptedSink = null;
-            vm = null;
+            downloadStream = null;
             ClearResponse();
         }
 
         public virtual void Cancel() { interrupted = true; }
 
-        public virtual void ConfigureRequest(string value)
+        public virtual void Get(string value)
         {
-            eA(value);
-            eI(1);
+            SetUrl(value);
+            PerformAction(1);
         }
 
         // The TransferredRequest setting: keep the bytes sent for SentHeaders/FullRequest.
         protected internal override string GetProperty(ParameterArgs args)
         {
-            if (args.K("TransferredRequest")) {
-                if (args.G()) return transferredRequest ? "True" : "False";
-                transferredRequest = args.K();
-                return kj;
+            if (args.IsNamed("TransferredRequest")) {
+                if (args.IsQuery()) return transferredRequest ? "True" : "False";
+                transferredRequest = args.GetBoolValue();
+                return EmptyResult;
             }
-            if (args.K("Charset")) {
-                if (args.G()) return charset;
-                charset = args.B();
-                return kj;
+            if (args.IsNamed("Charset")) {
+                if (args.IsQuery()) return charset;
+                charset = args.GetValue();
+                return EmptyResult;
             }
             return base.GetProperty(args);
         }
 
-        public bool eG() { return transferredRequest; }
-        public string ef() { return statusLine; }
-        public string ej() { return responseContentType; }
-        public void eA(string value) { url = value ?? ""; }
-        public void XK(string verb) { method = verb ?? ""; }
-        public void XR(byte[] body) { postData = body ?? new byte[0]; }
-        public ItemList XR() { return parsedHeaders; }
-        public void XN(long offset) { startOffset = offset; }
-        public void Lj(int size) { bufferSize = size > 0 ? size : 65536; }
-        public void eO(StreamAdapter target) { sink = target; encryptedSink = null; }
-        public void eO(EncryptedWriter target) { encryptedSink = target; sink = null; }
-        public new int eO(string value) { return base.eO(value); }
-        public void LT(string target) { eA(target); Send("PUT"); }
-        public void es(string target) { eA(target); Send("DELETE"); }
-        public void LH(string target) { eA(target); Send("POST"); }
-        public void LP(string target) { eA(target); Send("GET"); }
+        public bool IsTransferredRequest() { return transferredRequest; }
+        public string GetResponseStatusLine() { return statusLine; }
+        public string GetResponseContentType() { return responseContentType; }
+        public void SetUrl(string value) { url = value ?? ""; }
+        public void SetVerb(string verb) { method = verb ?? ""; }
+        public void SetRequestBody(byte[] body) { postData = body ?? new byte[0]; }
+        public ItemList GetResponseHeaderList() { return parsedHeaders; }
+        public void SetStartOffset(long offset) { startOffset = offset; }
+        public void SetBufferSize(int size) { bufferSize = size > 0 ? size : 65536; }
+        public void SetResponseStream(StreamAdapter target) { sink = target; encryptedSink = null; }
+        public void SetResponseStream(EncryptedWriter target) { encryptedSink = target; sink = null; }
+        public new int LengthOf(string value) { return base.LengthOf(value); }
+        public void SendPut(string target) { SetUrl(target); Send("PUT"); }
+        public void SendDelete(string target) { SetUrl(target); Send("DELETE"); }
+        public void SendPost(string target) { SetUrl(target); Send("POST"); }
+        public void SendGet(string target) { SetUrl(target); Send("GET"); }
 
         // Case-insensitive ordinal compare: 0 when equal.
-        public int M(string a, string b) { return string.Compare(a ?? "", b ?? "", StringComparison.OrdinalIgnoreCase); }
-        public int q(string a, string b) { return M(a, b); }
+        public int CompareIgnoreCase(string a, string b) { return string.Compare(a ?? "", b ?? "", StringComparison.OrdinalIgnoreCase); }
+        public int CompareNoCase(string a, string b) { return CompareIgnoreCase(a, b); }
 
         // Debug trace line, reported through the status hooks.
-        public void w(string text, int code, string description)
+        public void LogTrace(string text, int code, string description)
         {
             OnError(code, description);
-            ForwardCode(code, description);
+            RaiseError(code, description);
         }
 
         // 4 starts an operation (clears the last response); 1 sends as GET, 2 sends as POST unless a verb is set.
-        public void eI(int action)
+        public void PerformAction(int action)
         {
             if (action == 4) {
                 postData = new byte[0];
@@ -384,21 +384,21 @@ namespace App.Caching.Responses
             responseContentType = "";
         }
 
-        public virtual void WriteBytes(byte[] data) { }
-        public virtual void WriteText(string text) { }
-        public virtual void WriteResource(string namespaceUri, string element, string qualifiedName, bool isEmpty) { }
-        public virtual void WriteLine(string element) { }
-        public virtual void WriteMessage(string prefix) { }
-        public virtual void WriteList(string entity, string[] value) { }
-        public virtual void WriteWarning(string text) { }
-        public virtual void WriteNote(string text) { }
-        public virtual void WriteDebug(string text) { }
-        public virtual void WriteKeyValue(string sectionId, string text) { }
-        public virtual void WriteRecord(string namespaceUri, string element, string qualifiedName, bool isEmpty) { }
-        public virtual void WriteStatus(string element) { }
-        public virtual void WriteDetail(string prefix, string uri) { }
-        public virtual void O(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) { }
-        public virtual void yy(string message) { }
+        public virtual void RaiseCharacters(byte[] data) { }
+        public virtual void RaiseComment(string text) { }
+        public virtual void RaiseEndElement(string namespaceUri, string element, string qualifiedName, bool isEmpty) { }
+        public virtual void RaiseEndElement(string element) { }
+        public virtual void RaiseEndPrefixMapping(string prefix) { }
+        public virtual void RaiseEvalEntity(string entity, string[] value) { }
+        public virtual void RaiseIgnorableWhitespace(string text) { }
+        public virtual void RaiseMeta(string text) { }
+        public virtual void RaisePI(string text) { }
+        public virtual void RaiseSpecialSection(string sectionId, string text) { }
+        public virtual void RaiseStartElement(string namespaceUri, string element, string qualifiedName, bool isEmpty) { }
+        public virtual void RaiseStartElement(string element) { }
+        public virtual void RaiseStartPrefixMapping(string prefix, string uri) { }
+        public virtual void RaiseSslServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) { }
+        public virtual void RaiseSslStatus(string message) { }
 
         protected internal virtual void WriteHeaders(HeaderWriter writer) { }
 
@@ -442,8 +442,8 @@ namespace App.Caching.Responses
             WriteHeaders(writer);
             string headerText = writer.ToString();
             byte[] body = method == "GET" || method == "HEAD" ? new byte[0] : postData;
-            zc = transferredRequest ? Encoding.UTF8.GetBytes(method + " " + url + " HTTP/1.1\r\n" + headerText) : new byte[0];
-            zd.Set(transferredRequest ? body : null);
+            sentHeaders = transferredRequest ? Encoding.UTF8.GetBytes(method + " " + url + " HTTP/1.1\r\n" + headerText) : new byte[0];
+            sentBody.Set(transferredRequest ? body : null);
 
             long contentLength = -1;
             foreach (string line in headerText.Split(new[] { "\r\n" }, StringSplitOptions.RemoveEmptyEntries)) {
@@ -457,7 +457,7 @@ namespace App.Caching.Responses
             bool explicitLength = contentLength >= 0;
 
             OnConnected(0, "OK");
-            ForwardStatus(0, "OK");
+            RaiseConnected(0, "OK");
             connected = true;
             HttpWebResponse response = null;
             try {
@@ -489,7 +489,7 @@ namespace App.Caching.Responses
             finally {
                 if (response != null) response.Close();
                 OnDisconnected(0, "OK");
-                ForwardError(0, "OK");
+                RaiseDisconnected(0, "OK");
             }
             int status = StatusCode();
             if (status >= 400) {
@@ -533,14 +533,14 @@ namespace App.Caching.Responses
             string version = "HTTP/" + response.ProtocolVersion.ToString(2);
             statusLine = version + " " + status + " " + response.StatusDescription;
             OnStatus(version, status, response.StatusDescription);
-            ForwardItem(version, status, response.StatusDescription);
+            RaiseStatus(version, status, response.StatusDescription);
             StringBuilder raw = new StringBuilder();
             foreach (string key in response.Headers.AllKeys) {
                 string value = response.Headers[key];
                 raw.Append(key).Append(": ").Append(value).Append("\r\n");
                 parsedHeaders.Add(new NameValuePair(key, value));
                 OnHeader(key, value);
-                ForwardPair(key, value);
+                RaiseHeader(key, value);
             }
             responseHeaders = raw.ToString();
             responseContentType = response.ContentType ?? "";
@@ -568,7 +568,7 @@ namespace App.Caching.Responses
             responseBody = memory.ToArray();
             if (status < 300 && localFile.Length > 0 && !toSink) File.WriteAllBytes(localFile, responseBody);
             transferredData = responseBody.Length > transferredDataLimit && transferredDataLimit > 0
-                ? Base64Helper.y(responseBody, 0, (int)transferredDataLimit) : responseBody;
+                ? Base64Helper.SubArray(responseBody, 0, (int)transferredDataLimit) : responseBody;
         }
     }
 }

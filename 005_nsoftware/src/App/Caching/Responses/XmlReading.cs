@@ -8,32 +8,32 @@ namespace App.Caching.Responses
 {
     // XML reader over System.Xml: parse a response, select a node by path, read its children, text and attributes.
     // Paths are "/A/B", "/A/B[2]" (1-based among same-named siblings) and "/A/[3]" (3rd child element).
-    internal class HttpRequest
+    internal class XmlDocumentReader
     {
         readonly object owner;
         XmlDocument document;
         XmlNode current;
         ItemList children = new ItemList();
-        internal ItemList acn = new ItemList();
+        internal ItemList attributes = new ItemList();
 
-        public HttpRequest(object owner, object context)
+        public XmlDocumentReader(object owner, object context)
         {
             this.owner = owner;
         }
 
         public void eK(bool option) { }
 
-        public void Lz()
+        public void Clear()
         {
             document = null;
             current = null;
             children.Clear();
-            acn.Clear();
+            attributes.Clear();
         }
 
-        public void eG(string text)
+        public void Parse(string text)
         {
-            Lz();
+            Clear();
             document = new XmlDocument();
             try {
                 document.LoadXml(text ?? "");
@@ -53,23 +53,23 @@ namespace App.Caching.Responses
             foreach (XmlNode child in node.ChildNodes) {
                 switch (child.NodeType) {
                     case XmlNodeType.Element:
-                        sink.WriteRecord(child.NamespaceURI, child.LocalName, child.Name, !child.HasChildNodes);
+                        sink.RaiseStartElement(child.NamespaceURI, child.LocalName, child.Name, !child.HasChildNodes);
                         Replay(child, sink);
-                        sink.WriteResource(child.NamespaceURI, child.LocalName, child.Name, !child.HasChildNodes);
+                        sink.RaiseEndElement(child.NamespaceURI, child.LocalName, child.Name, !child.HasChildNodes);
                         break;
                     case XmlNodeType.Text:
                     case XmlNodeType.CDATA:
-                        sink.WriteBytes(Encoding.UTF8.GetBytes(child.Value));
+                        sink.RaiseCharacters(Encoding.UTF8.GetBytes(child.Value));
                         break;
                     case XmlNodeType.Whitespace:
                     case XmlNodeType.SignificantWhitespace:
-                        sink.WriteWarning(child.Value);
+                        sink.RaiseIgnorableWhitespace(child.Value);
                         break;
                     case XmlNodeType.Comment:
-                        sink.WriteText(child.Value);
+                        sink.RaiseComment(child.Value);
                         break;
                     case XmlNodeType.ProcessingInstruction:
-                        sink.WriteDebug(child.Name + " " + child.Value);
+                        sink.RaisePI(child.Name + " " + child.Value);
                         break;
                 }
             }
@@ -79,13 +79,13 @@ namespace App.Caching.Responses
         {
             current = node;
             children.Clear();
-            acn.Clear();
+            attributes.Clear();
             if (node == null) return;
             foreach (XmlNode child in node.ChildNodes) {
-                if (child.NodeType == XmlNodeType.Element) children.Add(new PageEntry((XmlElement)child));
+                if (child.NodeType == XmlNodeType.Element) children.Add(new XmlElementEntry((XmlElement)child));
             }
             if (node.Attributes != null) {
-                foreach (XmlAttribute attribute in node.Attributes) acn.Add(attribute);
+                foreach (XmlAttribute attribute in node.Attributes) attributes.Add(attribute);
             }
         }
 
@@ -117,21 +117,21 @@ namespace App.Caching.Responses
             return node == document ? document.DocumentElement : node;
         }
 
-        public void eT(string path)
+        public void SelectPath(string path)
         {
             XmlNode node = Find(path);
             if (node == null) throw new StorageException(102, "XPath not found: " + path);
             Select(node);
         }
 
-        public bool eP(string path) { return Find(path) != null; }
-        public int eN() { return children.N(); }
-        public ItemList eL() { return children; }
+        public bool HasPath(string path) { return Find(path) != null; }
+        public int GetChildCount() { return children.Size(); }
+        public ItemList GetChildren() { return children; }
         // Child element at index of the selected node; an empty entry when it has no such child.
-        public PageEntry eU(int index) { return index >= 0 && index < children.N() ? (PageEntry)children.H(index) : new PageEntry(null); }
-        public string eB() { return current == null ? "" : current.InnerText; }
-        public string eD(int index) { return ((XmlAttribute)acn.H(index)).LocalName; }
-        public string ev(int index) { return ((XmlAttribute)acn.H(index)).Value; }
+        public XmlElementEntry GetChild(int index) { return index >= 0 && index < children.Size() ? (XmlElementEntry)children.ItemAt(index) : new XmlElementEntry(null); }
+        public string GetText() { return current == null ? "" : current.InnerText; }
+        public string GetAttributeName(int index) { return ((XmlAttribute)attributes.ItemAt(index)).LocalName; }
+        public string GetAttributeValue(int index) { return ((XmlAttribute)attributes.ItemAt(index)).Value; }
 
         internal string Name() { return current == null ? "" : current.LocalName; }
         internal string NamespaceUri() { return current == null ? "" : current.NamespaceURI; }
@@ -155,28 +155,28 @@ namespace App.Caching.Responses
     }
 
     // One XML element: its qualified name and text.
-    internal class PageEntry
+    internal class XmlElementEntry
     {
         readonly XmlElement element;
-        public PageEntry(XmlElement element) { this.element = element; }
-        public string Lf() { return element == null ? "" : element.Name; }
-        public string ee() { return element == null ? "" : element.InnerText; }
-        public override string ToString() { return Lf(); }
+        public XmlElementEntry(XmlElement element) { this.element = element; }
+        public string GetName() { return element == null ? "" : element.Name; }
+        public string GetText() { return element == null ? "" : element.InnerText; }
+        public override string ToString() { return GetName(); }
     }
 
     // Reads the text at a path; in B the "%i" of the path is the 0-based index, given to the path 1-based.
     internal class XmlValueReader
     {
-        public string A(HttpRequest reader, string path)
+        public string ReadText(XmlDocumentReader reader, string path)
         {
-            if (!reader.eP(path)) return "";
-            reader.eT(path);
-            return reader.eB();
+            if (!reader.HasPath(path)) return "";
+            reader.SelectPath(path);
+            return reader.GetText();
         }
 
-        public string B(HttpRequest reader, string path, int index)
+        public string ReadIndexedText(XmlDocumentReader reader, string path, int index)
         {
-            return A(reader, path.Replace("%i", (index + 1).ToString()));
+            return ReadText(reader, path.Replace("%i", (index + 1).ToString()));
         }
     }
 

@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 namespace App.Caching.Responses {
-	internal sealed class ConstantHolder : IConstantBase {
+	internal sealed class ConstantHolder : ClientBase {
 		/// <summary>
 		/// These three values are set once in the static constructor, before the first use of the
 		/// type.
@@ -22,7 +22,7 @@ namespace App.Caching.Responses {
 		void WriteText(string text);
 		void WriteResource(string name, string value, string type, bool flag);
 		void WriteMessage(string message);
-		void ForwardCode(int code, string description);
+		void RaiseError(int code, string description);
 		void WriteList(string name, string[] values);
 		void WriteWarning(string message);
 		void WriteNote(string message);

@@ -4,7 +4,7 @@ namespace App.Caching.Responses {
 	/// The combined contracts for streams and clients follow. Each GetXResult accessor exposes a
 	/// separate async result. Implementations must return the one matching the name.
 	/// </summary>
-	internal interface IStreamSource : IStreamProvider, IByteStream, IByteSource {
+	internal interface IDsaKey : IStreamProvider, IPrivateKey, IByteSource {
 		IAsyncResult2 GetSourceResult();
 		DsaParameterSet GetParameters();
 		System.Numerics.BigInteger GetY();
@@ -17,7 +17,7 @@ namespace App.Caching.Responses {
 		IAsyncResult2 GetSecondResult();
 		IAsyncResult2 GetThirdResult();
 	}
-	internal interface IStreamSink : IStreamProvider, IAsyncChannel, IByteSource {
+	internal interface IStreamSink : IStreamProvider, IPublicKey, IByteSource {
 		IAsyncResult2 GetSinkResult();
 	}
 	internal interface IRequestWriter {
@@ -47,7 +47,7 @@ namespace App.Caching.Responses {
 		void Reset();
 		void SetAsync(bool value);
 	}
-	internal interface IBlobSource : IBlobStream, IAsyncChannel, IByteSource, IBlobInfo {
+	internal interface IBlobSource : IBlobStream, IPublicKey, IByteSource, IBlobInfo {
 		IAsyncResult2 GetFirstResult();
 		IAsyncResult2 GetSecondResult();
 		IAsyncResult2 GetThirdResult();
@@ -55,7 +55,7 @@ namespace App.Caching.Responses {
 		IAsyncResult2 GetFifthResult();
 		IAsyncResult2 GetSixthResult();
 	}
-	internal interface IBlobQuery : IByteStream, IByteSource, IBlobInfo {
+	internal interface IRsaKey : IPrivateKey, IByteSource, IBlobInfo {
 		IAsyncResult2 GetQueryResult();
 		System.Numerics.BigInteger GetExponent();
 		System.Numerics.BigInteger GetModulus();
@@ -63,7 +63,7 @@ namespace App.Caching.Responses {
 	internal interface IByteSource {
 		byte[] GetBytes();
 	}
-	internal interface IBlobStream : IAsyncChannel, IByteSource, IBlobInfo {
+	internal interface IBlobStream : IPublicKey, IByteSource, IBlobInfo {
 		IAsyncResult2 GetStreamResult();
 	}
 	internal interface IBlobInfo {
@@ -133,7 +133,7 @@ namespace App.Caching.Responses {
 	internal interface IEntityEvents {
 		void WriteBytes(byte[] data);
 		void WriteLine(string text);
-		void ForwardCode(int code, string description);
+		void RaiseError(int code, string description);
 		void WriteWarning(string message);
 		void WriteStatus(string message);
 	}
@@ -354,16 +354,16 @@ namespace App.Caching.Responses {
 	/// any non-null item that the inner list holds.
 	/// </summary>
 	internal delegate object WrapFunc(object value);
-	internal interface IAzureClient {
+	internal interface ICertificateStore {
 		/// <summary>
 		/// Open and Reopen take the same arguments in the same order. Keep the two signatures in
 		/// step.
 		/// </summary>
-		void Open(string host, int port, int timeout, Certificate2 certificate, ITableEntity entity, ItemList items, string user, int flags, string password);
+		void Open(string host, int port, int timeout, Certificate2 certificate, CertificateInfo entity, ItemList items, string user, int flags, string password);
 		void SetAuthInfo(IAuthInfo info);
 		void SetAccount(string value);
-		ITableEntity CreateEntity(string name, byte[] data);
-		ITableEntity CreateEntity(string name, string data);
+		CertificateInfo CreateEntity(string name, byte[] data);
+		CertificateInfo CreateEntity(string name, string data);
 		void SetHeader(string name, string value);
 		Certificate2[] GetCertificates(string store);
 		IntPtr GetHandle();
@@ -371,12 +371,12 @@ namespace App.Caching.Responses {
 		string Lookup(string section, string name);
 		bool HasValue(string name);
 		string GetValue(string name);
-		IAsyncChannel OpenChannel(string name, string value);
+		IPublicKey OpenChannel(string name, string value);
 		string ComputeText(string name, byte[] data);
-		IByteStream OpenStream(string name, byte[] data);
+		IPrivateKey OpenStream(string name, byte[] data);
 		void Report(string name, string value, string detail, int code);
 		void Report(byte[] data, string value, string detail, int code);
-		void Reopen(string host, int port, int timeout, Certificate2 certificate, ITableEntity entity, ItemList items, string user, int flags, string password);
+		void Reopen(string host, int port, int timeout, Certificate2 certificate, CertificateInfo entity, ItemList items, string user, int flags, string password);
 		void Log(int level, byte[] data, string message);
 		void Close();
 		void SetHandle(IntPtr handle);
@@ -385,15 +385,15 @@ namespace App.Caching.Responses {
 		/// </summary>
 		string Encode(byte[] data, long offset, int length);
 		void Open(int storeType, byte[] store, string password);
-		ITableEntity Load(string subject, byte[] data);
+		CertificateInfo Load(string subject, byte[] data);
 		Certificate2[] GetChain(IntPtr certificate);
 		string GetKeyUsageDescription(IntPtr certificate);
 		bool HasPrivateKey(IntPtr certificate);
 		string GetFriendlyName(IntPtr certificate, string password);
 		string GetStoreSecret(string subject, byte[] data);
 		int GetKeyAlgorithmCode();
-		IAsyncChannel GetPublicKey(IntPtr certificate, string password);
-		IByteStream GetPrivateKey(string subject, byte[] data);
+		IPublicKey GetPublicKey(IntPtr certificate, string password);
+		IPrivateKey GetPrivateKey(string subject, byte[] data);
 		IntPtr GetHandlePointer();
 	}
 }

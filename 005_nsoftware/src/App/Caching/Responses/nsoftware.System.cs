@@ -1,93 +1,93 @@
 using System;
 
 namespace App.Caching.Responses {
-	internal sealed class SoapRequest  : CertificateBase, System.ICloneable {
-		int port;
-		TextBuilder host;
-		TextBuilder userName;
-		TextBuilder password;
-		TextBuilder domain;
-		TextBuilder referer;
-		TextBuilder soapAction;
+	internal sealed class QueueMessage  : DescriptiveObjectBase, System.ICloneable {
+		int dequeueCount;
+		TextBuilder messageId;
+		TextBuilder insertionTime;
+		TextBuilder expirationTime;
+		TextBuilder popReceipt;
+		TextBuilder timeNextVisible;
+		TextBuilder messageText;
 
-		public SoapRequest() {
-			this.host = new TextBuilder();
-			this.userName = new TextBuilder();
-			this.password = new TextBuilder();
-			this.domain = new TextBuilder();
-			this.referer = new TextBuilder();
-			this.soapAction = new TextBuilder();
+		public QueueMessage() {
+			this.messageId = new TextBuilder();
+			this.insertionTime = new TextBuilder();
+			this.expirationTime = new TextBuilder();
+			this.popReceipt = new TextBuilder();
+			this.timeNextVisible = new TextBuilder();
+			this.messageText = new TextBuilder();
 		}
-		public SoapRequest(string host, string userName, string password, string domain, string referer, int port, string soapAction) {
-			this.host = new TextBuilder();
-			this.userName = new TextBuilder();
-			this.password = new TextBuilder();
-			this.domain = new TextBuilder();
-			this.referer = new TextBuilder();
-			this.soapAction = new TextBuilder();
-			this.port = port;
-			this.password.eX(password);
-			this.host.eX(host);
-			this.userName.eX(userName);
-			this.domain.eX(domain);
-			this.soapAction.eX(soapAction);
-			this.referer.eX(referer);
-		}
-
-		public string GetHost() {
-			return this.host.LT();
+		public QueueMessage(string messageId, string insertionTime, string expirationTime, string popReceipt, string timeNextVisible, int dequeueCount, string messageText) {
+			this.messageId = new TextBuilder();
+			this.insertionTime = new TextBuilder();
+			this.expirationTime = new TextBuilder();
+			this.popReceipt = new TextBuilder();
+			this.timeNextVisible = new TextBuilder();
+			this.messageText = new TextBuilder();
+			this.dequeueCount = dequeueCount;
+			this.expirationTime.Set(expirationTime);
+			this.messageId.Set(messageId);
+			this.insertionTime.Set(insertionTime);
+			this.popReceipt.Set(popReceipt);
+			this.messageText.Set(messageText);
+			this.timeNextVisible.Set(timeNextVisible);
 		}
 
-		public string GetUserName() {
-			return this.userName.LT();
+		public string GetMessageId() {
+			return this.messageId.Text();
 		}
 
-		public string GetPassword() {
-			return this.password.LT();
+		public string GetInsertionTime() {
+			return this.insertionTime.Text();
 		}
 
-		public string GetDomain() {
-			return this.domain.LT();
+		public string GetExpirationTime() {
+			return this.expirationTime.Text();
 		}
 
-		public string GetReferer() {
-			return this.referer.LT();
+		public string GetPopReceipt() {
+			return this.popReceipt.Text();
 		}
 
-		public int GetPortNumber() {
-			return this.port;
+		public string GetTimeNextVisible() {
+			return this.timeNextVisible.Text();
 		}
 
-		public string GetSoapAction() {
-			return this.soapAction.LT();
+		public int GetDequeueCount() {
+			return this.dequeueCount;
 		}
 
-		public void SetHost(string value) {
-			this.host.eX(value);
+		public string GetMessageText() {
+			return this.messageText.Text();
 		}
 
-		public void SetUserName(string value) {
-			this.userName.eX(value);
+		public void SetMessageId(string value) {
+			this.messageId.Set(value);
 		}
 
-		public void SetPassword(string value) {
-			this.password.eX(value);
+		public void SetInsertionTime(string value) {
+			this.insertionTime.Set(value);
 		}
 
-		public void SetDomain(string value) {
-			this.domain.eX(value);
+		public void SetExpirationTime(string value) {
+			this.expirationTime.Set(value);
 		}
 
-		public void SetReferer(string value) {
-			this.referer.eX(value);
+		public void SetPopReceipt(string value) {
+			this.popReceipt.Set(value);
 		}
 
-		public void SetPortNumber(int value) {
-			this.port = value;
+		public void SetTimeNextVisible(string value) {
+			this.timeNextVisible.Set(value);
 		}
 
-		public void SetSoapAction(string value) {
-			this.soapAction.eX(value);
+		public void SetDequeueCount(int value) {
+			this.dequeueCount = value;
+		}
+
+		public void SetMessageText(string value) {
+			this.messageText.Set(value);
 		}
 
 		/// <summary>
@@ -98,7 +98,7 @@ namespace App.Caching.Responses {
 			return this.MemberwiseClone();
 		}
 	}
-	internal sealed class KeyValueItem  : CertificateBase, System.ICloneable {
+	internal sealed class KeyValueItem  : DescriptiveObjectBase, System.ICloneable {
 		TextBuilder name;
 		TextBuilder value;
 
@@ -109,24 +109,24 @@ namespace App.Caching.Responses {
 		public KeyValueItem(string name, string value) {
 			this.name = new TextBuilder();
 			this.value = new TextBuilder();
-			this.name.eX(name);
-			this.value.eX(value);
+			this.name.Set(name);
+			this.value.Set(value);
 		}
 
 		public string GetName() {
-			return this.name.LT();
+			return this.name.Text();
 		}
 
 		public string GetValue() {
-			return this.value.LT();
+			return this.value.Text();
 		}
 
 		public void SetName(string value) {
-			this.name.eX(value);
+			this.name.Set(value);
 		}
 
 		public void SetValue(string value) {
-			this.value.eX(value);
+			this.value.Set(value);
 		}
 
 		/// <summary>
@@ -137,29 +137,29 @@ namespace App.Caching.Responses {
 			return this.MemberwiseClone();
 		}
 	}
-	internal sealed class HttpHeader  : CertificateBase, System.ICloneable {
+	internal sealed class QueryParameter  : DescriptiveObjectBase, System.ICloneable {
 		TextBuilder name;
 		TextBuilder value;
 
-		public HttpHeader() {
+		public QueryParameter() {
 			this.name = new TextBuilder();
 			this.value = new TextBuilder();
 		}
 
 		public string GetName() {
-			return this.name.LT();
+			return this.name.Text();
 		}
 
 		public string GetValue() {
-			return this.value.LT();
+			return this.value.Text();
 		}
 
 		public void SetName(string value) {
-			this.name.eX(value);
+			this.name.Set(value);
 		}
 
 		public void SetValue(string value) {
-			this.value.eX(value);
+			this.value.Set(value);
 		}
 
 		/// <summary>
@@ -170,7 +170,7 @@ namespace App.Caching.Responses {
 			return this.MemberwiseClone();
 		}
 	}
-	internal sealed class NameValueEntry  : CertificateBase, System.ICloneable {
+	internal sealed class NameValueEntry  : DescriptiveObjectBase, System.ICloneable {
 		TextBuilder name;
 		TextBuilder value;
 
@@ -181,24 +181,24 @@ namespace App.Caching.Responses {
 		public NameValueEntry(string name, string value) {
 			this.name = new TextBuilder();
 			this.value = new TextBuilder();
-			this.name.eX(name);
-			this.value.eX(value);
+			this.name.Set(name);
+			this.value.Set(value);
 		}
 
 		public string GetName() {
-			return this.name.LT();
+			return this.name.Text();
 		}
 
 		public string GetValue() {
-			return this.value.LT();
+			return this.value.Text();
 		}
 
 		public void SetName(string value) {
-			this.name.eX(value);
+			this.name.Set(value);
 		}
 
 		public void SetValue(string value) {
-			this.value.eX(value);
+			this.value.Set(value);
 		}
 
 		/// <summary>
@@ -213,14 +213,14 @@ namespace App.Caching.Responses {
 	/// Signed REST client for GET and POST. Events reach the owner only when the owner implements
 	/// IXmlEvents; otherwise every Forward/Write override below does nothing.
 	/// </summary>
-	internal sealed class SoapClient : SharedKeyRequest {
+	internal sealed class RestClient : SharedKeyRequest {
 		TextBuilder errorCodePath = new TextBuilder();
 		TextBuilder errorMessagePath = new TextBuilder();
-		ItemList headers = new ItemList();
+		ItemList parameters = new ItemList();
 		//for passing events to another control
 		IXmlEvents eventSink = null;
 
-		public SoapClient(object owner, object context) : base (owner, context) {
+		public RestClient(object owner, object context) : base (owner, context) {
 			if (owner is IXmlEvents) {
 				eventSink = (IXmlEvents) owner;
 			}
@@ -235,31 +235,31 @@ namespace App.Caching.Responses {
 
 		/// <summary>
 		/// Clears the custom parameters as well as the base state, so parameters added with
-		/// AddHeader do not carry over past a Reset.
+		/// AddParameter do not carry over past a Reset.
 		/// </summary>
 		public override void Reset() {
 			this.AuthScheme = 0;
-			this.headers.Clear();
+			this.parameters.Clear();
 			base.Reset();
 		}
 
-		public ItemList GetAccountName() {
-			return this.headers;
+		public ItemList GetParameters() {
+			return this.parameters;
 		}
 		/// <summary>
 		/// Sends a GET. A transport failure is held back until the response body has been
 		/// inspected, so an XML error reply in the body is thrown in its place.
 		/// </summary>
-		public override void ConfigureRequest(string url) {
+		public override void Get(string url) {
 			this.ResetState();
-			// Entries added with AddHeader go out as query parameters, not HTTP headers. They are
+			// Entries added with AddParameter go out as query parameters, not HTTP headers. They are
 			// applied before the URL's own query pairs are parsed.
-			this.ApplyHeaders();
+			this.ApplyParameters();
 			TextBuilder body = new TextBuilder();
-			body.es(((BaseTransport)this).ev());
-			this.XK("GET");
+			body.SetBytes(((BaseTransport)this).GetRequestBody());
+			this.SetVerb("GET");
 			TextBuilder target = new TextBuilder();
-			target.eX(url);
+			target.Set(url);
 			this.ParseUrl(target);
 			this.SetDateHeader();
 			this.SetVersionHeader();
@@ -271,19 +271,19 @@ namespace App.Caching.Responses {
 
 			length = new TextBuilder();
 			// Content-Length is taken from the body length before the request goes out.
-			length.ee(body.Lc());
-			this.SetHeader("Content-Length", length.LT());
-			this.RequestUrl.eX(target.LT());
+			length.Append(body.Length());
+			this.SetHeader("Content-Length", length.Text());
+			this.RequestUrl.Set(target.Text());
 			this.AddTimeoutQuery();
 			// The canonical resource is built only after the URL, its query parameters and the
 			// timeout query are all in place, so any parameter added later is missing from it.
-			this.BuildResourcePath(this.CanonicalResource);
-			this.eA(this.CanonicalResource.LT());
+			this.BuildRequestUrl(this.TargetUrl);
+			this.SetUrl(this.TargetUrl.Text());
 			error = null;
 			try {
 				// StorageException from the send is caught here and rethrown at the end. A
 				// CheckError throw (code 601) therefore wins over it.
-				this.eI(1);
+				this.PerformAction(1);
 			} catch (StorageException ex) {
 				error = ex;
 			}
@@ -291,16 +291,16 @@ namespace App.Caching.Responses {
 			bool isXml;
 
 			contentType = new TextBuilder();
-			contentType.eX(this.ej());
+			contentType.Set(this.GetResponseContentType());
 			// The body counts as XML when it starts with "<?xml", even if the content type does
 			// not say so.
-			isXml = Base64Helper.ys(((BaseTransport)this).XL()).StartsWith("<?xml");
-			if (contentType.eU("xml") >= 0 || isXml) {
+			isXml = Base64Helper.GetString(((BaseTransport)this).GetResponseBody()).StartsWith("<?xml");
+			if (contentType.IndexOf("xml") >= 0 || isXml) {
 				this.CheckError();
 			}
 			else {
 				// A non-XML body is handed to the owner as raw bytes through FireCharacters.
-				this.WriteBytes(((BaseTransport)this).XL());
+				this.RaiseCharacters(((BaseTransport)this).GetResponseBody());
 			}
 			if (error != null) throw error;
 		}
@@ -309,17 +309,17 @@ namespace App.Caching.Responses {
 		/// Sends a POST-style request. The return value is always 0, and failures are reported only
 		/// by exceptions.
 		/// </summary>
-		public int SetAccessKey(string url) {
+		public int Post(string url) {
 			int result = 0;
 			this.ResetState();
-			this.ApplyHeaders();
+			this.ApplyParameters();
 			TextBuilder target = new TextBuilder();
-			target.eX(url);
+			target.Set(url);
 			this.ParseUrl(target);
 			TextBuilder body = new TextBuilder();
-			body.es(((BaseTransport)this).ev());
-			if (body.Lc() > 0) {
-				this.XR(body.Lf());
+			body.SetBytes(((BaseTransport)this).GetRequestBody());
+			if (body.Length() > 0) {
+				this.SetRequestBody(body.ToBytes());
 			}
 			this.SetDateHeader();
 			this.SetVersionHeader();
@@ -327,43 +327,43 @@ namespace App.Caching.Responses {
 				this.SetDataServiceHeaders();
 				// With auth scheme 1, the content type falls back to application/atom+xml only
 				// when none was set.
-				if (ContentType.Lc() == 0) {
-					ContentType.eX("application/atom+xml");
+				if (ContentType.Length() == 0) {
+					ContentType.Set("application/atom+xml");
 				}
 			}
 			TextBuilder length;
 			StorageException error;
 
 			length = new TextBuilder();
-			length.ee(body.Lc());
-			this.SetHeader("Content-Length", length.LT());
-			this.RequestUrl.eX(target.LT());
+			length.Append(body.Length());
+			this.SetHeader("Content-Length", length.Text());
+			this.RequestUrl.Set(target.Text());
 			this.AddTimeoutQuery();
-			this.BuildResourcePath(this.CanonicalResource);
-			this.eA(this.CanonicalResource.LT());
+			this.BuildRequestUrl(this.TargetUrl);
+			this.SetUrl(this.TargetUrl.Text());
 			// The method is set to POST only when this check returns 0; otherwise the method
 			// already set stays.
-			if (this.M(((BaseTransport)this).Xy(), "") == 0) {
-				this.XK("POST");
+			if (this.CompareIgnoreCase(((BaseTransport)this).GetRequestMethod(), "") == 0) {
+				this.SetVerb("POST");
 			}
 			error = null;
 			try {
-				this.eI(2);
+				this.PerformAction(2);
 			} catch (StorageException ex) {
 				error = ex;
 			}
 			string contentType;
 
-			contentType = this.ej();
-			// Same XML detection and error precedence as in ConfigureRequest.
-			if (contentType.IndexOf("xml") >= 0 || Base64Helper.ys(((BaseTransport)this).XL()).StartsWith("<?xml")) this.CheckError(); else this.WriteBytes(((BaseTransport)this).XL());
+			contentType = this.GetResponseContentType();
+			// Same XML detection and error precedence as in Get.
+			if (contentType.IndexOf("xml") >= 0 || Base64Helper.GetString(((BaseTransport)this).GetResponseBody()).StartsWith("<?xml")) this.CheckError(); else this.RaiseCharacters(((BaseTransport)this).GetResponseBody());
 			if (error != null) throw error;
 			return result;
 		}
 
-		private int ApplyHeaders() {
-			for (int index = 0; index < this.headers.N(); index++) {
-				HttpHeader header = (HttpHeader) this.headers.H(index);
+		private int ApplyParameters() {
+			for (int index = 0; index < this.parameters.Size(); index++) {
+				QueryParameter header = (QueryParameter) this.parameters.ItemAt(index);
 				this.AddQueryParameter(header.GetName(), header.GetValue());
 			}
 			return 0;
@@ -372,11 +372,11 @@ namespace App.Caching.Responses {
 		/// Always returns 0. Duplicate names are kept, and each is added as its own query
 		/// parameter.
 		/// </summary>
-		public int AddHeader(string name, string value) {
-			HttpHeader header = new HttpHeader();
+		public int AddParameter(string name, string value) {
+			QueryParameter header = new QueryParameter();
 			header.SetName(name);
 			header.SetValue(value);
-			this.headers.Add(header);
+			this.parameters.Add(header);
 			return 0;
 		}
 		/// <summary>
@@ -387,50 +387,50 @@ namespace App.Caching.Responses {
 		private int ParseUrl(TextBuilder url) {
 			int result = 0;
 			TextBuilder query = new TextBuilder();
-			query.eX(url.LT());
-			int queryStart = url.eU("?");
+			query.Set(url.Text());
+			int queryStart = url.IndexOf("?");
 			if (queryStart > -1) {
-				query.eH(queryStart + 1);
-				url.eP(queryStart);
+				query.KeepFrom(queryStart + 1);
+				url.Truncate(queryStart);
 			}
-			this.ResourcePath.eX(url.LT());
-			int pathStart = url.eU("//");
+			this.ResourcePath.Set(url.Text());
+			int pathStart = url.IndexOf("//");
 			// When the URL has no "//", the search starts from the index after -1 + 2, which is
 			// index 1.
-			pathStart = url.K("/", pathStart + 2);
+			pathStart = url.IndexOf("/", pathStart + 2);
 			if (pathStart > -1) {
-				this.ResourcePath.eH(pathStart);
-				url.eP(pathStart);
+				this.ResourcePath.KeepFrom(pathStart);
+				url.Truncate(pathStart);
 			}
 			else {
-				this.ResourcePath.eX("/");
+				this.ResourcePath.Set("/");
 			}
 			StringSplitter pairs;
 
 			pairs = new StringSplitter();
-			pairs.U(query.LT(), "&");
-			while (pairs.Lc()) {
+			pairs.Split(query.Text(), "&");
+			while (pairs.HasNext()) {
 				TextBuilder name;
 				TextBuilder value;
 				int separator = 0;
 
 				name = new TextBuilder();
 				value = new TextBuilder();
-				name.eX(pairs.Lf());
+				name.Set(pairs.Next());
 				// A pair with no '=' keeps the whole text in name and leaves value empty.
-				separator = name.eB('=');
+				separator = name.IndexOf('=');
 				if (separator > -1) {
-					value.eX(name.LT());
-					name.B(0, separator);
-					name.Lz();
-					name.ee();
-					value.ev(separator + 1);
-					value.Lz();
-					value.ee();
+					value.Set(name.Text());
+					name.KeepRange(0, separator);
+					name.TrimSpaces();
+					name.UrlDecode();
+					value.RemoveFirst(separator + 1);
+					value.TrimSpaces();
+					value.UrlDecode();
 				}
 				// A pair is added only when both name and value pass this check.
-				if (this.eO(name.LT()) != 0 && this.eO(value.LT()) != 0) {
-					this.AddQueryParameter(name.LT(), value.LT());
+				if (this.LengthOf(name.Text()) != 0 && this.LengthOf(value.Text()) != 0) {
+					this.AddQueryParameter(name.Text(), value.Text());
 				}
 			}
 
@@ -442,38 +442,38 @@ namespace App.Caching.Responses {
 		/// </summary>
 		private int CheckError() {
 			this.abs = true;
-			string response = Base64Helper.yX(((BaseTransport)this).XL());
-			if (this.eO(response) == 0) return 0;
-			this.cache.Lz();
-			this.cache.eG(response);
+			string response = Base64Helper.BytesToString(((BaseTransport)this).GetResponseBody());
+			if (this.LengthOf(response) == 0) return 0;
+			this.xmlReader.Clear();
+			this.xmlReader.Parse(response);
 			TextBuilder message;
 
 			message = new TextBuilder();
 			// The configured ErrorCodePath and ErrorMessagePath are tried first. The standard
 			// /Error/Code and /Error/Message are read only when the configured paths yield no
 			// text.
-			if (this.errorCodePath.Lc() > 0 && this.cache.eP(this.errorCodePath.LT())) {
-				this.cache.eT(this.errorCodePath.LT());
-				message.eX(this.cache.eB());
+			if (this.errorCodePath.Length() > 0 && this.xmlReader.HasPath(this.errorCodePath.Text())) {
+				this.xmlReader.SelectPath(this.errorCodePath.Text());
+				message.Set(this.xmlReader.GetText());
 				// The colon is added only when a code was found, so a message on its own has no
 				// leading separator.
-				message.eD(':');
+				message.Append(':');
 			}
-			if (this.errorMessagePath.Lc() > 0 && this.cache.eP(this.errorMessagePath.LT())) {
-				this.cache.eT(this.errorMessagePath.LT());
-				message.eR(this.cache.eB());
+			if (this.errorMessagePath.Length() > 0 && this.xmlReader.HasPath(this.errorMessagePath.Text())) {
+				this.xmlReader.SelectPath(this.errorMessagePath.Text());
+				message.Append(this.xmlReader.GetText());
 			}
-			if (message.Lc() > 0) throw new StorageException(601, message.LT());
-			if (this.cache.eP("/Error/Code")) {
-				this.cache.eT("/Error/Code");
-				message.eX(this.cache.eB());
-				message.eD(':');
+			if (message.Length() > 0) throw new StorageException(601, message.Text());
+			if (this.xmlReader.HasPath("/Error/Code")) {
+				this.xmlReader.SelectPath("/Error/Code");
+				message.Set(this.xmlReader.GetText());
+				message.Append(':');
 			}
-			if (this.cache.eP("/Error/Message")) {
-				this.cache.eT("/Error/Message");
-				message.eR(this.cache.eB());
+			if (this.xmlReader.HasPath("/Error/Message")) {
+				this.xmlReader.SelectPath("/Error/Message");
+				message.Append(this.xmlReader.GetText());
 			}
-			if (message.Lc() > 0) throw new StorageException(601, message.LT());
+			if (message.Length() > 0) throw new StorageException(601, message.Text());
 			return 0;
 		}
 
@@ -482,136 +482,133 @@ namespace App.Caching.Responses {
 		/// looks for errors. Every other name goes to the base class.
 		/// </summary>
 		protected internal override string GetProperty(ParameterArgs args) {
-			if (args.K("ErrorCodePath")) {
-				if (args.G()) return this.errorCodePath.LT(); else {
-					this.errorCodePath.eX(args.B());
-					return ConfigurationProvider.kj;
+			if (args.IsNamed("ErrorCodePath")) {
+				if (args.IsQuery()) return this.errorCodePath.Text(); else {
+					this.errorCodePath.Set(args.GetValue());
+					return ConfigurationProvider.EmptyResult;
 				}
 			}
-			else if (args.K("ErrorMessagePath")) {
-				if (args.G()) return this.errorMessagePath.LT(); else {
-					this.errorMessagePath.eX(args.B());
-					return ConfigurationProvider.kj;
+			else if (args.IsNamed("ErrorMessagePath")) {
+				if (args.IsQuery()) return this.errorMessagePath.Text(); else {
+					this.errorMessagePath.Set(args.GetValue());
+					return ConfigurationProvider.EmptyResult;
 				}
 			}
 			else return base.GetProperty(args);
 		}
 		
-		public override void ForwardStatus(int code, string description) {
+		public override void RaiseConnected(int code, string description) {
 			if (this.eventSink != null) this.eventSink.FireConnected(code, description);
 		}
-		public override void ForwardEntry(string type, int code, string description, string extra) {
+		public override void RaiseConnectionStatus(string type, int code, string description, string extra) {
 			if (this.eventSink != null) this.eventSink.FireConnectionStatus(type, code, description);
 		}
-		public override void ForwardFlags(string location, bool[] accept) {
+		public override void RaiseRedirect(string location, bool[] accept) {
 			if (this.eventSink != null) this.eventSink.FireRedirect(location, accept);
 		}
-		public override void ForwardError(int code, string description) {
+		public override void RaiseDisconnected(int code, string description) {
 			if (this.eventSink != null) this.eventSink.FireDisconnected(code, description);
 		}
-		public override void ForwardPair(string field, string value) {
+		public override void RaiseHeader(string field, string value) {
 			// Header events are passed on only while kv is null.
 			if (this.eventSink != null && this.kv == null) this.eventSink.FireHeader(field, value);
 		}
 
-		public override void ForwardCode (int code, string description) {
+		public override void RaiseError (int code, string description) {
 			if (this.eventSink != null) this.eventSink.FireError(code, description);
 		}
-		public override void ForwardItem (string version, int code, string description) {
+		public override void RaiseStatus (string version, int code, string description) {
 			if (this.eventSink != null) this.eventSink.FireStatus(version, code, description);
 		}
-		public override void WriteBytes(byte[] data) {
+		public override void RaiseCharacters(byte[] data) {
 			if (this.eventSink != null) this.eventSink.FireCharacters(data);
 		}
-		public override void WriteText(string text) {
+		public override void RaiseComment(string text) {
 			if (this.eventSink != null) this.eventSink.FireComment(text);
 		}
-		public override void WriteResource(string namespaceUri, string element, string qualifiedName, bool isEmpty) {
+		public override void RaiseEndElement(string namespaceUri, string element, string qualifiedName, bool isEmpty) {
 			if (this.eventSink != null) this.eventSink.FireEndElement(namespaceUri, element, qualifiedName, isEmpty);
 		}
-		public override void WriteLine(string element) {
+		public override void RaiseEndElement(string element) {
 			// Passes an empty namespace and qualified name, and isEmpty as false.
 			if (this.eventSink != null) this.eventSink.FireEndElement("",element,"",false);
 		}
-		public override void WriteMessage(string prefix) {
+		public override void RaiseEndPrefixMapping(string prefix) {
 			if (this.eventSink != null) this.eventSink.FireEndPrefixMapping(prefix);
 		}
-		public override void WriteList(string entity, string[] value) {
+		public override void RaiseEvalEntity(string entity, string[] value) {
 			if (this.eventSink != null) this.eventSink.FireEvalEntity(entity, value);
 		}
-		public override void WriteWarning(string text) {
+		public override void RaiseIgnorableWhitespace(string text) {
 			if (this.eventSink != null) this.eventSink.FireIgnorableWhitespace(text);
 		}
-		public override void WriteNote(string text) {
+		public override void RaiseMeta(string text) {
 			if (this.eventSink != null) this.eventSink.FireMeta(text);
 		}
-		public override void WriteDebug(string text) {
+		public override void RaisePI(string text) {
 			if (this.eventSink != null) this.eventSink.FirePI(text);
 		}
-		public override void WriteKeyValue(string sectionId, string text) {
+		public override void RaiseSpecialSection(string sectionId, string text) {
 			if (this.eventSink != null) this.eventSink.FireSpecialSection(sectionId,text);
 		}
-		public override void WriteRecord(string namespaceUri, string element, string qualifiedName, bool isEmpty) {
+		public override void RaiseStartElement(string namespaceUri, string element, string qualifiedName, bool isEmpty) {
 			if (this.eventSink != null) this.eventSink.FireStartElement(namespaceUri,element,qualifiedName,isEmpty);
 		}
-		public override void WriteStatus(string element) {
+		public override void RaiseStartElement(string element) {
 			// Passes an empty namespace and qualified name, and isEmpty as false.
 			if (this.eventSink != null) this.eventSink.FireStartElement("",element,"",false);
 		}
-		public override void WriteDetail(string prefix, string uri) {
+		public override void RaiseStartPrefixMapping(string prefix, string uri) {
 			if (this.eventSink != null) this.eventSink.FireStartPrefixMapping(prefix, uri);
 		}
-		public override void O(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) {
+		public override void RaiseSslServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) {
 			if (this.eventSink != null) this.eventSink.FireSSLServerAuthentication(certEncoded,certSubject,certIssuer,status,accept);
 		}
-		public override void yy(string message) {
+		public override void RaiseSslStatus(string message) {
 			if (this.eventSink != null) this.eventSink.FireSSLStatus(message);
 		}
 	}
-	internal sealed class ConnectionTarget  : CertificateBase, System.ICloneable {
-		TextBuilder address;
-		/// <summary>
-		/// Port is held as text here, unlike the int port in SoapRequest.
-		/// </summary>
-		TextBuilder port;
-		TextBuilder label;
+	internal sealed class TableEntry  : DescriptiveObjectBase, System.ICloneable {
+		TextBuilder name;
+		TextBuilder url;
+		TextBuilder lastModified;
 
-		public ConnectionTarget() {
-			this.address = new TextBuilder();
-			this.port = new TextBuilder();
-			this.label = new TextBuilder();
+		public TableEntry() {
+			this.name = new TextBuilder();
+			this.url = new TextBuilder();
+			this.lastModified = new TextBuilder();
 		}
-		public ConnectionTarget(string address, string port, string label) {
-			this.address = new TextBuilder();
-			this.port = new TextBuilder();
-			this.label = new TextBuilder();
-			this.address.eX(address);
-			this.port.eX(port);
-			this.label.eX(label);
+		public TableEntry(string name, string url, string lastModified) {
+			this.name = new TextBuilder();
+			this.url = new TextBuilder();
+			this.lastModified = new TextBuilder();
+			this.name.Set(name);
+			this.url.Set(url);
+			this.lastModified.Set(lastModified);
 		}
 
-		public string GetAddress() {
-			return this.address.LT();
+		public string GetName() {
+			return this.name.Text();
 		}
 
-		public string GetPort() {
-			return this.port.LT();
+		public string GetUrl() {
+			return this.url.Text();
 		}
 
-		public string GetLabel() {
-			return this.label.LT();
+		public string GetLastModified() {
+			return this.lastModified.Text();
 		}
 
-		public void SetAddress(string value) {
-			this.address.eX(value);
+		public void SetName(string value) {
+			this.name.Set(value);
 		}
 
-		public void SetPort(string value) {
-			this.port.eX(value);
+		public void SetUrl(string value) {
+			this.url.Set(value);
 		}
 
-		public void SetLabel(string value) {
-			this.label.eX(value);
+		public void SetLastModified(string value) {
+			this.lastModified.Set(value);
 		}
 
 		/// <summary>
