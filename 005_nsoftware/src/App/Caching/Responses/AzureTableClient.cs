@@ -742,9 +742,7 @@ internal sealed class AzureTableClient : SharedKeyRequest {
 			}
 			
 			body.Append(" xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">");
-			TextBuilder valueText = new TextBuilder();
-			valueText.AppendBytes(property.GetData());
-			body.Append(System.Security.SecurityElement.Escape(valueText.Text()));
+			body.Append(System.Security.SecurityElement.Escape(Base64Helper.GetString(property.GetData())));
 			
 			body.Append("</d:");
 			body.Append(property.GetName());
