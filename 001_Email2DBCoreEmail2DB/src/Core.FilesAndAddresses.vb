@@ -98,7 +98,7 @@ Partial Public Module Core
                 Dim s As String
                 s = Mid(Address, 1, Pos - 1).Trim
                 If Mid(s, 1, 1) = Chr(34) Or Mid(s, 1, 1) = "'" Then s = Mid(s, 2)
-                If Mid(s, s.Length, 1) = Chr(34) Or Mid(s, s.Length, 1) = "'" Then s = Mid(s, 1, s.Length - 1)
+                If s.Length > 0 AndAlso (Mid(s, s.Length, 1) = Chr(34) Or Mid(s, s.Length, 1) = "'") Then s = Mid(s, 1, s.Length - 1)
                 Return s
 
             Else
@@ -189,7 +189,7 @@ Partial Public Module Core
                 If EOL = 10 Or EOL = 13 Then
                     Found = True
                     s = Mid(Text, 1, i - 1) 'If I take up last EOL char, then might make last ExtractLine line blank and seem logically only a single line
-                    EOL = Asc(Mid(Text, i + 1, 1))
+                    If i < Text.Length Then EOL = Asc(Mid(Text, i + 1, 1)) Else EOL = 0
                     ' Any two consecutive end-of-line characters count as one break, in either
                     ' order. So "ab" CRLF "cd" returns "ab" and leaves Text as "cd".
                     If EOL = 10 Or EOL = 13 Then Len2 = i + 2 Else Len2 = i + 1
@@ -292,7 +292,7 @@ Partial Public Module Core
             End If
             If Not IsFolder Then 'Is a filename so keep the path and only prepare the filename
                 Pos = InStrRev(FileName, "\")
-                If Pos > StartPos Then StartPos = Pos + 1 'Get ! the last "\" char such as 5 in "\5\55"
+                If Pos > StartPos Then StartPos = Pos 'Get the last "\" char such as 3 in "\5\55"
             End If
             If StartPos > 1 Then
                 ' s1 is returned as it is and only the remainder is cleaned, so characters in s1
@@ -321,7 +321,7 @@ Partial Public Module Core
             ' The 250 limit applies to the cleaned name only. s1 is added afterwards and is not
             ' counted.
             If s.Length > 250 Then s = Mid(s, 1, 250)    '250 + "c:\" = 256
-            For i = StartPos To s.Length
+            For i = 1 To s.Length
                 If Asc(Mid(s, i, 1)) < 32 Then Mid(s, i, 1) = rwith 'ESCAPE CHARS LE 31 (because 32 is SPACE)
             Next
             'Since can't have a file name ending in a period get rid of trailing periods
@@ -428,17 +428,19 @@ Partial Public Module Core
             If Pos > 0 Then
                 Do
                     s = Mid(Text, Pos + 1, 2)
-                    ' Non-hex or missing digits make Val return 0. The control-character rule then
-                    ' drops the "%" and the two characters after it, so "100%" becomes "100".
-                    c = Val("&h" & s)
-                    ' Two hex digits give at most 255, so Chr is always used here. Values 128 to
-                    ' 255 map through the system ANSI code page.
-                    If c <= 256 Then Unicode = Chr(c) Else Unicode = ChrW(c)
-                    If c < 32 Then Unicode = "" 'Delete ASCII Control Characters 1 to 31
-                    If Pos > 1 Then
-                        Text = Mid(Text, 1, Pos - 1) & Unicode & Mid(Text, Pos + 3)
-                    Else
-                        Text = Unicode & Mid(Text, Pos + 3)
+                    ' Only a "%" followed by two hex digits is decoded; any other "%" is kept,
+                    ' so "100%" stays "100%".
+                    If s Like "[0-9A-Fa-f][0-9A-Fa-f]" Then
+                        c = Val("&h" & s)
+                        ' Two hex digits give at most 255, so Chr is always used here. Values 128 to
+                        ' 255 map through the system ANSI code page.
+                        If c <= 256 Then Unicode = Chr(c) Else Unicode = ChrW(c)
+                        If c < 32 Then Unicode = "" 'Delete ASCII Control Characters 1 to 31
+                        If Pos > 1 Then
+                            Text = Mid(Text, 1, Pos - 1) & Unicode & Mid(Text, Pos + 3)
+                        Else
+                            Text = Unicode & Mid(Text, Pos + 3)
+                        End If
                     End If
                     ' The search restarts after Pos, so a "%" produced by %25 is kept rather than
                     ' decoded again.
@@ -472,7 +474,7 @@ Partial Public Module Core
         Dim s As String = "<TextBlock VerticalAlignment='Center'>"
         ' The condition text ends with Then, since NoThen is left False.
         If Len(Condition) > 0 Then s = s & ConditionFullText(Condition, True, False)
-        s = s & "<Bold>" & Desc & " </Bold>"
+        s = s & "<Bold>" & HTMLEntityEncode(Desc) & " </Bold>"
         Return s
     End Function
 
@@ -535,10 +537,10 @@ Partial Public Module Core
                     s(2) = Replace(s(2), "?", "Contains")
                     ' The length tests move the comparison into the variable text and blank the
                     ' operator. For example "And|Subject|len>|5" gives "And Len(Subject) &#62;
-                    ' 5". The entity form is used even when MarkUp is False.
+                    ' 5". The entity form is used only when MarkUp is True.
                     If s(2) = "len=" Then s(1) = "Len(" & s(1) & ") =" : s(2) = ""
-                    If s(2) = "len>" Then s(1) = "Len(" & s(1) & ") &#62;" : s(2) = ""
-                    If s(2) = "len<" Then s(1) = "Len(" & s(1) & ") &#60;" : s(2) = ""
+                    If s(2) = "len>" Then s(1) = "Len(" & s(1) & ") " & If(MarkUp, "&#62;", ">") : s(2) = ""
+                    If s(2) = "len<" Then s(1) = "Len(" & s(1) & ") " & If(MarkUp, "&#60;", "<") : s(2) = ""
                     If s(2) = "email" Then s(2) = "Is A Valid Email Address"
                     If s(2) = "hour>" Then s(2) = "Current Hour Greater Than"
                     If s(2) = "hour<" Then s(2) = "Current Hour Less Than"
@@ -550,6 +552,7 @@ Partial Public Module Core
                         ' as "<5" do not break the XAML.
                         s(2) = Replace(s(2), "<", "&#60;")
                         s(2) = Replace(s(2), ">", "&#62;")
+                        s(3) = Replace(s(3), "&", "&#38;")
                         s(3) = Replace(s(3), "<", "&#60;")
                         s(3) = Replace(s(3), ">", "&#62;")
                     End If

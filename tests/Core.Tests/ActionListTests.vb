@@ -99,7 +99,7 @@ Public Class ActionListTests
     <InlineData("And|Subject|*?|Re:", "If And Subject Starts With Re:")>
     <InlineData("Or|%Phone%|!|", "If Or %Phone% Is Blank")>
     <InlineData("And|%From%|email|", "If And %From% Is A Valid Email Address")>
-    <InlineData("And|Body|len>|5", "If And Len(Body) &#62;  5")>
+    <InlineData("And|Body|len>|5", "If And Len(Body) >  5")>
     <InlineData("And|x|day=|2", "If And x Weekday Number Equal To 2")>
     Public Sub ConditionLinesReadAsText(Line As String, Expected As String)
         Assert.Equal(Expected, Core.ConditionFullText("<Line>" & Line & "</Line>"))

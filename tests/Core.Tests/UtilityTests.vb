@@ -32,6 +32,9 @@ Public Class UtilityTests
         Assert.Equal("one", Core.ExtractLine(Text))
         Assert.Equal("two", Core.ExtractLine(Text))
         Assert.Equal("three", Text)
+        Text = "four" & vbLf
+        Assert.Equal("four", Core.ExtractLine(Text))
+        Assert.Equal("", Text)
     End Sub
 
     <Fact>
