@@ -254,7 +254,7 @@ Partial Public Module Core
         If IP Like "127.*" Then Return True ' return true with any IP address that starts with 127. 127.0.0.1 
         If IP Like "192.168.*" Then Return True ' return true because the IP address given matched the pattern.
         If IP Like "10.*" Then Return True ' return true because the first part of the IP matches this pattern.
-        If IP Like "172.16.*" Then Return True ' return true because the first part of the IP matches this pattern.
+        If IP Like "172.1[6-9].*" Or IP Like "172.2[0-9].*" Or IP Like "172.3[01].*" Then Return True ' return true because the first part of the IP matches this pattern.
         If IP Like "169.254.*" Then Return True ' return true because the first part of the IP matches this pattern.
         Return False
     End Function
