@@ -176,6 +176,7 @@ Public Class clsAccount
     '*** Server and client side function
     Public Function EnableOnServer() As Boolean
         If Core.Server.HTTPGet("enableaccount.xml?accountid=" & Me.AccountID) Then
+            Enabled = True
             Return True
         Else
             Return False
@@ -878,7 +879,7 @@ Public Class clsAccount
             If InStr(1, DaysOfWeek, "N") > 0 Then
                 fc = 1
                 Do
-                    If Mid(DaysOfWeek, fc, 1) = "Y" Then tmpDows = tmpDows & WeekdayName(fc, True) & ","
+                    If Mid(DaysOfWeek, fc, 1) = "Y" Then tmpDows = tmpDows & WeekdayName(fc, True, FirstDayOfWeek.Sunday) & ","
                     fc = fc + 1
                 Loop Until fc > 7
                 If tmpDows.Length > 0 Then tmpDows = Mid(tmpDows, 1, Len(tmpDows) - 1)

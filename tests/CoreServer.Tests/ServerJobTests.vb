@@ -57,6 +57,7 @@ Public Class ServerJobTests
         Server.GetAccounts()
         Assert.False(Accounts(A.AccountID).Enabled)
         Assert.True(Accounts(A.AccountID).EnableOnServer())
+        Assert.True(Accounts(A.AccountID).Enabled)
         Server.GetAccounts()
         Assert.True(Accounts(A.AccountID).Enabled)
 
