@@ -125,6 +125,7 @@ Public Class clsActionLogical
                 ' Condition is written with AppendXML, not Append, and read back with a True third
                 ' argument. Keep the two sides paired if either changes.
                 obj.AppendXML(Condition, "Condition")
+                obj.Append(Enabled, "Enabled")
                 Return obj.GetXML
             Catch
                 ' A failure is reported and an empty string is returned instead of an exception.
@@ -143,6 +144,8 @@ Public Class clsActionLogical
                 obj.Extract(LogicalType, "LogicalType", False, False)
                 obj.Extract(LabelName, "LabelName", False, False)
                 obj.Extract(Condition, "Condition", True, False)
+                ' A step saved before Enabled was stored stays enabled.
+                If Not obj.Extract(Enabled, "Enabled", False, False) Then Enabled = True
             Catch
                 SystemError(ClassName & ".setXML", "")
             End Try
