@@ -631,6 +631,7 @@ L_Err:
                     iHeader = HeaderNumber(strName)
                     If iHeader > 0 Then
                         Values(iHeader) = Values(iHeader) & " " & Trim(strRows(i))
+                        RefreshStrHeader()
                     End If
                 End If
             End If
@@ -842,12 +843,12 @@ L_Err:
         Next X
         If No > 0 Then
             If SortByCount Then
-                ' Counts are prefixed and the strings sorted as text, then reversed, so the order
-                ' follows text rather than numeric value: "9 alpha" lands ahead of "10 beta".
+                ' Counts are prefixed and the strings sorted by numeric count, then reversed, so
+                ' higher counts come first: "10 beta" lands ahead of "9 alpha".
                 For r = 1 To No
                     strValues(r) = CStr(counts(r)) & " " & strValues(r)
                 Next
-                Array.Sort(strValues, 1, No)
+                Array.Sort(counts, strValues, 1, No)
                 Array.Reverse(strValues, 1, No)
             Else
                 ' Sorting counts alongside keeps each count paired with its word in alphabetical

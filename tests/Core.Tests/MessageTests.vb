@@ -26,6 +26,8 @@ Public Class MessageTests
         Assert.Equal("Subject: Order 42 for Acme (copy)" & vbCrLf & "X-Originating-IP: [203.0.113.9]" & vbCrLf &
                      "X-Tag: blue" & vbCrLf & vbCrLf, Message.MessageHeader)
         Assert.Equal("X-Tag", Message.HeaderName(3))
+        Dim Folded As New clsMessage With {.MessageHeader = "Subject: Order 42" & vbCrLf & vbTab & "for Acme" & vbCrLf}
+        Assert.Equal("Subject: Order 42 for Acme" & vbCrLf & vbCrLf, Folded.MessageHeader)
     End Sub
 
     <Fact>
