@@ -253,7 +253,7 @@ Public Class clsUser
             If FolderID.Length > 0 Then
 
                 'Do we have individual folder access??
-                If InStr(1, FolderIDS, FolderID) > 0 Or Me.FolderIDS.Length = 0 Then
+                If InStr(1, FolderIDS, FolderID) > 0 Or (Me.FolderIDS.Length = 0 AndAlso Folders.Item(FolderID).OrganizationID = Me.OrganizationID) Then
                     HasAccessToFolder = True
                     Exit Function
                 End If
@@ -285,6 +285,8 @@ Public Class clsUser
             If Me.FolderIDS.Length > 0 Then
                 If InStr(1, Me.FolderIDS, ThisFolder.ID) = 0 Then
                     If Mid(FolderIDS, FolderIDS.Length, 1) <> "," Then FolderIDS = FolderIDS & ","
+                Else
+                    Exit Sub
                 End If
             End If
             FolderIDS = FolderIDS & ThisFolder.ID
