@@ -74,6 +74,7 @@ Public Class clsUserFolder
         On Error Resume Next
         If Len(Email) = 0 Then Exit Sub
         Email = Replace(Email, ";", ",")
+        Email = Replace(Email, vbCrLf, ",")
         Email = Replace(Email, vbLf, ",")
         pos = Len(Email)
         If Mid(Email, pos, 1) = "," Then Email = Mid(Email, 1, pos - 1)
@@ -120,7 +121,7 @@ Public Class clsUserFolder
         If EmailCount() > 0 Then
             For i = 0 To UBound(Emails)
                 If Len(Emails(i)) > 0 Then
-                    If i > 0 Then Ret = Ret & vbNewLine
+                    If Len(Ret) > 0 Then Ret = Ret & vbNewLine
                     Ret = Ret & Emails(i)
                 End If
             Next
