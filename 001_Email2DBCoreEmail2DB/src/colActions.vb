@@ -108,8 +108,14 @@ ProcError:
     Public Function ItemType(ByVal Index As Object) As String
         On Error GoTo ProcError
 
-        ' Positions are 1-based. Anything outside 1 to Count gives "".
-        If Index <= Collection.Count And Index > 0 Then
+        ' Positions are 1-based. Anything outside 1 to Count gives "". An unknown key gives "".
+        If TypeOf Index Is String Then
+            If Collection.Contains(Index) Then
+                ItemType = Collection.Item(Index).ClassName
+            Else
+                ItemType = ""
+            End If
+        ElseIf Index <= Collection.Count And Index > 0 Then
             ItemType = Collection.Item(Index).ClassName
         Else
             ItemType = ""
