@@ -93,7 +93,7 @@ Public Class colFields
             If x = y Then
                 Exit Sub
             End If
-            If x < 0 Or y < 0 Then
+            If x < 1 Or y < 1 Then
                 Exit Sub
             End If
             If x > Collection.Count Or y > Collection.Count Then
