@@ -108,6 +108,8 @@ Public Class colMSGAttachments
             If ExtLen > 0 Then
                 Ext = LCase(Trim(Mid(Name, ExtLen + 1)))
                 Name = LCase(Trim(Mid(Name, 1, ExtLen - 1)))
+            Else
+                Name = LCase(Trim(Name))
             End If
             For Each Attachment In Collection
                 If Attachment.FileNameWithoutExtension.ToLower.Trim = Name And Attachment.FileExtension.ToLower.Trim = Ext Then Count = Count + 1
