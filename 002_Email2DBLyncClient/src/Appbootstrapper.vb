@@ -38,6 +38,7 @@ Public Class AppBootstrapper
         If cProcesses.Length > 1 Then
             MessageBox.Show("Another instance of 'Email2DBLyncClient' is already running!", "Error", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Application.Current.Shutdown()
+            Return
         End If
 
         Initialize()
@@ -72,6 +73,7 @@ Public Class AppBootstrapper
 
             ' These entries carry no timestamp, unlike the runtime entries written by Application.
             WriteToFile(sb.ToString)
+            Application.Current.Shutdown()
         End Try
     End Sub
 
@@ -149,13 +151,15 @@ Public Class AppBootstrapper
                     System.IO.File.SetAttributes(LogFileName, FileAttributes.Normal)
 
                     'Open file and write entry
-                    Dim fs As New FileStream(LogFileName, FileMode.Append, FileAccess.Write)
-                    Dim Writer As New StreamWriter(fs)
+                    Using fs As New FileStream(LogFileName, FileMode.Append, FileAccess.Write)
+                        Using Writer As New StreamWriter(fs)
 
-                    Writer.WriteLine(errString)
-                    Writer.Flush()
-                    Writer.Close()
-                    fs.Close()
+                            Writer.WriteLine(errString)
+                            Writer.Flush()
+                            Writer.Close()
+                        End Using
+                        fs.Close()
+                    End Using
                 Else
                     'Create new file and write entry
                     Dim Writer As New StreamWriter(LogFileName)
