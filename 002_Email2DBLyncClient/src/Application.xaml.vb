@@ -51,13 +51,14 @@ Class Application
                     System.IO.File.SetAttributes(LogFileName, FileAttributes.Normal)
 
                     'Open file and write entry
-                    Dim fs As New FileStream(LogFileName, FileMode.Append, FileAccess.Write)
-                    Dim Writer As New StreamWriter(fs)
+                    Using fs As New FileStream(LogFileName, FileMode.Append, FileAccess.Write)
+                        Dim Writer As New StreamWriter(fs)
 
-                    Writer.WriteLine(errString)
-                    Writer.Flush()
-                    Writer.Close()
-                    fs.Close()
+                        Writer.WriteLine(errString)
+                        Writer.Flush()
+                        Writer.Close()
+                        fs.Close()
+                    End Using
                 Else
                     'Create new file and write entry
                     Dim Writer As New StreamWriter(LogFileName)
