@@ -67,9 +67,8 @@ Public Class RelayCommand
     Private ReadOnly _execute As Action(Of Object) = Nothing
     Private ReadOnly _canExecute As Boolean = Nothing
     Public Sub New(ByVal execute As Action(Of Object))
-        ' Nothing converts to False for a Boolean, so commands built this way report CanExecute as
-        ' False.
-        Me.New(execute, Nothing)
+        ' Commands built this way can always execute.
+        Me.New(execute, True)
     End Sub
 
     Public Sub New(ByVal execute As Action(Of Object), ByVal canExecute As Boolean)
@@ -124,7 +123,7 @@ Public Class RelayCommand(Of T)
     Private ReadOnly _canExecute As Func(Of T, Boolean)
 
     ''' <summary>
-    ''' Holds the last predicate result. With no predicate it stays False unless IsEnabled is set.
+    ''' Holds the last predicate result. With no predicate it starts True and changes only when IsEnabled is set.
     ''' </summary>
     Private m_IsEnabled As Boolean
 
@@ -142,6 +141,7 @@ Public Class RelayCommand(Of T)
     Public Sub New(execute As Action(Of T))
 
         Me.New(execute, Nothing)
+        m_IsEnabled = True
     End Sub
 
     Public Sub New(execute As Action(Of T), canExecute As Func(Of T, Boolean))
@@ -168,20 +168,16 @@ Public Class RelayCommand(Of T)
 
     Public Custom Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
         AddHandler(ByVal value As EventHandler)
-            ' Without a predicate no handler is attached, so later IsEnabled changes reach the UI
-            ' only through a new CanExecute call.
-            If _canExecute IsNot Nothing Then
-                AddHandler CommandManager.RequerySuggested, value
-            End If
+            ' Handlers are attached to RequerySuggested, so IsEnabled changes reach the UI
+            ' on the next requery.
+            AddHandler CommandManager.RequerySuggested, value
         End AddHandler
         RemoveHandler(ByVal value As EventHandler)
-            If _canExecute IsNot Nothing Then
-                RemoveHandler CommandManager.RequerySuggested, value
-            End If
+            RemoveHandler CommandManager.RequerySuggested, value
         End RemoveHandler
 
         RaiseEvent(sender As Object, e As EventArgs)
-            CanExecute(sender)
+            CommandManager.InvalidateRequerySuggested()
         End RaiseEvent
     End Event
 
