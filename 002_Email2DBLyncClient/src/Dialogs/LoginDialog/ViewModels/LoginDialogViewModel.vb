@@ -440,7 +440,7 @@ Public Class LoginDialogViewModel
             For Each SRV As String In Servers
 
                 ' (local) is never persisted; on load it is added again from the licence.
-                If Not SRV = "(local)" AndAlso Not strServers.Contains(SRV) Then
+                If Not SRV = "(local)" AndAlso Not (";" & strServers).Contains(";" & SRV & ";") Then
                     strServers = strServers & SRV & ";"
 
                 End If
@@ -448,7 +448,7 @@ Public Class LoginDialogViewModel
             Next
 
             ' Appends the selected server so it is remembered even if it was not in the list.
-            If Not strServers.Contains(SelectedServer) Then
+            If Not SelectedServer = "(local)" AndAlso Not (";" & strServers).Contains(";" & SelectedServer & ";") Then
                 strServers = strServers & SelectedServer & ";"
             End If
 
