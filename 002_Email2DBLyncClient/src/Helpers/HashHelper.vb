@@ -30,17 +30,13 @@ Public Class HashHelper
             Return True
         End If
 
-        If SettingsPassword = Password Then
-            Return True
-        End If
-
         Return False
     End Function
 
     Public Function Encrypt(ByVal stringToEncrypt As String, ByVal key As String) As String
         DES.Key = MD5Hash(key & "|ovwHzCz9ps|")
         DES.Mode = CipherMode.ECB
-        Dim buffer As Byte() = ASCIIEncoding.ASCII.GetBytes(stringToEncrypt)
+        Dim buffer As Byte() = Encoding.UTF8.GetBytes(stringToEncrypt)
         Return Convert.ToBase64String(DES.CreateEncryptor().TransformFinalBlock(buffer, 0, buffer.Length))
     End Function
 
@@ -54,7 +50,7 @@ Public Class HashHelper
                 Return String.Empty
             End If
 
-            Return ASCIIEncoding.ASCII.GetString(DES.CreateDecryptor().TransformFinalBlock(buffer, 0, buffer.Length))
+            Return Encoding.UTF8.GetString(DES.CreateDecryptor().TransformFinalBlock(buffer, 0, buffer.Length))
         Catch ex As Exception
             MessageBox.Show("Invalid Key", "Decryption Failed", MessageBoxButton.OK, MessageBoxImage.Exclamation)
         End Try
