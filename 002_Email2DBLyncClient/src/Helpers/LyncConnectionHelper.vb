@@ -57,6 +57,9 @@ Public Class LyncConnectionHelper
 
         Try
             If (Not m_lyncClient Is Nothing) Then
+                RemoveHandler m_lyncClient.StateChanged, AddressOf LyncClient_ClientStateChanged
+                RemoveHandler m_lyncClient.SignInDelayed, AddressOf LyncClient_SigninDelayed
+                RemoveHandler m_lyncClient.CredentialRequested, AddressOf LyncClient_CredentialRequested
                 AddHandler m_lyncClient.StateChanged, AddressOf LyncClient_ClientStateChanged
                 AddHandler m_lyncClient.SignInDelayed, AddressOf LyncClient_SigninDelayed
                 AddHandler m_lyncClient.CredentialRequested, AddressOf LyncClient_CredentialRequested
@@ -204,8 +207,17 @@ Public Class LyncConnectionHelper
 #Region "LyncClientAsyncMethodCallbacks"
 
     Private Sub InitCallback(ByVal ar As IAsyncResult)
-        m_isLyncInit = True
-        m_lyncClient.EndInitialize(ar)
+        Try
+            m_lyncClient.EndInitialize(ar)
+            m_isLyncInit = True
+        Catch ex As Exception
+            Dim connEx As New ConnectionFailedEventArgs()
+
+            connEx.ErrorMessage = ex.Message
+            connEx.ErrorException = ex
+
+            OnConnectionFailed(connEx)
+        End Try
     End Sub
 
     Private Sub SignOutCallback(ByVal ar As IAsyncResult)
@@ -214,7 +226,16 @@ Public Class LyncConnectionHelper
     End Sub
 
     Private Sub SignInCallback(ByVal ar As IAsyncResult)
-        m_lyncClient.EndSignIn(ar)
+        Try
+            m_lyncClient.EndSignIn(ar)
+        Catch ex As Exception
+            Dim connEx As New ConnectionFailedEventArgs()
+
+            connEx.ErrorMessage = ex.Message
+            connEx.ErrorException = ex
+
+            OnConnectionFailed(connEx)
+        End Try
     End Sub
 
     Private Sub ShutdownCallback(ByVal ar2 As IAsyncResult)
