@@ -104,13 +104,14 @@ Partial Public Class LyncContactsHelper
         End If
 
         Try
+            Me.HasFound = False
             Me.WriteToLogFile("Searching for self contact '" & SearchName & "'")
             ' -1 marks the "none" address book and selects the overload that takes no provider.
             ' Any other value uses the overload with search fields and a result limit of 100.
             If SearchProvider = -1 Then
                 result = m_lyncClient.ContactManager.BeginSearch(SearchName, AddressOf SearchSingularResultsCallback, SearchName)
             Else
-                result = m_lyncClient.ContactManager.BeginSearch(SearchName, Microsoft.Lync.Model.SearchProviders.Directory, SearchFields.DisplayName, SearchOptions.Default, 100, AddressOf SearchSingularResultsCallback, SearchName)
+                result = m_lyncClient.ContactManager.BeginSearch(SearchName, SearchProvider, SearchFields.DisplayName, SearchOptions.Default, 100, AddressOf SearchSingularResultsCallback, SearchName)
             End If
             result.AsyncWaitHandle.WaitOne()
 
@@ -206,7 +207,7 @@ Partial Public Class LyncContactsHelper
             If SearchProvider = -1 Then
                 result = m_lyncClient.ContactManager.BeginSearch(SearchName, AddressOf SearchResultsCallback, SearchName)
             Else
-                result = m_lyncClient.ContactManager.BeginSearch(SearchName, Microsoft.Lync.Model.SearchProviders.Directory, SearchFields.DisplayName, SearchOptions.Default, 300, AddressOf SearchResultsCallback, SearchName)
+                result = m_lyncClient.ContactManager.BeginSearch(SearchName, SearchProvider, SearchFields.DisplayName, SearchOptions.Default, 300, AddressOf SearchResultsCallback, SearchName)
             End If
             result.AsyncWaitHandle.WaitOne()
         Catch era As TimeoutException
@@ -240,10 +241,10 @@ Partial Public Class LyncContactsHelper
                 Me.HasFound = True
                 Return
             End If
-            ' The letter in this message comes from indexChar, the current position of the
-            ' SearchForAllContacts loop, and not from searchName. The word "contact" is used only
-            ' when there is exactly one result, e.g. "Found 1 contact with 'A'".
-            Me.WriteToLogFile("Found " & (foundResults.AllResults.Count).ToString & IIf(foundResults.AllResults.Count > 0 And foundResults.AllResults.Count = 1, " contact ", " contacts ") & "with '" & LyncContactsHelper.Alphabet(Me.indexChar).ToString & "'")
+            ' The text in this message comes from searchName, the text that was searched for. The
+            ' word "contact" is used only when there is exactly one result, e.g. "Found 1 contact
+            ' with 'A'".
+            Me.WriteToLogFile("Found " & (foundResults.AllResults.Count).ToString & IIf(foundResults.AllResults.Count > 0 And foundResults.AllResults.Count = 1, " contact ", " contacts ") & "with '" & searchName & "'")
             For Each result In foundResults.AllResults
                 If TypeOf result.Result Is Contact Then
                     Dim personContact As Contact = TryCast(result.Result, Contact)
