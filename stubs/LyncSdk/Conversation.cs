@@ -9,7 +9,7 @@ namespace Microsoft.Lync.Model.Conversation
 {
     public enum ModalityTypes { None = 0, InstantMessage = 1, AudioVideo = 2, ContentSharing = 16 }
     public enum ModalityState { Invalid, Disconnected, Connecting, Notified, Joining, Connected, Suspended, Disconnecting }
-    public enum ModalityAction { Connect, Disconnect, RejectInvitation, SendInstantMessage, Accept }
+    public enum ModalityAction { Connect, Disconnect, RejectInvitation, SendInstantMessage, Accept, CreateShareableNativeFileOnlyContent }
     public enum InstantMessageContentType { PlainText, Html, RichText, Gif, Ink }
     public enum ConversationState { Inactive, Active, Parked, Terminated }
     public enum ConversationAction { AddParticipant, RemoveParticipant, End }

@@ -23,6 +23,8 @@ Public Class LyncConversationHelper
     Private m_Filename As String
     Private m_Path As String
     Private m_HasAttachment As Boolean
+    Private m_AttachmentFile As String
+    Private m_MessageSent As Boolean
 
     Private m_IsCSMActive As Boolean
     Private m_ErrorMessage As String
@@ -46,28 +48,34 @@ Public Class LyncConversationHelper
             m_Participant = Participant
             m_Message = MessageText
             m_IsCSMActive = False
+            m_MessageSent = False
             m_ConversationMngr = Client.ConversationManager
 
             'Create the file to transmit
             Me.HasAttachment = False
             If AttachmentBytes IsNot Nothing Then
                 Me.HasAttachment = True
-                ' With And, both sides are evaluated, so a Nothing Path or Filename throws here.
+                ' A Nothing or empty Path or Filename takes the fallback branch.
                 ' Path and Filename are joined without a separator, so Path must already end with
                 ' one.
-                If Path.Length > 0 And Filename.Length > 0 Then
-                    IO.File.WriteAllBytes(Path & Filename, AttachmentBytes)
+                If Not String.IsNullOrEmpty(Path) AndAlso Not String.IsNullOrEmpty(Filename) Then
+                    m_AttachmentFile = Path & Filename
+                    IO.File.WriteAllBytes(m_AttachmentFile, AttachmentBytes)
                 Else
                     ' The fallback name has the form yyyyMMdd_HHmmss.bin in UTC, so two calls
                     ' within the same second write the same file. WriteAllBytes does not create
                     ' folders, so Email2DB\Temp must already exist.
-                    IO.File.WriteAllBytes(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Email2DB\Temp\" & Format(DateTime.UtcNow, "yyyyMMdd_HHmmss") & ".bin", AttachmentBytes)
+                    m_AttachmentFile = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Email2DB\Temp\" & Format(DateTime.UtcNow, "yyyyMMdd_HHmmss") & ".bin"
+                    IO.File.WriteAllBytes(m_AttachmentFile, AttachmentBytes)
                 End If
             End If
 
             ' The handlers are attached before AddConversation so the added event for the new
             ' conversation reaches ConversationEngine_ConversationAdded. That handler ignores
             ' every conversation other than m_Conversation.
+            RemoveHandler m_lyncClient.StateChanged, AddressOf ConversationEngine_ClientStateChanged
+            RemoveHandler m_ConversationMngr.ConversationAdded, AddressOf ConversationEngine_ConversationAdded
+            RemoveHandler m_ConversationMngr.ConversationRemoved, AddressOf ConversationEngine_ConversationRemoved
             AddHandler m_lyncClient.StateChanged, AddressOf ConversationEngine_ClientStateChanged
             AddHandler m_ConversationMngr.ConversationAdded, AddressOf ConversationEngine_ConversationAdded
             AddHandler m_ConversationMngr.ConversationRemoved, AddressOf ConversationEngine_ConversationRemoved
@@ -248,7 +256,7 @@ Public Class LyncConversationHelper
     Private Sub UploadAFile()
         Dim NewGuid As Guid = Guid.NewGuid
         Dim FileDisplayTitle As String = m_Filename & "_" & NewGuid.ToString
-        Dim SpecifiedFilePath As String = m_Path & "\" & m_Filename
+        Dim SpecifiedFilePath As String = m_AttachmentFile
 
         If m_Conversation Is Nothing Then
             Exit Sub
@@ -257,7 +265,7 @@ Public Class LyncConversationHelper
         ' This Try covers only the Begin call. Exceptions from EndCreateContentFromFile or Upload
         ' happen later inside the lambda and are not reported through ConversationFailed.
         Try
-            If CType(m_Conversation.Modalities(Microsoft.Lync.Model.Conversation.ModalityTypes.ContentSharing), Microsoft.Lync.Model.Conversation.Sharing.ContentSharingModality).CanInvoke(Microsoft.Lync.Model.Conversation.ModalityAction.RejectInvitation) = True Then
+            If CType(m_Conversation.Modalities(Microsoft.Lync.Model.Conversation.ModalityTypes.ContentSharing), Microsoft.Lync.Model.Conversation.Sharing.ContentSharingModality).CanInvoke(Microsoft.Lync.Model.Conversation.ModalityAction.CreateShareableNativeFileOnlyContent) = True Then
                 m_ContentSharingModality = m_Conversation.Modalities(Microsoft.Lync.Model.Conversation.ModalityTypes.ContentSharing)
                 m_ContentSharingModality.BeginCreateContentFromFile(Microsoft.Lync.Model.Conversation.Sharing.ShareableContentType.NativeFile, FileDisplayTitle, SpecifiedFilePath, True,
                                                                     Sub(ar As IAsyncResult)
@@ -316,10 +324,10 @@ Public Class LyncConversationHelper
 
     Private Sub ConversationEngine_ClientStateChanged(source As Object, args As Microsoft.Lync.Model.ClientStateChangedEventArgs)
         Try
-            ' After sign-in this reconnects content sharing if the modality allows it.
-            ' m_Conversation being Nothing at that point throws and is reported below. Exceptions
-            ' from EndConnect inside the lambda are not caught here.
-            If args.NewState = Microsoft.Lync.Model.ClientState.SignedIn Then
+            ' After sign-in this reconnects content sharing if the modality allows it. Nothing is
+            ' done while m_Conversation is Nothing. Exceptions from EndConnect inside the lambda
+            ' are not caught here.
+            If args.NewState = Microsoft.Lync.Model.ClientState.SignedIn AndAlso m_Conversation IsNot Nothing Then
                 If m_Conversation.Modalities(Microsoft.Lync.Model.Conversation.ModalityTypes.ContentSharing).CanInvoke(Microsoft.Lync.Model.Conversation.ModalityAction.Connect) Then
                     CType(m_Conversation.Modalities(Microsoft.Lync.Model.Conversation.ModalityTypes.ContentSharing), Microsoft.Lync.Model.Conversation.Sharing.ContentSharingModality).BeginConnect(Sub(ar As IAsyncResult)
                                                                                                                                                                                           CType(m_Conversation.Modalities(Microsoft.Lync.Model.Conversation.ModalityTypes.ContentSharing), Microsoft.Lync.Model.Conversation.Sharing.ContentSharingModality).EndConnect(ar)
@@ -424,16 +432,17 @@ Public Class LyncConversationHelper
             AddHandler args.Participant.Modalities(Microsoft.Lync.Model.Conversation.ModalityTypes.ContentSharing).ModalityStateChanged, AddressOf ConversationEngine_ParticipantModalityStateChanged
 
             ' This runs for every participant added to the conversation. The local user is skipped
-            ' so it does not trigger the message. Each other participant sends m_Message once, so
-            ' two recipients send it twice, and each send leads to an upload attempt in
+            ' so it does not trigger the message. m_Message is sent once per conversation, for the
+            ' first other participant, and that send leads to an upload attempt in
             ' SendMessageCallback.
-            If Not args.Participant.IsSelf Then
+            If Not args.Participant.IsSelf AndAlso Not m_MessageSent Then
                 Dim im As Microsoft.Lync.Model.Conversation.Conversation = CType(source, Microsoft.Lync.Model.Conversation.Conversation)
 
 
                 ' The message is sent only when the conversation has an instant-message modality.
                 ' If it has none, nothing is sent and no failure is reported.
                 If im.Modalities.ContainsKey(Microsoft.Lync.Model.Conversation.ModalityTypes.InstantMessage) Then
+                    m_MessageSent = True
                     SendIM(m_Message)
                 End If
             End If
@@ -508,9 +517,12 @@ Public Class LyncConversationHelper
     Private Sub SendMessageCallback(ar As IAsyncResult)
         If ar.IsCompleted = True Then
             Try
-                ' The upload starts before EndSendMessage. A send failure rethrows from
-                ' EndSendMessage and is reported here, after the upload has already been started.
-                UploadAFile()
+                ' With an attachment, the upload starts before EndSendMessage. A send failure
+                ' rethrows from EndSendMessage and is reported here, after the upload has already
+                ' been started.
+                If Me.HasAttachment Then
+                    UploadAFile()
+                End If
                 CType(m_Conversation.Modalities(Microsoft.Lync.Model.Conversation.ModalityTypes.InstantMessage), Microsoft.Lync.Model.Conversation.InstantMessageModality).EndSendMessage(ar)
             Catch LyncEx As Microsoft.Lync.Model.LyncClientException
                 Dim args As New ConversationFailedEventArgs
@@ -595,6 +607,11 @@ Public Class LyncConversationHelper
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
+            If disposing AndAlso m_lyncClient IsNot Nothing Then
+                RemoveHandler m_lyncClient.StateChanged, AddressOf ConversationEngine_ClientStateChanged
+                RemoveHandler m_lyncClient.ConversationManager.ConversationAdded, AddressOf ConversationEngine_ConversationAdded
+                RemoveHandler m_lyncClient.ConversationManager.ConversationRemoved, AddressOf ConversationEngine_ConversationRemoved
+            End If
         End If
         disposedValue = True
     End Sub
