@@ -194,8 +194,7 @@ Public Class ContactItem
         End Get
         Set(ByVal value As Microsoft.Lync.Model.Contact)
             Me.m_Contact = value
-            ' Raises "Contacts", so listeners must match that name rather than "Contact".
-            OnPropertyChanged("Contacts")
+            OnPropertyChanged("Contact")
         End Set
     End Property
 
@@ -839,11 +838,12 @@ Public Class ContactItem
 
     ''' <summary>
     ''' This is a shallow copy. Contact, Photo, both streams and every list are shared with the
-    ''' original. The PropertyChanged delegate field is copied too, so the original's listeners also
-    ''' receive the clone's events, with the clone as sender.
+    ''' original. The clone starts with no PropertyChanged listeners of its own.
     ''' </summary>
     Public Function Clone() As ContactItem
-        Return DirectCast(Me.MemberwiseClone, ContactItem)
+        Dim c As ContactItem = DirectCast(Me.MemberwiseClone, ContactItem)
+        c.PropertyChangedEvent = Nothing
+        Return c
     End Function
 
 End Class
