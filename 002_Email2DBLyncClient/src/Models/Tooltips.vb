@@ -407,9 +407,9 @@ Public Class Tooltips
         ' language.ToUpper runs outside the Try. A Nothing language therefore throws out of the
         ' constructor instead of showing the warning below.
         Dim strLanguageFile As String = strPath & "\" & (language.ToUpper & ".DCT")
+        Dim objReader As StreamReader = Nothing
+        Dim objReaderStream As FileStream = Nothing
         Try
-            Dim objReader As StreamReader
-            Dim objReaderStream As FileStream
             Dim strCurrentLine As String
             Dim strSplitLine() As String
 
@@ -446,6 +446,9 @@ Public Class Tooltips
             ' This only warns. The defaults are not loaded, so objDict keeps whatever was added
             ' before the failure.
             MessageBox.Show("Unable to load language file '" & (language.ToUpper & ".DCT") & "'", "Load Dictionary Error", MessageBoxButton.OK, MessageBoxImage.Warning)
+        Finally
+            If objReader IsNot Nothing Then objReader.Close()
+            If objReaderStream IsNot Nothing Then objReaderStream.Close()
         End Try
     End Sub
 
@@ -471,7 +474,7 @@ Public Class Tooltips
         objDict.Add("TipText_MainSettings_Email2DBTrigger".ToUpper, "Enter or select from the dropdown list, a valid Email2DB trigger to use with this Email2DB Lync Client.")
         objDict.Add("TipText_MainSettings_GlobalFromEmailAddress".ToUpper, "Enter the email address to be used by the Email2DB trigger for this Email2DB Lync Client. Leave this blank to use the email address of the user that changed status.")
         objDict.Add("TipText_MainSettings_ReportEmailAddress".ToUpper, "Enter the email address to be used for recognising trigger entries within Email2DB from this Email2DB Lync Client. Leave this blank to use the logged in user's email address.")
-        objDict.Add("TipText_MainSettings_MessagePollingInteval".ToUpper, "Enter the email address to be used for recognising trigger entries within Email2DB from this Email2DB Lync Client. Leave this blank to use the logged in user's email address.")
+        objDict.Add("TipText_MainSettings_MessagePollingInteval".ToUpper, "Enter the interval at which this Email2DB Lync Client checks Email2DB for messages ready to process.")
         objDict.Add("TipText_MainSettings_TabUM".ToUpper, "Settings to configure the 'User Monitoring' for this Email2DB Lync Client. This will detect user status changes on your 'Microsoft Lync Domain'")
         objDict.Add("TipText_MainSettings_TabMP".ToUpper, "Settings to configure the 'Email2DB Lync Message Processing' for this Email2DB Lync Client. This will detect messages ready to process and convert into a 'Microsoft Lync' Instant Message")
         objDict.Add("TipText_MainSettings_CheckboxSavePass".ToUpper, "Check this box to save your Lync Password for this Email2DB Lync Client.")
@@ -556,8 +559,8 @@ Public Class Tooltips
                     Case "-dumpdct"
                         ' Any failure ends the scan silently, with no message. That includes a
                         ' Nothing dictionary left by an empty language file.
+                        Dim objWriter As StreamWriter = Nothing
                         Try
-                            Dim objWriter As StreamWriter
 
                             'Check the path
                             If Not Directory.Exists(strPath) Then Directory.CreateDirectory(strPath)
@@ -593,6 +596,8 @@ Public Class Tooltips
                         Catch ex As Exception
                             'Unable To Write The DCT File
                             Exit For
+                        Finally
+                            If objWriter IsNot Nothing Then objWriter.Close()
                         End Try
                 End Select
             Next
