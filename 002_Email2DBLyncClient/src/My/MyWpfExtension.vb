@@ -102,7 +102,11 @@ Namespace My
                     ' own My.Windows property the instance is still Nothing and the check above
                     ' throws instead of recursing without end.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If
