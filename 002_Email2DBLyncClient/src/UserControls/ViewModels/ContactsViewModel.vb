@@ -357,14 +357,14 @@ Namespace UserControls.ViewModels
             SelfContact = PopulateContactItemWithSelfContact(LocalClient.Self.Contact)
             ' Each caption uses the Tooltips text when present and non-empty, and built-in English
             ' text otherwise.
-            SetStatusText(If(Tooltips Is Nothing Or Tooltips.Caption_Label_FindingYour Is Nothing Or Tooltips.Caption_Label_FindingYour = String.Empty, "Finding Your Contact Details - Please wait...", Tooltips.Caption_Label_FindingYour))
+            SetStatusText(If(Tooltips Is Nothing OrElse Tooltips.Caption_Label_FindingYour Is Nothing OrElse Tooltips.Caption_Label_FindingYour = String.Empty, "Finding Your Contact Details - Please wait...", Tooltips.Caption_Label_FindingYour))
             WriteToLogFile("Get contact details for '" & SelfContact.DisplayName & "'")
             ContactSearch.SearchForASingularPerson(SelfContact.DisplayName, "gal")
             WriteToLogFile("Got self contact details, trigger the availability changes")
             ' SingleContact is read straight after the search call. The call is therefore expected
             ' to have filled it by the time it returns.
             TriggerSelfAvailabilityChange(ContactSearch.SingleContact, SelfContact)
-            SetStatusText(If(Tooltips Is Nothing Or Tooltips.Caption_Label_FoundYour Is Nothing Or Tooltips.Caption_Label_FoundYour = String.Empty, "Found Your Contact Details", Tooltips.Caption_Label_FoundYour))
+            SetStatusText(If(Tooltips Is Nothing OrElse Tooltips.Caption_Label_FoundYour Is Nothing OrElse Tooltips.Caption_Label_FoundYour = String.Empty, "Found Your Contact Details", Tooltips.Caption_Label_FoundYour))
 
             If Application.Current.Dispatcher.CheckAccess Then
                 Mouse.OverrideCursor = Nothing
@@ -520,7 +520,7 @@ Namespace UserControls.ViewModels
             Try
                 '"Trigger an availability change"
                 LocalClient.Self.BeginPublishContactInformation(publishedStates, AddressOf PublicationCallback, asyncState)
-                SetStatusText(If(Tooltips Is Nothing Or Tooltips.TipText_Message_MonitorTestText Is Nothing Or Tooltips.TipText_Message_MonitorTestText = String.Empty, "Testing 'Monitoring' for the current settings", Tooltips.TipText_Message_MonitorTestText) & " ... ")
+                SetStatusText(If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_MonitorTestText Is Nothing OrElse Tooltips.TipText_Message_MonitorTestText = String.Empty, "Testing 'Monitoring' for the current settings", Tooltips.TipText_Message_MonitorTestText) & " ... ")
                 ' set the caliburn observable object first...
                 ' The raise the command requery evvent
                 IsBusy = True
@@ -609,7 +609,7 @@ Namespace UserControls.ViewModels
                 AddHandler PollTimer.Tick, AddressOf PollTimer_Tick
                 IsBusy = True
                 CommandManager.InvalidateRequerySuggested()
-                SetStatusText(If(Tooltips Is Nothing Or Tooltips.TipText_Message_MessageTestText1 Is Nothing Or Tooltips.TipText_Message_MessageTestText1 = String.Empty, "Testing 'Message Processing' for the current settings. A 'Lync' message should appear after", Tooltips.TipText_Message_MessageTestText1) & " " & PollInterval.ToString & " " & If(Tooltips Is Nothing Or Tooltips.TipText_Message_MessageTestText2 Is Nothing Or Tooltips.TipText_Message_MessageTestText2 = String.Empty, "seconds", Tooltips.TipText_Message_MessageTestText2) & " ...")
+                SetStatusText(If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_MessageTestText1 Is Nothing OrElse Tooltips.TipText_Message_MessageTestText1 = String.Empty, "Testing 'Message Processing' for the current settings. A 'Lync' message should appear after", Tooltips.TipText_Message_MessageTestText1) & " " & PollInterval.ToString & " " & If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_MessageTestText2 Is Nothing OrElse Tooltips.TipText_Message_MessageTestText2 = String.Empty, "seconds", Tooltips.TipText_Message_MessageTestText2) & " ...")
                 If Application.Current.Dispatcher.CheckAccess Then
                     Mouse.OverrideCursor = Cursors.Wait
                 Else
@@ -680,13 +680,13 @@ Namespace UserControls.ViewModels
                     Dim logfileStream As New FileStream(lyncClientLogFilespec, FileMode.Append, FileAccess.Write)
                     Dim logfileWriter As New StreamWriter(logfileStream)
 
-                    logfileWriter.WriteLine(DateTime.UtcNow.ToString("dd/mm/yyyy HH:mm:ss - ") & errString)
+                    logfileWriter.WriteLine(DateTime.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
                     logfileWriter.Flush()
                     logfileWriter.Close()
                     logfileStream.Close()
                 Else
                     Dim createLogfile As New StreamWriter(lyncClientLogFilespec)
-                    createLogfile.WriteLine(DateTime.UtcNow.ToString("dd/mm/yyyy HH:mm:ss - ") & errString)
+                    createLogfile.WriteLine(DateTime.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
                     createLogfile.Flush()
                     createLogfile.Close()
                 End If
@@ -714,6 +714,7 @@ Namespace UserControls.ViewModels
                 If Not Directory.Exists(AttachDir) Then
                     Directory.CreateDirectory(AttachDir)
                 End If
+                If attatchmentStream Is Nothing Then Return String.Empty
                 ' check whether the source image file exists
                 If File.Exists(fileToSaveTo) Then
                     ' set to normal attributes
@@ -906,7 +907,7 @@ Namespace UserControls.ViewModels
                         Return "Offline"
                     Case Lync.ContactAvailability.Away, Lync.ContactAvailability.TemporarilyAway
                         Return "Away"
-                    Case Lync.ContactAvailability.Busy, Lync.ContactAvailability.BusyIdle, Lync.ContactAvailability.DoNotDisturb
+                    Case Lync.ContactAvailability.Busy, Lync.ContactAvailability.BusyIdle
                         Return "Busy"
                     Case Lync.ContactAvailability.DoNotDisturb
                         Return "DND!"
@@ -949,7 +950,7 @@ Namespace UserControls.ViewModels
                 For Each contact As Lync.Contact In Contacts
                     Dim c As New ContactItem
                     c = LocateContactItemForUpdate(contact, False)
-                    If ContactToExclude <> "" And ContactToExclude.Contains(c.DisplayName) Then
+                    If ContactToExclude <> "" And ContactToExclude.Contains(If(c.DisplayName, String.Empty)) Then
                         ' skip this contact as we are excluding it
                     Else
                         c.Index = counter
@@ -1124,6 +1125,7 @@ Namespace UserControls.ViewModels
                                     ' Refreshes the item from Lync so LastActivity and Activity
                                     ' hold the previous and new state for the report.
                                     contact = LocateContactItemForUpdate(lyncContact, True)
+                                    If contact IsNot Nothing Then SelfContact = contact
 
                                     ' GlobalFromEmailAddress overrides the sender. Otherwise the
                                     ' sender is the contact's own name and primary e-mail.
@@ -1230,12 +1232,12 @@ Namespace UserControls.ViewModels
                                     ' Compose the date string in the old style
                                     EmailObj.AddHeaderField("X-StatusChangedTime", dateStr.ToString("s") & " " & dateStr.ToString("zzz"))
 
-                                    Dim Tip1 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_MessageFrom Is Nothing Or Tooltips.TipText_Message_MessageFrom = String.Empty, "Message from", Tooltips.TipText_Message_MessageFrom)
-                                    Dim Tip2 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_TheUser Is Nothing Or Tooltips.TipText_Message_TheUser = String.Empty, "The user", Tooltips.TipText_Message_TheUser)
-                                    Dim Tip3 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_From Is Nothing Or Tooltips.TipText_Message_From = String.Empty, "From", Tooltips.TipText_Message_From)
-                                    Dim Tip4 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_To Is Nothing Or Tooltips.TipText_Message_To = String.Empty, "To", Tooltips.TipText_Message_To)
-                                    Dim Tip5 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_At Is Nothing Or Tooltips.TipText_Message_At = String.Empty, "At", Tooltips.TipText_Message_At)
-                                    Dim Tip6 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_ChangedTheirStatus Is Nothing Or Tooltips.TipText_Message_ChangedTheirStatus = String.Empty, "changed their status", Tooltips.TipText_Message_ChangedTheirStatus)
+                                    Dim Tip1 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_MessageFrom Is Nothing OrElse Tooltips.TipText_Message_MessageFrom = String.Empty, "Message from", Tooltips.TipText_Message_MessageFrom)
+                                    Dim Tip2 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_TheUser Is Nothing OrElse Tooltips.TipText_Message_TheUser = String.Empty, "The user", Tooltips.TipText_Message_TheUser)
+                                    Dim Tip3 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_From Is Nothing OrElse Tooltips.TipText_Message_From = String.Empty, "From", Tooltips.TipText_Message_From)
+                                    Dim Tip4 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_To Is Nothing OrElse Tooltips.TipText_Message_To = String.Empty, "To", Tooltips.TipText_Message_To)
+                                    Dim Tip5 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_At Is Nothing OrElse Tooltips.TipText_Message_At = String.Empty, "At", Tooltips.TipText_Message_At)
+                                    Dim Tip6 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_ChangedTheirStatus Is Nothing OrElse Tooltips.TipText_Message_ChangedTheirStatus = String.Empty, "changed their status", Tooltips.TipText_Message_ChangedTheirStatus)
                                     EmailObj.AddPlainTextAlternativeBody(Tip1 & " Email2DB Lync Client ... " & vbCrLf & vbCrLf & Tip2 & " " & contact.DisplayName & " " & Tip6 & " - " & vbCrLf & vbCrLf &
                                                                          Tip3 & " '" & contact.LastActivity & "'" & vbCrLf &
                                                                         Tip4 & " '" & contact.Activity & "'" & vbCrLf & Tip5 & " " & dateStr.ToString("s") & " " & dateStr.ToString("zzz"))
@@ -1379,12 +1381,12 @@ Namespace UserControls.ViewModels
                                     dateStr = New DateTimeOffset(DateTime.Now, TimeZoneInfo.Local.GetUtcOffset(DateTime.Now))
                                     ' Compose the date string in the old style
                                     EmailObj.AddHeaderField("X-StatusChangedTime", dateStr.ToString("s") & " " & dateStr.ToString("zzz"))
-                                    Dim Tip1 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_MessageFrom Is Nothing Or Tooltips.TipText_Message_MessageFrom = String.Empty, "Message from", Tooltips.TipText_Message_MessageFrom)
-                                    Dim Tip2 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_TheUser Is Nothing Or Tooltips.TipText_Message_TheUser = String.Empty, "The user", Tooltips.TipText_Message_TheUser)
-                                    Dim Tip3 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_From Is Nothing Or Tooltips.TipText_Message_From = String.Empty, "From", Tooltips.TipText_Message_From)
-                                    Dim Tip4 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_To Is Nothing Or Tooltips.TipText_Message_To = String.Empty, "To", Tooltips.TipText_Message_To)
-                                    Dim Tip5 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_At Is Nothing Or Tooltips.TipText_Message_At = String.Empty, "At", Tooltips.TipText_Message_At)
-                                    Dim Tip6 = If(Tooltips Is Nothing Or Tooltips.TipText_Message_ChangedTheirStatus Is Nothing Or Tooltips.TipText_Message_ChangedTheirStatus = String.Empty, "changed their status", Tooltips.TipText_Message_ChangedTheirStatus)
+                                    Dim Tip1 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_MessageFrom Is Nothing OrElse Tooltips.TipText_Message_MessageFrom = String.Empty, "Message from", Tooltips.TipText_Message_MessageFrom)
+                                    Dim Tip2 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_TheUser Is Nothing OrElse Tooltips.TipText_Message_TheUser = String.Empty, "The user", Tooltips.TipText_Message_TheUser)
+                                    Dim Tip3 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_From Is Nothing OrElse Tooltips.TipText_Message_From = String.Empty, "From", Tooltips.TipText_Message_From)
+                                    Dim Tip4 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_To Is Nothing OrElse Tooltips.TipText_Message_To = String.Empty, "To", Tooltips.TipText_Message_To)
+                                    Dim Tip5 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_At Is Nothing OrElse Tooltips.TipText_Message_At = String.Empty, "At", Tooltips.TipText_Message_At)
+                                    Dim Tip6 = If(Tooltips Is Nothing OrElse Tooltips.TipText_Message_ChangedTheirStatus Is Nothing OrElse Tooltips.TipText_Message_ChangedTheirStatus = String.Empty, "changed their status", Tooltips.TipText_Message_ChangedTheirStatus)
                                     EmailObj.AddPlainTextAlternativeBody(Tip1 & " Email2DB Lync Client ... " & vbCrLf & vbCrLf & Tip2 & " " & contact.DisplayName & " " & Tip6 & " - " & vbCrLf & vbCrLf &
                                                                          Tip3 & " '" & contact.LastActivity & "'" & vbCrLf &
                                                                         Tip4 & " '" & contact.Activity & "'" & vbCrLf & Tip5 & " " & dateStr.ToString("s") & " " & dateStr.ToString("zzz"))
@@ -1439,7 +1441,7 @@ Namespace UserControls.ViewModels
                 End If
 
                 IsBusy = True
-                SetStatusText(If(Tooltips Is Nothing Or Tooltips.Caption_Label_FindingContacts Is Nothing Or Tooltips.Caption_Label_FindingContacts = String.Empty, "Finding Contacts - Please wait...", Tooltips.Caption_Label_FindingContacts))
+                SetStatusText(If(Tooltips Is Nothing OrElse Tooltips.Caption_Label_FindingContacts Is Nothing OrElse Tooltips.Caption_Label_FindingContacts = String.Empty, "Finding Contacts - Please wait...", Tooltips.Caption_Label_FindingContacts))
                 DoContactsSearch()
 
                 ' Picks up a CancelAsync raised by Search_SearchException during the search, so
@@ -1464,11 +1466,19 @@ Namespace UserControls.ViewModels
         Private Sub LyncBgWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
             Try
                 WriteToLogFile("All contacts found.")
-                ' A cancelled run, for example after a search failure, empties UserContacts and
-                ' returns before the cursor and IsBusy are reset.
+                ' A cancelled run, for example after a search failure, empties UserContacts,
+                ' resets the cursor, IsBusy and SuppressEvents, and returns.
                 If e.Cancelled = True Then
                     SetStatusText("")
                     UserContacts.Clear()
+                    SuppressEvents = False
+                    If Application.Current.Dispatcher.CheckAccess Then
+                        Mouse.OverrideCursor = Nothing
+                    Else
+                        Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, New System.Action(Sub() Mouse.OverrideCursor = Nothing))
+                    End If
+                    IsBusy = False
+                    CommandManager.InvalidateRequerySuggested()
                     Exit Sub
                 Else
                     If LyncBgWorker.WorkerSupportsCancellation Then
@@ -1496,7 +1506,7 @@ Namespace UserControls.ViewModels
                     ' snapshot exist. The change handlers look contacts up in the first and
                     ' compare activities against the second.
                     SuppressEvents = False
-                    SetStatusText(If(Tooltips Is Nothing Or Tooltips.Caption_Label_Found Is Nothing Or Tooltips.Caption_Label_Found = String.Empty, "Found", Tooltips.Caption_Label_Found) & " " & ContactSearch.Contacts.Count - 1.ToString & If(Tooltips Is Nothing Or Tooltips.Caption_Label_Contacts Is Nothing Or Tooltips.Caption_Label_Contacts = String.Empty, "Found", Tooltips.Caption_Label_Contacts))
+                    SetStatusText(If(Tooltips Is Nothing OrElse Tooltips.Caption_Label_Found Is Nothing OrElse Tooltips.Caption_Label_Found = String.Empty, "Found", Tooltips.Caption_Label_Found) & " " & ContactSearch.Contacts.Count - 1.ToString & " " & If(Tooltips Is Nothing OrElse Tooltips.Caption_Label_Contacts Is Nothing OrElse Tooltips.Caption_Label_Contacts = String.Empty, "Contacts", Tooltips.Caption_Label_Contacts))
                     ' set current availability
                     If Not Conversation Is Nothing Then
                         ' build a list of contacts
@@ -1525,7 +1535,7 @@ Namespace UserControls.ViewModels
         End Sub
         Private Sub LyncBgWorker_ProgressChanged(sender As Object, e As ProgressChangedEventArgs)
             Try
-                SetStatusText(If(Tooltips Is Nothing Or Tooltips.Caption_Label_FindingContacts Is Nothing Or Tooltips.Caption_Label_FindingContacts = String.Empty, "Finding Contacts - Please wait...", Tooltips.Caption_Label_FindingContacts))
+                SetStatusText(If(Tooltips Is Nothing OrElse Tooltips.Caption_Label_FindingContacts Is Nothing OrElse Tooltips.Caption_Label_FindingContacts = String.Empty, "Finding Contacts - Please wait...", Tooltips.Caption_Label_FindingContacts))
             Catch ex As Exception
                 Dim ex2 As New ErrorLogEvent With {.ErrorMessage = "The background worker 'ProgressChanged' failed due to an Exception", .ErrorNumber = 0, .ErrorSection = "ContactsViewModel.LyncBgWorker_ProgressChanged", .ExceptionDetail = Nothing}
                 m_EventAgg.Publish(ex2)
@@ -1587,14 +1597,14 @@ Namespace UserControls.ViewModels
                     If msgBody.Contains("An error occurred") OrElse msgBody.StartsWith("Error:") Then
                     ElseIf msgBody.Contains("No Messages") Then
                         ' Back-off on an idle queue. The 10th and 20th empty poll add 2x and 4x
-                        ' the seconds component (0-59) of the current interval. With PollInterval
-                        ' = 10: 10 s becomes 30 s, then 30 + 4*30 = 150 s. The interval returns to
-                        ' PollInterval on the next real message.
+                        ' the current interval. With PollInterval = 10: 10 s becomes 30 s, then
+                        ' 30 + 4*30 = 150 s. The interval returns to PollInterval on the next real
+                        ' message.
                         If PollCount = 10 Then
-                            PollTimer.Interval = PollTimer.Interval.Add(New TimeSpan(0, 0, 0, 2 * PollTimer.Interval.Seconds, 0))
+                            PollTimer.Interval = PollTimer.Interval.Add(TimeSpan.FromSeconds(2 * PollTimer.Interval.TotalSeconds))
                         End If
                         If PollCount = 20 Then
-                            PollTimer.Interval = PollTimer.Interval.Add(New TimeSpan(0, 0, 0, 4 * PollTimer.Interval.Seconds, 0))
+                            PollTimer.Interval = PollTimer.Interval.Add(TimeSpan.FromSeconds(4 * PollTimer.Interval.TotalSeconds))
                         End If
                         PollCount += 1
                         Exit Sub
@@ -1641,8 +1651,8 @@ Namespace UserControls.ViewModels
                         End If
 
                         ' A recipient containing "@" is matched against PrimaryEmail, anything
-                        ' else against DisplayName. With no display-name match FirstOrDefault
-                        ' yields Nothing, and the exception that follows lands in the Catch below.
+                        ' else against DisplayName. With no match FirstOrDefault yields Nothing
+                        ' and ObsContact stays empty.
                         If MimeFilename.Contains("@") Then
                             Dim LyncContact As ContactItem = (From c In Conversation.Contacts
                                         Where c.PrimaryEmail = MimeFilename).FirstOrDefault
@@ -1650,8 +1660,11 @@ Namespace UserControls.ViewModels
                                 ObsContact = LyncContact.DisplayName
                             End If
                         Else
-                            ObsContact = (From c In Conversation.Contacts
-                                        Where c.DisplayName = MimeFilename).FirstOrDefault.DisplayName
+                            Dim NamedContact As ContactItem = (From c In Conversation.Contacts
+                                        Where c.DisplayName = MimeFilename).FirstOrDefault
+                            If Not NamedContact Is Nothing Then
+                                ObsContact = NamedContact.DisplayName
+                            End If
                         End If
                         ' A message whose recipient is not in Conversation.Contacts opens no
                         ' conversation.
