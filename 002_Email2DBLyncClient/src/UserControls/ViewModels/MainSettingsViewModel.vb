@@ -512,12 +512,12 @@ Namespace UserControls.ViewModels
                 LyncPassword = Password
 
                 If Settings.SaveLyncPassword = True Then
-                    ' With no stored password yet, the given one is encrypted into Settings and
+                    ' With no stored password yet, the given one is copied into Settings and
                     ' then compared with itself, so it passes. It is persisted only if
                     ' SaveSettings runs afterwards.
-                    If Settings.LyncPassword.Length = 0 Then Settings.LyncPassword = objHashHelper.Encrypt(Password, Settings.LyncUsername)
+                    If Settings.LyncPassword.Length = 0 Then Settings.LyncPassword = Password
                     ' Exit Try skips the Return True and falls through to the final Return False.
-                    If Not Password = objHashHelper.Decrypt(Settings.LyncPassword, Settings.LyncUsername) Then Exit Try
+                    If Not Password = Settings.LyncPassword Then Exit Try
                 End If
 
                 Return True
