@@ -56,7 +56,7 @@ Namespace Validators
             Else
                 If Not IsNumeric(rangePropVal) Then
                     result = New ValidationResult(False, ErrMsg)
-                ElseIf Val(rangePropVal) < MinimumValue Or Val(rangePropVal) > MaximumValue Then
+                ElseIf CDbl(rangePropVal) < MinimumValue Or CDbl(rangePropVal) > MaximumValue Then
                     result = New ValidationResult(False, ErrMsg)
                 End If
             End If
