@@ -251,6 +251,7 @@ Namespace ViewModels
             ' Keeps ExitAppCommand disabled until LoadedAction has a valid server login.
             IsLoaded = False
             ' Keep a ref to the window manager service
+            m_WindowManager = windowManager
             WriteToLogFile("Email2DB Lync Client - started.")
             Try
                 ' If no loaded assembly matches, GetTypes is called on Nothing and throws into the
@@ -282,7 +283,6 @@ Namespace ViewModels
                 RaiseAndLogErrorMsg(erevent)
             End Try
 
-            m_WindowManager = windowManager
             EventAgg = evtAgg
             EventAgg.Subscribe(Me)
             WriteToLogFile("Email2DB Lync Client - window manager set.")
@@ -560,7 +560,7 @@ Namespace ViewModels
                     ' until sign-in or the timeout.
                     Do Until m_lch.ClientStatus = Microsoft.Lync.Model.ClientState.SignedIn
 
-                        If Timer() - ExitTime > 120 Then
+                        If (Timer() - ExitTime + 86400) Mod 86400 > 120 Then
                             WriteToLogFile("Lync connection timed out.")
                             Exit Do
                         End If
@@ -665,12 +665,14 @@ Namespace ViewModels
                         ' Resetting the attributes to Normal clears a read-only flag so the file
                         ' can be opened for append.
                         System.IO.File.SetAttributes(ErrLogPath, IO.FileAttributes.Normal)
-                        Dim objFsAppend As New System.IO.FileStream(ErrLogPath, IO.FileMode.Append, IO.FileAccess.Write)
-                        Dim objStreamWriterAppend As New System.IO.StreamWriter(objFsAppend)
-                        objStreamWriterAppend.WriteLine(Date.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
-                        objStreamWriterAppend.Flush()
-                        objStreamWriterAppend.Close()
-                        objFsAppend.Close()
+                        Using objFsAppend As New System.IO.FileStream(ErrLogPath, IO.FileMode.Append, IO.FileAccess.Write)
+                            Using objStreamWriterAppend As New System.IO.StreamWriter(objFsAppend)
+                                objStreamWriterAppend.WriteLine(Date.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
+                                objStreamWriterAppend.Flush()
+                                objStreamWriterAppend.Close()
+                            End Using
+                            objFsAppend.Close()
+                        End Using
                     Else
                         Dim objStreamWriter As New System.IO.StreamWriter(ErrLogPath)
                         objStreamWriter.WriteLine(Date.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
@@ -709,12 +711,14 @@ Namespace ViewModels
                     End If
                     If System.IO.File.Exists(ErrLogPath) Then
                         System.IO.File.SetAttributes(ErrLogPath, IO.FileAttributes.Normal)
-                        Dim objFsAppend As New System.IO.FileStream(ErrLogPath, IO.FileMode.Append, IO.FileAccess.Write)
-                        Dim objStreamWriterAppend As New System.IO.StreamWriter(objFsAppend)
-                        objStreamWriterAppend.WriteLine(Date.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
-                        objStreamWriterAppend.Flush()
-                        objStreamWriterAppend.Close()
-                        objFsAppend.Close()
+                        Using objFsAppend As New System.IO.FileStream(ErrLogPath, IO.FileMode.Append, IO.FileAccess.Write)
+                            Using objStreamWriterAppend As New System.IO.StreamWriter(objFsAppend)
+                                objStreamWriterAppend.WriteLine(Date.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
+                                objStreamWriterAppend.Flush()
+                                objStreamWriterAppend.Close()
+                            End Using
+                            objFsAppend.Close()
+                        End Using
                     Else
                         Dim objStreamWriter As New System.IO.StreamWriter(ErrLogPath)
                         objStreamWriter.WriteLine(Date.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
