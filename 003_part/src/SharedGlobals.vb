@@ -162,7 +162,7 @@ Public Module SharedGlobals
         If Encoding.ToLower = "base64" Then
             strResult = Convert.ToBase64String(bytHash)
         Else
-            strResult = HttpUtility.UrlEncode(bytHash)
+            strResult = ByteArrayToString(bytHash)
         End If
 
         Return strResult
@@ -1030,12 +1030,15 @@ LocalError:
                 Dim cmd As System.Data.SQLite.SQLiteCommand
 
                 conn = New System.Data.SQLite.SQLiteConnection(DBConnectionString)
-                conn.Open()
-                cmd = New System.Data.SQLite.SQLiteCommand
-                cmd.Connection = conn
-                cmd.CommandText = SQL
-                cmd.ExecuteNonQuery()
-                conn.Close()
+                Try
+                    conn.Open()
+                    cmd = New System.Data.SQLite.SQLiteCommand
+                    cmd.Connection = conn
+                    cmd.CommandText = SQL
+                    cmd.ExecuteNonQuery()
+                Finally
+                    conn.Close()
+                End Try
 
                 Return "OK"
 
@@ -1045,12 +1048,15 @@ LocalError:
                 Dim cmd As SqlCommand
 
                 conn = New SqlConnection(DBConnectionString)
-                conn.Open()
-                cmd = New SqlCommand
-                cmd.Connection = conn
-                cmd.CommandText = SQL
-                cmd.ExecuteScalar()
-                conn.Close()
+                Try
+                    conn.Open()
+                    cmd = New SqlCommand
+                    cmd.Connection = conn
+                    cmd.CommandText = SQL
+                    cmd.ExecuteScalar()
+                Finally
+                    conn.Close()
+                End Try
 
                 Return "OK"
 
@@ -1561,7 +1567,7 @@ LocalError:
                 Dim uaStr As String = Req.UserAgent.ToLower()
 
                 For i = 0 To serList.GetUpperBound(0)
-                    If uaStr.IndexOf(serList(i)) >= 0 Then
+                    If uaStr.IndexOf(serList(i).ToLower()) >= 0 Then
                         Return True
                     End If
                 Next i
