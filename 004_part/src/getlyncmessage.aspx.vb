@@ -4,6 +4,7 @@ Public Class getlyncmessage
     Private UserName As String = ""
     Private Password As String = ""
     Private ComputerName As String = ""
+    Private Shared ReadOnly OutBoxLock As New Object
 
     Protected Sub Page_PreInit(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreInit
         ' @module_name:   Page_PreInit
@@ -49,19 +50,21 @@ Public Class getlyncmessage
                 Else
                     SQL = "SELECT TOP 1 * FROM OutBox WHERE (AccountID='" & Replace(User.OrganizationID, "'", "''") & "') AND (Status=250) AND (ScheduledDate < " & SELECTNow() & ") ORDER BY RecordNo"
                 End If
-                Dim DR As DataRow = GetMessageStoreDataRow(SQL)
-                If DR Is Nothing Then
-                    Return "No Messages"
-                End If
+                SyncLock OutBoxLock
+                    Dim DR As DataRow = GetMessageStoreDataRow(SQL)
+                    If DR Is Nothing Then
+                        Return "No Messages"
+                    End If
 
-                Dim RecordNo As Integer = CInt(DR("RecordNo"))
-                If RecordNo > 0 Then
-                    'Delete it from the outbox
-                    ExecuteMessageStoreSQL("DELETE FROM Outbox WHERE RecordNo=" & RecordNo.ToString)
-                    Return CStr(DR("Mime"))
-                Else
-                    Return "No Records"
-                End If
+                    Dim RecordNo As Integer = CInt(DR("RecordNo"))
+                    If RecordNo > 0 Then
+                        'Delete it from the outbox
+                        ExecuteMessageStoreSQL("DELETE FROM Outbox WHERE RecordNo=" & RecordNo.ToString)
+                        Return CStr(DR("Mime"))
+                    Else
+                        Return "No Records"
+                    End If
+                End SyncLock
             Else
                 Return "Error:Could not init"
             End If
