@@ -15,7 +15,7 @@ Public Class upload
         Try
             If InitSettings(False) Then
                 UserName = GetQS("username")
-                Password = GetQS("password")
+                Password = If(Request.QueryString.Item("password"), "")
                 Folder = GetQS("folder")
                 ' Check. If user not valid, exit/error message.
                 Dim ThisUser As clsUser = MetaGetUser(UserName, Password)

@@ -115,6 +115,8 @@ Public Class PageTests
         Assert.Contains("<li>inorder.csv: 3 bytes</li>", Upload("username=alice&password=secret&folder=in", "order.csv"))
         Assert.Equal("ABC", File.ReadAllText(Path.Combine(Data, "Acme", "in", "order.csv")))
         Assert.Contains("Error: Access Denied", Upload("username=alice&password=wrong&folder=in", "x.csv"))
+        Exec("MetaData", "INSERT INTO Users(UserID,UserName,OrganizationID,XML) VALUES ('U2','bob',@p0,@p1)", Org, UserXml("U2", "bob", "R&D+<1>", Org, False))
+        Assert.Contains("<li>inplan.csv: 3 bytes</li>", Upload("username=bob&password=" & Uri.EscapeDataString("R&D+<1>") & "&folder=in", "plan.csv"))
         Assert.Contains("Error: Invalid file path", Upload("username=alice&password=secret", "../../escape.csv"))
         Assert.False(File.Exists(Path.Combine(Data, "..", "escape.csv")))
     End Sub
