@@ -590,6 +590,9 @@ L0:
         AddHandler d.SelectedIndexChanged, AddressOf DropDownSelected
         d.ID = "field" & fn.ToString
         cell.Controls.Add(d)
+        If Page.IsPostBack = False Then
+            d.SelectedValue = DefaultValue
+        End If
     End Sub
 
     Protected Sub InputTextChanged(ByVal sender As Object, ByVal e As EventArgs)
@@ -701,6 +704,11 @@ L0:
         lblError.Visible = True
         If lblError.Text.Length > 0 Then lblError.Text &= " "
         lblError.Text &= Text
+    End Sub
+
+    Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
+        If MetaSQLite IsNot Nothing Then MetaSQLite.Dispose()
+        If MetaSQLServer IsNot Nothing Then MetaSQLServer.Dispose()
     End Sub
 
     Protected Sub Page_PreInit(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreInit
