@@ -54,7 +54,7 @@ Public Class viewmessageattachment
                     contentType = Mid(FileName, iPos + 1).ToLower
                 End If
                 Response.Clear()
-                Response.AddHeader("Content-Disposition", "attachment; filename=" & FileName)
+                Response.AddHeader("Content-Disposition", "attachment; filename=""" & FileName & """")
                 Response.AddHeader("Content-Length", Data.Length.ToString)
                 Response.ContentType = GetMIMEType(contentType)
                 Response.BinaryWrite(Data)
@@ -73,24 +73,28 @@ Public Class viewmessageattachment
             '. Build PermissionSet. This is only needed once.
             Dim PSet As New System.Security.Permissions.RegistryPermission(System.Security.Permissions.RegistryPermissionAccess.Read, "\\HKEY_CLASSES_ROOT")
             Dim OClassesRoot As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot
-            Dim ODatabase As Microsoft.Win32.RegistryKey = OClassesRoot.OpenSubKey("MIME\Database\Content Type")
+            Using ODatabase As Microsoft.Win32.RegistryKey = OClassesRoot.OpenSubKey("MIME\Database\Content Type")
 
-            GetMIMEType = "application/octet-stream"
-            Ext = "." & Ext.ToLower
+                GetMIMEType = "application/octet-stream"
+                Ext = "." & Ext.ToLower
 
 
-            Dim RegKeyMime As Microsoft.Win32.RegistryKey
-            Dim Key As String
+                Dim RegKeyMime As Microsoft.Win32.RegistryKey
+                Dim Key As String
 
-            For Each Key In ODatabase.GetSubKeyNames
-                RegKeyMime = OClassesRoot.OpenSubKey("MIME\Database\Content Type\" & Key)
+                For Each Key In ODatabase.GetSubKeyNames
+                    RegKeyMime = OClassesRoot.OpenSubKey("MIME\Database\Content Type\" & Key)
+                    Try
+                        If LCase(RegKeyMime.GetValue("Extension")) = Ext Then
+                            GetMIMEType = Key
+                            Exit For
+                        End If
+                    Finally
+                        If RegKeyMime IsNot Nothing Then RegKeyMime.Close()
+                    End Try
 
-                If LCase(RegKeyMime.GetValue("Extension")) = Ext Then
-                    GetMIMEType = Key
-                    Exit For
-                End If
-
-            Next Key
+                Next Key
+            End Using
         Catch
             GetMIMEType = "application/octet-stream"
         End Try

@@ -66,7 +66,7 @@ Public Class ViewMessageTests
         Using C = Client()
             Dim R = C.GetAsync("viewmessageattachment.aspx?id=" & Org & Guid1 & "&n=0").Result
             Assert.Equal("a,b,c" & vbLf, R.Content.ReadAsStringAsync().Result)
-            Assert.Equal("attachment; filename=order.csv", R.Content.Headers.ContentDisposition.ToString())
+            Assert.Equal("attachment; filename=""order.csv""", R.Content.Headers.ContentDisposition.ToString())
         End Using
         Assert.Contains("No attachment in mime", Fetch("viewmessageattachment.aspx?id=" & Org & "00000000-0000-0000-0000-000000000000&n=0"))
     End Sub
