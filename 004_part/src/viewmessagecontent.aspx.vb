@@ -80,6 +80,8 @@ Public Class viewmessagecontent
                 sContents = HTMLEncode(Message.ContentPlain)
                 Response.Write(HTMLHeader() & sContents & HTMLFooter())
             Else
+                HasExternalImages()
+                Response.AddHeader("Content-Security-Policy", "sandbox allow-scripts allow-popups")
                 Response.Write(HTMLBody(Message.ContentHTML))
             End If
             System.Web.HttpContext.Current.ApplicationInstance.CompleteRequest()

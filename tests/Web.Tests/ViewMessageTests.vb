@@ -51,12 +51,14 @@ Public Class ViewMessageTests
     <Fact>
     Public Sub ViewMessageContentShowsAnHtmlBodyWithItsStyle()
         AddStored("Html", "From: bob@example.com" & vbCrLf & "Subject: Html" & vbCrLf & "MIME-Version: 1.0" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf &
-            "<html><head><title>t</title></head><body><b>Bold order</b></body></html>" & vbCrLf, MessageGuid:=Guid1)
+            "<html><head><title>t</title></head><body><b>Bold order</b><img src=""http://img.example/logo.png""></body></html>" & vbCrLf, MessageGuid:=Guid1)
         Dim B As New Browser()
         B.Open("/viewmessage.aspx?id=" & Org & Guid1)
         Dim Content As String = B.Open("/viewmessagecontent.aspx?&id=" & Guid1)
         Assert.Contains("<b>Bold order</b>", Content)
         Assert.Contains("<style type='text/css'>", Content)
+        Assert.Contains("<img src=""404.gif?src=http://img.example/logo.png"">", Content)
+        Assert.Contains("Click to Show External Images", Content)
         Assert.DoesNotContain("Bold order", New Browser().Open("/viewmessagecontent.aspx?&id=" & Guid1))
     End Sub
 
