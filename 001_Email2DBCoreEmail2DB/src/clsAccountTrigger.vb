@@ -62,9 +62,9 @@ Public Class clsAccountTrigger
     End Function 'Save
 
     Public Function EnableOnServer() As Boolean
-        ' Parent must be set before this call, because the account ID comes from it. The result is
-        ' just the outcome of the HTTP call.
+        ' Parent must be set before this call, because the account ID comes from it.
         If Core.Server.HTTPGet("enabletrigger.xml?accountid=" & Me.Parent.AccountID & "&triggerid=" & Me.TriggerID) Then
+            Enabled = True
             Return True
         Else
             Return False

@@ -82,6 +82,7 @@ Public Class ServerJobTests
         Server.GetAccountTriggers(A)
         Assert.False(A.Triggers(T.TriggerID).Enabled)
         Assert.True(A.Triggers(T.TriggerID).EnableOnServer())
+        Assert.True(A.Triggers(T.TriggerID).Enabled)
         Server.GetAccountTriggers(A)
         Assert.True(A.Triggers(T.TriggerID).Enabled)
 
