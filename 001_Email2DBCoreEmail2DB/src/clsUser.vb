@@ -183,6 +183,7 @@ Public Class clsUser
 
         If Email.Length = 0 Then Exit Sub
         Email = Replace(Email, ";", ",")
+        Email = Replace(Email, vbCrLf, ",")
         Email = Replace(Email, vbLf, ",")
 
         If Mid(Email, Len(Email), 1) = "," Then Email = Mid(Email, 1, Len(Email) - 1)
@@ -221,7 +222,7 @@ Public Class clsUser
             If EmailCount() > 0 Then
                 For i = 0 To UBound(Emails)
                     If Emails(i).Length > 0 Then
-                        If i > 0 Then thislist = thislist & vbCrLf
+                        If thislist.Length > 0 Then thislist = thislist & vbCrLf
                         thislist = thislist & Emails(i)
                     End If
                 Next
