@@ -115,7 +115,7 @@ namespace App.Caching.Responses
         public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
     }
 
-    // Splits a string at a separator; LA/Lf return the next token, Lc tells whether one is left.
+    // Splits a string at a separator; Next/NextToken return the next token, HasNext tells whether one is left.
     internal class StringSplitter
     {
         string[] tokens = new string[0];
@@ -235,7 +235,7 @@ namespace App.Caching.Responses
         public static byte[] String2Bytes(string text, string charset) { return Encode(text, charset); }
     }
 
-    // Base64 coder: sa/LM pick the direction (1 or true encodes), Lq/LP take the input, eL/Lq run it, LT/LH give the output.
+    // Base64 coder: SetEncode picks the direction (true encodes), SetInput/LoadInput take the input, Process runs it, GetOutput/GetResult give the output.
     internal class Base64Coder
     {
         internal int direction;
