@@ -162,10 +162,11 @@ Public Class AppBootstrapper
                     End Using
                 Else
                     'Create new file and write entry
-                    Dim Writer As New StreamWriter(LogFileName)
-                    Writer.WriteLine(errString)
-                    Writer.Flush()
-                    Writer.Close()
+                    Using Writer As New StreamWriter(LogFileName)
+                        Writer.WriteLine(errString)
+                        Writer.Flush()
+                        Writer.Close()
+                    End Using
                 End If
 
             Catch ex As Exception

@@ -283,8 +283,8 @@ Partial Public Class LyncContactsHelper
         Dim logFilePath As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Seldelio Software\Email2DBLyncClient"
         Dim i As Integer
         Dim logFile As String = logFilePath & "\Email2DBLyncClientErrorLog.log"
-        Dim LogFileStream As System.IO.FileStream
-        Dim LogFileWriter As System.IO.StreamWriter
+        Dim LogFileStream As System.IO.FileStream = Nothing
+        Dim LogFileWriter As System.IO.StreamWriter = Nothing
         logFileEnabled = True
 
         Dim allArgs() As String
@@ -331,6 +331,9 @@ Partial Public Class LyncContactsHelper
                 ' A failed write is not retried. The message box is shown on whichever thread
                 ' called this method.
                 MessageBox.Show("Unable to add entry to 'Email2DBLyncClientLog.log'", "Write To Log Error", MessageBoxButton.OK, MessageBoxImage.Warning)
+            Finally
+                If LogFileWriter IsNot Nothing Then LogFileWriter.Close()
+                If LogFileStream IsNot Nothing Then LogFileStream.Close()
             End Try
         End If
     End Sub
@@ -339,8 +342,8 @@ Partial Public Class LyncContactsHelper
         Dim logFilePath As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Seldelio Software\Email2DBLyncClient"
         Dim i As Integer
         Dim logFile As String = logFilePath & "\Email2DBLyncClientLog.log"
-        Dim LogFileStream As System.IO.FileStream
-        Dim LogFileWriter As System.IO.StreamWriter
+        Dim LogFileStream As System.IO.FileStream = Nothing
+        Dim LogFileWriter As System.IO.StreamWriter = Nothing
 
         Dim allArgs() As String
         allArgs = Environment.GetCommandLineArgs()
@@ -379,6 +382,9 @@ Partial Public Class LyncContactsHelper
 
             Catch ex As Exception
                 MessageBox.Show("Unable to add entry to 'Email2DBLyncClientErrorLog.log'", "Write To Error Log Error", MessageBoxButton.OK, MessageBoxImage.Warning)
+            Finally
+                If LogFileWriter IsNot Nothing Then LogFileWriter.Close()
+                If LogFileStream IsNot Nothing Then LogFileStream.Close()
             End Try
         End If
     End Sub

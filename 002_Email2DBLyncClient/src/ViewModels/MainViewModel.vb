@@ -674,10 +674,11 @@ Namespace ViewModels
                             objFsAppend.Close()
                         End Using
                     Else
-                        Dim objStreamWriter As New System.IO.StreamWriter(ErrLogPath)
-                        objStreamWriter.WriteLine(Date.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
-                        objStreamWriter.Flush()
-                        objStreamWriter.Close()
+                        Using objStreamWriter As New System.IO.StreamWriter(ErrLogPath)
+                            objStreamWriter.WriteLine(Date.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
+                            objStreamWriter.Flush()
+                            objStreamWriter.Close()
+                        End Using
                     End If
                 Catch ex As Exception
                     ' A failed write shows a message box and the entry is lost; nothing is
@@ -720,10 +721,11 @@ Namespace ViewModels
                             objFsAppend.Close()
                         End Using
                     Else
-                        Dim objStreamWriter As New System.IO.StreamWriter(ErrLogPath)
-                        objStreamWriter.WriteLine(Date.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
-                        objStreamWriter.Flush()
-                        objStreamWriter.Close()
+                        Using objStreamWriter As New System.IO.StreamWriter(ErrLogPath)
+                            objStreamWriter.WriteLine(Date.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
+                            objStreamWriter.Flush()
+                            objStreamWriter.Close()
+                        End Using
                     End If
                 Catch ex As Exception
                     Windows.MessageBox.Show("Unable to add entry to 'Email2DBLyncClientLog.log'", "Write To Log Error", Windows.MessageBoxButton.OK, Windows.MessageBoxImage.Exclamation)

@@ -677,18 +677,21 @@ Namespace UserControls.ViewModels
 
                     File.SetAttributes(lyncClientLogFilespec, FileAttributes.Normal)
 
-                    Dim logfileStream As New FileStream(lyncClientLogFilespec, FileMode.Append, FileAccess.Write)
-                    Dim logfileWriter As New StreamWriter(logfileStream)
+                    Using logfileStream As New FileStream(lyncClientLogFilespec, FileMode.Append, FileAccess.Write)
+                        Using logfileWriter As New StreamWriter(logfileStream)
 
-                    logfileWriter.WriteLine(DateTime.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
-                    logfileWriter.Flush()
-                    logfileWriter.Close()
-                    logfileStream.Close()
+                            logfileWriter.WriteLine(DateTime.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
+                            logfileWriter.Flush()
+                            logfileWriter.Close()
+                        End Using
+                        logfileStream.Close()
+                    End Using
                 Else
-                    Dim createLogfile As New StreamWriter(lyncClientLogFilespec)
-                    createLogfile.WriteLine(DateTime.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
-                    createLogfile.Flush()
-                    createLogfile.Close()
+                    Using createLogfile As New StreamWriter(lyncClientLogFilespec)
+                        createLogfile.WriteLine(DateTime.UtcNow.ToString("dd/MM/yyyy HH:mm:ss - ") & errString)
+                        createLogfile.Flush()
+                        createLogfile.Close()
+                    End Using
                 End If
             End If
         End Sub
