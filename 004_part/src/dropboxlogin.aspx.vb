@@ -16,7 +16,7 @@ Public Class dropboxlogin
         Dim XML As String = ""
 
         UserName = GetQS("username")
-        Password = GetQS("password")
+        Password = If(Request.QueryString.Item("password"), "")
 
         XML = GetSettings(UserName, Password)
         If Mid(XML, 1, 6) = "Error:" Then

@@ -12,7 +12,7 @@ Public Class getaccountsxml
     Protected Sub Page_PreInit(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreInit
         On Error Resume Next
         RequestUserName = GetQS("username")
-        Password = GetQS("password")
+        Password = If(Request.QueryString.Item("password"), "")
         Response.ContentType = "text/xml"
         Response.Write(GetAccountsXML(RequestUserName, Password))
         Response.End()
@@ -40,8 +40,8 @@ Public Class getaccountsxml
         If Request.QueryString.Keys.Count > 0 Then
             GetQS = CStr(Request.QueryString.Item(Key).ToString)
             If GetQS Is Nothing Then GetQS = ""
-            ' The password is HTML-encoded before MetaGetUser, so one containing & or < is checked
-            ' in encoded form.
+            ' Values are URL-decoded again and then HTML-encoded, so the password is read from the
+            ' query string directly.
             If GetQS.Length > 0 Then
                 GetQS = System.Web.HttpUtility.UrlDecode(GetQS)
                 GetQS = System.Web.HttpUtility.HtmlEncode(GetQS)

@@ -14,7 +14,7 @@ Public Class getfolders
         On Error Resume Next
 
         Username = GetQS("username")
-        Password = GetQS("password")
+        Password = If(Request.QueryString.Item("password"), "")
 
         Response.ContentType = "text/xml"
         Response.Write(GetFoldersXML(Username, Password))
