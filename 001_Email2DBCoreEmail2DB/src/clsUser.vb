@@ -254,7 +254,7 @@ Public Class clsUser
             If FolderID.Length > 0 Then
 
                 'Do we have individual folder access??
-                If InStr(1, FolderIDS, FolderID) > 0 Or (Me.FolderIDS.Length = 0 AndAlso Folders.Item(FolderID).OrganizationID = Me.OrganizationID) Then
+                If InStr(1, FolderIDS, FolderID) > 0 Then
                     HasAccessToFolder = True
                     Exit Function
                 End If
