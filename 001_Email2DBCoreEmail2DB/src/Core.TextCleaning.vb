@@ -613,10 +613,13 @@ Partial Public Module Core
         Try
             Dim url As String = ""
             Dim AllURL As String = ""
+            ' The earliest of the three link starts is taken.
             Dim pos1 As Integer = InStr(1, Data, "http://", CompareMethod.Text)
-            Dim Start As Short = 4
-            If pos1 = 0 Then pos1 = InStr(1, Data, "https://", CompareMethod.Text) Else Start = 7
-            If pos1 = 0 Then pos1 = InStr(1, Data, "www.", CompareMethod.Text) Else Start = 8
+            Dim Start As Short = 7
+            Dim pos As Integer = InStr(1, Data, "https://", CompareMethod.Text)
+            If pos > 0 And (pos1 = 0 Or pos < pos1) Then pos1 = pos : Start = 8
+            pos = InStr(1, Data, "www.", CompareMethod.Text)
+            If pos > 0 And (pos1 = 0 Or pos < pos1) Then pos1 = pos : Start = 4
             Dim Count As Short
             If pos1 > 0 Then
                 Do
@@ -638,11 +641,13 @@ Partial Public Module Core
                         If InStr(1, AllURL, url, CompareMethod.Text) = 0 Then
                             AllURL = AllURL & url & ","
                         End If
-                        Start = 4
+                        Start = 7
                         ' The next search starts where the previous URL ended.
                         pos1 = InStr(pos2, Data, "http://", CompareMethod.Text)
-                        If pos1 = 0 Then pos1 = InStr(pos2, Data, "https://", CompareMethod.Text) Else Start = 7
-                        If pos1 = 0 Then pos1 = InStr(pos2, Data, "www.", CompareMethod.Text) Else Start = 8
+                        pos = InStr(pos2, Data, "https://", CompareMethod.Text)
+                        If pos > 0 And (pos1 = 0 Or pos < pos1) Then pos1 = pos : Start = 8
+                        pos = InStr(pos2, Data, "www.", CompareMethod.Text)
+                        If pos > 0 And (pos1 = 0 Or pos < pos1) Then pos1 = pos : Start = 4
                     End If
                     Count = Count + 1
                     '   Limit Count to maximum of 5000 pass through this find loop

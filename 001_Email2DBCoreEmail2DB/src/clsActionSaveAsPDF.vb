@@ -85,7 +85,7 @@ Public Class clsActionSaveAsPDF
                 tXML.Append(Overwrite, "Overwrite")
                 tXML.Append(Unique, "Unique")
                 tXML.Append(PrintAfter, "PrintAfter")
-                tXML.Append(Password, "Password")
+                tXML.AppendPassword(Password, "Password")
                 tXML.AppendXML(Condition, "Condition")
 
                 Return tXML.GetXML
@@ -121,7 +121,7 @@ Public Class clsActionSaveAsPDF
                 tXML.Extract(Overwrite, "Overwrite", False, False)
                 tXML.Extract(Unique, "Unique", False, False)
                 tXML.Extract(PrintAfter, "PrintAfter", False, False)
-                tXML.Extract(Password, "Password", False, False)
+                tXML.Extract(Password, "Password", False, True)
                 tXML.Extract(Condition, "Condition", True, False)
             Catch
                 SystemError(ClassName & ".setXML", "")

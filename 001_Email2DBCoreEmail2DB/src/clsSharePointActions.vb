@@ -57,6 +57,7 @@ Public Class clsActionSPGetItem
                 oXML.Append(Me.ReturnFieldAssignments, "ReturnFieldAssignments")
                 oXML.Append(Me.ListName, "ListName")
                 oXML.Append(Me.ListID, "ListID")
+                oXML.Append(Me.View, "View")
                 ' Nested settings are written with AppendXML and read back with Extract(...,
                 ' True). Keep the two sides paired when adding a nested element.
                 oXML.AppendXML((Me.SharePoint.XML), "SharePoint")
@@ -81,6 +82,7 @@ Public Class clsActionSPGetItem
                 xml.Extract(Me.ReturnFieldAssignments, "ReturnFieldAssignments")
                 xml.Extract(Me.ListName, "ListName")
                 xml.Extract(Me.ListID, "ListID")
+                xml.Extract(Me.View, "View")
                 xml.Extract(SharePoint, "SharePoint", True)
                 ' This runs even when the element was absent, in which case clsSharePoint is
                 ' handed an empty string.

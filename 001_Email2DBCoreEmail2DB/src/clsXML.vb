@@ -204,11 +204,11 @@ Public Class clsXML
             ' Hex decoding comes first because Append applies UEncode last, after escaping.
             XPString = UDecode(XPString)
             If InStr(1, XPString, "&") > 0 Then
-              XPString = Replace$(XPString, "&amp;", "&")
               XPString = Replace$(XPString, "&apos;", "'")
               XPString = Replace$(XPString, "&quot;", """")
               XPString = Replace$(XPString, "&lt;", "<")
               XPString = Replace$(XPString, "&gt;", ">")
+              XPString = Replace$(XPString, "&amp;", "&")
             End If
             If InStr(1, XPString, "#") > 0 Then
               XPString = Replace$(XPString, "#xD;", vbCr)
@@ -252,11 +252,11 @@ Public Class clsXML
         Case Else
           XPString = Data
           If XPString.Length > 0 Then
-            XPString = Replace$(XPString, "&amp;", "&")
             XPString = Replace$(XPString, "&apos;", "'")
             XPString = Replace$(XPString, "&quot;", """")
             XPString = Replace$(XPString, "&lt;", "<")
             XPString = Replace$(XPString, "&gt;", ">")
+            XPString = Replace$(XPString, "&amp;", "&")
             XPString = Replace$(XPString, "#xD;", vbCr)
             XPString = Replace$(XPString, "#xA;", vbLf)
             XPString = Replace$(XPString, "#x9;", vbTab)

@@ -27,7 +27,7 @@ Public Class colActions
         GetEnumerator = Collection.GetEnumerator
     End Function
 
-    Public Function Add(ByRef ThisItem As clsUserOrganization) As clsUserOrganization
+    Public Function Add(ByRef ThisItem As Object) As Object
         On Error GoTo ProcError
 
         ' A duplicate ID raises and the method returns Nothing.

@@ -28,6 +28,8 @@ Public Class ModelXmlTests
         Dim Made As Object = Actions.NewObject(ClassName)
         Made.Condition = "<Line>And|%Customer%|?|Bob &amp; Co</Line>"
         If ClassName = "Include" Then Made.SnippetID = Core.Snippets.Add(New clsSnippet With {.ID = "S" & Made.ID, .Name = "Footer"}).ID
+        If ClassName = "SharePointGetItem" Then Made.View = "All Items"
+        If ClassName = "SaveAsPDF" Then Made.Password = "pdf-pw"
         Core.SystemErrorLast = Nothing
         Dim Text As String = Made.XML
 
@@ -38,13 +40,16 @@ Public Class ModelXmlTests
         Assert.Equal(Made.ID, Loaded.ID)
         Assert.Equal(Filled(Text), Filled(Loaded.XML))
         Assert.False(String.IsNullOrEmpty(Loaded.ActionDescription))
+        If ClassName = "SharePointGetItem" Then Assert.Equal("All Items", Loaded.View)
+        If ClassName = "SaveAsPDF" Then Assert.DoesNotContain("pdf-pw", Text) : Assert.Equal("pdf-pw", Loaded.Password)
+        Assert.Same(Made, New colActions().Add(Made))
     End Sub
 
     ' An account with a trigger, a field and actions comes back whole, times and password included,
     ' and the reloaded trigger's lists belong to it.
     <Fact>
     Public Sub AccountWithTriggerRoundTrips()
-        Dim Account As New clsAccount With {.XMLIncludeTriggers = True, .Name = "Orders & Returns", .IMAP = True, .IMAPPassword = "s3cret", .IMAPServer = "127.0.0.1"}
+        Dim Account As New clsAccount With {.XMLIncludeTriggers = True, .Name = "Orders & Returns &lt;", .IMAP = True, .IMAPPassword = "s3cret", .IMAPServer = "127.0.0.1"}
         Account.CreatedDate = #3/4/2026 2:30:15 PM#
         Account.LastChecked = #3/5/2026 8:01:02 AM#
         Dim Trigger As New clsAccountTrigger With {.Name = "New order"}
@@ -64,6 +69,7 @@ Public Class ModelXmlTests
         Assert.Equal(Filled(Text), Filled(Loaded.XML))
         Assert.Contains("<IMAPPassword>enc:", Text)
         Assert.Equal("s3cret", Loaded.IMAPPassword)
+        Assert.Equal(Account.Name, Loaded.Name)
         Assert.Equal(Account.CreatedDate, Loaded.CreatedDate)
         Dim LoadedTrigger As clsAccountTrigger = Loaded.Triggers(1)
         Assert.Equal(#1/2/2026 7:00:00 AM#, LoadedTrigger.ReceivedAfter)

@@ -22,6 +22,7 @@ Public Class UtilityTests
         Assert.Equal("a@x.test,c@z.test", Core.ExtractEmailAddress("""a@old"" <a@x.test>, ""c@old"" <c@z.test>, <A@X.test>", True))
         Assert.Equal("", Core.ExtractEmailAddress("no address here"))
         Assert.Equal("198.51.100.7", Core.ExtractIPAddress("from 10.0.0.5 via 198.51.100.7", True))
+        Assert.Equal("https://a.test,www.b.test,http://c.test", Core.ExtractURL("see https://a.test or www.b.test, then http://c.test", True))
     End Sub
 
     <Fact>
