@@ -453,7 +453,7 @@ Partial Public Class messagestore
             NewFlags = 2
         End If
 
-        SqlStmtRead = "UPDATE MessageStore SET MessageFlags = " & NewFlags.ToString & " WHERE RecordNo=@recordno"
+        SqlStmtRead = "UPDATE " & IIf(Me.CurrentSession.CurrentFolderIsSentItems, "SentItems", "MessageStore") & " SET MessageFlags = " & NewFlags.ToString & " WHERE RecordNo=@recordno"
 
         If SharedGlobals.DBServerType = 99 Then
             DBConnStr = New SQLite.SQLiteConnection(Me.CurrentSession.DBConnectionString)
@@ -517,7 +517,7 @@ Partial Public Class messagestore
         Try
 
             If Me.MessageGrid.SelectedItems.Count = 0 Then Exit Sub
-            SqlStmtDelete = "DELETE FROM MessageStore WHERE RecordNo=@recordno"
+            SqlStmtDelete = "DELETE FROM " & IIf(Me.CurrentSession.CurrentFolderIsSentItems, "SentItems", "MessageStore") & " WHERE RecordNo=@recordno"
 
             Dim DataConnection As SQLite.SQLiteConnection
             Dim DataConnection2 As SqlClient.SqlConnection
@@ -571,9 +571,9 @@ Partial Public Class messagestore
 
             'Connect to the Email2DB server and read the response
             If InStr(1, PageName, "?") = 0 Then
-                PageName &= "?username=" & CurrentSession.UserName & "&password=" & CurrentSession.Password
+                PageName &= "?username=" & HttpUtility.UrlEncode(CurrentSession.UserName) & "&password=" & HttpUtility.UrlEncode(CurrentSession.Password)
             Else
-                PageName &= "&username=" & CurrentSession.UserName & "&password=" & CurrentSession.Password
+                PageName &= "&username=" & HttpUtility.UrlEncode(CurrentSession.UserName) & "&password=" & HttpUtility.UrlEncode(CurrentSession.Password)
             End If
             PageName &= "&" & QueryString
             If Right(Me.CurrentSession.Email2DBURL, 1) <> "/" Then Me.CurrentSession.Email2DBURL &= "/"

@@ -176,7 +176,7 @@ Partial Public Class viewmessage
                         Cell2.CssClass = "headervalue"
                         Dim LogDate As DateTime = dr("DateStamp")
                         Cell1.Text = Format(LogDate, "Short Date") & " " & Format(LogDate, "Short Time")
-                        Cell2.Text = dr("Line").ToString
+                        Cell2.Text = Server.HtmlEncode(dr("Line").ToString)
 
                         r.Cells.Add(Cell1)
                         r.Cells.Add(Cell2)

@@ -111,6 +111,15 @@ Public Class MessageStoreTests
         Assert.Contains("Order two", List)
         Assert.Contains("Order three", List)
         Assert.Equal(2L, CLng(Scalar("MessageStore", "SELECT count(*) FROM MessageStore")))
+        ' In Sent Items, Remove takes the ticked sent item, not the stored message with the same record number.
+        Exec("MetaData", "UPDATE Organizations SET XML=replace(XML,'</Organization>','<SentItemsFolderID>F3</SentItemsFolderID></Organization>') WHERE ID=@p0", Org)
+        Exec("MessageStore", "INSERT INTO Folders(FolderID,FolderName,Parent,AccountID,UserID,Email,OrganizationID,OrderBy) VALUES ('F3','Sent Items','','','','',@p0,3)", Org)
+        Exec("MessageStore", "INSERT INTO SentItems(RecordNo,OrganizationID,AccountID,FolderID,Subject,MessageDate,DateSent,MessageFlags) VALUES (@p0,@p1,'A1','F3','Reply two','2026-12-01 10:00:00','2026-12-01 10:00:00',0)", Two, Org)
+        B = New Browser()
+        B.Login("alice", "secret")
+        B.Click("Tree", "F3")
+        Assert.DoesNotContain("Reply two", Grid(B.Click("Menu", "miRemove", "MessageGrid$sel", Boxes(B.Page)(Two))))
+        Assert.Equal(2L, CLng(Scalar("MessageStore", "SELECT count(*) FROM MessageStore")))
     End Sub
 
     <Fact>
@@ -134,13 +143,17 @@ Public Class MessageStoreTests
         Dim Put = Server.PutAsync($"runwith.xml?username=admin&password={Pw}", New StringContent(
             "Email2DB-AccountID: A1" & vbCrLf & "Email2DB-TriggerID: T1" & vbCrLf & "Subject: " & Subject & vbCrLf & "From: bob@example.com" & vbCrLf & vbCrLf & "Body" & vbCrLf)).Result
         Assert.True(Put.IsSuccessStatusCode)
+        ' A user whose password holds URL characters.
+        Dim Root As String = UserXml("U9", "root", "R&D+<1>", "1", True)
+        Assert.True(Server.PostAsync($"postuser.xml?username=admin&password={Pw}&userid=U9", New FormUrlEncodedContent({New KeyValuePair(Of String, String)("XML", Root)})).Result.IsSuccessStatusCode)
+        Exec("MetaData", "INSERT INTO Users(UserID,UserName,OrganizationID,XML) VALUES ('U9','root','1',@p0)", Root)
         Dim Listed = Function() Server.GetStringAsync($"getmessages.xml?username=admin&password={Pw}&accountid=A1").Result.Split(vbLf(0)).First(Function(L) L.Contains(Subject))
         Dim Before() As String = Listed().Split(vbTab(0))
         Exec("MessageStore", "INSERT INTO MessageStore(RecordNo,OrganizationID,AccountID,FolderID,Subject,MessageDate,ProcessedDate,MessageFlags,TriggerMatch,TriggerSuccess)" &
             " VALUES (@p0,'1','A1','',@p1,'2026-12-01 10:00:00','2026-12-01 10:00:00',0,1,1)", Long.Parse(Before(0)), Subject)
         Threading.Thread.Sleep(1100)
         Dim B As New Browser()
-        B.Login("admin", Pw)
+        B.Login("root", "R&D+<1>")
         Assert.Contains(Subject, Grid(B.Page))
         B.Click("Menu", "miReprocess", "MessageGrid$sel", Boxes(B.Page)(Long.Parse(Before(0))))
         Assert.NotEqual(Before(7), Listed().Split(vbTab(0))(7))

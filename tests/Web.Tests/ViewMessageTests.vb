@@ -37,9 +37,9 @@ Public Class ViewMessageTests
     <Fact>
     Public Sub ViewMessageAndAttachmentByRecordNumberAndWrongOrganisation()
         Dim Rec As Long = StoreWithAttachment()
-        Exec("MessageStore", LogInsert & " VALUES (@p0,'',@p1,'A1','T1','Mail',0,'','2026-12-01 10:01:00',0,'Trigger matched')", Rec, Org)
+        Exec("MessageStore", LogInsert & " VALUES (@p0,'',@p1,'A1','T1','Mail',0,'','2026-12-01 10:01:00',0,'Trigger matched <Order 9>')", Rec, Org)
         Dim Page As String = Fetch($"viewmessage.aspx?orgid={Org}&recordno={Rec}")
-        Assert.Contains("<td class=""headervalue"">Trigger matched</td>", Page)
+        Assert.Contains("<td class=""headervalue"">Trigger matched &lt;Order 9&gt;</td>", Page)
         Assert.Contains("<span id=""lblSubject"">Order 9</span>", Page)
         Assert.Contains($"viewmessageattachment.aspx?id={Org}&amp;n=0&amp;recordno={Rec}", Page)
         Assert.Equal("a,b,c" & vbLf, Fetch($"viewmessageattachment.aspx?id={Org}&n=0&recordno={Rec}"))
