@@ -35,6 +35,8 @@ namespace Azure.Tests
             CreateContainer();
             blob.ListContainers();
             Assert.Contains(sink.Containers, c => c[0] == container);
+            string[] listed = sink.Containers.Single(c => c[0] == container); // name, ETag, URL, last modified, as the client passes them
+            Assert.Equal(listed[1], new nsoftware.InAzure.AzureContainer(listed[0], listed[1], listed[2], listed[3]).ETag);
         }
 
         [Fact]
@@ -103,6 +105,8 @@ namespace Azure.Tests
 
             blob.GetBlockList("blocks.txt", 2);
             Assert.Equal(new[] { "block-1", "block-2" }, sink.Blocks.Select(b => b[0]));
+            ((BlockInfo)((BlockInfo)blob.GetBlocks()[0]).Clone()).SetName("copy");
+            Assert.Equal("block-1", ((BlockInfo)blob.GetBlocks()[0]).GetName()); // a clone is edited on its own
 
             blob.CommitBlockList("blocks.txt"); // commits the listed blocks
             sink.Blocks.Clear();

@@ -66,6 +66,7 @@ namespace Azure.Tests
             queue.PutMessage("two");
             queue.GetQueueMetadata();
             Assert.Contains(new[] { "owner", "tests" }, sink.Metadata);
+            ((KeyValueItem)((KeyValueItem)queue.GetMetadata()[0]).Clone()).SetValue("copy"); // a clone is edited on its own
             Assert.Contains(queue.GetMetadata().Cast<KeyValueItem>(), m => m.GetName() == "owner" && m.GetValue() == "tests");
             Assert.Equal(2, queue.GetApproximateMessageCount());
         }

@@ -66,5 +66,16 @@ namespace Azure.Tests
             request.BuildRequestUrl(url);
             Assert.Equal("http://127.0.0.1:1/box/a%20b.txt?include=metadata%2csnapshots&prefix=a%26b", url.Text());
         }
+
+        // A PKCS#12 holding a self-signed certificate and its 512-bit RSA key, given as the store of key-file type 10.
+        const string RsaPfx = "MIIDtwIBAzCCA30GCSqGSIb3DQEHAaCCA24EggNqMIIDZjCCAYUGCSqGSIb3DQEHAaCCAXYEggFyMIIBbjCCAWoGCyqGSIb3DQEMCgEDoIIBMjCCAS4GCiqGSIb3DQEJFgGgggEeBIIBGjCCARYwgcECFBMP8Am1WRjSFa+LBBuQKvGTHrF7MA0GCSqGSIb3DQEBCwUAMAwxCjAIBgNVBAMMAWswIBcNMjYxMjE3MDk1OTA5WhgPMjEyNjExMjMwOTU5MDlaMAwxCjAIBgNVBAMMAWswXDANBgkqhkiG9w0BAQEFAANLADBIAkEAsA13tbr5BlF5O+J8TS3EggCLWLp1IC8zYojo7+fKGQyP62FOL0J43Y1qB9tWfChfKUnPc513yxlI0aew3k8ARQIDAQABMA0GCSqGSIb3DQEBCwUAA0EAK6TMbYIR7OdR+wLNvP23btE0qrjLRgmPi5+tARPCI1xBilczmiNvfzINsVMUbUyms/1mpfZFCUrtmptkRRpnJDElMCMGCSqGSIb3DQEJFTEWBBRKu3kZ5MXuXenwDDmXsrnajanUBTCCAdkGCSqGSIb3DQEHAaCCAcoEggHGMIIBwjCCAb4GCyqGSIb3DQEMCgECoIIBhjCCAYIwHAYKKoZIhvcNAQwBAzAOBAiXk3M7tnNaOgICCAAEggFgMoM0J8p+0lYIt5ImKXi1Xx+mpyQtjL8yztbhspASUcrSC3btPHgEwPZuLAwYvnQnHNO0UjPTGh0Dy6xk/eqvJR/v3M9ZTztusjYpsA1JUNghAKKNITYDOKWg3TFp3p928g/kh535f0M5Xu+75ACQ/OB9+TRTWAEIn4CM6PH58uNi191urY8Aw88nAFO9kUwKQmk4M6e+lyApnfVFPjenPqyNik6PHE28jg+SzYgE0ZKfHgHHFpWgMZqXrtEBqXs1xZQ/hw1FCggmxfE9FIoolHofdSJ5isukSSkY78SEZ4j+8UfZyTPOQnOK9wCrZ+dVrzHx3Qhf+Vx7ifomjatDvZNmf+a0gDsjzhB7vvhOXm9OFIVDyCEszeE4JZOncveIM9WVmDXbAfO6ITbzJ/8SZZM/wN46uodaQ7eRLXGDXYpWYv2DFftkQddnzh5aNeY1b81myhG3wV5VUcNuDgN1SjElMCMGCSqGSIb3DQEJFTEWBBRKu3kZ5MXuXenwDDmXsrnajanUBTAxMCEwCQYFKw4DAhoFAAQUAs2AWOK5B8xwbhsnczsEP6qu2sAECE0MHuSxoFW6AgIIAA==";
+
+        // The fingerprint is the MD5 of the key's SSH wire form: string "ssh-rsa", then e and n as big-endian mpints.
+        [Fact]
+        public void Certificate_from_store_bytes_gives_the_SSH_fingerprint_of_its_key()
+        {
+            Certificate2 certificate = new Certificate2(10, Convert.FromBase64String(RsaPfx), "", "*");
+            Assert.Equal("4c:3d:47:53:70:f1:95:88:97:91:fa:04:d3:10:6d:c9", certificate.GetSshPublicKey());
+        }
     }
 }

@@ -46,6 +46,8 @@ namespace Azure.Tests
             table.GetEntity("p1", "r1");
             Assert.Equal(new[] { "p1", "r1" }, sink.Entities.Single().Take(2));
             Assert.Equal("hello", Property("Subject"));
+            ((EntityProperty)table.GetProperties().Cast<EntityProperty>().Single(p => p.GetName() == "Subject").Clone()).SetData(new byte[0]);
+            Assert.Equal("hello", Property("Subject")); // a clone is edited on its own
 
             table.GetProperties().Clear();
             table.AddProperty("Subject", 7, "replaced");

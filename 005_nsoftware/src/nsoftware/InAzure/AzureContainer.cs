@@ -15,12 +15,12 @@ namespace nsoftware.InAzure {
     }
     
     /// <summary>
-    /// The four strings are handed to the entry constructor in this order, which decides the slot
-    /// each one fills.
+    /// The four strings are handed to the entry constructor in the entry's own order (ETag, last
+    /// modified, name, URL), so each fills its own slot.
     /// </summary>
     public AzureContainer(string name, string ETag, string URL, string lastModified) 
     {
-      obj = new App.Caching.Responses.ContainerInfo(name, ETag, URL, lastModified);
+      obj = new App.Caching.Responses.ContainerInfo(ETag, lastModified, name, URL);
     }
     /// <summary>
     /// Wraps an existing entry by reference, with no copy.

@@ -118,8 +118,8 @@ namespace nsoftware.InAzure {
 		}
 
 		/// <summary>
-		/// Appends a slice of the caller's buffer, for example offset 2 and length 3 taking bytes 2
-		/// to 4.
+		/// Replaces the value with a slice of the caller's buffer, for example offset 2 and length 3
+		/// taking bytes 2 to 4.
 		/// </summary>
 		public void SetValue(byte[] value, int offset, int length) {
 			try {

@@ -53,7 +53,7 @@ namespace App.Caching.Responses
 				throw new StorageException(271, "Store type not supported.");
 			}
 			storeProvider.Open(storeType, store, storePassword);
-			entity = storeProvider.Load(subject, certificateData);
+			entity = storeProvider.Load(subject, this.certificateData);
 			requestedSubject = subject;
 			loaded = true;
 		}
@@ -639,17 +639,17 @@ namespace App.Caching.Responses
 						}
 						if (rsaKey != null) {
 							writer.WriteString("ssh-rsa");
-							writer.WriteBytes(rsaKey.GetExponent().ToByteArray());
-							writer.WriteBytes(rsaKey.GetModulus().ToByteArray());
+							writer.WriteMpint(rsaKey.GetExponent());
+							writer.WriteMpint(rsaKey.GetModulus());
 						}
 					} else if (GetKeyAlgorithmCode() == 2) {
 						IDsaKey dsaKey = (IDsaKey) ((IPrivateKey) key);
 						if (dsaKey != null) {
-							writer.WriteString("");
-							writer.WriteBytes(dsaKey.GetParameters().GetP().ToByteArray());
-							writer.WriteBytes(dsaKey.GetParameters().GetQ().ToByteArray());
-							writer.WriteBytes(dsaKey.GetParameters().GetG().ToByteArray());
-							writer.WriteBytes(dsaKey.GetY().ToByteArray());
+							writer.WriteString("ssh-dss");
+							writer.WriteMpint(dsaKey.GetParameters().GetP());
+							writer.WriteMpint(dsaKey.GetParameters().GetQ());
+							writer.WriteMpint(dsaKey.GetParameters().GetG());
+							writer.WriteMpint(dsaKey.GetY());
 						}
 					}
 				}

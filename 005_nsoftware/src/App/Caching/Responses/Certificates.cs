@@ -218,6 +218,8 @@ namespace App.Caching.Responses
             data.Write(value, 0, value.Length);
         }
         public void WriteString(string value) { WriteBytes(Encoding.ASCII.GetBytes(value)); }
+        // An mpint: big-endian, where BigInteger.ToByteArray gives its two's complement bytes little-endian.
+        public void WriteMpint(BigInteger value) { byte[] bytes = value.ToByteArray(); Array.Reverse(bytes); WriteBytes(bytes); }
         public int Length() { return (int)data.Length; }
         public byte[] ToArray() { return data.ToArray(); }
     }

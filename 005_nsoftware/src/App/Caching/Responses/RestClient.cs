@@ -130,11 +130,11 @@ namespace App.Caching.Responses {
 		}
 
 		/// <summary>
-		/// MemberwiseClone is shallow. The clone shares the name and value TextBuilder instances
-		/// with the original.
+		/// The clone has its own name and value, so a setter called on one copy is not seen by the
+		/// other.
 		/// </summary>
 		public object Clone() {
-			return this.MemberwiseClone();
+			return new KeyValueItem(this.GetName(), this.GetValue());
 		}
 	}
 	internal sealed class QueryParameter  : DescriptiveObjectBase, System.ICloneable {

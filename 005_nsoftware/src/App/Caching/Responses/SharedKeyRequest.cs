@@ -1237,7 +1237,7 @@ namespace App.Caching.Responses
 
         public object Clone()
         {
-            return MemberwiseClone();
+            return new BlockInfo(GetName(), blockType, size);
         }
     }
 
@@ -1454,7 +1454,7 @@ namespace App.Caching.Responses
 
         public object Clone()
         {
-            return MemberwiseClone();
+            return new EntityProperty(this);
         }
     }
 
