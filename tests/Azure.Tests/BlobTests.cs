@@ -37,6 +37,9 @@ namespace Azure.Tests
             Assert.Contains(sink.Containers, c => c[0] == container);
             string[] listed = sink.Containers.Single(c => c[0] == container); // name, ETag, URL, last modified, as the client passes them
             Assert.Equal(listed[1], new nsoftware.InAzure.AzureContainer(listed[0], listed[1], listed[2], listed[3]).ETag);
+            ContainerInfo info = blob.GetContainerList().Cast<ContainerInfo>().Single(c => c.GetContainerName() == container);
+            ((ContainerInfo)info.Clone()).SetContainerName("copy");
+            Assert.Equal(container, info.GetContainerName()); // a clone is edited on its own
         }
 
         [Fact]
@@ -87,6 +90,8 @@ namespace Azure.Tests
             blob.ListBlobs();
             Assert.Equal(new[] { "note.txt" }, sink.Blobs.Select(b => b[0]));
             Assert.Equal(new[] { "BlockBlob", "10" }, sink.Blobs[0].Skip(1).Take(2));
+            ((StorageObjectInfo)((StorageObjectInfo)blob.GetBlobList()[0]).Duplicate()).SetName("copy");
+            Assert.Equal("note.txt", ((StorageObjectInfo)blob.GetBlobList()[0]).GetName()); // a copy is edited on its own
 
             blob.DeleteBlob("note.txt", 0);
             sink.Blobs.Clear();
@@ -165,11 +170,12 @@ namespace Azure.Tests
         public void CopyBlob_copies_the_data() { CreateContainer(); Put("a.txt", "a"); via.CopyBlob("a.txt", container, "b.txt"); blob.GetBlob("b.txt"); Assert.Equal("a", Encoding.UTF8.GetString(blob.GetBlobData())); }
 
         [Fact]
-        public void GetBlob_of_a_missing_blob_fails_with_404()
+        public void GetBlob_of_a_missing_blob_fails_with_the_services_error()
         {
             CreateContainer();
             StorageException e = Assert.Throws<StorageException>(() => blob.GetBlob("missing.txt"));
-            Assert.Equal(404, e.GetCode());
+            Assert.Equal(601, e.GetCode());
+            Assert.StartsWith("BlobNotFound:The specified blob does not exist.", e.GetMessage());
         }
 
         [Fact]
@@ -186,7 +192,7 @@ namespace Azure.Tests
             CreateContainer();
             blob.SetAccessKey(Convert.ToBase64String(new byte[64]));
             StorageException e = Assert.Throws<StorageException>(() => blob.ListBlobs());
-            Assert.Equal(403, e.GetCode());
+            Assert.StartsWith("AuthorizationFailure:", e.GetMessage());
         }
 
         [Fact]

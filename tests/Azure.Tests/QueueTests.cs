@@ -35,6 +35,9 @@ namespace Azure.Tests
             CreateQueue();
             queue.ListQueues();
             Assert.Contains(sink.Queues, q => q[0] == name);
+            NameValueEntry listed = queue.GetQueues().Cast<NameValueEntry>().Single(q => q.GetName() == name);
+            ((NameValueEntry)listed.Clone()).SetName("copy");
+            Assert.Equal(name, listed.GetName()); // a clone is edited on its own
             queue.DeleteQueue();
             sink.Queues.Clear();
             queue.ListQueues();
@@ -49,6 +52,8 @@ namespace Azure.Tests
             queue.ListMessages();
             string[] message = sink.Messages.Single();
             Assert.Equal("hello queue", message[2]);
+            ((QueueMessage)((QueueMessage)queue.GetMessages()[0]).Clone()).SetMessageText("copy");
+            Assert.Equal("hello queue", ((QueueMessage)queue.GetMessages()[0]).GetMessageText()); // a clone is edited on its own
             Assert.NotEqual("", message[1]);
             queue.DeleteMessage(message[0], message[1]);
 

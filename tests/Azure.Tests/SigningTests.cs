@@ -65,6 +65,9 @@ namespace Azure.Tests
             TextBuilder url = new TextBuilder();
             request.BuildRequestUrl(url);
             Assert.Equal("http://127.0.0.1:1/box/a%20b.txt?include=metadata%2csnapshots&prefix=a%26b", url.Text());
+            request.RequestUrl.Set("http://127.0.0.1:1/"); // a configured URL's closing slash is dropped
+            request.BuildRequestUrl(url);
+            Assert.StartsWith("http://127.0.0.1:1/box/", url.Text());
         }
 
         // A PKCS#12 holding a self-signed certificate and its 512-bit RSA key, given as the store of key-file type 10.
@@ -76,6 +79,17 @@ namespace Azure.Tests
         {
             Certificate2 certificate = new Certificate2(10, Convert.FromBase64String(RsaPfx), "", "*");
             Assert.Equal("4c:3d:47:53:70:f1:95:88:97:91:fa:04:d3:10:6d:c9", certificate.GetSshPublicKey());
+        }
+
+        // Store type 12, a bundle given as bytes, is searched for the subject set after the password.
+        [Fact]
+        public void A_bundle_store_is_searched_for_the_subject()
+        {
+            Certificate2 certificate = new Certificate2();
+            certificate.SetStoreType(12);
+            certificate.SetStoreData(Convert.FromBase64String(RsaPfx));
+            certificate.SetStorePassword("");
+            Assert.Equal(270, Assert.Throws<StorageException>(() => certificate.SetSubject("CN=missing")).GetCode());
         }
     }
 }

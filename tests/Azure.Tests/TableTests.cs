@@ -28,6 +28,9 @@ namespace Azure.Tests
             table.CreateTable();
             table.ListTables();
             Assert.Contains(sink.Tables, t => t[0] == name);
+            TableEntry listed = table.GetTables().Cast<TableEntry>().Single(t => t.GetName() == name);
+            ((TableEntry)listed.Clone()).SetName("copy");
+            Assert.Equal(name, listed.GetName()); // a clone is edited on its own
 
             table.DeleteTable();
             sink.Tables.Clear();

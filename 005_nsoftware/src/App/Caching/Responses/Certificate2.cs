@@ -151,7 +151,9 @@ namespace App.Caching.Responses
 			}
 			storePassword = password;
 			accessPassword = password;
-			if (ConfigurationProvider.UseAlternateStore) {
+			if (storeType == 11 || storeType == 12) {
+				storeProvider = new BundleStoreProvider();
+			} else if (ConfigurationProvider.UseAlternateStore) {
 				storeProvider = new AlternateStoreProvider();
 			} else if (storeType == 0 || storeType == 1) {
 				storeProvider = new SystemStoreProvider();

@@ -91,11 +91,10 @@ namespace App.Caching.Responses {
 		}
 
 		/// <summary>
-		/// MemberwiseClone is shallow. The clone shares the same TextBuilder instances, so a setter
-		/// called on either copy is seen by both; only port is copied by value.
+		/// The clone has its own text, so a setter called on one copy is not seen by the other.
 		/// </summary>
 		public object Clone() {
-			return this.MemberwiseClone();
+			return new QueueMessage(this.GetMessageId(), this.GetInsertionTime(), this.GetExpirationTime(), this.GetPopReceipt(), this.GetTimeNextVisible(), this.dequeueCount, this.GetMessageText());
 		}
 	}
 	internal sealed class KeyValueItem  : DescriptiveObjectBase, System.ICloneable {
@@ -163,11 +162,14 @@ namespace App.Caching.Responses {
 		}
 
 		/// <summary>
-		/// MemberwiseClone is shallow. The clone shares the name and value TextBuilder instances
-		/// with the original.
+		/// The clone has its own name and value, so a setter called on one copy is not seen by the
+		/// other.
 		/// </summary>
 		public object Clone() {
-			return this.MemberwiseClone();
+			QueryParameter copy = new QueryParameter();
+			copy.SetName(this.GetName());
+			copy.SetValue(this.GetValue());
+			return copy;
 		}
 	}
 	internal sealed class NameValueEntry  : DescriptiveObjectBase, System.ICloneable {
@@ -202,11 +204,11 @@ namespace App.Caching.Responses {
 		}
 
 		/// <summary>
-		/// MemberwiseClone is shallow. The clone shares the name and value TextBuilder instances
-		/// with the original.
+		/// The clone has its own name and value, so a setter called on one copy is not seen by the
+		/// other.
 		/// </summary>
 		public object Clone() {
-			return this.MemberwiseClone();
+			return new NameValueEntry(this.GetName(), this.GetValue());
 		}
 	}
 	/// <summary>
@@ -612,11 +614,11 @@ namespace App.Caching.Responses {
 		}
 
 		/// <summary>
-		/// MemberwiseClone is shallow. The clone shares all three TextBuilder instances with the
-		/// original.
+		/// The clone has its own name, URL and date, so a setter called on one copy is not seen by
+		/// the other.
 		/// </summary>
 		public object Clone() {
-			return this.MemberwiseClone();
+			return new TableEntry(this.GetName(), this.GetUrl(), this.GetLastModified());
 		}
 	}
 }

@@ -237,10 +237,10 @@ namespace App.Caching.Responses
             int j;
             uri.Clear();
             if (this.RequestUrl.Length() > 0) {
+                uri.Append(this.RequestUrl.Text());
                 if (uri.EndsWith("/")) {
                     uri.KeepRange(0, uri.Length() - 1);
                 }
-                uri.Append(this.RequestUrl.Text());
             }
             else {
                 if (anonymous) {
@@ -526,6 +526,7 @@ namespace App.Caching.Responses
                     message.Append(':');
                     reader.SelectPath("/Error/Message");
                     message.Append(reader.GetText());
+                    error.Set(message.Text());
                 }
                 catch (Exception) {
                 }
@@ -1176,7 +1177,9 @@ namespace App.Caching.Responses
 
         public object Duplicate()
         {
-            return MemberwiseClone();
+            StorageObjectInfo copy = new StorageObjectInfo(name.Text(), blobType.Text(), blobEtag.Text(), url.Text(), leaseStatus.Text(), snapshot.Text(), size, blobContentType.Text(), contentEncoding.Text(), contentLanguage.Text(), cacheControl.Text(), lastModified.Text());
+            copy.blobContentMd5.Set(blobContentMd5.Text());
+            return copy;
         }
     }
 
@@ -1302,7 +1305,7 @@ namespace App.Caching.Responses
 
         public object Clone()
         {
-            return MemberwiseClone();
+            return new ContainerInfo(GetEtag(), GetLastModified(), GetContainerName(), GetUrl());
         }
 
     }
@@ -1371,7 +1374,13 @@ namespace App.Caching.Responses
 
         public object Clone()
         {
-            return MemberwiseClone();
+            EntityRecord copy = new EntityRecord();
+            copy.SetRowKey(GetRowKey());
+            copy.SetPartitionKey(GetPartitionKey());
+            copy.SetUrl(GetUrl());
+            copy.SetLastModified(GetLastModified());
+            copy.SetEtag(GetEtag());
+            return copy;
         }
 
     }
