@@ -569,9 +569,9 @@ Public Class Email2DBWS
         Try
             If Not InitSettings(False) Then Return "Error: Could Not Init Settings " & LastError
             If InStr(1, PageName, "?") = 0 Then
-                PageName &= "?username=" & UserName & "&password=" & Password
+                PageName &= "?username=" & UrlEncode(UserName) & "&password=" & UrlEncode(Password)
             Else
-                PageName &= "&username=" & UserName & "&password=" & Password
+                PageName &= "&username=" & UrlEncode(UserName) & "&password=" & UrlEncode(Password)
             End If
             PageName &= "&" & QueryString
 
@@ -594,6 +594,8 @@ Public Class Email2DBWS
             Dim myWebResponse As WebResponse = W.GetResponse()
             Dim myStreamReader As New StreamReader(myWebResponse.GetResponseStream())
             Dim s As String = myStreamReader.ReadToEnd
+            myStreamReader.Close()
+            myWebResponse.Close()
             If InStr(1, s, "<result>OK</result>") > 0 Then s = "OK"
             Return s
 
@@ -612,9 +614,9 @@ Public Class Email2DBWS
         Try
             If Not InitSettings(False) Then Return "Error: Could Not Init Settings " & LastError
             If InStr(1, PageName, "?") = 0 Then
-                PageName &= "?username=" & UserName & "&password=" & Password
+                PageName &= "?username=" & UrlEncode(UserName) & "&password=" & UrlEncode(Password)
             Else
-                PageName &= "&username=" & UserName & "&password=" & Password
+                PageName &= "&username=" & UrlEncode(UserName) & "&password=" & UrlEncode(Password)
             End If
             PageName &= "&" & QueryString
 

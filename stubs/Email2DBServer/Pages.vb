@@ -33,10 +33,8 @@ Module Pages
     Public Function Answer(ByVal C As clsUserClient, ByRef Status As Integer) As String
         C.SplitQueryString()
         If C.PostData.Length > 0 Then C.SplitPostData()
-        ' The web application sends the password hash without URL-encoding: a "+" arrives as a blank.
         Dim U As clsUser = Nothing
         If C.AuthUser IsNot Nothing And C.AuthPass IsNot Nothing Then U = Users.UserFromCredentials(C.AuthUser, C.AuthPass)
-        If U Is Nothing AndAlso C.AuthPass IsNot Nothing Then U = Users.UserFromCredentials(C.AuthUser, C.AuthPass.Replace(" ", "+"))
         If U Is Nothing Then
             If C.Page = "getlicence" Then Return "Error:Invalid user name or password"
             Status = 403 : Return "Error:Access Denied"

@@ -17,8 +17,12 @@ Public Class RelayTests
     Public Sub GetFromServerAndPostToServerPassThrough()
         Assert.Contains("<Licence>", FromServer("getlicence.xml", "nodename=web"))
         Assert.Equal("OK", CallMethod("PostToServer", "PageName", "postuser.xml", "UserName", "admin", "Password", Pw, "QueryString", "userid=U7",
-            "XML", UserXml("U7", "dave", "pw", "1", False)))
+            "XML", UserXml("U7", "dave", "R&D+<1>", "1", False)))
         Assert.Contains("<UserName>dave</UserName>", FromServer("getuser.xml", "userid=U7"))
+        ' A user whose password holds URL characters.
+        Assert.Equal("OK", CallMethod("PostToServer", "PageName", "postuser.xml", "UserName", "dave", "Password", "R&D+<1>", "QueryString", "userid=U8",
+            "XML", UserXml("U8", "frank", "pw", "1", False)))
+        Assert.Contains("<UserName>frank</UserName>", CallMethod("GetFromServer", "PageName", "getuser.xml", "UserName", "dave", "Password", "R&D+<1>", "QueryString", "userid=U8"))
         Assert.StartsWith("Error:", CallMethod("GetFromServer", "PageName", "getlicence.xml", "UserName", "admin", "Password", "wrong", "QueryString", ""))
     End Sub
 
