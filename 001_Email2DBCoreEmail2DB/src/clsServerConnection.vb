@@ -42,13 +42,14 @@ Public Class clsServerConnection
                     HTTP.SocksUsername = GlobalSettings.FirewallUser
                     HTTP.SocksPassword = GlobalSettings.FirewallPassword
                 Else
+                    HTTP.ProxyDomain = GlobalSettings.FirewallIP
                     HTTP.ProxyPort = GlobalSettings.FirewallPort
                     HTTP.ProxyLogin = GlobalSettings.FirewallUser
                     HTTP.ProxyPassword = GlobalSettings.FirewallPassword
                 End If
             End If
             HTTP.FollowRedirects = True
-            HTTP.UseIEProxy = True
+            HTTP.UseIEProxy = (GlobalSettings.FirewallType = 0)
             HTTP.CookieDir = DDFPath & "Temp\"
             HTTP.SaveCookies = True
             HTTP.SendCookies = True

@@ -15,6 +15,7 @@ namespace Chilkat
         public string SocksHostname { get; set; } = "";
         public string SocksUsername { get; set; } = "";
         public string SocksPassword { get; set; } = "";
+        public string ProxyDomain { get; set; } = "";
         public int ProxyPort { get; set; }
         public string ProxyLogin { get; set; } = "";
         public string ProxyPassword { get; set; } = "";
@@ -64,7 +65,9 @@ namespace Chilkat
                 req.Timeout = Math.Max(1, ConnectTimeout) * 1000;
                 // Like the library by default, the server certificate is not required to chain to a trusted root.
                 req.ServerCertificateValidationCallback = (s, c, ch, e) => true;
-                if (!UseIEProxy) req.Proxy = null;
+                if (ProxyDomain.Length > 0)
+                    req.Proxy = new WebProxy(ProxyDomain, ProxyPort) { Credentials = ProxyLogin.Length > 0 ? new NetworkCredential(ProxyLogin, ProxyPassword) : null };
+                else if (!UseIEProxy) req.Proxy = null;
                 if (SendCookies || SaveCookies) req.CookieContainer = cookies;
                 if (body != null)
                 {

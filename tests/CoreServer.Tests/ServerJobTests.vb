@@ -180,4 +180,27 @@ Public Class ServerJobTests
         Assert.True(Other.Connected)
         Assert.Equal("1", Other.LoggedInUserID)
     End Sub
+
+    <Fact>
+    Public Sub AnHttpProxyInTheSettingsCarriesTheRequests()
+        Dim Proxy As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 18855)
+        Proxy.Start()
+        Dim Asked = Threading.Tasks.Task.Run(Function()
+                                                 Using C = Proxy.AcceptTcpClient()
+                                                     Dim Line As String = New IO.StreamReader(C.GetStream()).ReadLine()
+                                                     Dim Reply() As Byte = Text.Encoding.ASCII.GetBytes("HTTP/1.1 502 Bad Gateway" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf)
+                                                     C.GetStream().Write(Reply, 0, Reply.Length)
+                                                     Return Line
+                                                 End Using
+                                             End Function)
+        GlobalSettings.FirewallType = 1 : GlobalSettings.FirewallIP = "127.0.0.1" : GlobalSettings.FirewallPort = 18855
+        Try
+            Assert.False(New clsServerConnection().Login("email2db.invalid", "admin", "admin"))
+        Finally
+            GlobalSettings.FirewallType = 0
+            Proxy.Stop()
+        End Try
+        Assert.True(Asked.Wait(5000))
+        Assert.StartsWith("CONNECT email2db.invalid:", Asked.Result)
+    End Sub
 End Class
